@@ -1,0 +1,1202 @@
+using System;
+using System.IO;
+using System.Net;
+using System.Net.Sockets;
+
+namespace nsoftware
+{
+	namespace core
+	{
+
+		internal class FtpClient : ConnectionBase {
+
+			internal const int OpReset = 0;
+			internal const int OpAbort = 1;
+			internal const int OpConnect = 2;
+			internal const int OpDisconnect = 3;
+			internal const int OpGetFile = 4;
+			internal const int OpPutFile = 5;
+			internal const int OpDeleteFile = 6;
+			internal const int OpRenameFile = 7;
+			internal const int OpListNames = 8;
+			internal const int OpListDetails = 9;
+			internal const int OpMakeDirectory = 10;
+			internal const int OpRemoveDirectory = 11;
+			internal const int OpAppendFile = 12;
+			internal const int OpStoreUnique = 13;
+			internal const int OpSetAsciiType = 14;
+			internal const int OpSetBinaryType = 15;
+			internal const int OpChangeDirectory = 16;
+			internal const int OpPrintWorkingDirectory = 17;
+			internal const int OpSendRaw = 18;
+
+			internal const int TraceOff = 0;
+			internal const int TraceError = 1;
+			internal const int TraceVerbose = 2;
+
+			private const int ListModeNames = 2;
+			private const int ListModeDetails = 3;
+
+            internal const int FtpPort = 21;
+
+			internal const int ImplicitFtpsPort = 990;
+
+			private DataConnection dataConnection = null;
+			private nsoftware.core.Interop.StringValue rawCommand = nsoftware.core.Interop.StringValue.FromText("");
+
+			private nsoftware.core.Interop.StringValue userName;
+			private nsoftware.core.Interop.StringValue password;
+			private nsoftware.core.Interop.StringValue currentDirectory;
+			private nsoftware.core.Interop.StringValue remoteFile;
+			private nsoftware.core.Interop.StringValue renameTo;
+			private int currentOperation = 0;
+			internal int transferMode = 0; // transferType
+			private nsoftware.core.Interop.StringValue restartOffset = nsoftware.core.Interop.StringValue.FromText("0");
+			private bool passiveMode = false;
+			private IFtpEventSink eventSink = null;
+			/****************************************************************
+			 * constructor
+			 ***************************************************************/
+			public FtpClient( Object A_0, Object A_1 ) : base(A_0, A_1) {
+            if( A_0 is IFtpEventSink ) {
+                this.eventSink = (IFtpEventSink)A_0;
+            }
+
+				// The default port depends on the kind of host object: 990 for a MessageSource, 21
+				// otherwise. A failure to set it is ignored.
+				if( A_0 is MessageSource ) {
+					try {
+						SetDestinationPort( ImplicitFtpsPort );
+					}
+					catch( CoreException e ) {
+					}
+				}
+				else {
+					try {
+						SetDestinationPort( FtpPort );
+					}
+					catch( CoreException e ) {
+					}
+				}
+
+				ClearFields();
+
+				SetInitialData(nsoftware.core.ComponentBase.CrLfPattern);
+			}
+
+
+			public void Abort() {
+				RunOperation(OpAbort);
+			}
+			public void AppendFile() {
+				RunOperation(OpAppendFile);
+			}
+			public void DeleteFile() {
+				RunOperation(OpDeleteFile);
+			}
+			public void GetFile() {
+				RunOperation(OpGetFile);
+			}
+			public void Reset() {
+				RunOperation(OpReset);
+			}
+			public void ListNames() {
+				RunOperation(OpListNames);
+			}
+			public void ListDetails() {
+				RunOperation(OpListDetails);
+			}
+			public void Disconnect2() {
+				RunOperation(OpDisconnect);
+			}
+			public void Connect() {
+				RunOperation(OpConnect);
+			}
+			public void MakeDirectory() {
+				RunOperation(OpMakeDirectory);
+			}
+			public void RemoveDirectory() {
+				RunOperation(OpRemoveDirectory);
+			}
+			public void RenameFile() {
+				RunOperation(OpRenameFile);
+			}
+			public void StoreUnique() {
+				RunOperation(OpStoreUnique);
+			}
+			public void PutFile() {
+				RunOperation(OpPutFile);
+			}
+
+			/****************************************************************
+			* Universal messages
+			***************************************************************/
+			public void SetPercent( int A_0 ) {
+				nsoftware.core.Interop.ThreadLockHelper.AcquireLock( LockObject );
+				try {
+					// Progress is forwarded to an open data connection as well as to this one.
+					if( dataConnection != null ) {
+						dataConnection.SetPercent(A_0);
+					}
+					base.SetPercent(A_0);
+				}
+				finally {
+					nsoftware.core.Interop.ThreadLockHelper.ReleaseLock( LockObject );
+				}
+			}
+
+			
+			private void ClearFields() {
+
+				userName = password = base.filePath = currentDirectory = remoteFile = renameTo = nsoftware.core.Interop.StringValue.FromText("");
+				
+			}
+
+			/// <summary>
+			/// Callers pass null to collect the next reply without reporting a command of their
+			/// own, for example after a data transfer.
+			/// </summary>
+			private void SendCommand( nsoftware.core.Interop.StringValue A_0 ) {
+				if( A_0 != null ) {
+					// The password is never echoed to the host; the PASS line is reported masked.
+					if( A_0.StartsWithText( "PASS " ) ) {
+						OnMessage( 0, nsoftware.core.Interop.StringValue.FromText( "PASS ****" ) );
+					}
+					else {
+						OnMessage( 0, A_0 );
+					}
+				}
+
+				SendPrefixed(A_0, nsoftware.core.ComponentBase.NewLine );
+
+				bool cl = false;
+
+				nsoftware.core.Interop.StringValue cm = nsoftware.core.Interop.StringValue.FromText("");
+
+				while( true ) {
+
+					OnMessage( 1, receivedData );
+
+					// Inside a multi-line reply, a line that begins with the same three-digit code
+					// ends the block. The line is then checked again below as a possible final
+					// reply.
+					if( cm.Length() > 0 && receivedData.StartsWithText( nsoftware.core.Interop.StringValue.ToNativeString(cm) ) ) {
+						cm = nsoftware.core.Interop.StringValue.FromText("");
+					}
+
+					if( cm.Length() == 0 ) {
+						// Outside a multi-line reply, a line shorter than four characters cannot
+						// hold a code, so it raises error 141.
+						if( receivedData.Length() < 4 ) {
+							cl = true;
+						}
+						else if( receivedData.CharAt(3) == '-' ) {
+							// A three-digit code followed by '-' opens a multi-line reply. Later
+							// lines are only echoed until the code repeats. A non-numeric code is
+							// treated as a bad reply.
+							try {
+								int.Parse( receivedData.SubstringRange( 0, 3 ) );
+								cm = nsoftware.core.Interop.StringValue.FromText( receivedData.SubstringRange( 0, 3 ) );
+							}
+							catch( FormatException e ) {
+								cl = true;
+							}
+						}
+						else {
+							// Only 1xx, 2xx and 3xx replies end the wait normally, and
+							// receivedData keeps that last line for callers such as PASV and PWD.
+							// Any other first digit raises error 141.
+							switch( receivedData.CharAt(0) ) {
+								case '1' :
+								case '2' :
+								case '3' :
+									return;
+
+								case '4' :
+									// A 426 after ABOR is expected, because it reports the
+									// transfer just aborted. Reading continues to the reply that
+									// follows.
+									if( A_0 != null && A_0.EqualsIgnoreCase("ABOR") && receivedData.StartsWithText("426") ) {
+										// this is ok, just keep going
+									}
+									else {
+										cl = true;
+									}
+								break;
+
+								default :
+									cl = true;
+								break;
+							}
+						}
+					}
+
+					if( cl ) {
+						throw new CoreException( 141, receivedData );
+					}
+
+					WaitForResponse();
+				}
+			}
+
+			public void SetUserName2(nsoftware.core.Interop.StringValue A_0) {
+				userName = A_0 != null ? A_0 : nsoftware.core.ComponentBase.EmptyBuffer;
+			}
+
+			public nsoftware.core.Interop.StringValue GetUserName2() {
+				nsoftware.core.Interop.StringValue cl = userName;
+
+				return( cl );
+			}
+
+			public void SetPassword2(nsoftware.core.Interop.StringValue A_0) {
+				password = A_0 != null ? A_0 : nsoftware.core.ComponentBase.EmptyBuffer;
+			}
+
+			public nsoftware.core.Interop.StringValue GetPassword2() {
+				nsoftware.core.Interop.StringValue cl = password;
+
+				return( cl );
+			}
+
+			public void SetCurrentDirectory(nsoftware.core.Interop.StringValue A_0) {
+				nsoftware.core.Interop.ThreadLockHelper.AcquireLock( LockObject );
+				try {
+					
+					currentDirectory = A_0 != null ? A_0 : nsoftware.core.ComponentBase.EmptyBuffer;
+
+					// The field is updated before CWD or CDUP is sent, so it keeps the new value
+					// even if the server rejects the change.
+					if( IsConnected() ) {
+						Execute(OpChangeDirectory);
+					}
+				}
+				finally {
+					nsoftware.core.Interop.ThreadLockHelper.ReleaseLock( LockObject );
+				}
+			}
+			public nsoftware.core.Interop.StringValue GetCurrentDirectory() {
+
+				nsoftware.core.Interop.ThreadLockHelper.AcquireLock( LockObject );
+				try {
+
+					if( IsConnected() ) {
+						try {
+							Execute( OpPrintWorkingDirectory );
+
+							// A PWD reply looks like 257 "/pub" ... The path starts at index 5,
+							// just after the opening quote, and runs to the closing quote. Any
+							// parse failure leaves the directory empty.
+							int cl = receivedData.IndexOfTextFrom( "\"", 5 );
+
+							currentDirectory = nsoftware.core.Interop.StringValue.FromText( receivedData.SubstringRange( 5, cl ) );
+						}
+						catch( Exception e ) {
+							currentDirectory = nsoftware.core.Interop.StringValue.FromText("");
+						}
+					}
+
+					return( currentDirectory );
+				}
+				finally {
+					nsoftware.core.Interop.ThreadLockHelper.ReleaseLock( LockObject );
+				}
+			}
+			
+			public void SetRemoteFile(nsoftware.core.Interop.StringValue A_0) {
+				remoteFile = A_0 != null ? A_0 : nsoftware.core.ComponentBase.EmptyBuffer;
+			}
+
+			public nsoftware.core.Interop.StringValue GetRemoteFile() {
+				nsoftware.core.Interop.StringValue cl = remoteFile;
+
+				return( cl );
+			}
+
+			public void SetRenameTo(nsoftware.core.Interop.StringValue A_0) {
+				renameTo = A_0 != null ? A_0 : nsoftware.core.ComponentBase.EmptyBuffer;
+			}
+
+			public nsoftware.core.Interop.StringValue GetRenameTo() {
+				nsoftware.core.Interop.StringValue cl = renameTo;
+
+				return cl;
+			}
+
+			public virtual void SetPassiveMode(bool A_0) {
+				passiveMode = A_0;
+			}
+
+			public bool IsPassiveMode() {
+				bool cl = passiveMode;
+
+				return cl;
+			}
+
+			public void SetTransferMode( int A_0 ) {
+				nsoftware.core.Interop.ThreadLockHelper.AcquireLock( LockObject );
+				try {
+					if( IsConnected() ) {
+						// Value 1 sends TYPE A and value 2 sends TYPE I. Any other value is only
+						// stored.
+						if( A_0 == TraceError ) {
+							Execute( OpSetAsciiType );
+						}
+						else if ( A_0 == TraceVerbose ) {
+							Execute( OpSetBinaryType );
+						}
+					}
+
+					transferMode = A_0;
+				}
+				finally {
+					nsoftware.core.Interop.ThreadLockHelper.ReleaseLock( LockObject );
+				}
+			}
+
+			public int GetTransferMode() {
+				int cl = transferMode;
+
+				return( cl );
+			}
+
+			public nsoftware.core.Interop.StringValue GetRestartOffset() {
+				nsoftware.core.Interop.StringValue cl = restartOffset;
+
+				return( cl );
+			}
+
+			public void SetRestartOffset( nsoftware.core.Interop.StringValue A_0 ) {
+				// A null or empty offset becomes "0", the value that suppresses REST.
+				restartOffset = A_0 == null || A_0.Length() == 0 ? nsoftware.core.Interop.StringValue.FromText("0") : A_0;
+			}
+
+			private void OpenPassiveData( nsoftware.core.Interop.StringValue A_0 ) {
+				SendCommand( nsoftware.core.Interop.StringValue.FromText("PASV") );
+
+				int cl = receivedData.IndexOfText( "(" );
+
+				int cm = 0;
+
+				if( cl != -1 ) {
+					cm = receivedData.IndexOfTextFrom( ")", cl );
+				}
+
+				if( cl == -1 || cm == -1 ) {
+					throw new CoreException( 141 );
+				}
+
+				nsoftware.core.Interop.StringValue cn = nsoftware.core.Interop.StringValue.FromText( receivedData.SubstringRange( cl+1, cm ) );
+
+				nsoftware.core.Interop.StringTokenizer co = new nsoftware.core.Interop.StringTokenizer( cn, nsoftware.core.Interop.StringValue.FromText(",") );
+
+				// needs to get 6 tokens, if not its invalid
+				if( co.CountTokens() < 6 ) {
+					throw new CoreException( 141 );
+				}
+
+				nsoftware.core.Interop.ByteBuilder cp = new nsoftware.core.Interop.ByteBuilder();
+
+				// this is the remote host
+				for( int cq = 0; cq < 3; cq++ ) {
+					cp.Append( nsoftware.core.Interop.StringValue.ToNativeString( co.NextToken() ) ).
+                        Append( "." );
+				}
+
+				cp.Append( nsoftware.core.Interop.StringValue.ToNativeString( co.NextToken() ) );
+
+				nsoftware.core.Interop.StringValue cr = cp.ToByteString();
+
+				// calculate port
+				int cs;
+
+				try {
+					cs = int.Parse( nsoftware.core.Interop.StringValue.ToNativeString( co.NextToken() ) ) * 256 + 
+						int.Parse( nsoftware.core.Interop.StringValue.ToNativeString( co.NextToken() ) );
+				}
+				catch( FormatException e ) {
+					throw new CoreException( 141 );
+				}
+
+				dataConnection = new DataConnection( this, LockObject );
+
+				dataConnection.Ticks = base.Ticks;
+
+				((ComponentBase)dataConnection).ResetState( IsRunning() );
+				dataConnection.SendString( ReadString() );
+				dataConnection.SetDestinationHost( cr );
+				dataConnection.SetDestinationPort( cs );
+				dataConnection.SetProxyHost( GetProxyHost() );
+				dataConnection.SetProxyPort( GetProxyPort() );
+
+				// REST is sent only for put and get, and only when the offset is not "0". It must
+				// come after PASV or PORT and before the transfer command.
+				if( currentOperation == OpPutFile || currentOperation == OpGetFile ) {
+					if( !restartOffset.Equals( "0" ) ) {
+						SendCommand( nsoftware.core.Interop.StringValue.Concat( nsoftware.core.Interop.StringValue.FromText( "REST " ), restartOffset ) );
+					}
+				}
+
+				// The transfer command is sent without waiting for a reply, so the data connection
+				// can be opened before the preliminary reply is read.
+				SendLine( nsoftware.core.Interop.StringValue.Concat( A_0, nsoftware.core.ComponentBase.NewLine ) );
+
+				dataConnection.RunReceiveLoop();
+
+				OnMessage( 0, A_0 );
+
+				// This reads the server's reply to the transfer command once the data link is up.
+				SendCommand( null );
+				if( receivedData.StartsWithText("5") ) { 
+					throw new CoreException( 142, receivedData );
+				}
+			}
+
+			private void OpenActiveData( nsoftware.core.Interop.StringValue A_0 ) {
+				nsoftware.core.Interop.ListenSocket cl = null;
+
+
+				try {
+					System.Net.IPAddress cm = nsoftware.core.Interop.AddressResolver.ResolveHost( ReadString() );
+
+					// Port 0 lets the system pick a free local port; it is read back below for the
+					// PORT argument.
+					cl = new nsoftware.core.Interop.ListenSocket( 0, 50, cm );
+					// The short accept timeout lets the loop below recheck the control connection
+					// and any pending error between tries.
+					cl.SetTimeout( 100 );
+
+					// The PORT argument is built by splitting the dotted address, so this path
+					// expects an IPv4 address.
+					nsoftware.core.Interop.StringTokenizer cn = new nsoftware.core.Interop.StringTokenizer( nsoftware.core.Interop.StringValue.FromText(cm.ToString()), nsoftware.core.Interop.StringValue.FromText(".") );
+					nsoftware.core.Interop.ByteBuilder co = new nsoftware.core.Interop.ByteBuilder();
+
+					while( cn.HasMoreTokens() ) {
+						co.Append( nsoftware.core.Interop.StringValue.ToNativeString( nsoftware.core.Interop.StringValue.Concat( cn.NextToken(), nsoftware.core.Interop.StringValue.FromText(",")) ) );
+					}
+
+					int cp = cl.GetLocalPort();
+					// The port is sent as high and low bytes. Port 5001 becomes "19,137".
+					co.Append( (object)(cp/256) ).Append( "," ).Append( (object)(cp%256) );
+
+					SendCommand( nsoftware.core.Interop.StringValue.Concat( nsoftware.core.Interop.StringValue.FromText( "PORT " ), co.ToByteString() ) );
+
+					if( currentOperation == OpPutFile || currentOperation == OpGetFile ) {
+						if( !restartOffset.Equals( "0" ) ) {
+							SendCommand( nsoftware.core.Interop.StringValue.Concat( nsoftware.core.Interop.StringValue.FromText( "REST " ), restartOffset ) );
+						}
+					}
+
+					SendLine( nsoftware.core.Interop.StringValue.Concat( A_0, nsoftware.core.ComponentBase.NewLine ) );
+
+
+					OnMessage(  0, A_0 );
+
+					SendCommand( null );
+					if( receivedData.StartsWithText("5") ) { 
+						throw new CoreException( 142, receivedData );
+					}
+
+					// The loop waits for the server to connect back. It gives up when the control
+					// connection drops or an error is pending.
+					while( IsConnected() && PendingError == null ) {
+						try {
+							Socket cq = cl.Accept();
+
+							dataConnection = new DataConnection( this, cq, LockObject );
+
+							dataConnection.Ticks = base.Ticks;
+
+							dataConnection.RunReceiveLoop();
+
+							break;
+						}
+						catch( nsoftware.core.Interop.AcceptTimeoutException e ) {
+							// no connection request yet....
+						}
+						catch( IOException e ) {
+							throw new CoreException( 142 );
+						}
+					}
+				}
+				catch( IOException e ) {
+					throw new CoreException( 142 );
+				}
+
+				finally {
+					// Only the listening socket is closed here; the accepted socket belongs to
+					// dataConnection.
+					if( cl != null ) {
+						try {
+							cl.Close();
+						}
+						catch( IOException e ) {
+						}
+					}
+				}
+			}
+
+			private void OpenDataConnection( nsoftware.core.Interop.StringValue A_0 ) {
+				
+				if( passiveMode ) {
+					OpenPassiveData( A_0 );
+				}
+				else {
+					OpenActiveData( A_0 );
+				}
+			}
+
+			private void ReceiveFile() {
+				if( remoteFile.Length() == 0 ) {
+					throw new CoreException( 146 );
+				}
+
+				OpenDataConnection( nsoftware.core.Interop.StringValue.Concat( nsoftware.core.Interop.StringValue.FromText( "RETR " ), remoteFile ) );
+
+				dataConnection.filePath = base.filePath;
+				try {
+					// The restart offset seeds the byte count, so StartTransfer seeks the local
+					// file there and progress counts from it. A value that does not parse as an
+					// int leaves the count at zero.
+					dataConnection.byteCount = int.Parse( nsoftware.core.Interop.StringValue.ToNativeString(restartOffset) );
+				}
+				catch( Exception e ) {}
+
+				dataConnection.SetSendTimeout( 20000 );
+				dataConnection.SetBufferSize( 20000 );
+
+				dataConnection.StartTransfer();
+
+				SendCommand( null );
+			}
+
+			private void SendFile( int A_0 ) {
+				nsoftware.core.Interop.StringValue cl = null;
+				
+				// STOU lets the server pick the name, so it needs no remote file; STOR and APPE
+				// fail with 146 when none is set.
+				if( A_0 == OpStoreUnique ) {
+					cl = nsoftware.core.Interop.StringValue.FromText("STOU");
+				}
+				else {
+					if( remoteFile.Length() == 0 ) {
+						throw new CoreException( 146 );
+					}
+
+					if( A_0 == OpPutFile ) {
+
+						cl = nsoftware.core.Interop.StringValue.Concat( nsoftware.core.Interop.StringValue.FromText( "STOR " ), remoteFile );
+					}
+					else if ( A_0 == OpAppendFile ) {
+						cl = nsoftware.core.Interop.StringValue.Concat( nsoftware.core.Interop.StringValue.FromText( "APPE " ), remoteFile );
+					}
+				}
+
+				OpenDataConnection( cl );
+
+				dataConnection.filePath = base.filePath;
+				try {
+					dataConnection.fileOffset = int.Parse( nsoftware.core.Interop.StringValue.ToNativeString(restartOffset) );
+				}
+				catch( Exception e ) {}
+
+				// The host is told the link is ready before any data is read for sending.
+				OnReadyForData();
+
+				try {
+
+					dataConnection.SetReceiveTimeout( 20000 );
+
+					((ConnectionBase)dataConnection).ReadFile( 2, transferMode == TraceError );
+				}
+				finally {
+					// The data connection is closed even on failure. For stream-mode uploads the
+					// close also marks end of data, so it must happen before the final reply is
+					// read.
+					try {
+						((SocksClient)dataConnection).OpenOrClose(false);
+					}
+					catch( CoreException e ) {
+					}
+
+					dataConnection = null;
+				}
+
+				SendCommand( null );
+
+				OnTransferEnd();
+			}
+
+			private void ListDirectory( int A_0 ) {
+				// Listings always run in ASCII type. A binary setting is restored in the finally
+				// block, even when the listing fails.
+				bool cm = transferMode == TraceVerbose;
+
+				try {
+					if( cm ) {
+						SetTransferMode( TraceError );
+					}
+
+					int cn = A_0;
+
+					switch( cn ) {
+						case OpListNames :
+							OpenDataConnection( nsoftware.core.Interop.StringValue.Concat( nsoftware.core.Interop.StringValue.FromText( "NLST" ),
+								remoteFile.Length() > 0 ? nsoftware.core.Interop.StringValue.Concat( nsoftware.core.Interop.StringValue.FromText( " " ),
+								remoteFile ) : nsoftware.core.ComponentBase.EmptyBuffer ) );
+							dataConnection.BeginMode( ListModeNames );
+							break;
+
+						case OpListDetails :
+							OpenDataConnection( nsoftware.core.Interop.StringValue.Concat( nsoftware.core.Interop.StringValue.FromText( "LIST" ),
+								remoteFile.Length() > 0 ? nsoftware.core.Interop.StringValue.Concat( nsoftware.core.Interop.StringValue.FromText( " " ),
+								remoteFile ) : nsoftware.core.ComponentBase.EmptyBuffer ) );
+							dataConnection.BeginMode( ListModeDetails );
+							break;
+					}
+				}
+				finally {
+					if( cm ) {
+						SetTransferMode( TraceVerbose );
+					}
+				}
+
+				SendCommand( null );
+			}
+
+			private void DoConnect() {
+				// The greeting is read only for a fresh connection. USER, PASS and the type
+				// command still run when already connected.
+				if( !IsConnected() ) {
+					OnMessage( 2, nsoftware.core.Interop.StringValue.FromText("Connecting to FTP server.") );
+
+					RunReceiveLoop();
+
+					SendCommand( null );
+				}
+
+				if( userName.Length() > 0 ) {
+					SendCommand( nsoftware.core.Interop.StringValue.Concat( nsoftware.core.Interop.StringValue.FromText( "USER " ), userName ) );
+				}
+
+				if( password.Length() > 0 ) {
+					SendCommand( nsoftware.core.Interop.StringValue.Concat( nsoftware.core.Interop.StringValue.FromText( "PASS " ), password ) );
+				}
+
+				// This sends TYPE again so a type chosen before connecting takes effect.
+				SetTransferMode( transferMode );
+
+			}
+
+			private void DoDisconnect() {
+				if( IsConnected() ) {
+					try {
+						OnMessage( 2, nsoftware.core.Interop.StringValue.FromText("Forcing disconnection from FTP server.") );
+						// The connection is closed in the finally block even if QUIT fails.
+						SendCommand( nsoftware.core.Interop.StringValue.FromText("QUIT") );
+					}
+					finally {
+						((SocksClient)this).OpenOrClose(false);
+					}
+				}
+			}
+
+			public void SendRawCommand( nsoftware.core.Interop.StringValue A_0) {
+				rawCommand = A_0 != null ? A_0 : nsoftware.core.ComponentBase.EmptyBuffer;
+				Execute( OpSendRaw );
+			}
+
+			internal void CancelOperation() {
+				nsoftware.core.Interop.ThreadLockHelper.AcquireLock( LockObject );
+				try {
+					// Cancelling stops the control connection and any open data connection.
+					base.CancelOperation();
+					if( dataConnection != null ) {
+						dataConnection.CancelOperation();
+					}
+				}
+				finally {
+					nsoftware.core.Interop.ThreadLockHelper.ReleaseLock( LockObject );
+				}
+			}
+
+			public int GetState() {
+				int cl = currentOperation;
+
+				return( cl );
+			}
+
+			public void RunOperation( int A_0 ) {
+				Execute( A_0 );
+			}
+
+			
+			private void Execute( int A_0 ) {
+
+				// Reset skips the busy check and the lock so it can cancel a running operation.
+				if( A_0 == OpReset ) {
+					CancelOperation();
+				}
+				else {
+
+					// The previous operation is saved so that nested calls, such as type changes
+					// during a listing or connect, hand it back when they finish.
+					int cm = currentOperation;
+
+					nsoftware.core.Interop.ThreadLockHelper.AcquireLock( LockObject );
+					try {
+						// Only one operation runs at a time. ASCII and binary type changes are
+						// exempt because they run inside other operations.
+						if( currentOperation != 0 && A_0 != OpSetAsciiType && A_0 != OpSetBinaryType ) {
+							throw new CoreException( 143 );
+						}
+
+						ResetTicks();
+
+						// Any operation other than connect or disconnect first connects and logs
+						// in. This nested call runs before currentOperation is set, so it passes
+						// the busy check.
+						if( !IsConnected() && A_0 != OpConnect && A_0 != OpDisconnect ) {
+							Execute( OpConnect );
+						}
+
+						currentOperation = A_0;
+					}
+					finally {
+						nsoftware.core.Interop.ThreadLockHelper.ReleaseLock( LockObject );
+					}
+
+					try {
+						int cp = A_0;
+
+						switch( cp ) {
+		
+							case OpAbort :
+								SendCommand( nsoftware.core.Interop.StringValue.FromText("ABOR") );
+							break;
+
+							case OpConnect :
+								DoConnect();
+							break;
+		
+							case OpDisconnect :
+								DoDisconnect();
+							break;
+		
+							case OpGetFile :
+								ReceiveFile();
+							break;
+
+							case OpPutFile :
+							case OpAppendFile :
+							case OpStoreUnique :
+								SendFile( A_0 );
+							break;
+		
+							case OpDeleteFile :
+								SendCommand( nsoftware.core.Interop.StringValue.Concat( nsoftware.core.Interop.StringValue.FromText( "DELE " ), remoteFile ) );
+							break;
+		
+							case OpRenameFile :
+								SendCommand( nsoftware.core.Interop.StringValue.Concat( nsoftware.core.Interop.StringValue.FromText( "RNFR " ), remoteFile ) );
+								SendCommand( nsoftware.core.Interop.StringValue.Concat( nsoftware.core.Interop.StringValue.FromText( "RNTO " ), renameTo ) );
+							break;
+		
+							case OpListNames :
+							case OpListDetails :
+								ListDirectory( A_0 );
+							break;
+		
+							case OpMakeDirectory :
+								SendCommand( nsoftware.core.Interop.StringValue.Concat( nsoftware.core.Interop.StringValue.FromText( "MKD " ), remoteFile ) );
+							break;
+		
+							case OpRemoveDirectory :
+								SendCommand( nsoftware.core.Interop.StringValue.Concat( nsoftware.core.Interop.StringValue.FromText( "RMD " ), remoteFile ) );
+							break;
+		
+							case OpSetAsciiType :
+								SendCommand( nsoftware.core.Interop.StringValue.FromText("TYPE A") );
+							break;
+		
+							case OpSetBinaryType :
+								SendCommand( nsoftware.core.Interop.StringValue.FromText("TYPE I") );
+							break;
+		
+							case OpChangeDirectory :
+								if( currentDirectory.Equals( ".." ) ) {
+									SendCommand( nsoftware.core.Interop.StringValue.FromText("CDUP") );
+								}
+								else {
+									SendCommand( nsoftware.core.Interop.StringValue.Concat( nsoftware.core.Interop.StringValue.FromText( "CWD " ), currentDirectory ) );
+								}
+							break;
+		
+							case OpPrintWorkingDirectory :
+								SendCommand( nsoftware.core.Interop.StringValue.FromText("PWD") );
+							break;
+		
+							case OpSendRaw :
+								SendCommand( rawCommand );
+							break;
+						}
+
+					}
+					catch( CoreException e ) {
+						// stash the exception for now; it is thrown below after clean-up
+						if( PendingError == null ) {
+							PendingError = e;
+						}
+					}
+					finally {
+						nsoftware.core.Interop.ThreadLockHelper.AcquireLock( LockObject );
+						try {
+							currentOperation = cm;
+							try {
+								// Any data connection left open is closed after every operation,
+								// whether it succeeded or failed.
+								if( dataConnection != null ) {
+									((SocksClient)dataConnection).OpenOrClose(false);
+								}
+							}
+							catch( CoreException e ) {}
+
+							dataConnection = null;
+
+							if( PendingError != null ) {
+
+								if( PendingError.b() == 201 ) {
+									try {
+										((SocksClient)this).StartConnection( false, 0L );
+									}
+									catch( CoreException e ) {}
+								}
+
+								// Only the first error is kept, and it is rethrown after clean-up
+								// and after the previous operation is restored.
+								throw PendingError;
+							}
+						}
+						finally {
+							nsoftware.core.Interop.ThreadLockHelper.ReleaseLock( LockObject );
+						}
+					}
+				}
+			}
+
+			public virtual void OnMessage( int A_0, nsoftware.core.Interop.StringValue A_1 ) {
+				nsoftware.core.Interop.ThreadLockHelper.AcquireLock( LockObject );
+				try {
+					// Once an error is pending, events are no longer passed to the host; the same
+					// rule holds for every callback below.
+					if( PendingError == null && eventSink != null ) {
+						eventSink.b( A_0, A_1 );
+					}
+				}
+				finally {
+					nsoftware.core.Interop.ThreadLockHelper.ReleaseLock( LockObject );
+				}
+			}
+
+			public virtual void OnReadyForData() {
+				nsoftware.core.Interop.ThreadLockHelper.AcquireLock( LockObject );
+				try {
+					if( PendingError == null && eventSink != null ) {
+						eventSink.b();
+					}
+				}
+				finally {
+					nsoftware.core.Interop.ThreadLockHelper.ReleaseLock( LockObject );
+				}
+			}
+
+			public override void OnPacket( int A_0, byte[] A_1 ) {
+				if( PendingError == null && eventSink != null ) {
+					eventSink.a( A_0, A_1 );
+				}
+			}
+
+			public virtual void OnTransferEnd() {
+				nsoftware.core.Interop.ThreadLockHelper.AcquireLock( LockObject );
+				try {
+					if( PendingError == null && eventSink != null ) {
+						eventSink.a();
+					}
+				}
+				finally {
+					nsoftware.core.Interop.ThreadLockHelper.ReleaseLock( LockObject );
+				}
+			}
+
+			public virtual void OnListEntry( nsoftware.core.Interop.StringValue A_0, nsoftware.core.Interop.StringValue A_1, bool A_2, int A_3, nsoftware.core.Interop.StringValue A_4 ) {
+				if( PendingError == null && eventSink != null ) {
+					eventSink.a( A_0, A_1, A_2, A_3, A_4 );
+				}
+			}
+
+			public override void NotifyError( CoreException A_0 ) {
+				if( PendingError == null && eventSink != null ) {
+					if( A_0 != null ) {
+						eventSink.a( A_0.b(), A_0.c() );
+					}
+					else {
+						// A null error is reported to the host as code 0 with "OK".
+						eventSink.a( 0, nsoftware.core.Interop.StringValue.FromText("OK") );
+					}
+				}
+			}
+
+		} // end class FtpClient
+	} // end namespace core
+} // end namespace nsoftware
+
+//
+// DataConnection class (handling the transfer connection)
+//
+
+namespace nsoftware {
+	namespace core {
+
+		internal class DataConnection : ConnectionBase {
+
+			private const int ModeIdle = 0;
+			private const int ModeTransfer = 1;
+			private const int ModeListNames = 2;
+			private const int ModeListDetails = 3;
+
+			private bool writeToFile = false;
+			private FtpClient owner = null;
+			internal int byteCount = 0;
+			private int mode = ModeIdle;
+
+			internal DataConnection( FtpClient A_0, Object A_1 ) : base( null, A_1 ) {
+				owner = A_0;
+
+				SetPercent( ((OperationContext)A_0).Percent );
+			}
+
+			internal DataConnection( FtpClient A_0, Socket A_1, Object A_2 ) : base( null, A_1, A_2 ) {
+				owner = A_0;
+
+				SetPercent( ((OperationContext)A_0).Percent );
+			}
+
+			private void BeginReading() {
+				SetKeepAlive( true );
+				owner.OnReadyForData();
+				
+				CompleteTransfer();
+			}
+
+			internal void StartTransfer() {
+				try {
+					// Data goes to the local file only when a path is set. Otherwise every block
+					// is handed to the host through OnPacket.
+					writeToFile = base.filePath.Length() != 0;
+
+					if( writeToFile ) {
+						OpenFile();
+
+						SeekFile( (long)byteCount );
+					}
+
+					mode = ModeTransfer;
+
+					// ASCII transfers are split on CRLF so line ends can be rewritten. Binary
+					// transfers use no delimiter, so bytes pass through unchanged.
+					SetInitialData( owner.transferMode == FtpClient.TraceError ? nsoftware.core.ComponentBase.CrLfPattern : nsoftware.core.ComponentBase.EmptyBytes );
+
+					BeginReading();
+				}
+				finally {
+					// The local file is closed even when the transfer fails.
+					CloseFile();
+				}
+			}
+
+			internal void BeginMode( int A_0 ) {
+				mode = A_0;
+
+				// Listings are split on CRLF, so each NotifyData call carries one entry line.
+				SetInitialData( nsoftware.core.ComponentBase.CrLfPattern );
+
+				BeginReading();
+			}
+
+			private void CompleteTransfer() {
+				RunBlockingLoop();
+
+				owner.OnTransferEnd();
+			}
+
+			public override void NotifyData( byte[] A_0, bool A_1 ) {
+
+				switch( mode ) {
+
+					case ModeIdle :
+					break;
+
+					case ModeTransfer :
+						// The count covers received bytes plus the CRLF length for each flagged
+						// line end. This is because the delimiter is stripped from the data and
+						// written back separately.
+						byteCount += A_0.Length;
+
+						try {
+							if( writeToFile ) {
+								WriteToFile( A_0, A_1 ? nsoftware.core.ComponentBase.CrLfBytes : nsoftware.core.ComponentBase.EmptyBytes );
+								if( A_1 ) {
+									byteCount += nsoftware.core.ComponentBase.CrLfPattern.Length;
+								}
+
+								((ConnectionBase)owner).OnPacket( byteCount, nsoftware.core.ComponentBase.EmptyBytes );
+							}
+							else {
+								((ConnectionBase)owner).OnPacket( byteCount, A_0 );
+								if( A_1 ) {
+									byteCount += nsoftware.core.ComponentBase.CrLfPattern.Length;
+									((ConnectionBase)owner).OnPacket( byteCount, nsoftware.core.ComponentBase.CrLfPattern );
+								}
+							}
+						}
+						catch( CoreException e ) {
+
+							// A write failure is reported to the owner and stops the data
+							// connection instead of being thrown from the receive path.
+							owner.NotifyError( e );
+
+							try {
+								((SocksClient)this).StartConnection( false, 0L );
+							}
+							catch( CoreException e2 ) {
+							}
+
+						}
+					break;
+
+					case ModeListNames :
+						owner.OnListEntry( nsoftware.core.MimeHeaderCodec.ToAsciiString( A_0 ), nsoftware.core.ComponentBase.EmptyBuffer, false, 0, nsoftware.core.ComponentBase.EmptyBuffer );
+					break;
+
+					case ModeListDetails :
+						ExtractBody( nsoftware.core.MimeHeaderCodec.ToAsciiString( A_0 ) );
+					break;
+
+				}
+			}
+			
+
+			internal void ExtractBody( nsoftware.core.Interop.StringValue A_0 ) {
+
+				// The "total" summary line of a Unix-style listing is not an entry.
+				if( A_0.StartsWithText("total") ) {
+					return;
+				}
+
+				nsoftware.core.Interop.StringValue cl = nsoftware.core.Interop.StringValue.FromText("");
+				nsoftware.core.Interop.StringValue cm = nsoftware.core.Interop.StringValue.FromText("");
+				nsoftware.core.Interop.StringValue cn;
+
+				int co = 0;
+				bool cp = false;
+
+				try {
+
+					nsoftware.core.Interop.StringTokenizer cq = new nsoftware.core.Interop.StringTokenizer( A_0 );
+					nsoftware.core.Interop.ByteBuilder cr;
+					char cs = A_0.CharAt(0);
+
+					// A leading digit marks a DOS-style line: date, time, then "<DIR>" or a size,
+					// then the name.
+					if( cs >= '0' && cs <= '9' ) {
+						cm = nsoftware.core.Interop.StringValue.Concat(
+							nsoftware.core.Interop.StringValue.Concat( cq.NextToken(), nsoftware.core.Interop.StringValue.FromText(" ") ), cq.NextToken() );
+
+						cn = cq.NextToken();
+
+						cp = cn.EqualsIgnoreCase( "<DIR>" );
+
+						if( !cp ) {
+
+							cr = new nsoftware.core.Interop.ByteBuilder();
+
+							int ct = cn.Length();
+
+							// Only digits are kept from the size, so "1,234" becomes 1234.
+							for( int cu = 0; cu < ct; cu++ ) {
+								cs = cn.CharAt( cu );
+
+								if( cs >= '0' && cs <= '9' ) {
+									cr.Append( cs );
+								}
+							}
+
+							
+							co = int.Parse( nsoftware.core.Interop.StringValue.ToNativeString(cr.ToByteString()) );
+						}
+					}
+					else {
+
+						// For a Unix-style line, a leading 'd' marks a directory. The first three
+						// tokens are skipped, and the fourth is tried as the size.
+						cp = cs == 'd';
+
+						cq.NextToken();
+						cq.NextToken();
+						cq.NextToken();
+						
+						cn = cq.NextToken();
+						
+						try {
+							
+							co = int.Parse( nsoftware.core.Interop.StringValue.ToNativeString(cn) );
+							cm = cq.NextToken();
+							
+							try {
+								// If the token after a numeric one is also numeric, it is skipped
+								// too, so the date text starts at the following token.
+								int.Parse( nsoftware.core.Interop.StringValue.ToNativeString(cm) );
+								cm = cq.NextToken();
+							}
+							catch( Exception e ) {}
+						}
+						catch( Exception e ) {
+							// When the fourth token is not a number, the size is taken from the
+							// token after it.
+							try {
+								co = int.Parse( nsoftware.core.Interop.StringValue.ToNativeString(cq.NextToken()) );
+							}
+							catch( Exception e2 ) {}
+
+							cm = cq.NextToken();
+						}
+						
+						cm = nsoftware.core.Interop.StringValue.Concat( cm, nsoftware.core.Interop.StringValue.Concat(
+							nsoftware.core.Interop.StringValue.FromText( " " ), cq.NextToken() ) );
+
+						cm = nsoftware.core.Interop.StringValue.Concat( cm, nsoftware.core.Interop.StringValue.Concat(
+							nsoftware.core.Interop.StringValue.FromText( " " ), cq.NextToken() ) );
+					}
+					
+					// The name is the rest of the line with its original spacing, so names that
+					// contain spaces stay whole.
+					cl = nsoftware.core.Interop.StringValue.Concat( cq.NextToken(), cq.HasMoreTokens() ? cq.NextTokenWithDelims( nsoftware.core.Interop.StringValue.FromText("") ) : nsoftware.core.ComponentBase.EmptyBuffer );
+				}
+				catch( Exception e ) { return; }
+				finally {
+					// The entry is reported even when parsing fails part way, with whatever fields
+					// were filled so far.
+					owner.OnListEntry( A_0, cl, cp, co, cm );
+				}
+			}
+			/// <summary>
+			/// Only the offset is forwarded, with an empty payload.
+			/// </summary>
+			public override void OnPacket(int A_0, byte[] A_1) 
+			{
+				((ConnectionBase)owner).OnPacket( A_0, nsoftware.core.ComponentBase.EmptyBytes );
+			}
+
+		} // end class DataConnection
+	} // end namespace core
+} // end namespace nsoftware

@@ -1,0 +1,1464 @@
+using System;
+using System.ComponentModel;
+using nsoftware.core;
+using nsoftware.core.Interop;
+using System.Runtime.CompilerServices;
+
+namespace nsoftware.IPWorks {
+    /// <summary>
+    /// This type carries no data; a handler learns only that the event fired.
+    /// </summary>
+    public class ImapEndTransferEventArgs{
+  
+    }
+
+    /// <summary>
+    /// The fields are internal, so only the component fills them before firing. Handlers get
+    /// read-only properties, and because one args object goes to every handler in the chain, no
+    /// handler can change what later handlers see.
+    /// </summary>
+    public class ImapErrorEventArgs{
+        public int ErrorCode {
+            get {
+                int retVal = _ErrorCode;
+                return retVal;
+            }   
+        }
+        internal int _ErrorCode;
+
+        public string Description {
+            get {
+                string retVal = _Description;
+                return retVal;
+            }   
+        }
+        internal string _Description;
+
+    }
+
+    /// <summary>
+    /// The separator is reported with each mailbox, so hierarchical names should be split using the
+    /// separator that came with that entry rather than a fixed character.
+    /// </summary>
+    public class ImapMailboxListEventArgs{
+        public string Mailbox {
+            get {
+                string retVal = _Mailbox;
+                return retVal;
+            }   
+        }
+        internal string _Mailbox;
+
+        public string Separator {
+            get {
+                string retVal = _Separator;
+                return retVal;
+            }   
+        }
+        internal string _Separator;
+
+        public string Flags {
+            get {
+                string retVal = _Flags;
+                return retVal;
+            }   
+        }
+        internal string _Flags;
+
+    }
+
+    /// <summary>
+    /// Size is an int, so it cannot represent a message larger than int.MaxValue (2,147,483,647
+    /// bytes).
+    /// </summary>
+    public class ImapMessageInfoEventArgs{
+        public string MessageId {
+            get {
+                string retVal = _MessageId;
+                return retVal;
+            }   
+        }
+        internal string _MessageId;
+
+        public string Subject {
+            get {
+                string retVal = _Subject;
+                return retVal;
+            }   
+        }
+        internal string _Subject;
+
+        public string MessageDate {
+            get {
+                string retVal = _MessageDate;
+                return retVal;
+            }   
+        }
+        internal string _MessageDate;
+
+        public string From {
+            get {
+                string retVal = _From;
+                return retVal;
+            }   
+        }
+        internal string _From;
+
+        public string Flags {
+            get {
+                string retVal = _Flags;
+                return retVal;
+            }   
+        }
+        internal string _Flags;
+
+        public int Size {
+            get {
+                int retVal = _Size;
+                return retVal;
+            }   
+        }
+        internal int _Size;
+
+    }
+
+    /// <summary>
+    /// Size is an int, with the same int.MaxValue ceiling as in ImapMessageInfoEventArgs.
+    /// </summary>
+    public class ImapMessagePartEventArgs{
+        public string PartId {
+            get {
+                string retVal = _PartId;
+                return retVal;
+            }   
+        }
+        internal string _PartId;
+
+        public int Size {
+            get {
+                int retVal = _Size;
+                return retVal;
+            }   
+        }
+        internal int _Size;
+
+        public string ContentType {
+            get {
+                string retVal = _ContentType;
+                return retVal;
+            }   
+        }
+        internal string _ContentType;
+
+        public string Filename {
+            get {
+                string retVal = _Filename;
+                return retVal;
+            }   
+        }
+        internal string _Filename;
+
+        public string ContentEncoding {
+            get {
+                string retVal = _ContentEncoding;
+                return retVal;
+            }   
+        }
+        internal string _ContentEncoding;
+
+        public string Parameters {
+            get {
+                string retVal = _Parameters;
+                return retVal;
+            }   
+        }
+        internal string _Parameters;
+
+        public string MultipartMode {
+            get {
+                string retVal = _MultipartMode;
+                return retVal;
+            }   
+        }
+        internal string _MultipartMode;
+
+    }
+
+    /// <summary>
+    /// Direction is passed through exactly as the client supplies it, as a raw int.
+    /// </summary>
+    public class ImapPITrailEventArgs{
+        public int Direction {
+            get {
+                int retVal = _Direction;
+                return retVal;
+            }   
+        }
+        internal int _Direction;
+
+        public string Message {
+            get {
+                string retVal = _Message;
+                return retVal;
+            }   
+        }
+        internal string _Message;
+
+    }
+
+    /// <summary>
+    /// This type carries no data; a handler learns only that the event fired.
+    /// </summary>
+    public class ImapStartTransferEventArgs{
+  
+    }
+
+    /// <summary>
+    /// BytesTransferred is an int, so a count past 2,147,483,647 bytes cannot be reported.
+    /// </summary>
+    public class ImapTransferEventArgs{
+        public int BytesTransferred {
+            get {
+                int retVal = _BytesTransferred;
+                return retVal;
+            }   
+        }
+        internal int _BytesTransferred;
+
+        public string Text {
+            get {
+                string retVal = _Text;
+                return retVal;
+            }   
+        }
+        internal string _Text;
+
+    }
+
+  
+  /// <summary>
+  ///   The Imap component is used to upload and download email messages with an IMAP server.
+  /// </summary>
+  /// <remarks>
+  ///   <para>The <see cref="MailServer"/> property must be set to the hostname or IP address of the IMAP server.
+  ///   Specify an alternative server port (if applicable) in the <see cref="MailPort"/> property.</para>
+  ///   <para>To authenticate against the server, set the <see cref="User"/> and <see cref="Password"/> properties.</para>
+  ///   <para>Use <see cref="FetchMessageText"/> to download the main body of the current message and store it in the <see cref="MessageText"/> property.</para>
+  ///   <para>Use <see cref="FetchMessagePart"/> to download the part whose ID is set in the <see cref="PartId"/> property.</para>
+  ///   <para>Use <see cref="FetchMessageHeaders"/> to download only message headers. The headers will be available in the <see cref="MessageHeaders"/> property.</para>
+  ///   <para>Messages can be located on the server by using the <see cref="SearchMailbox"/> method.</para>
+  /// </remarks>
+    public sealed partial class Imap : Component, IImapEvents {
+        /// <summary>
+        /// All protocol state lives in obj, and every property and method forwards to it. The only
+        /// state held here is the three recipient indexers and the handler chains, so nothing else
+        /// can drift out of step with the client.
+        /// </summary>
+        internal ImapClient obj;
+        private OnEndTransferHandler onEndTransfer;
+        private OnErrorHandler onError;
+        private OnMailboxListHandler onMailboxList;
+        private OnMessageInfoHandler onMessageInfo;
+        private OnMessagePartHandler onMessagePart;
+        private OnPITrailHandler onPITrail;
+        private OnStartTransferHandler onStartTransfer;
+        private OnTransferHandler onTransfer;
+        private MessageBCcIndexer _MessageBCc;
+        private MessageCcIndexer _MessageCc;
+        private MessageToIndexer _MessageTo;
+
+        private static readonly object licenseManagerLock = new object();
+
+        /// <summary>
+        /// The cast selects the constructor that takes a string for the null argument.
+        /// </summary>
+        public Imap() : this((string)null) {
+        }
+
+        /// <summary>
+        /// The client is released before the base component's disposal runs.
+        /// </summary>
+        protected override void Dispose(bool disposing) {
+            obj.Dispose();
+            base.Dispose(disposing);
+        }
+
+        public string About {
+            get {
+                string retVal = "";
+                return retVal;
+            }
+            set {
+            }
+        }
+
+        public event OnEndTransferHandler OnEndTransfer {
+            // The Synchronized attribute on an instance accessor locks the component itself.
+            // Concurrent subscribe and unsubscribe calls therefore cannot lose an update to the
+            // delegate chain. Firing an event does not take this lock.
+            [MethodImpl(MethodImplOptions.Synchronized)]
+            add {
+                onEndTransfer += value;
+            }
+            [MethodImpl(MethodImplOptions.Synchronized)]
+            remove {
+                onEndTransfer -= value;
+            }
+        }
+
+        public event OnErrorHandler OnError {
+            [MethodImpl(MethodImplOptions.Synchronized)]
+            add {
+                onError += value;
+            }
+            [MethodImpl(MethodImplOptions.Synchronized)]
+            remove {
+                onError -= value;
+            }
+        }
+
+        public event OnMailboxListHandler OnMailboxList {
+            [MethodImpl(MethodImplOptions.Synchronized)]
+            add {
+                onMailboxList += value;
+            }
+            [MethodImpl(MethodImplOptions.Synchronized)]
+            remove {
+                onMailboxList -= value;
+            }
+        }
+
+        public event OnMessageInfoHandler OnMessageInfo {
+            [MethodImpl(MethodImplOptions.Synchronized)]
+            add {
+                onMessageInfo += value;
+            }
+            [MethodImpl(MethodImplOptions.Synchronized)]
+            remove {
+                onMessageInfo -= value;
+            }
+        }
+
+        public event OnMessagePartHandler OnMessagePart {
+            [MethodImpl(MethodImplOptions.Synchronized)]
+            add {
+                onMessagePart += value;
+            }
+            [MethodImpl(MethodImplOptions.Synchronized)]
+            remove {
+                onMessagePart -= value;
+            }
+        }
+
+        public event OnPITrailHandler OnPITrail {
+            [MethodImpl(MethodImplOptions.Synchronized)]
+            add {
+                onPITrail += value;
+            }
+            [MethodImpl(MethodImplOptions.Synchronized)]
+            remove {
+                onPITrail -= value;
+            }
+        }
+
+        public event OnStartTransferHandler OnStartTransfer {
+            [MethodImpl(MethodImplOptions.Synchronized)]
+            add {
+                onStartTransfer += value;
+            }
+            [MethodImpl(MethodImplOptions.Synchronized)]
+            remove {
+                onStartTransfer -= value;
+            }
+        }
+
+        public event OnTransferHandler OnTransfer {
+            [MethodImpl(MethodImplOptions.Synchronized)]
+            add {
+                onTransfer += value;
+            }
+            [MethodImpl(MethodImplOptions.Synchronized)]
+            remove {
+                onTransfer -= value;
+            }
+        }
+
+        /// <summary>
+        /// The client calls each Fire method through IImapEvents. The args object is built only
+        /// when a handler is attached, so an event nobody listens to costs just a null check.
+        /// </summary>
+        void IImapEvents.FireEndTransfer() {
+            if (onEndTransfer != null) {
+                ImapEndTransferEventArgs e = new ImapEndTransferEventArgs();
+                onEndTransfer(this, e);
+            }
+        }
+
+        /// <summary>
+        /// StringValue arguments are converted once, here, before the handlers run, so handlers
+        /// only ever see native strings.
+        /// </summary>
+        void IImapEvents.FireError(int errorCode, StringValue description) {
+            if (onError != null) {
+                ImapErrorEventArgs e = new ImapErrorEventArgs();
+                e._ErrorCode = errorCode;
+                e._Description = StringValue.ToNativeString(description);
+                onError(this, e);
+            }
+        }
+
+        void IImapEvents.FireMailboxList(StringValue mailbox, StringValue separator, StringValue flags) {
+            if (onMailboxList != null) {
+                ImapMailboxListEventArgs e = new ImapMailboxListEventArgs();
+                e._Mailbox = StringValue.ToNativeString(mailbox);
+                e._Separator = StringValue.ToNativeString(separator);
+                e._Flags = StringValue.ToNativeString(flags);
+                onMailboxList(this, e);
+            }
+        }
+
+        void IImapEvents.FireMessageInfo(StringValue messageId, StringValue subject, StringValue messageDate, StringValue from, StringValue flags, int size) {
+            if (onMessageInfo != null) {
+                ImapMessageInfoEventArgs e = new ImapMessageInfoEventArgs();
+                e._MessageId = StringValue.ToNativeString(messageId);
+                e._Subject = StringValue.ToNativeString(subject);
+                e._MessageDate = StringValue.ToNativeString(messageDate);
+                e._From = StringValue.ToNativeString(from);
+                e._Flags = StringValue.ToNativeString(flags);
+                e._Size = size;
+                onMessageInfo(this, e);
+            }
+        }
+
+        void IImapEvents.FireMessagePart(StringValue partId, int size, StringValue contentType, StringValue filename, StringValue contentEncoding, StringValue parameters, StringValue multipartMode) {
+            if (onMessagePart != null) {
+                ImapMessagePartEventArgs e = new ImapMessagePartEventArgs();
+                e._PartId = StringValue.ToNativeString(partId);
+                e._Size = size;
+                e._ContentType = StringValue.ToNativeString(contentType);
+                e._Filename = StringValue.ToNativeString(filename);
+                e._ContentEncoding = StringValue.ToNativeString(contentEncoding);
+                e._Parameters = StringValue.ToNativeString(parameters);
+                e._MultipartMode = StringValue.ToNativeString(multipartMode);
+                onMessagePart(this, e);
+            }
+        }
+
+        void IImapEvents.FirePITrail(int direction, StringValue message) {
+            if (onPITrail != null) {
+                ImapPITrailEventArgs e = new ImapPITrailEventArgs();
+                e._Direction = direction;
+                e._Message = StringValue.ToNativeString(message);
+                onPITrail(this, e);
+            }
+        }
+
+        void IImapEvents.FireStartTransfer() {
+            if (onStartTransfer != null) {
+                ImapStartTransferEventArgs e = new ImapStartTransferEventArgs();
+                onStartTransfer(this, e);
+            }
+        }
+
+        void IImapEvents.FireTransfer(int bytesTransferred, StringValue text) {
+            if (onTransfer != null) {
+                ImapTransferEventArgs e = new ImapTransferEventArgs();
+                e._BytesTransferred = bytesTransferred;
+                e._Text = StringValue.ToNativeString(text);
+                onTransfer(this, e);
+            }
+        }
+
+        public int CharsetMode {
+            get {
+                int retVal = obj.GetTimeout();
+                return retVal;
+            }
+            set {
+                obj.SetTimeout(value);
+            }
+        }
+
+        /// <summary>
+        /// The enum travels to and from the client as its int value, so ImapActions member numbers
+        /// must stay in step with what the client expects. The getter casts back without a range
+        /// check, so an int with no named member comes back as an unnamed ImapActions value.
+        /// </summary>
+        [DefaultValue(0)]
+        public ImapActions Action {
+            get {
+                ImapActions retVal = (ImapActions)obj.GetAction();
+                return retVal;
+            }
+            set {
+                // Setters and methods translate CoreException into IPWorksException, so callers of
+                // these members handle one exception type.
+                try {
+                    obj.SetAction((int)value);
+                } catch (CoreException ex) {
+                    throw new IPWorksException(ex);
+                }
+            }
+        }
+
+        [DefaultValue("")]
+        public string Command {
+            get {
+                string retVal = "";
+                return retVal;
+            }
+            set {
+                try {
+                    obj.SetCommand(StringValue.FromText(value));
+                } catch (CoreException ex) {
+                    throw new IPWorksException(ex);
+                }
+            }
+        }
+
+        /// <summary>
+        /// This is read live from the client on every access. There is no setter; connecting goes
+        /// through Connect.
+        /// </summary>
+        [DefaultValue(false)]
+        public bool Connected {
+            get {
+                bool retVal = obj.IsConnected();
+                return retVal;
+            }
+        }
+
+        [DefaultValue(0)]
+        public int EndByte {
+            get {
+                int retVal = obj.GetEndByte();
+                return retVal;
+            }
+            set {
+                try {
+                    obj.SetEndByte(value);
+                } catch (CoreException ex) {
+                    throw new IPWorksException(ex);
+                }
+            }
+        }
+
+        /// <summary>
+        /// This property and FirewallData read and write the same stored bytes. The string form
+        /// passes through TextCodec in both directions, so use this byte form when the exact bytes
+        /// matter.
+        /// </summary>
+        public byte[] FirewallDataB {
+            get {
+                byte[] retVal = obj.GetExtraHeaders();
+                return retVal;
+            }
+            set {
+                try {
+                    ((SocksClient)obj).SetExtraHeadersBytes(value);
+                } catch (CoreException ex) {
+                    throw new IPWorksException(ex);
+                }
+            }
+        }
+
+        public string FirewallData {
+            get {
+                string retVal = TextCodec.DecodeText(obj.GetExtraHeaders());
+                return retVal;
+            }
+            set {
+                try {
+                    ((SocksClient)obj).SetExtraHeadersBytes(TextCodec.EncodeText(value));
+                } catch (CoreException ex) {
+                    throw new IPWorksException(ex);
+                }
+            }
+        }
+
+        /// <summary>
+        /// This writes length bytes starting at offset, which lets a caller pass a slice of a
+        /// larger buffer without copying it first.
+        /// </summary>
+        public void SetFirewallData(byte[] value, int offset, int length) {
+            try {
+                obj.SetExtraHeaders(value, offset, length);
+            } catch (CoreException ex) {
+                throw new IPWorksException(ex);
+            }
+        }
+
+        /// <summary>
+        /// DefaultValue only tells the designer which value counts as unchanged, so that value is
+        /// left out of generated code. It does not set anything at runtime, so each attribute must
+        /// match the client's starting value.
+        /// </summary>
+        [DefaultValue("")]
+        public string FirewallHost {
+            get {
+                string retVal = StringValue.ToNativeString(obj.GetProxyHost());
+                return retVal;
+            }
+            set {
+                try {
+                    obj.SetProxyHost(StringValue.FromText(value));
+                } catch (CoreException ex) {
+                    throw new IPWorksException(ex);
+                }
+            }
+        }
+
+        [DefaultValue("")]
+        public string FirewallPassword {
+            get {
+                string retVal = StringValue.ToNativeString(obj.GetPassword());
+                return retVal;
+            }
+            set {
+                try {
+                    obj.SetPassword(StringValue.FromText(value));
+                } catch (CoreException ex) {
+                    throw new IPWorksException(ex);
+                }
+            }
+        }
+
+        [DefaultValue(0)]
+        public int FirewallPort {
+            get {
+                int retVal = obj.GetProxyPort();
+                return retVal;
+            }
+            set {
+                try {
+                    obj.SetProxyPort(value);
+                } catch (CoreException ex) {
+                    throw new IPWorksException(ex);
+                }
+            }
+        }
+
+        /// <summary>
+        /// The same int round trip as Action applies: ImapFirewallTypes numbers must match the
+        /// client's proxy type codes.
+        /// </summary>
+        [DefaultValue(0)]
+        public ImapFirewallTypes FirewallType {
+            get {
+                ImapFirewallTypes retVal = (ImapFirewallTypes)obj.GetProxyType();
+                return retVal;
+            }
+            set {
+                try {
+                    obj.SetProxyType((int)value);
+                } catch (CoreException ex) {
+                    throw new IPWorksException(ex);
+                }
+            }
+        }
+
+        [DefaultValue("")]
+        public string FirewallUser {
+            get {
+                string retVal = StringValue.ToNativeString(obj.GetUserName());
+                return retVal;
+            }
+            set {
+                try {
+                    obj.SetUserName(StringValue.FromText(value));
+                } catch (CoreException ex) {
+                    throw new IPWorksException(ex);
+                }
+            }
+        }
+
+        /// <summary>
+        /// This is read-only and reflects whatever the client last stored as received data.
+        /// </summary>
+        [DefaultValue("")]
+        public string LastReply {
+            get {
+                string retVal = StringValue.ToNativeString(obj.GetReceivedData());
+                return retVal;
+            }
+        }
+
+        [DefaultValue("")]
+        public string LocalFile {
+            get {
+                string retVal = StringValue.ToNativeString(obj.GetFilePath());
+                return retVal;
+            }
+            set {
+                try {
+                    obj.SetFilePath(StringValue.FromText(value));
+                } catch (CoreException ex) {
+                    throw new IPWorksException(ex);
+                }
+            }
+        }
+
+        [DefaultValue("")]
+        public string LocalHost {
+            get {
+                string retVal = StringValue.ToNativeString(obj.ReadString());
+                return retVal;
+            }
+            set {
+                try {
+                    obj.SendString(StringValue.FromText(value));
+                } catch (CoreException ex) {
+                    throw new IPWorksException(ex);
+                }
+            }
+        }
+
+        /// <summary>
+        /// "Inbox" is the value the designer treats as unchanged, and it must match the mailbox the
+        /// client starts with.
+        /// </summary>
+        [DefaultValue("Inbox")]
+        public string Mailbox {
+            get {
+                string retVal = StringValue.ToNativeString(obj.GetMailbox());
+                return retVal;
+            }
+            set {
+                try {
+                    obj.SetMailbox(StringValue.FromText(value));
+                } catch (CoreException ex) {
+                    throw new IPWorksException(ex);
+                }
+            }
+        }
+
+        [DefaultValue("")]
+        public string MailboxFlags {
+            get {
+                string retVal = StringValue.ToNativeString(obj.GetMailboxFlags());
+                return retVal;
+            }
+        }
+
+        /// <summary>
+        /// 143 is the standard IMAP port. The designer omits it from generated code as the default.
+        /// </summary>
+        [DefaultValue(143)]
+        public int MailPort {
+            get {
+                int retVal = obj.GetMailPort();
+                return retVal;
+            }
+            set {
+                try {
+                    obj.SetMailPort(value);
+                } catch (CoreException ex) {
+                    throw new IPWorksException(ex);
+                }
+            }
+        }
+
+        [DefaultValue("")]
+        public string MailServer {
+            get {
+                string retVal = StringValue.ToNativeString(obj.GetMailServer());
+                return retVal;
+            }
+            set {
+                try {
+                    obj.SetMailServer(StringValue.FromText(value));
+                } catch (CoreException ex) {
+                    throw new IPWorksException(ex);
+                }
+            }
+        }
+
+        /// <summary>
+        /// The indexer reference is held on this component rather than in obj. Assigning replaces
+        /// the object that callers read recipients through.
+        /// </summary>
+        public MessageBCcIndexer MessageBCc {
+            get {
+                MessageBCcIndexer retVal = _MessageBCc;
+                return retVal;
+            }
+            set {
+                _MessageBCc = value;
+            }
+        }
+
+        /// <summary>
+        /// This is held here like MessageBCc; assigning replaces the indexer object.
+        /// </summary>
+        public MessageCcIndexer MessageCc {
+            get {
+                MessageCcIndexer retVal = _MessageCc;
+                return retVal;
+            }
+            set {
+                _MessageCc = value;
+            }
+        }
+
+        [DefaultValue("")]
+        public string MessageContentEncoding {
+            get {
+                string retVal = StringValue.ToNativeString(obj.GetMessageContentEncoding());
+                return retVal;
+            }
+        }
+
+        [DefaultValue("")]
+        public string MessageContentType {
+            get {
+                string retVal = StringValue.ToNativeString(obj.GetMessageContentType());
+                return retVal;
+            }
+        }
+
+        [DefaultValue(0)]
+        public int MessageCount {
+            get {
+                int retVal = obj.GetMessageCount();
+                return retVal;
+            }
+        }
+
+        [DefaultValue("")]
+        public string MessageDate {
+            get {
+                string retVal = StringValue.ToNativeString(obj.GetMessageDate());
+                return retVal;
+            }
+        }
+
+        [DefaultValue("")]
+        public string MessageDeliveryTime {
+            get {
+                string retVal = StringValue.ToNativeString(obj.GetMessageDeliveryTime());
+                return retVal;
+            }
+        }
+
+        [DefaultValue("")]
+        public string MessageFlags {
+            get {
+                string retVal = StringValue.ToNativeString(obj.GetMessageFlags());
+                return retVal;
+            }
+            set {
+                try {
+                    obj.SetMessageFlags(StringValue.FromText(value));
+                } catch (CoreException ex) {
+                    throw new IPWorksException(ex);
+                }
+            }
+        }
+
+        [DefaultValue("")]
+        public string MessageFrom {
+            get {
+                string retVal = StringValue.ToNativeString(obj.DefaultValues());
+                return retVal;
+            }
+        }
+
+        [DefaultValue("")]
+        public string MessageHeaders {
+            get {
+                string retVal = StringValue.ToNativeString(obj.GetMessageHeaders());
+                return retVal;
+            }
+            set {
+                try {
+                    obj.SetMessageHeaders(StringValue.FromText(value));
+                } catch (CoreException ex) {
+                    throw new IPWorksException(ex);
+                }
+            }
+        }
+
+        [DefaultValue("")]
+        public string MessageId {
+            get {
+                string retVal = StringValue.ToNativeString(obj.GetMessageId());
+                return retVal;
+            }
+        }
+
+        [DefaultValue("")]
+        public string MessageInReplyTo {
+            get {
+                string retVal = StringValue.ToNativeString(obj.GetMessageInReplyTo());
+                return retVal;
+            }
+        }
+
+        [DefaultValue("")]
+        public string MessageNetId {
+            get {
+                string retVal = StringValue.ToNativeString(obj.GetMessageNetId());
+                return retVal;
+            }
+        }
+
+        [DefaultValue("")]
+        public string MessageReplyTo {
+            get {
+                string retVal = StringValue.ToNativeString(obj.GetMessageReplyTo());
+                return retVal;
+            }
+        }
+
+        [DefaultValue("")]
+        public string MessageSender {
+            get {
+                string retVal = StringValue.ToNativeString(obj.GetMessageSender());
+                return retVal;
+            }
+        }
+
+        /// <summary>
+        /// The set is passed through as text. An IMAP sequence set such as "1:4,7" covers messages
+        /// 1, 2, 3, 4 and 7.
+        /// </summary>
+        [DefaultValue("")]
+        public string MessageSet {
+            get {
+                string retVal = StringValue.ToNativeString(obj.GetMessageSet());
+                return retVal;
+            }
+            set {
+                try {
+                    obj.SetMessageSet(StringValue.FromText(value));
+                } catch (CoreException ex) {
+                    throw new IPWorksException(ex);
+                }
+            }
+        }
+
+        [DefaultValue(0)]
+        public int MessageSize {
+            get {
+                int retVal = obj.GetMessageSize();
+                return retVal;
+            }
+        }
+
+        [DefaultValue("")]
+        public string MessageSubject {
+            get {
+                string retVal = StringValue.ToNativeString(obj.GetMessageSubject());
+                return retVal;
+            }
+        }
+
+        [DefaultValue("")]
+        public string MessageText {
+            get {
+                string retVal = StringValue.ToNativeString(obj.GetMessageText());
+                return retVal;
+            }
+            set {
+                try {
+                    obj.SetMessageText(StringValue.FromText(value));
+                } catch (CoreException ex) {
+                    throw new IPWorksException(ex);
+                }
+            }
+        }
+
+        /// <summary>
+        /// This is held here like MessageBCc; assigning replaces the indexer object.
+        /// </summary>
+        public MessageToIndexer MessageTo {
+            get {
+                MessageToIndexer retVal = _MessageTo;
+                return retVal;
+            }
+            set {
+                _MessageTo = value;
+            }
+        }
+
+        [DefaultValue("")]
+        public string NewMailbox {
+            get {
+                string retVal = StringValue.ToNativeString(obj.GetNewMailbox());
+                return retVal;
+            }
+            set {
+                try {
+                    obj.SetNewMailbox(StringValue.FromText(value));
+                } catch (CoreException ex) {
+                    throw new IPWorksException(ex);
+                }
+            }
+        }
+
+        [DefaultValue("")]
+        public string PartId {
+            get {
+                string retVal = StringValue.ToNativeString(obj.GetPartId());
+                return retVal;
+            }
+            set {
+                try {
+                    obj.SetPartId(StringValue.FromText(value));
+                } catch (CoreException ex) {
+                    throw new IPWorksException(ex);
+                }
+            }
+        }
+
+        [DefaultValue("")]
+        public string Password {
+            get {
+                string retVal = StringValue.ToNativeString(obj.GetLoginPassword());
+                return retVal;
+            }
+            set {
+                try {
+                    obj.SetLoginPassword(StringValue.FromText(value));
+                } catch (CoreException ex) {
+                    throw new IPWorksException(ex);
+                }
+            }
+        }
+
+        [DefaultValue(false)]
+        public bool PeekMode {
+            get {
+                bool retVal = obj.GetPeekMode();
+                return retVal;
+            }
+            set {
+                try {
+                    obj.SetPeekMode(value);
+                } catch (CoreException ex) {
+                    throw new IPWorksException(ex);
+                }
+            }
+        }
+
+        [DefaultValue(0)]
+        public int RecentMessageCount {
+            get {
+                int retVal = obj.TextCodec();
+                return retVal;
+            }
+        }
+
+        [DefaultValue("")]
+        public string SearchCriteria {
+            get {
+                string retVal = StringValue.ToNativeString(obj.GetSearchCriteria());
+                return retVal;
+            }
+            set {
+                try {
+                    obj.SetSearchCriteria(StringValue.FromText(value));
+                } catch (CoreException ex) {
+                    throw new IPWorksException(ex);
+                }
+            }
+        }
+
+        [DefaultValue((string)null)]
+        public object SocketHandle {
+            get {
+                object retVal = obj.Read();
+                return retVal;
+            }
+        }
+
+        [DefaultValue(0)]
+        public int StartByte {
+            get {
+                int retVal = obj.GetStartByte();
+                return retVal;
+            }
+            set {
+                try {
+                    obj.SetStartByte(value);
+                } catch (CoreException ex) {
+                    throw new IPWorksException(ex);
+                }
+            }
+        }
+
+        [DefaultValue(0)]
+        public int Timeout {
+            get {
+                int retVal = obj.GetPercent();
+                return retVal;
+            }
+            set {
+                try {
+                    obj.SetPercent(value);
+                } catch (CoreException ex) {
+                    throw new IPWorksException(ex);
+                }
+            }
+        }
+
+        [DefaultValue(false)]
+        public bool UIDMode {
+            get {
+                bool retVal = obj.GetUIDMode();
+                return retVal;
+            }
+            set {
+                try {
+                    obj.SetUIDMode(value);
+                } catch (CoreException ex) {
+                    throw new IPWorksException(ex);
+                }
+            }
+        }
+
+        [DefaultValue("")]
+        public string User {
+            get {
+                string retVal = StringValue.ToNativeString(obj.GetUser());
+                return retVal;
+            }
+            set {
+                try {
+                    obj.SetUser(StringValue.FromText(value));
+                } catch (CoreException ex) {
+                    throw new IPWorksException(ex);
+                }
+            }
+        }
+
+        /// <summary>
+        /// The flags text goes to the client as given, with no parsing or validation at this level.
+        /// </summary>
+        public void AddMessageFlags(string flags) {
+            try {
+                obj.AddMessageFlags(StringValue.FromText(flags));
+            } catch (CoreException ex) {
+                throw new IPWorksException(ex);
+            }
+        }
+
+        public void AppendToMailbox() {
+            try {
+                obj.AppendToMailbox();
+            } catch (CoreException ex) {
+                throw new IPWorksException(ex);
+            }
+        }
+
+        public void CheckMailbox() {
+            try {
+                obj.CheckMailbox();
+            } catch (CoreException ex) {
+                throw new IPWorksException(ex);
+            }
+        }
+
+        public void CloseMailbox() {
+            try {
+                obj.CloseMailbox();
+            } catch (CoreException ex) {
+                throw new IPWorksException(ex);
+            }
+        }
+
+        public void Connect() {
+            try {
+                obj.Connect();
+            } catch (CoreException ex) {
+                throw new IPWorksException(ex);
+            }
+        }
+
+        public void CopyToMailbox() {
+            try {
+                obj.CopyToMailbox();
+            } catch (CoreException ex) {
+                throw new IPWorksException(ex);
+            }
+        }
+
+        public void CreateMailbox() {
+            try {
+                obj.CreateMailbox();
+            } catch (CoreException ex) {
+                throw new IPWorksException(ex);
+            }
+        }
+
+        public void DeleteMailbox() {
+            try {
+                obj.DeleteMailbox();
+            } catch (CoreException ex) {
+                throw new IPWorksException(ex);
+            }
+        }
+
+        public void Disconnect() {
+            try {
+                obj.Disconnect();
+            } catch (CoreException ex) {
+                throw new IPWorksException(ex);
+            }
+        }
+
+        public void DoEvents() {
+            try {
+                obj.ReportHalfProgress();
+            } catch (CoreException ex) {
+                throw new IPWorksException(ex);
+            }
+        }
+
+        public void ExamineMailbox() {
+            try {
+                obj.ExamineMailbox();
+            } catch (CoreException ex) {
+                throw new IPWorksException(ex);
+            }
+        }
+
+        public void ExpungeMailbox() {
+            try {
+                obj.ExpungeMailbox();
+            } catch (CoreException ex) {
+                throw new IPWorksException(ex);
+            }
+        }
+
+        public void FetchMessageHeaders() {
+            try {
+                obj.FetchMessageHeaders();
+            } catch (CoreException ex) {
+                throw new IPWorksException(ex);
+            }
+        }
+
+        public void FetchMessageInfo() {
+            try {
+                obj.FetchMessageInfo();
+            } catch (CoreException ex) {
+                throw new IPWorksException(ex);
+            }
+        }
+
+        public void FetchMessagePart() {
+            try {
+                obj.FetchMessagePart();
+            } catch (CoreException ex) {
+                throw new IPWorksException(ex);
+            }
+        }
+
+        public void FetchMessageText() {
+            try {
+                obj.FetchMessageText();
+            } catch (CoreException ex) {
+                throw new IPWorksException(ex);
+            }
+        }
+
+        public void Interrupt() {
+            try {
+                obj.Interrupt();
+            } catch (CoreException ex) {
+                throw new IPWorksException(ex);
+            }
+        }
+
+        public void ListMailboxes() {
+            try {
+                obj.ListMailboxes();
+            } catch (CoreException ex) {
+                throw new IPWorksException(ex);
+            }
+        }
+
+        public void ListSubscribedMailboxes() {
+            try {
+                obj.ListSubscribedMailboxes();
+            } catch (CoreException ex) {
+                throw new IPWorksException(ex);
+            }
+        }
+
+        public void Noop() {
+            try {
+                obj.Noop();
+            } catch (CoreException ex) {
+                throw new IPWorksException(ex);
+            }
+        }
+
+        public void RenameMailbox() {
+            try {
+                obj.RenameMailbox();
+            } catch (CoreException ex) {
+                throw new IPWorksException(ex);
+            }
+        }
+
+        public void ResetMessageFlags() {
+            try {
+                obj.ResetMessageFlags();
+            } catch (CoreException ex) {
+                throw new IPWorksException(ex);
+            }
+        }
+
+        public void SearchMailbox() {
+            try {
+                obj.SearchMailbox();
+            } catch (CoreException ex) {
+                throw new IPWorksException(ex);
+            }
+        }
+
+        public void SelectMailbox() {
+            try {
+                obj.SelectMailbox();
+            } catch (CoreException ex) {
+                throw new IPWorksException(ex);
+            }
+        }
+
+        public void SubscribeMailbox() {
+            try {
+                obj.SubscribeMailbox();
+            } catch (CoreException ex) {
+                throw new IPWorksException(ex);
+            }
+        }
+
+        public void UnsetMessageFlags() {
+            try {
+                obj.UnsetMessageFlags();
+            } catch (CoreException ex) {
+                throw new IPWorksException(ex);
+            }
+        }
+
+        public void UnsubscribeMailbox() {
+            try {
+                obj.UnsubscribeMailbox();
+            } catch (CoreException ex) {
+                throw new IPWorksException(ex);
+            }
+        }
+
+        /// <summary>
+        /// The indexer is read-only and forwards the index to the client unchecked. Any
+        /// CoreException comes back out as IPWorksException, the same as with the component's own
+        /// members.
+        /// </summary>
+        public class MessageBCcIndexer {
+            private ImapClient obj;
+
+            public string this[int index] {
+                get {
+                    try {
+                        return StringValue.ToNativeString(obj.GetMessageBCc(index));
+                    } catch (CoreException ex) {
+                        throw new IPWorksException(ex);
+                    }
+                }
+            }
+        }
+
+        public class MessageCcIndexer {
+            private ImapClient obj;
+
+            public string this[int index] {
+                get {
+                    try {
+                        return StringValue.ToNativeString(obj.GetMessageCc(index));
+                    } catch (CoreException ex) {
+                        throw new IPWorksException(ex);
+                    }
+                }
+            }
+        }
+
+        public class MessageToIndexer {
+            private ImapClient obj;
+
+            public string this[int index] {
+                get {
+                    try {
+                        return StringValue.ToNativeString(obj.GetMessageTo(index));
+                    } catch (CoreException ex) {
+                        throw new IPWorksException(ex);
+                    }
+                }
+            }
+        }
+
+        /// <summary>
+        /// The delegates are nested in Imap, so outside code names them as Imap.OnErrorHandler and
+        /// so on.
+        /// </summary>
+        public delegate void OnEndTransferHandler(object sender, ImapEndTransferEventArgs e);
+        public delegate void OnErrorHandler(object sender, ImapErrorEventArgs e);
+        public delegate void OnMailboxListHandler(object sender, ImapMailboxListEventArgs e);
+        public delegate void OnMessageInfoHandler(object sender, ImapMessageInfoEventArgs e);
+        public delegate void OnMessagePartHandler(object sender, ImapMessagePartEventArgs e);
+        public delegate void OnPITrailHandler(object sender, ImapPITrailEventArgs e);
+        public delegate void OnStartTransferHandler(object sender, ImapStartTransferEventArgs e);
+        public delegate void OnTransferHandler(object sender, ImapTransferEventArgs e);
+    }
+
+    /// <summary>
+    /// Unlike the Imap argument classes above, these derive from EventArgs, so they fit handlers
+    /// written against the standard event pattern.
+    /// </summary>
+    public class IpinfoErrorEventArgs : EventArgs {
+        public int ErrorCode {
+            get {
+                int retVal = _ErrorCode;
+                return retVal;
+            }   
+        }
+        internal int _ErrorCode;
+
+        public string Description {
+            get {
+                string retVal = _Description;
+                return retVal;
+            }   
+        }
+        internal string _Description;
+
+    }
+
+    public class IpinfoRequestCompleteEventArgs : EventArgs {
+        public int RequestId {
+            get {
+                int retVal = _RequestId;
+                return retVal;
+            }   
+        }
+        internal int _RequestId;
+
+        public int StatusCode {
+            get {
+                int retVal = _StatusCode;
+                return retVal;
+            }   
+        }
+        internal int _StatusCode;
+
+        public string Description {
+            get {
+                string retVal = _Description;
+                return retVal;
+            }   
+        }
+        internal string _Description;
+
+    }
+}

@@ -1,0 +1,29 @@
+using System;
+using nsoftware.core;
+using nsoftware.core.Interop;
+
+namespace nsoftware.IPWorks {
+/// <summary>
+/// Fields are filled inside the assembly before the event is raised; handlers can only read them.
+/// </summary>
+public class ImapErrorEventArgs : EventArgs {
+	internal int _ErrorCode;
+
+  public int ErrorCode {
+    get {
+      int retval = _ErrorCode;
+      return retval;
+    }
+  }
+
+	internal string _Description;
+
+  public string Description {
+    get {
+      string retval = _Description;
+      return retval;
+    }
+  }
+
+}
+}

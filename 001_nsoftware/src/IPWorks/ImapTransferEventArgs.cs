@@ -1,0 +1,29 @@
+using System;
+using nsoftware.core;
+using nsoftware.core.Interop;
+
+namespace nsoftware.IPWorks {
+/// <summary>
+/// Progress report; BytesTransferred is an int, so counts above int.MaxValue cannot be represented.
+/// </summary>
+public class ImapTransferEventArgs : EventArgs {
+	internal int _BytesTransferred;
+
+  public int BytesTransferred {
+    get {
+      int retval = _BytesTransferred;
+      return retval;
+    }
+  }
+
+	internal string _Text;
+
+  public string Text {
+    get {
+      string retval = _Text;
+      return retval;
+    }
+  }
+
+}
+}

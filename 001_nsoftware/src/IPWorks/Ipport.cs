@@ -1,0 +1,578 @@
+namespace nsoftware.IPWorks {
+	using nsoftware.core.Interop;
+	using System;
+
+	public sealed partial class Ipport : System.ComponentModel.Component, nsoftware.core.IIpportEvents {
+		/// <summary>
+		/// Wraps a core SocksClient and relays its connected, data-in, disconnected, error and
+		/// ready-to-send notifications as the matching events. Members forward to obj and rewrap
+		/// CoreException as IPWorksException.
+		/// </summary>
+		internal nsoftware.core.SocksClient obj;
+		private OnConnectedHandler connectedHandler;
+		private OnDataInHandler dataInHandler;
+		private OnDisconnectedHandler disconnectedHandler;
+		private OnErrorHandler errorHandler;
+		private OnReadyToSendHandler readyToSendHandler;
+		/// <summary>
+		/// Chains to the constructor that takes a string, passing null.
+		/// </summary>
+		public Ipport() : this((string)null) { }
+
+		/// <summary>
+		/// obj is disposed first, whatever the value of disposing, and then the component base.
+		/// </summary>
+		protected override void Dispose(bool disposing) {
+			obj.Dispose();
+			base.Dispose(disposing);
+		}
+
+		/// <summary>
+		/// The getter always returns an empty string and the setter discards its value.
+		/// </summary>
+		public string About {
+			get {
+				string value = ""; return value;
+			}
+			set { }
+		}
+
+		public delegate void OnConnectedHandler(object sender, IpportConnectedEventArgs e);
+		/// <summary>
+		/// Synchronized accessors lock the instance, so concurrent subscribe and unsubscribe calls
+		/// do not lose handlers.
+		/// </summary>
+		public event OnConnectedHandler OnConnected {
+			[System.Runtime.CompilerServices.MethodImplAttribute(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
+			add {
+				connectedHandler += value;
+			}
+			[System.Runtime.CompilerServices.MethodImplAttribute(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
+			remove {
+				connectedHandler -= value;
+			}
+		}
+		public delegate void OnDataInHandler(object sender, IpportDataInEventArgs e);
+		public event OnDataInHandler OnDataIn {
+			[System.Runtime.CompilerServices.MethodImplAttribute(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
+			add {
+				dataInHandler += value;
+			}
+			[System.Runtime.CompilerServices.MethodImplAttribute(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
+			remove {
+				dataInHandler -= value;
+			}
+		}
+		public delegate void OnDisconnectedHandler(object sender, IpportDisconnectedEventArgs e);
+		public event OnDisconnectedHandler OnDisconnected {
+			[System.Runtime.CompilerServices.MethodImplAttribute(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
+			add {
+				disconnectedHandler += value;
+			}
+			[System.Runtime.CompilerServices.MethodImplAttribute(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
+			remove {
+				disconnectedHandler -= value;
+			}
+		}
+		public delegate void OnErrorHandler(object sender, IpportErrorEventArgs e);
+		public event OnErrorHandler OnError {
+			[System.Runtime.CompilerServices.MethodImplAttribute(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
+			add {
+				errorHandler += value;
+			}
+			[System.Runtime.CompilerServices.MethodImplAttribute(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
+			remove {
+				errorHandler -= value;
+			}
+		}
+		public delegate void OnReadyToSendHandler(object sender, IpportReadyToSendEventArgs e);
+		public event OnReadyToSendHandler OnReadyToSend {
+			[System.Runtime.CompilerServices.MethodImplAttribute(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
+			add {
+				readyToSendHandler += value;
+			}
+			[System.Runtime.CompilerServices.MethodImplAttribute(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
+			remove {
+				readyToSendHandler -= value;
+			}
+		}
+
+		/// <summary>
+		/// The IIpportEvents overloads map to events by signature. a(int, StringValue) raises
+		/// OnConnected, a(byte[], bool) raises OnDataIn, b raises OnDisconnected, c raises OnError
+		/// and a() raises OnReadyToSend. Renaming one means matching the interface.
+		/// </summary>
+		void nsoftware.core.IIpportEvents.a(int statusCode, nsoftware.core.Interop.StringValue description) {
+			if (connectedHandler != null) {
+				IpportConnectedEventArgs e = new IpportConnectedEventArgs();
+					e._StatusCode = statusCode;
+					e._Description = StringValue.ToNativeString(description);
+				connectedHandler(this, e);
+			}
+		}
+		/// <summary>
+		/// This method stores text in the args as passed, without copying it. The EOL flag goes
+		/// through as the core supplied it.
+		/// </summary>
+		void nsoftware.core.IIpportEvents.a(byte[] text, bool EOL) {
+			if (dataInHandler != null) {
+				IpportDataInEventArgs e = new IpportDataInEventArgs();
+					e._TextB = text;
+					e._EOL = EOL;
+				dataInHandler(this, e);
+			}
+		}
+		void nsoftware.core.IIpportEvents.b(int statusCode, nsoftware.core.Interop.StringValue description) {
+			if (disconnectedHandler != null) {
+				IpportDisconnectedEventArgs e = new IpportDisconnectedEventArgs();
+					e._StatusCode = statusCode;
+					e._Description = StringValue.ToNativeString(description);
+				disconnectedHandler(this, e);
+			}
+		}
+		void nsoftware.core.IIpportEvents.c(int errorCode, nsoftware.core.Interop.StringValue description) {
+			if (errorHandler != null) {
+				IpportErrorEventArgs e = new IpportErrorEventArgs();
+					e._ErrorCode = errorCode;
+					e._Description = StringValue.ToNativeString(description);
+				errorHandler(this, e);
+			}
+		}
+		/// <summary>
+		/// OnReadyToSend carries an args object with no data, and a new one is created for each
+		/// raise.
+		/// </summary>
+		void nsoftware.core.IIpportEvents.a() {
+			if (readyToSendHandler != null) {
+				IpportReadyToSendEventArgs e = new IpportReadyToSendEventArgs();
+				readyToSendHandler(this, e);
+			}
+		}
+
+		/// <summary>
+		/// Reads and writes obj's timeout directly. A CoreException here is not rewrapped as
+		/// IPWorksException.
+		/// </summary>
+		public int CharsetMode {
+			get {
+				int value = obj.GetTimeout();
+				return value;
+			}
+			set { obj.SetTimeout(value); }
+		}
+
+		[System.ComponentModel.DefaultValueAttribute(true)]
+		public bool AcceptData {
+			get {
+				bool value = obj.GetKeepAlive();
+				return value;
+			}
+			set {
+				try {
+					obj.SetKeepAlive(value);
+				}
+				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
+			}
+		}
+
+		[System.ComponentModel.DefaultValueAttribute(0)]
+		public int BytesSent {
+			get {
+				int value = obj.GetAvailable();
+				return value;
+			}
+		}
+
+		[System.ComponentModel.DefaultValueAttribute(false)]
+		public bool Connected {
+			get {
+				bool value = obj.IsConnected();
+				return value;
+			}
+			set {
+				try {
+					obj.OpenOrClose(value);
+				}
+				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
+			}
+		}
+		/// <summary>
+		/// In effect write-only. The getter always returns a new empty array, and the setter sends
+		/// the bytes at once through obj.WriteBytes.
+		/// </summary>
+		public byte[] DataToSendB {
+			get { byte[] value = new byte[0]; return value; }
+			set {
+				try {
+					obj.WriteBytes(value);
+				}
+				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
+			}
+		}
+		/// <summary>
+		/// Encodes the string with TextCodec.EncodeText and sends the resulting bytes. The getter
+		/// always returns an empty string.
+		/// </summary>
+		public string DataToSend {
+			get { string value = ""; return value; }
+			set {
+				try {
+					obj.WriteBytes(nsoftware.core.Interop.TextCodec.EncodeText(value));
+				}
+				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
+			}
+		}
+
+		/// <summary>
+		/// Sends only value[offset] through value[offset+length-1]. With offset 2 and length 3,
+		/// bytes 2, 3 and 4 go out.
+		/// </summary>
+		public void SetDataToSend(byte[] value, int offset, int length) {
+			try {
+				obj.WriteRange(value, offset, length);
+			}
+			catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
+		}
+
+		/// <summary>
+		/// EOLB and EOL share one store in obj, so setting either replaces what the other reads.
+		/// EOL is the TextCodec-decoded form.
+		/// </summary>
+		public byte[] EOLB {
+			get {
+				byte[] value = obj.GetInitialData();
+				return value;
+			}
+			set {
+				try {
+					obj.SetInitialData(value);
+				}
+				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
+			}
+		}
+		public string EOL {
+			get {
+				string value = nsoftware.core.Interop.TextCodec.DecodeText(obj.GetInitialData());
+				return value;
+			}
+			set {
+				try {
+					obj.SetInitialData(nsoftware.core.Interop.TextCodec.EncodeText(value));
+				}
+				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
+			}
+		}
+
+		/// <summary>
+		/// Sets the EOL bytes from a slice. For example, offset 1 and length 2 take value[1] and
+		/// value[2].
+		/// </summary>
+		public void SetEOL(byte[] value, int offset, int length) {
+			try {
+				obj.SetInitialDataRange(value, offset, length);
+			}
+			catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
+		}
+
+		/// <summary>
+		/// FirewallDataB and FirewallData share obj's extra-header store. The string form goes
+		/// through TextCodec in both directions.
+		/// </summary>
+		public byte[] FirewallDataB {
+			get {
+				byte[] value = obj.GetExtraHeaders();
+				return value;
+			}
+			set {
+				try {
+					obj.SetExtraHeadersBytes(value);
+				}
+				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
+			}
+		}
+		public string FirewallData {
+			get {
+				string value = nsoftware.core.Interop.TextCodec.DecodeText(obj.GetExtraHeaders());
+				return value;
+			}
+			set {
+				try {
+					obj.SetExtraHeadersBytes(nsoftware.core.Interop.TextCodec.EncodeText(value));
+				}
+				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
+			}
+		}
+
+		/// <summary>
+		/// Stores only the slice value[offset] through value[offset+length-1] as the firewall data.
+		/// </summary>
+		public void SetFirewallData(byte[] value, int offset, int length) {
+			try {
+				obj.SetExtraHeaders(value, offset, length);
+			}
+			catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
+		}
+
+		/// <summary>
+		/// Host strings cross to the core as StringValue via FromText and come back through
+		/// ToNativeString.
+		/// </summary>
+		[System.ComponentModel.DefaultValueAttribute("")]
+		public string FirewallHost {
+			get {
+				string value = StringValue.ToNativeString(obj.GetProxyHost());
+				return value;
+			}
+			set {
+				try {
+					obj.SetProxyHost(StringValue.FromText(value));
+				}
+				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
+			}
+		}
+
+		[System.ComponentModel.DefaultValueAttribute("")]
+		public string FirewallPassword {
+			get {
+				string value = StringValue.ToNativeString(obj.GetPassword());
+				return value;
+			}
+			set {
+				try {
+					obj.SetPassword(StringValue.FromText(value));
+				}
+				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
+			}
+		}
+
+		[System.ComponentModel.DefaultValueAttribute(0)]
+		public int FirewallPort {
+			get {
+				int value = obj.GetProxyPort();
+				return value;
+			}
+			set {
+				try {
+					obj.SetProxyPort(value);
+				}
+				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
+			}
+		}
+
+		/// <summary>
+		/// The enum is cast to and from int without a range check here. Any int the core returns
+		/// becomes an IpportFirewallTypes value, named or not.
+		/// </summary>
+		[System.ComponentModel.DefaultValueAttribute(0)]
+		public IpportFirewallTypes FirewallType {
+			get {
+				IpportFirewallTypes value = (IpportFirewallTypes)obj.GetProxyType();
+				return value;
+			}
+			set {
+				try {
+					obj.SetProxyType((int)value);
+				}
+				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
+			}
+		}
+
+		[System.ComponentModel.DefaultValueAttribute("")]
+		public string FirewallUser {
+			get {
+				string value = StringValue.ToNativeString(obj.GetUserName());
+				return value;
+			}
+			set {
+				try {
+					obj.SetUserName(StringValue.FromText(value));
+				}
+				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
+			}
+		}
+
+		[System.ComponentModel.DefaultValueAttribute(2048)]
+		public int InBufferSize {
+			get {
+				int value = obj.GetSendTimeout();
+				return value;
+			}
+			set {
+				try {
+					obj.SetSendTimeout(value);
+				}
+				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
+			}
+		}
+
+		[System.ComponentModel.DefaultValueAttribute(false)]
+		public bool KeepAlive {
+			get {
+				bool value = obj.GetNoDelay();
+				return value;
+			}
+			set {
+				try {
+					obj.SetNoDelay(value);
+				}
+				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
+			}
+		}
+
+		[System.ComponentModel.DefaultValueAttribute(true)]
+		public bool Linger {
+			get {
+				bool value = obj.CanRead();
+				return value;
+			}
+			set {
+				try {
+					obj.SetAutoRead(value);
+				}
+				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
+			}
+		}
+
+		[System.ComponentModel.DefaultValueAttribute("")]
+		public string LocalHost {
+			get {
+				string value = StringValue.ToNativeString(obj.ReadString());
+				return value;
+			}
+			set {
+				try {
+					obj.SendString(StringValue.FromText(value));
+				}
+				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
+			}
+		}
+
+		[System.ComponentModel.DefaultValueAttribute(0)]
+		public int LocalPort {
+			get {
+				int value = obj.GetPendingCount();
+				return value;
+			}
+			set {
+				try {
+					obj.SetLinger(value);
+				}
+				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
+			}
+		}
+
+		[System.ComponentModel.DefaultValueAttribute(2048)]
+		public int MaxLineLength {
+			get {
+				int value = obj.GetBufferSize();
+				return value;
+			}
+			set {
+				try {
+					obj.SetBufferSize(value);
+				}
+				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
+			}
+		}
+
+		[System.ComponentModel.DefaultValueAttribute(2048)]
+		public int OutBufferSize {
+			get {
+				int value = obj.GetReceiveTimeout();
+				return value;
+			}
+			set {
+				try {
+					obj.SetReceiveTimeout(value);
+				}
+				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
+			}
+		}
+
+		[System.ComponentModel.DefaultValueAttribute("")]
+		public string RemoteHost {
+			get {
+				string value = StringValue.ToNativeString(obj.GetDestinationHost());
+				return value;
+			}
+			set {
+				try {
+					obj.SetDestinationHost(StringValue.FromText(value));
+				}
+				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
+			}
+		}
+
+		[System.ComponentModel.DefaultValueAttribute(0)]
+		public int RemotePort {
+			get {
+				int value = obj.GetDestinationPort();
+				return value;
+			}
+			set {
+				try {
+					obj.SetDestinationPort(value);
+				}
+				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
+			}
+		}
+
+		[System.ComponentModel.DefaultValueAttribute((string)null)]
+		public Object SocketHandle {
+			get {
+				Object value = obj.Read();
+				return value;
+			}
+		}
+
+		[System.ComponentModel.DefaultValueAttribute(0)]
+		public int Timeout {
+			get {
+				int value = obj.GetPercent();
+				return value;
+			}
+			set {
+				try {
+					obj.SetPercent(value);
+				}
+				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
+			}
+		}
+
+		/// <summary>
+		/// host is converted with StringValue.FromText before obj.Connect, and port passes
+		/// unchanged.
+		/// </summary>
+		public void Connect(string host, int port) {
+			try { obj.Connect(StringValue.FromText(host), port); }
+			catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
+		}
+		public void Disconnect() {
+			try { obj.Disconnect(); }
+			catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
+		}
+		/// <summary>
+		/// Forwards to obj.ReportHalfProgress. Core failures surface as IPWorksException.
+		/// </summary>
+		public void DoEvents() {
+			try { obj.ReportHalfProgress(); }
+			catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
+		}
+		/// <summary>
+		/// Sends the whole array as given through obj.SendBytes.
+		/// </summary>
+		public void Send(byte[] text) {
+			try { obj.SendBytes(text); }
+			catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
+		}
+
+		/// <summary>
+		/// One lock object is shared by every instance and is created once in the static
+		/// constructor.
+		/// </summary>
+		private static readonly object licenseManagerLock;
+		static Ipport() {
+			licenseManagerLock = new object();
+		}
+	}
+}

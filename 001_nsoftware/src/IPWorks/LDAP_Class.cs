@@ -1,0 +1,856 @@
+using System;
+
+using System.ComponentModel;
+using nsoftware.IPWorks;
+
+namespace nsoftware.IPWorks {
+public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.core.ILdapEvents {
+	/// <summary>
+	/// Every property and method forwards to this connection. Core failures reach callers as
+	/// IPWorksException, built from the original CoreException.
+	/// </summary>
+	internal nsoftware.core.LdapConnection obj;
+
+#region EventHandlers
+	public delegate void OnErrorHandler(object sender, LdapErrorEventArgs e);
+	public delegate void OnResultHandler(object sender, LdapResultEventArgs e);
+	public delegate void OnSearchCompleteHandler(object sender, LdapSearchCompleteEventArgs e);
+	public delegate void OnSearchResultHandler(object sender, LdapSearchResultEventArgs e);
+#endregion
+
+	public Ldap() : this((string)null) {
+	}
+	
+	/// <summary>
+	/// The connection is released before the base Component disposes itself. obj must already be
+	/// set by the chained constructor, or this throws NullReferenceException.
+	/// </summary>
+	protected override void Dispose(bool disposing) {
+		obj.Dispose();
+		base.Dispose(disposing);
+	}
+	
+	/// <summary>
+	/// Always reads as an empty string, and any value assigned is discarded.
+	/// </summary>
+	public string About {
+		get {
+			string value = "";
+			return value;
+		}
+		set { } 
+	}
+
+	/// <summary>
+	/// A single lock object shared by every Ldap instance, created once by the static constructor.
+	/// </summary>
+	private static readonly object licenseManagerLock;
+	static Ldap() {
+		licenseManagerLock = new object();
+	}
+
+	#region Events
+	private OnErrorHandler onError;
+	public event OnErrorHandler OnError {
+		// Synchronized locks on this instance, so concurrent subscribe and unsubscribe calls
+		// cannot drop a handler from the delegate chain.
+		[System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
+		add { onError += value; }
+		[System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
+		remove { onError -= value; }
+	}
+	/// <summary>
+	/// Event args are built only when a handler is attached, so with no subscriber the description
+	/// is never converted to a native string.
+	/// </summary>
+	void nsoftware.core.ILdapEvents.FireError(int errorCode, nsoftware.core.Interop.StringValue description) {
+		if (onError != null) {
+			LdapErrorEventArgs e = new LdapErrorEventArgs();
+			e._ErrorCode = errorCode;
+			e._Description = nsoftware.core.Interop.StringValue.ToNativeString(description);
+			onError(this, e);
+		}
+	}
+
+	private OnResultHandler onResult;
+	public event OnResultHandler OnResult {
+		[System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
+		add { onResult += value; }
+		[System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
+		remove { onResult -= value; }
+	}
+	/// <summary>
+	/// Each call fills a fresh args object, so a handler can keep the args after it returns without
+	/// later results overwriting them.
+	/// </summary>
+	void nsoftware.core.ILdapEvents.FireResult(int messageId, nsoftware.core.Interop.StringValue DN, int resultCode, nsoftware.core.Interop.StringValue description) {
+		if (onResult != null) {
+			LdapResultEventArgs e = new LdapResultEventArgs();
+			e._MessageId = messageId;
+			e._DN = nsoftware.core.Interop.StringValue.ToNativeString(DN);
+			e._ResultCode = resultCode;
+			e._Description = nsoftware.core.Interop.StringValue.ToNativeString(description);
+			onResult(this, e);
+		}
+	}
+
+	private OnSearchCompleteHandler onSearchComplete;
+	public event OnSearchCompleteHandler OnSearchComplete {
+		[System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
+		add { onSearchComplete += value; }
+		[System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
+		remove { onSearchComplete -= value; }
+	}
+	/// <summary>
+	/// This event has the same shape as FireResult but its own handler list, so subscribing only to
+	/// OnResult does not observe search completion.
+	/// </summary>
+	void nsoftware.core.ILdapEvents.FireSearchComplete(int messageId, nsoftware.core.Interop.StringValue DN, int resultCode, nsoftware.core.Interop.StringValue description) {
+		if (onSearchComplete != null) {
+			LdapSearchCompleteEventArgs e = new LdapSearchCompleteEventArgs();
+			e._MessageId = messageId;
+			e._DN = nsoftware.core.Interop.StringValue.ToNativeString(DN);
+			e._ResultCode = resultCode;
+			e._Description = nsoftware.core.Interop.StringValue.ToNativeString(description);
+			onSearchComplete(this, e);
+		}
+	}
+
+	private OnSearchResultHandler onSearchResult;
+	public event OnSearchResultHandler OnSearchResult {
+		[System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
+		add { onSearchResult += value; }
+		[System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
+		remove { onSearchResult -= value; }
+	}
+	/// <summary>
+	/// Carries only the message id and the entry's DN.
+	/// </summary>
+	void nsoftware.core.ILdapEvents.FireSearchResult(int messageId, nsoftware.core.Interop.StringValue DN) {
+		if (onSearchResult != null) {
+			LdapSearchResultEventArgs e = new LdapSearchResultEventArgs();
+			e._MessageId = messageId;
+			e._DN = nsoftware.core.Interop.StringValue.ToNativeString(DN);
+			onSearchResult(this, e);
+		}
+	}
+
+	#endregion
+
+#region Indexers
+	public int CharsetMode {
+		get {
+			int value = obj.GetTimeout();
+			return value;
+		}
+		set {
+			obj.SetTimeout(value);
+		}
+	}
+
+	[DefaultValue(0)]
+	public int AbandonMessageId {
+		get {
+			int value = obj.GetMessageId();
+			return value;
+		}
+		set {
+			try {
+				obj.SetMessageId(value);
+			} catch(nsoftware.core.CoreException ex) {
+				throw new IPWorksException(ex);
+			}
+		}
+	}
+
+	[DefaultValue(true)]
+	public bool AcceptData {
+		get {
+			bool value = obj.GetKeepAlive();
+			return value;
+		}
+		set {
+			try {
+				obj.SetKeepAlive(value);
+			} catch(nsoftware.core.CoreException ex) {
+				throw new IPWorksException(ex);
+			}
+		}
+	}
+
+	/// <summary>
+	/// Assigning runs the operation immediately rather than storing a value. The getter casts the
+	/// active operation code, so an unknown code yields an unnamed enum value instead of an
+	/// exception.
+	/// </summary>
+	[DefaultValue(0)]
+	public LdapActions Action {
+		get {
+			LdapActions value = (LdapActions) obj.GetActiveOperation();
+			return value;
+		}
+		set {
+			try {
+				obj.RunOperation((int) value);
+			} catch(nsoftware.core.CoreException ex) {
+				throw new IPWorksException(ex);
+			}
+		}
+	}
+
+	[DefaultValue(0)]
+	public int AttrCount {
+		get {
+			int value = obj.GetAttributeCount();
+			return value;
+		}
+		set {
+			try {
+				obj.SetAttributeCount(value);
+			} catch(nsoftware.core.CoreException ex) {
+				throw new IPWorksException(ex);
+			}
+		}
+	}
+
+	/// <summary>
+	/// Returns whatever indexer object was last assigned, including null.
+	/// </summary>
+	private AttrModOpIndexer _AttrModOp;
+	public AttrModOpIndexer AttrModOp {
+		get {
+			AttrModOpIndexer value = _AttrModOp;
+			return value;
+		}
+		set {
+			_AttrModOp = value;
+		}
+	}
+	/// <summary>
+	/// Index-addressed view of per-attribute flags. Any CoreException for an index reaches the
+	/// caller as IPWorksException.
+	/// </summary>
+	public class AttrModOpIndexer {
+		private nsoftware.core.LdapConnection obj;
+		public LdapAttrModOps this[int index] {
+			get {
+				try {
+					return (LdapAttrModOps) obj.GetAttributeFlag(index);
+				} catch(nsoftware.core.CoreException ex) {
+					throw new IPWorksException(ex);
+				}
+			}
+			set {
+				try {
+					obj.SetAttributeFlag(index, (int) value);
+				} catch(nsoftware.core.CoreException ex) {
+					throw new IPWorksException(ex);
+				}
+			}
+		}
+	}
+
+	private AttrTypeIndexer _AttrType;
+	public AttrTypeIndexer AttrType {
+		get {
+			AttrTypeIndexer value = _AttrType;
+			return value;
+		}
+		set {
+			_AttrType = value;
+		}
+	}
+	public class AttrTypeIndexer {
+		private nsoftware.core.LdapConnection obj;
+		public string this[int index] {
+			get {
+				try {
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetAttributeName(index));
+				} catch(nsoftware.core.CoreException ex) {
+					throw new IPWorksException(ex);
+				}
+			}
+			set {
+				try {
+					obj.SetAttributeName(index, nsoftware.core.Interop.StringValue.FromText(value));
+				} catch(nsoftware.core.CoreException ex) {
+					throw new IPWorksException(ex);
+				}
+			}
+		}
+	}
+
+	private AttrValueBIndexer _AttrValueB;
+	public AttrValueBIndexer AttrValueB {
+		get {
+			AttrValueBIndexer value = _AttrValueB;
+			return value;
+		}
+		set {
+			_AttrValueB = value;
+		}
+	}
+	/// <summary>
+	/// Raw bytes of an attribute value, passed through without text conversion.
+	/// </summary>
+	public class AttrValueBIndexer {
+		private nsoftware.core.LdapConnection obj;
+		public byte[] this[int index] {
+			get {
+				try {
+					return obj.GetAttributeValue(index);
+				} catch(nsoftware.core.CoreException ex) {
+					throw new IPWorksException(ex);
+				}
+			}
+			set {
+				try {
+					obj.SetAttributeValue(index, value);
+				} catch(nsoftware.core.CoreException ex) {
+					throw new IPWorksException(ex);
+				}
+			}
+		}
+	}
+
+	private AttrValueIndexer _AttrValue;
+	public AttrValueIndexer AttrValue {
+		get {
+			AttrValueIndexer value = _AttrValue;
+			return value;
+		}
+		set {
+			_AttrValue = value;
+		}
+	}
+	/// <summary>
+	/// Text view of the same storage as AttrValueB. Writing "abc" here stores its encoded bytes,
+	/// which AttrValueB then returns at the same index.
+	/// </summary>
+	public class AttrValueIndexer {
+		private nsoftware.core.LdapConnection obj;
+		public string this[int index] {
+			get {
+				try {
+					return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetAttributeValue(index));
+				} catch(nsoftware.core.CoreException ex) {
+					throw new IPWorksException(ex);
+				}
+			}
+			set {
+				try {
+					obj.SetAttributeValue(index, nsoftware.core.Interop.TextCodec.EncodeText(value));
+				} catch(nsoftware.core.CoreException ex) {
+					throw new IPWorksException(ex);
+				}
+			}
+		}
+	}
+
+	/// <summary>
+	/// Read-only, and queried from the connection on every access.
+	/// </summary>
+	[DefaultValue(false)]
+	public bool Connected {
+		get {
+			bool value = obj.IsConnected();
+			return value;
+		}
+	}
+
+	[DefaultValue(true)]
+	public bool DeleteOldRDN {
+		get {
+			bool value = obj.GetDeleteOldRdn();
+			return value;
+		}
+		set {
+			try {
+				obj.SetDeleteOldRdn(value);
+			} catch(nsoftware.core.CoreException ex) {
+				throw new IPWorksException(ex);
+			}
+		}
+	}
+
+	[DefaultValue("")]
+	public string DN {
+		get {
+			string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetBaseDn());
+			return value;
+		}
+		set {
+			try {
+				obj.SetBaseDn(nsoftware.core.Interop.StringValue.FromText(value));
+			} catch(nsoftware.core.CoreException ex) {
+				throw new IPWorksException(ex);
+			}
+		}
+	}
+
+	/// <summary>
+	/// Raw form of FirewallData. Both properties read and write the same extra-header bytes.
+	/// </summary>
+	public byte[] FirewallDataB {
+		get {
+			byte[] value = obj.GetExtraHeaders();
+			return value;
+		}
+		// The setter casts the connection to SocksClient. If that cast fails, the
+		// InvalidCastException is not caught below and reaches the caller unchanged.
+		set {
+			try {
+				((nsoftware.core.SocksClient) obj).SetExtraHeadersBytes(value);
+			} catch(nsoftware.core.CoreException ex) {
+				throw new IPWorksException(ex);
+			}
+		}
+	}
+
+	/// <summary>
+	/// Text form of FirewallDataB, encoded or decoded by TextCodec on each access.
+	/// </summary>
+	public string FirewallData {
+		get {
+			string value = nsoftware.core.Interop.TextCodec.DecodeText(obj.GetExtraHeaders());
+			return value;
+		}
+		set {
+			try {
+				((nsoftware.core.SocksClient) obj).SetExtraHeadersBytes(nsoftware.core.Interop.TextCodec.EncodeText(value));
+			} catch(nsoftware.core.CoreException ex) {
+				throw new IPWorksException(ex);
+			}
+		}
+	}
+
+	/// <summary>
+	/// Sets only value[offset .. offset+length). For example, offset 4 and length 10 takes bytes 4
+	/// through 13.
+	/// </summary>
+	public void SetFirewallData(byte[] value, int offset, int length) {
+		try {
+			 obj.SetExtraHeaders(value, offset, length);
+		} catch(nsoftware.core.CoreException ex) {
+			throw new IPWorksException(ex);
+		}
+	}
+
+	[DefaultValue("")]
+	public string FirewallHost {
+		get {
+			string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyHost());
+			return value;
+		}
+		set {
+			try {
+				obj.SetProxyHost(nsoftware.core.Interop.StringValue.FromText(value));
+			} catch(nsoftware.core.CoreException ex) {
+				throw new IPWorksException(ex);
+			}
+		}
+	}
+
+	/// <summary>
+	/// Uses a different accessor pair from Password, so setting one does not go through the other.
+	/// </summary>
+	[DefaultValue("")]
+	public string FirewallPassword {
+		get {
+			string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword());
+			return value;
+		}
+		set {
+			try {
+				obj.SetPassword(nsoftware.core.Interop.StringValue.FromText(value));
+			} catch(nsoftware.core.CoreException ex) {
+				throw new IPWorksException(ex);
+			}
+		}
+	}
+
+	[DefaultValue(0)]
+	public int FirewallPort {
+		get {
+			int value = obj.GetProxyPort();
+			return value;
+		}
+		set {
+			try {
+				obj.SetProxyPort(value);
+			} catch(nsoftware.core.CoreException ex) {
+				throw new IPWorksException(ex);
+			}
+		}
+	}
+
+	[DefaultValue(0)]
+	public LdapFirewallTypes FirewallType {
+		get {
+			LdapFirewallTypes value = (LdapFirewallTypes) obj.GetProxyType();
+			return value;
+		}
+		set {
+			try {
+				obj.SetProxyType((int) value);
+			} catch(nsoftware.core.CoreException ex) {
+				throw new IPWorksException(ex);
+			}
+		}
+	}
+
+	[DefaultValue("")]
+	public string FirewallUser {
+		get {
+			string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName());
+			return value;
+		}
+		set {
+			try {
+				obj.SetUserName(nsoftware.core.Interop.StringValue.FromText(value));
+			} catch(nsoftware.core.CoreException ex) {
+				throw new IPWorksException(ex);
+			}
+		}
+	}
+
+	[DefaultValue(2)]
+	public int LDAPVersion {
+		get {
+			int value = obj.GetProtocolVersion();
+			return value;
+		}
+		set {
+			try {
+				obj.SetProtocolVersion(value);
+			} catch(nsoftware.core.CoreException ex) {
+				throw new IPWorksException(ex);
+			}
+		}
+	}
+
+	[DefaultValue("")]
+	public string LocalHost {
+		get {
+			string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadString());
+			return value;
+		}
+		set {
+			try {
+				obj.SendString(nsoftware.core.Interop.StringValue.FromText(value));
+			} catch(nsoftware.core.CoreException ex) {
+				throw new IPWorksException(ex);
+			}
+		}
+	}
+
+	/// <summary>
+	/// Distinct from AbandonMessageId, which reads and writes a separate message id in the
+	/// connection.
+	/// </summary>
+	[DefaultValue(1)]
+	public int MessageId {
+		get {
+			int value = obj.GetNextMessageId();
+			return value;
+		}
+		set {
+			try {
+				obj.SetNextMessageId(value);
+			} catch(nsoftware.core.CoreException ex) {
+				throw new IPWorksException(ex);
+			}
+		}
+	}
+
+	[DefaultValue("")]
+	public string NewRDN {
+		get {
+			string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetNewRdn());
+			return value;
+		}
+		set {
+			try {
+				obj.SetNewRdn(nsoftware.core.Interop.StringValue.FromText(value));
+			} catch(nsoftware.core.CoreException ex) {
+				throw new IPWorksException(ex);
+			}
+		}
+	}
+
+	[DefaultValue("")]
+	public string Password {
+		get {
+			string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword6());
+			return value;
+		}
+		set {
+			try {
+				obj.SetPassword6(nsoftware.core.Interop.StringValue.FromText(value));
+			} catch(nsoftware.core.CoreException ex) {
+				throw new IPWorksException(ex);
+			}
+		}
+	}
+
+	[DefaultValue(0)]
+	public int ResultCode {
+		get {
+			int value = obj.GetResultCode();
+			return value;
+		}
+	}
+
+	[DefaultValue("")]
+	public string ResultDescription {
+		get {
+			string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetDiagnosticMessage());
+			return value;
+		}
+	}
+
+	[DefaultValue("")]
+	public string ResultDN {
+		get {
+			string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetMatchedDn());
+			return value;
+		}
+	}
+
+	/// <summary>
+	/// Cast in both directions, so the setter passes on the numeric value of any
+	/// LdapSearchDerefAliases, named or not.
+	/// </summary>
+	[DefaultValue(0)]
+	public LdapSearchDerefAliases SearchDerefAliases {
+		get {
+			LdapSearchDerefAliases value = (LdapSearchDerefAliases) obj.GetDerefAliases();
+			return value;
+		}
+		set {
+			try {
+				obj.SetDerefAliases((int) value);
+			} catch(nsoftware.core.CoreException ex) {
+				throw new IPWorksException(ex);
+			}
+		}
+	}
+
+	[DefaultValue("")]
+	public string SearchFilter {
+		get {
+			string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetSearchFilter());
+			return value;
+		}
+		set {
+			try {
+				obj.ExtractBody(nsoftware.core.Interop.StringValue.FromText(value));
+			} catch(nsoftware.core.CoreException ex) {
+				throw new IPWorksException(ex);
+			}
+		}
+	}
+
+	[DefaultValue(true)]
+	public bool SearchReturnValues {
+		get {
+			bool value = obj.GetReturnValues();
+			return value;
+		}
+		set {
+			try {
+				obj.SetReturnValues(value);
+			} catch(nsoftware.core.CoreException ex) {
+				throw new IPWorksException(ex);
+			}
+		}
+	}
+
+	[DefaultValue(2)]
+	public LdapSearchScopes SearchScope {
+		get {
+			LdapSearchScopes value = (LdapSearchScopes) obj.GetSearchScope();
+			return value;
+		}
+		set {
+			try {
+				obj.SetSearchScope((int) value);
+			} catch(nsoftware.core.CoreException ex) {
+				throw new IPWorksException(ex);
+			}
+		}
+	}
+
+	[DefaultValue(0)]
+	public int SearchSizeLimit {
+		get {
+			int value = obj.GetSizeLimit();
+			return value;
+		}
+		set {
+			try {
+				obj.SetSizeLimit(value);
+			} catch(nsoftware.core.CoreException ex) {
+				throw new IPWorksException(ex);
+			}
+		}
+	}
+
+	[DefaultValue(0)]
+	public int SearchTimeLimit {
+		get {
+			int value = obj.GetTimeLimit();
+			return value;
+		}
+		set {
+			try {
+				obj.SetTimeLimit(value);
+			} catch(nsoftware.core.CoreException ex) {
+				throw new IPWorksException(ex);
+			}
+		}
+	}
+
+	[DefaultValue("")]
+	public string ServerName {
+		get {
+			string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetParsedFilter());
+			return value;
+		}
+		set {
+			try {
+				obj.SetParsedFilter(nsoftware.core.Interop.StringValue.FromText(value));
+			} catch(nsoftware.core.CoreException ex) {
+				throw new IPWorksException(ex);
+			}
+		}
+	}
+
+	[DefaultValue(389)]
+	public int ServerPort {
+		get {
+			int value = obj.GetQueueLength();
+			return value;
+		}
+		set {
+			try {
+				obj.Connect(value);
+			} catch(nsoftware.core.CoreException ex) {
+				throw new IPWorksException(ex);
+			}
+		}
+	}
+
+	[DefaultValue(null)]
+	public object SocketHandle {
+		get {
+			object value = obj.Read();
+			return value;
+		}
+	}
+
+	[DefaultValue(0)]
+	public int Timeout {
+		get {
+			int value = obj.GetPercent();
+			return value;
+		}
+		set {
+			try {
+				obj.SetPercent(value);
+			} catch(nsoftware.core.CoreException ex) {
+				throw new IPWorksException(ex);
+			}
+		}
+	}
+
+#endregion
+
+#region Methods
+
+	/// <summary>
+	/// Each method forwards one call and rethrows only CoreException, as IPWorksException. Other
+	/// exception types pass through unchanged.
+	/// </summary>
+	public void Abandon() {
+		try {
+			obj.Abandon();
+		} catch(nsoftware.core.CoreException ex) {
+			throw new IPWorksException(ex);
+		}
+	}
+
+	public void Add() {
+		try {
+			obj.Add();
+		} catch(nsoftware.core.CoreException ex) {
+			throw new IPWorksException(ex);
+		}
+	}
+
+	public void Bind() {
+		try {
+			obj.Bind();
+		} catch(nsoftware.core.CoreException ex) {
+			throw new IPWorksException(ex);
+		}
+	}
+
+	public void Compare() {
+		try {
+			obj.Compare();
+		} catch(nsoftware.core.CoreException ex) {
+			throw new IPWorksException(ex);
+		}
+	}
+
+	public void Delete() {
+		try {
+			obj.Delete();
+		} catch(nsoftware.core.CoreException ex) {
+			throw new IPWorksException(ex);
+		}
+	}
+
+	public void DoEvents() {
+		try {
+			 obj.ReportHalfProgress();
+		} catch(nsoftware.core.CoreException ex) {
+			throw new IPWorksException(ex);
+		}
+	}
+
+	public void Modify() {
+		try {
+			obj.Modify();
+		} catch(nsoftware.core.CoreException ex) {
+			throw new IPWorksException(ex);
+		}
+	}
+
+	public void ModifyRDN() {
+		try {
+			obj.ModifyDn();
+		} catch(nsoftware.core.CoreException ex) {
+			throw new IPWorksException(ex);
+		}
+	}
+
+	public void Search() {
+		try {
+			obj.Search();
+		} catch(nsoftware.core.CoreException ex) {
+			throw new IPWorksException(ex);
+		}
+	}
+
+	public void Unbind() {
+		try {
+			obj.Unbind();
+		} catch(nsoftware.core.CoreException ex) {
+			throw new IPWorksException(ex);
+		}
+	}
+#endregion
+}
+}

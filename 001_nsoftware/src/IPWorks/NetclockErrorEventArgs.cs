@@ -1,0 +1,18 @@
+using System;
+
+namespace nsoftware.IPWorks {
+	/// <summary>Information about errors during a request.</summary>
+	public class NetclockErrorEventArgs : System.EventArgs {
+		/// <summary>The error code.</summary>
+		public int ErrorCode { get { return _ErrorCode; } }
+
+		/// <summary>A description of the error.</summary>
+		public string Description { get { return _Description; } }
+
+		/// <summary>
+		/// Filled in by Netclock just before OnError is raised; handlers can only read them.
+		/// </summary>
+		internal int _ErrorCode;
+		internal string _Description;
+	}
+}

@@ -1,0 +1,1042 @@
+using System;
+using System.ComponentModel;
+using System.Runtime.InteropServices;
+using System.Runtime.CompilerServices;
+
+using System.Security.Cryptography.X509Certificates;
+using nsoftware.core;
+using nsoftware.core.Interop;
+
+#pragma warning disable 1591
+namespace nsoftware.IPWorks {
+/// <summary>
+/// Carries the status code and description of a connection event. FireConnected fills the internal
+/// fields before any handler runs, so handlers see read-only values.
+/// </summary>
+public class RshellConnectedEventArgs : System.EventArgs {
+  public int StatusCode { 
+    get {
+      int returnValue = _StatusCode;
+      return returnValue;
+    }
+  }
+  
+  public string Description { 
+    get {
+      string returnValue = _Description;
+      return returnValue;
+    }
+  }
+  
+	#region Private Members
+	internal int _StatusCode;
+	internal string _Description;
+	#endregion
+}
+
+/// <summary>
+/// Carries the status code and description of a disconnection. It is filled by FireDisconnected
+/// only when at least one handler is attached.
+/// </summary>
+public class RshellDisconnectedEventArgs : System.EventArgs {
+  public int StatusCode { 
+    get {
+      int returnValue = _StatusCode;
+      return returnValue;
+    }
+  }
+  
+  public string Description { 
+    get {
+      string returnValue = _Description;
+      return returnValue;
+    }
+  }
+  
+	#region Private Members
+	internal int _StatusCode;
+	internal string _Description;
+	#endregion
+}
+
+/// <summary>
+/// Carries the code and text of an error raised by the relay. It is built only when OnError has a
+/// handler.
+/// </summary>
+public class RshellErrorEventArgs : System.EventArgs {
+  public int ErrorCode { 
+    get {
+      int returnValue = _ErrorCode;
+      return returnValue;
+    }
+  }
+  
+  public string Description { 
+    get {
+      string returnValue = _Description;
+      return returnValue;
+    }
+  }
+  
+	#region Private Members
+	internal int _ErrorCode;
+	internal string _Description;
+	#endregion
+}
+
+/// <summary>
+/// Holds one chunk of Standard Error output. TextB is the byte array handed to FireStderr, and Text
+/// is a decoded view of it.
+/// </summary>
+public class RshellStderrEventArgs : System.EventArgs {
+  public byte[] TextB { 
+    get {
+      byte[] returnValue = _TextB;
+      return returnValue;
+    }
+  }
+  
+  public string Text { 
+    get {
+      // TextCodec runs again on every read and the result is not kept, so a handler that reads
+      // Text in a loop decodes each time.
+      string returnValue = nsoftware.core.Interop.TextCodec.DecodeText(TextB);
+      return returnValue;
+    }
+  }
+  
+  public bool EOL { 
+    get {
+      bool returnValue = _EOL;
+      return returnValue;
+    }
+  }
+  
+	#region Private Members
+	/// <summary>
+	/// These fields are internal, so only this assembly can fill them. Handlers get read-only
+	/// access through the properties.
+	/// </summary>
+	internal byte[] _TextB;
+	internal bool _EOL;
+	#endregion
+}
+
+/// <summary>
+/// Holds one chunk of Standard Output data. TextB is the byte array handed to FireStdout, and Text
+/// is a decoded view of it.
+/// </summary>
+public class RshellStdoutEventArgs : System.EventArgs {
+  public byte[] TextB { 
+    get {
+      byte[] returnValue = _TextB;
+      return returnValue;
+    }
+  }
+  
+  public string Text { 
+    get {
+      // The bytes are decoded on each read with no caching. Reading TextB avoids the decode when
+      // the raw bytes are enough.
+      string returnValue = nsoftware.core.Interop.TextCodec.DecodeText(TextB);
+      return returnValue;
+    }
+  }
+  
+  public bool EOL { 
+    get {
+      bool returnValue = _EOL;
+      return returnValue;
+    }
+  }
+  
+	#region Private Members
+	internal byte[] _TextB;
+	internal bool _EOL;
+	#endregion
+}
+
+/// <summary><para>The component used to execute commands using Rshell.</para></summary>
+///   <remarks>
+///   <para>The Rshell component is used to execute commands on a remote server using the Rshell protocol. The user will need a valid account on the remote server in order to execute a command successfully.</para>
+///   <para>The <b>Command</b> is sent to the server using <see cref="nsoftware.IPWorks.Rshell.Execute">Execute</see>. The server's output is received via  the OnStdout and OnStderr events.</para>
+///   </remarks>
+public sealed partial class Rshell : Component
+        , nsoftware.core.IRshellEvents	{
+  private static readonly object licenseManagerLock = new object();
+  /// <summary>
+  /// This starts as null, and every property and method dereferences it without a check, so
+  /// construction must assign it before any member is used.
+  /// </summary>
+  internal nsoftware.core.ServerEventRelay obj = null;
+
+	
+   // Default constructor.
+   public Rshell() : this(null) {
+  }
+
+  /// <summary>
+  /// The relay is released before the base Component disposal, for both values of disposing. If obj
+  /// was never assigned, this throws NullReferenceException.
+  /// </summary>
+  protected override void Dispose(bool disposing) {
+    obj.Dispose();
+    base.Dispose(disposing);
+  }
+
+  /// <summary>
+  /// The getter always returns an empty string, and assignments are discarded.
+  /// </summary>
+  public string About {
+    get {
+      string returnValue = "";
+      return returnValue;
+    }
+    set {}
+  }
+
+	#region Events
+
+
+  /// <summary>
+  /// Synchronized makes add and remove lock on this instance, so concurrent subscriptions on one
+  /// component do not lose handlers.
+  /// </summary>
+  public event Rshell.OnConnectedHandler OnConnected {
+    [MethodImpl(MethodImplOptions.Synchronized)]
+    add { onConnected += value; }
+    [MethodImpl(MethodImplOptions.Synchronized)]
+    remove { onConnected -= value; }
+  }
+  private Rshell.OnConnectedHandler onConnected = null;
+
+
+  public event Rshell.OnDisconnectedHandler OnDisconnected {
+    [MethodImpl(MethodImplOptions.Synchronized)]
+    add { onDisconnected += value; }
+    [MethodImpl(MethodImplOptions.Synchronized)]
+    remove { onDisconnected -= value; }
+  }
+  private Rshell.OnDisconnectedHandler onDisconnected = null;
+
+
+  public event Rshell.OnErrorHandler OnError {
+    [MethodImpl(MethodImplOptions.Synchronized)]
+    add { onError += value; }
+    [MethodImpl(MethodImplOptions.Synchronized)]
+    remove { onError -= value; }
+  }
+  private Rshell.OnErrorHandler onError = null;
+
+
+  public event Rshell.OnStderrHandler OnStderr {
+    [MethodImpl(MethodImplOptions.Synchronized)]
+    add { onStderr += value; }
+    [MethodImpl(MethodImplOptions.Synchronized)]
+    remove { onStderr -= value; }
+  }
+  private Rshell.OnStderrHandler onStderr = null;
+
+
+  public event Rshell.OnStdoutHandler OnStdout {
+    [MethodImpl(MethodImplOptions.Synchronized)]
+    add { onStdout += value; }
+    [MethodImpl(MethodImplOptions.Synchronized)]
+    remove { onStdout -= value; }
+  }
+  private Rshell.OnStdoutHandler onStdout = null;
+
+  /// <summary>
+  /// The relay calls this. The event args are built only when a handler is attached; with none, the
+  /// notification is dropped without effect.
+  /// </summary>
+  void nsoftware.core.IRshellEvents.FireConnected (int statusCode, nsoftware.core.Interop.StringValue description) {
+    if (onConnected != null) {
+      RshellConnectedEventArgs e = new RshellConnectedEventArgs();
+      e._StatusCode = statusCode;
+      // The StringValue is converted once here, so every handler on the chain gets the same native
+      // string.
+      e._Description = nsoftware.core.Interop.StringValue.ToNativeString(description);
+      onConnected(this, e);
+    }
+  }
+
+  void nsoftware.core.IRshellEvents.FireDisconnected (int statusCode, nsoftware.core.Interop.StringValue description) {
+    if (onDisconnected != null) {
+      RshellDisconnectedEventArgs e = new RshellDisconnectedEventArgs();
+      e._StatusCode = statusCode;
+      e._Description = nsoftware.core.Interop.StringValue.ToNativeString(description);
+      onDisconnected(this, e);
+    }
+  }
+
+  void nsoftware.core.IRshellEvents.FireError (int errorCode, nsoftware.core.Interop.StringValue description) {
+    if (onError != null) {
+      RshellErrorEventArgs e = new RshellErrorEventArgs();
+      e._ErrorCode = errorCode;
+      e._Description = nsoftware.core.Interop.StringValue.ToNativeString(description);
+      onError(this, e);
+    }
+  }
+
+  /// <summary>
+  /// The byte array is stored as given and shared by every handler through the same args object, so
+  /// a handler that changes it alters what later handlers see.
+  /// </summary>
+  void nsoftware.core.IRshellEvents.FireStderr (byte[] text, bool EOL) {
+    if (onStderr != null) {
+      RshellStderrEventArgs e = new RshellStderrEventArgs();
+      e._TextB = text;
+      e._EOL = EOL;
+      onStderr(this, e);
+    }
+  }
+
+  /// <summary>
+  /// This follows the same rule as FireStderr: nothing is built when OnStdout has no handler, and
+  /// all handlers share one args instance and one array.
+  /// </summary>
+  void nsoftware.core.IRshellEvents.FireStdout (byte[] text, bool EOL) {
+    if (onStdout != null) {
+      RshellStdoutEventArgs e = new RshellStdoutEventArgs();
+      e._TextB = text;
+      e._EOL = EOL;
+      onStdout(this, e);
+    }
+  }
+
+	#endregion
+
+  #region Properties
+  /// <summary>
+  /// The value is kept through the relay's timeout accessors. Unlike the other setters, a
+  /// CoreException from SetTimeout is not wrapped and reaches the caller unchanged.
+  /// </summary>
+  public int CharsetMode {
+    get {
+      int returnValue = obj.GetTimeout();
+      return returnValue;
+    }
+    set {
+      obj.SetTimeout(value);
+    }
+  }
+
+  /// <summary><para>Indicates the number of bytes sent in the last data packet.</para></summary>
+  ///   <remarks>
+  ///   <para>This property is read-only and not available at design time.</para>
+  ///   </remarks>
+  [DefaultValue(0)]
+  public int BytesSent {
+    get {
+      // This property is read-only, and each access queries GetAvailable on the relay anew.
+      int returnValue = obj.GetAvailable();
+      return returnValue;
+    }
+  }
+
+	
+  /// <summary><para>The command to be executed on the remote server.</para></summary>
+  ///   <remarks>
+  ///   <para>The <b>Command</b> is the console command and arguments being sent to the remote server. For simple commands, this property may be all that is required to set. See the documentation for the server you are connecting to for the proper format of the command.</para>
+  ///   </remarks>
+  [DefaultValue("")]
+  public string Command {
+    get {
+      // The getter reads the relay's result text, while the setter goes through StartScan, so the
+      // value read back comes from a different relay call than the one written.
+      string returnValue = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetResultText());
+      return returnValue;
+    }
+    set {
+      try {
+        // Assigning a command acts on the relay at once. A CoreException is rethrown as
+        // IPWorksException, and the other setters and methods map errors the same way.
+        obj.StartScan(nsoftware.core.Interop.StringValue.FromText(value));
+      }
+      catch (nsoftware.core.CoreException e) {
+        throw new IPWorksException(e);
+      }
+    }
+  }
+
+  /// <summary>Indicates the current status of the connection.</summary>
+  /// <remarks>
+  ///   <para> Indicates the current status of the connection.</para>
+  ///   </remarks>
+  [DefaultValue(false)]
+  public bool Connected {
+    get {
+      // This property is read-only. IsConnected is queried on each access, so the value can change
+      // between two reads.
+      bool returnValue = obj.IsConnected();
+      return returnValue;
+    }
+  }
+
+  /// <summary><para>If true, the component will subscribe to data received by the remote server's Standard Error.</para></summary>
+  ///   <remarks>
+  ///   <para>If set to true (default), the component will be notified of data received on the server's Standard Error by the OnStderr event.</para>
+  ///   </remarks>
+  [DefaultValue(true)]
+  public bool EnableStderr {
+    get {
+      // This is backed by the relay's auto-port flag. DefaultValue(true) only informs designers
+      // and sets nothing itself.
+      bool returnValue = obj.IsAutoPort();
+      return returnValue;
+    }
+    set {
+      try {
+        obj.SetAutoPort(value);
+      }
+      catch (nsoftware.core.CoreException e) {
+        throw new IPWorksException(e);
+      }
+    }
+  }
+
+	
+  /// <summary>
+  ///   <para>This specifies the marking for line endings sent from the client.</para>
+  /// </summary>
+  ///   <remarks>
+  ///   <para>Defines the EOL marking sent by the client in notification messages. Can be used to specify how lines are terminated.</para>
+  ///   </remarks>
+  public byte[] EOLB {
+    get {
+      // EOLB and EOL share the relay's InitialData storage, so assigning either one replaces the
+      // value seen through the other.
+      byte[] returnValue = obj.GetInitialData();
+      return returnValue;
+    }
+    set {
+      try {
+        obj.SetInitialData(value);
+      }
+      catch (nsoftware.core.CoreException e) {
+        throw new IPWorksException(e);
+      }
+    }
+  }
+
+	/// <summary><see cref="nsoftware.IPWorks.Rshell.EOLB">EOLB</see> property.</summary>
+  public string EOL {
+    get {
+      // This is the string view of EOLB, with bytes decoded by TextCodec on every read and encoded
+      // on every write.
+      string returnValue = nsoftware.core.Interop.TextCodec.DecodeText(obj.GetInitialData());
+      return returnValue;
+    }
+    set {
+      try {
+        obj.SetInitialData(nsoftware.core.Interop.TextCodec.EncodeText(value));
+      }
+      catch (nsoftware.core.CoreException e) {
+        throw new IPWorksException(e);
+      }
+    }
+  }
+
+  /// <summary>
+  ///   <para>This specifies the marking for line endings sent from the client.</para>
+  /// </summary>
+  public void SetEOL (byte[] value, int offset, int length) {
+    try {
+      // Only value[offset .. offset+length) is used. For example, offset 2 and length 2 take bytes
+      // 2 and 3 of the array.
+      obj.SetInitialDataRange(value, offset, length);
+    }
+    catch (nsoftware.core.CoreException e) {
+      throw new IPWorksException(e);
+    }
+  }
+
+	/// <summary><para>The EOL line marking sent by the server's Standard Error.</para></summary>
+  ///   <remarks>
+  ///   <para>Sets the EOL line marking sent by the server's Standard Error. Can be used to specify how lines are terminated.</para>
+  ///   </remarks>
+  public byte[] ErrEOLB {
+    get {
+      // ErrEOLB and ErrEOL share the relay's payload storage, so setting one changes what the
+      // other returns.
+      byte[] returnValue = obj.GetPayload();
+      return returnValue;
+    }
+    // The setter casts obj to DatagramClient but the getter does not. If the cast fails,
+    // InvalidCastException is thrown, and it is not wrapped in IPWorksException.
+    set {
+      try {
+        ((nsoftware.core.DatagramClient)obj).SetPayload(value);
+      }
+      catch (nsoftware.core.CoreException e) {
+        throw new IPWorksException(e);
+      }
+    }
+  }
+
+	/// <summary><see cref="nsoftware.IPWorks.Rshell.ErrEOLB">ErrEOLB</see> property.</summary>
+  public string ErrEOL {
+    get {
+      string returnValue = nsoftware.core.Interop.TextCodec.DecodeText(obj.GetPayload());
+      return returnValue;
+    }
+    set {
+      try {
+        ((nsoftware.core.DatagramClient)obj).SetPayload(nsoftware.core.Interop.TextCodec.EncodeText(value));
+      }
+      catch (nsoftware.core.CoreException e) {
+        throw new IPWorksException(e);
+      }
+    }
+  }
+
+  /// <summary>
+  ///   <para>This specifies the marking for line endings sent from the server's Standard Error.</para>
+  ///   <para>Sets the EOL line marking sent by the server's Standard Error. Can be used to specify how lines are terminated.</para>
+  /// </summary>
+  public void SetErrEOL (byte[] value, int offset, int length) {
+    try {
+      // Only value[offset .. offset+length) is stored. For example, offset 0 and length 1 keep
+      // just the first byte.
+      obj.SetPayloadRange(value, offset, length);
+    }
+    catch (nsoftware.core.CoreException e) {
+      throw new IPWorksException(e);
+    }
+  }
+
+
+
+  /// <summary><para>The error message from the last error which occurred.</para></summary>
+  ///   <remarks>
+  ///   <para>If the last method called on the component resulted in an error, this property will be set to a string containing the error message from that error.</para>
+  ///   </remarks>
+  [DefaultValue("")]
+  public string ErrorMessage {
+    get {
+      // This property is read-only and reflects the relay's reply at the moment of reading.
+      string returnValue = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetReply());
+      return returnValue;
+    }
+  }
+	
+
+	/// <summary><para>Specifies optional data to be passed to the proxy server.</para></summary>
+  ///   <remarks>
+  ///   <para>The meaning of this parameter varies depending on what value is assigned to FirewallType. See the documentation for this property on the appropriate component for more information.</para>
+  ///   </remarks>
+  public byte[] FirewallDataB {
+    get {
+      // FirewallDataB, FirewallData and SetFirewallData all write the same ExtraHeaders storage,
+      // and the last write wins.
+      byte[] returnValue = obj.GetExtraHeaders();
+      return returnValue;
+    }
+    set {
+      try {
+        obj.SetExtraHeadersBytes(value);
+      }
+      catch (nsoftware.core.CoreException e) {
+        throw new IPWorksException(e);
+      }
+    }
+  }
+
+	/// <summary><see cref="nsoftware.IPWorks.Rshell.FirewallDataB">FirewallDataB</see> property.</summary>
+  public string FirewallData {
+    get {
+      string returnValue = nsoftware.core.Interop.TextCodec.DecodeText(obj.GetExtraHeaders());
+      return returnValue;
+    }
+    set {
+      try {
+        obj.SetExtraHeadersBytes(nsoftware.core.Interop.TextCodec.EncodeText(value));
+      }
+      catch (nsoftware.core.CoreException e) {
+        throw new IPWorksException(e);
+      }
+    }
+  }
+
+	/// <summary>Specifies optional data to be passed to the proxy server.</summary>
+  public void SetFirewallData (byte[] value, int offset, int length) {
+    try {
+      // Only value[offset .. offset+length) is passed as proxy data. For example, offset 4 and
+      // length 3 pass bytes 4, 5 and 6.
+      obj.SetExtraHeaders(value, offset, length);
+    }
+    catch (nsoftware.core.CoreException e) {
+      throw new IPWorksException(e);
+    }
+  }
+
+
+
+  /// <summary><para>The IP address of the firewall (proxy).</para></summary>
+  ///   <remarks>
+  ///   <para>Specifies the Internet address (IP) of the host firewall where a connection will be established prior making a connection to the remote server.</para>
+  ///   <para>If a firewall is not used, this property should be left at its default value (empty string).</para>
+  ///   </remarks>
+  [DefaultValue("")]
+  public string FirewallHost {
+    get {
+      // The string is converted through StringValue in both directions, and an empty string is
+      // stored as given.
+      string returnValue = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyHost());
+      return returnValue;
+    }
+    set {
+      try {
+        obj.SetProxyHost(nsoftware.core.Interop.StringValue.FromText(value));
+      }
+      catch (nsoftware.core.CoreException e) {
+        throw new IPWorksException(e);
+      }
+    }
+  }
+
+  /// <summary><para>A password if authentication is to be used when connecting through the firewall.</para></summary>
+  ///   <remarks>
+  ///   <para>If a FirewallUser is non-empty, this password will be automatically sent to the firewall component upon connection.</para>
+  ///   <para>Specifies a password if authentication is to be used when connecting through the firewall.</para>
+  ///   </remarks>
+  [DefaultValue("")]
+  public string FirewallPassword {
+    get {
+      string returnValue = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword());
+      return returnValue;
+    }
+    set {
+      try {
+        // The password is kept on the relay and the getter returns it as plain text.
+        obj.SetPassword(nsoftware.core.Interop.StringValue.FromText(value));
+      }
+      catch (nsoftware.core.CoreException e) {
+        throw new IPWorksException(e);
+      }
+    }
+  }
+
+  /// <summary><para>The TCP port for the FirewallHost; the default value is 0.</para></summary>
+  ///   <remarks>
+  ///   <para>If a firewall is not being used, this property should be left at its default value.</para>
+  ///   <para>Specifies the TCP port for the Firewall; the default value is 0.</para>
+  ///   </remarks>
+  [DefaultValue(0)]
+  public int FirewallPort {
+    get {
+      // The value goes to SetProxyPort unchecked here, so any range error can only come from the
+      // relay.
+      int returnValue = obj.GetProxyPort();
+      return returnValue;
+    }
+    set {
+      try {
+        obj.SetProxyPort(value);
+      }
+      catch (nsoftware.core.CoreException e) {
+        throw new IPWorksException(e);
+      }
+    }
+  }
+
+	
+  /// <summary><para>Determines the type of firewall to connect through.</para></summary>
+  ///   <remarks>
+  ///   <para>This property determines what type of firewall (proxy) is to be used when making the connection, and what value the FirewallPort property should contain.</para>
+  ///   <para>The following are the possible values:</para>
+  ///   <para>ftNone 0 (default) No firewall</para>
+  ///   <para>ftTunnel 1 Connect through tunnel</para>
+  ///   <para>ftSocks4 2 Connect through SOCKS version 4 proxy</para>
+  ///   <para>ftSocks4a 3 Connect through SOCKS version 4a proxy</para>
+  ///   <para>ftSocks5 4 Connect through SOCKS version 5 proxy</para>
+  ///   </remarks>
+  [DefaultValue(0)]
+  public RshellFirewallTypes FirewallType {
+    get {
+      // The int from GetProxyType is cast without a range check. A value outside
+      // RshellFirewallTypes comes back as an undeclared enum value rather than an error.
+      RshellFirewallTypes returnValue = (RshellFirewallTypes) obj.GetProxyType();
+      return returnValue;
+    }
+    set {
+      try {
+        // Any int-backed value, declared in the enum or not, is passed on as its number.
+        obj.SetProxyType((int) value);
+      }
+      catch (nsoftware.core.CoreException e) {
+        throw new IPWorksException(e);
+      }
+    }
+  }
+
+  /// <summary><para>A user name if authentication is to be used when connecting through a firewall.</para></summary>
+  ///   <remarks>
+  ///   <para>If FirewallUser is non-empty, the FirewallPassword will be automatically sent to the firewall upon connection.</para>
+  ///   <para>When connecting through a SOCKS firewall this value may not exceed 128 bytes</para>
+  ///   </remarks>
+  [DefaultValue("")]
+  public string FirewallUser {
+    get {
+      // The setter does no length check here, so the documented 128-byte SOCKS limit is enforced
+      // only by the relay, if at all.
+      string returnValue = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName());
+      return returnValue;
+    }
+    set {
+      try {
+        obj.SetUserName(nsoftware.core.Interop.StringValue.FromText(value));
+      }
+      catch (nsoftware.core.CoreException e) {
+        throw new IPWorksException(e);
+      }
+    }
+  }
+
+	
+  /// <summary><para>Specifies the address of the local host interface to bind to.</para></summary>
+  ///   <remarks>
+  ///   <para>If empty, the default local interface will be used. Default is an empty string.</para>
+  ///   <para>While unusual, a single machine might have multiple connections to the Internet, each associated with a unique IP address. Setting this property specifies the interface to use so the user may select between multiple interfaces. Any outgoing connection made by the component will be made through the specified interface.</para>
+  ///   </remarks>
+  [DefaultValue("")]
+  public string LocalHost {
+    get {
+      // The value is read through ReadString and written through SendString on the relay.
+      string returnValue = nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadString());
+      return returnValue;
+    }
+    set {
+      try {
+        obj.SendString(nsoftware.core.Interop.StringValue.FromText(value));
+      }
+      catch (nsoftware.core.CoreException e) {
+        throw new IPWorksException(e);
+      }
+    }
+  }
+
+	/// <summary><para>The local port used to initiate the connection.</para></summary>
+  ///   <remarks>
+  ///   <para>Specifies the port for the local host interface to bind to. If 0 (the default) a random local port will be selected by the operating system. If a connection is already established this property will reflect the current local port.</para>
+  ///   </remarks>
+  [DefaultValue(0)]
+  public int LocalPort {
+    get {
+      // The getter and setter use different relay calls, GetPendingCount and SetLinger.
+      int returnValue = obj.GetPendingCount();
+      return returnValue;
+    }
+    set {
+      try {
+        obj.SetLinger(value);
+      }
+      catch (nsoftware.core.CoreException e) {
+        throw new IPWorksException(e);
+      }
+    }
+  }
+
+	/// <summary><para>The local user account to be used by the connection.</para></summary>
+  ///   <remarks>
+  ///   <para><b>LocalUser</b> must be set to a valid user account on the client machine. The user will be required to log into the remote machine to execute the command.</para>
+  ///   </remarks>
+  [DefaultValue("")]
+  public string LocalUser {
+    get {
+      // The getter reads GetResponseLine and the setter calls ExtractBody. Execute documents this
+      // account as the one checked on the current machine.
+      string returnValue = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetResponseLine());
+      return returnValue;
+    }
+    set {
+      try {
+        obj.ExtractBody(nsoftware.core.Interop.StringValue.FromText(value));
+      }
+      catch (nsoftware.core.CoreException e) {
+        throw new IPWorksException(e);
+      }
+    }
+  }
+
+	/// <summary><para>This specifies the maximum length of lines that may be received by the server.</para></summary>
+  ///   <remarks>
+  ///   <para>Defines the maximum length a data line sent by the server may be. If a line of this length is sent without an EOL, the line will be automatically terminated.</para>
+  ///   <para>Specifies the maximum length of lines that may be received by the server.</para>
+  ///   </remarks>
+  [DefaultValue(2048)]
+  public int MaxLineLength {
+    get {
+      // This is backed by the relay's buffer size. The 2048 in DefaultValue only informs
+      // designers.
+      int returnValue = obj.GetBufferSize();
+      return returnValue;
+    }
+    set {
+      try {
+        obj.SetBufferSize(value);
+      }
+      catch (nsoftware.core.CoreException e) {
+        throw new IPWorksException(e);
+      }
+    }
+  }
+
+	
+  /// <summary><para>The domain or ip on the remote server.</para></summary>
+  ///   <remarks>
+  ///   <para>Used to specify the host name or IP address of the server to connect to.</para>
+  ///   </remarks>
+  [DefaultValue("")]
+  public string RemoteHost {
+    get {
+      // The host is passed through StringValue unchanged, with no name resolution or validation
+      // here.
+      string returnValue = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetDestinationHost());
+      return returnValue;
+    }
+    set {
+      try {
+        obj.SetDestinationHost(nsoftware.core.Interop.StringValue.FromText(value));
+      }
+      catch (nsoftware.core.CoreException e) {
+        throw new IPWorksException(e);
+      }
+    }
+  }
+
+  /// <summary><para>The port on the remote server.</para></summary>
+  ///   <remarks>
+  ///   <para>This property should contain the port number on the remote server to connect to. The default value is 514, which is the Internet standard port for the Rshell service.</para>
+  ///   </remarks>
+  [DefaultValue(514)]
+  public int RemotePort {
+    get {
+      // The 514 in DefaultValue is only a designer hint; the actual value is whatever the relay
+      // returns.
+      int returnValue = obj.GetDestinationPort();
+      return returnValue;
+    }
+    set {
+      try {
+        obj.SetDestinationPort(value);
+      }
+      catch (nsoftware.core.CoreException e) {
+        throw new IPWorksException(e);
+      }
+    }
+  }
+
+  /// <summary><para>The user account to use when logging into the remote server.</para></summary>
+  ///   <remarks>
+  ///   <para><b>RemoteUser</b> should be set to a valid user account on the remote server. The user will be required to log into the remote machine to execute the command.</para>
+  ///   </remarks>
+  [DefaultValue("")]
+  public string RemoteUser {
+    get {
+      // The getter reads GetDataLine and the setter calls SetResponseLine. No password is sent,
+      // only the account names.
+      string returnValue = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetDataLine());
+      return returnValue;
+    }
+    set {
+      try {
+        obj.SetResponseLine(nsoftware.core.Interop.StringValue.FromText(value));
+      }
+      catch (nsoftware.core.CoreException e) {
+        throw new IPWorksException(e);
+      }
+    }
+  }
+
+  /// <summary>
+  /// Each read calls obj.Read() anew. DefaultValue(null) only informs designers.
+  /// </summary>
+  [DefaultValue(null)]
+  public object SocketHandle {
+    get {
+      object returnValue = obj.Read();
+      return returnValue;
+    }
+  }
+
+  /// <summary><para>The TCP port in the local host where the Standard Error will be sent.</para></summary>
+  ///   <remarks>
+  ///   <para>This property must be set to a valid TCP port (i.e. between 0 and 65,535) to receive data sent by the server to the Standard Error pipe. This property must be set prior to issuing <see cref="nsoftware.IPWorks.Rshell.Execute">Execute</see>. When the command has been accepted, the server will respond by sending (on the Standard Error) an empty string to this port number.</para>
+  ///   </remarks>
+  [DefaultValue(0)]
+  public int StderrPort {
+    // The documented range is 0 to 65,535, and nothing here checks it. The port must be set before
+    // Execute for Standard Error data to be received.
+    get {
+      int returnValue = obj.GetPort();
+      return returnValue;
+    }
+    set {
+      try {
+        obj.SetPort(value);
+      }
+      catch (nsoftware.core.CoreException e) {
+        throw new IPWorksException(e);
+      }
+    }
+  }
+
+  /// <summary><para>The data to be sent to the server using the Standard Input.</para></summary>
+  public byte[] StdinB {
+    // Reading always returns a new empty array, never the data last assigned.
+    get {
+      byte[] returnValue = new byte[0];
+      return returnValue;
+    }
+    // Each assignment is a separate SendPayload call through a DatagramClient cast, so assigning
+    // the same array twice sends it twice. A failed cast is not wrapped in IPWorksException.
+    set {
+      try {
+        ((nsoftware.core.DatagramClient)obj).SendPayload(value);
+      }
+      catch (nsoftware.core.CoreException e) {
+        throw new IPWorksException(e);
+      }
+    }
+  }
+
+	/// <summary><see cref="nsoftware.IPWorks.Rshell.StdinB">StdinB</see> property.</summary>
+  public string Stdin {
+    get {
+      // The getter always returns an empty string; the setter encodes with TextCodec and sends at
+      // once.
+      string returnValue = "";
+      return returnValue;
+    }
+    set {
+      try {
+        ((nsoftware.core.DatagramClient)obj).SendPayload(nsoftware.core.Interop.TextCodec.EncodeText(value));
+      }
+      catch (nsoftware.core.CoreException e) {
+        throw new IPWorksException(e);
+      }
+    }
+  }
+
+	/// <summary>Defines the data to be sent to the server using the Standard Input.</summary>
+  public void SetStdin (byte[] value, int offset, int length) {
+    try {
+      // Only value[offset .. offset+length) is sent. For example, offset 10 and length 5 send
+      // bytes 10 to 14.
+      obj.SendPayloadRange(value, offset, length);
+    }
+    catch (nsoftware.core.CoreException e) {
+      throw new IPWorksException(e);
+    }
+  }
+ 
+	/// <summary><para>A timeout for the component.</para></summary>
+  ///   <remarks>
+  ///   <para>This property includes a timeout for the component. If the timeout expires and the operation has not yet completed, the component fails with an error. The error can also be trapped in the OnError event. There are three possible values:</para>
+  ///   <para>-1 This setting implies no timeout; operations will not time out.</para>
+  ///   <para>0 (default) This setting indicates that all operations are to be completed (or time out) based on the individual period associated with the type of action being performed.</para>
+  ///   <para>Greater than 0 This value indicates a timeout period (in seconds). All actions that do not complete before this period elapses fail with a timeout error.</para>
+  ///   </remarks>
+  [DefaultValue(0)]
+  public int Timeout {
+    get {
+      // This is backed by the relay's percent accessors. -1 means no timeout, 0 means per-action
+      // periods, and a value above 0 is seconds.
+      int returnValue = obj.GetPercent();
+      return returnValue;
+    }
+    set {
+      try {
+        obj.SetPercent(value);
+      }
+      catch (nsoftware.core.CoreException e) {
+        throw new IPWorksException(e);
+      }
+    }
+  }
+  #endregion
+
+  #region Methods
+
+  /// <summary>Disconnects from the server.</summary>
+  ///   <remarks>
+  ///   <para>Disconnects from the server.</para>
+  ///   <para>If the command has not been fully executed, the connection on Stdout will be terminated, otherwise the Stdout connection is left alone. The connection on Stderr and the socket will be closed, and any further data sent to the host will be lost.</para>
+  ///   <para>If the component is not connected, this method has no effect.</para>
+  ///   </remarks>
+  public void Disconnect() {
+    try {
+      // Errors from the relay surface as IPWorksException. The documented no-op when not connected
+      // is left to the relay.
+      obj.Disconnect();
+    }
+    catch (nsoftware.core.CoreException e) {
+      throw new IPWorksException(e);
+    }
+  }
+
+  /// <summary><para>Processes events from the internal message queue.</para></summary>
+  ///   <remarks>
+  ///   <para>This method processes messages, raising the events of the class as messages are received. A blocking operation continues to block, even as messages are being processed.</para>
+  ///   </remarks>
+  public void DoEvents() {
+    try {
+      // This runs ReportHalfProgress on the relay. Any handler raised while it runs executes on
+      // the calling thread inside this call.
+      obj.ReportHalfProgress();
+    }
+    catch (nsoftware.core.CoreException e) {
+      throw new IPWorksException(e);
+    }
+  }
+
+	
+  /// <summary><para>Sends the specified command to the server.</para></summary>
+  ///   <remarks>
+  ///   <para>This method calls the remote server and sends the command and argument indicated in the <see cref="nsoftware.IPWorks.Rshell.Command">Command</see> property. When the command has been accepted, the user can send data to the server using the <see cref="nsoftware.IPWorks.Rshell.Send">Send</see> method and data will be sent by the server to the Stderr port and Stdout (see the <see cref="nsoftware.IPWorks.Rshell.StderrPort">StderrPort</see> property and OnStderr and OnStdout events respectively).</para>
+  ///   <para>The component will connect to the remote server and logon by authenticating the <see cref="nsoftware.IPWorks.Rshell.RemoteUser">RemoteUser</see> on the server, and the <see cref="nsoftware.IPWorks.Rshell.LocalUser">LocalUser</see>, on the current machine. Executing within the context of the server will be the console command executable as given.</para>
+  ///   <para>In most cases, the command sent to the remote server will be a console program. In this situation the program is passed back an environment with a working and valid StdIn, StdOut and StdErr handles.</para>
+  ///   </remarks>
+  ///   <param name="command">The command to be executed.</param>
+  public void Execute(string command) {
+    try {
+      // Only the command argument is passed to StartTarget; the Command property is not read here.
+      obj.StartTarget(nsoftware.core.Interop.StringValue.FromText(command));
+    }
+    catch (nsoftware.core.CoreException e) {
+      throw new IPWorksException(e);
+    }
+  }
+
+	
+  /// <summary>Sends the specified data to the server via the open socket.</summary>
+  ///   <remarks>
+  ///   <para>Used to send data to the remote server's Standard Input pipe.</para>
+  ///   </remarks>
+  ///   <param name="text">Data to send.</param>
+  public void Send(byte[] text) {
+    try {
+      // The bytes go out through SendBytes, a different relay path from the SendPayload used by
+      // the StdinB setter.
+      obj.SendBytes(text);
+    }
+    catch (nsoftware.core.CoreException e) {
+      throw new IPWorksException(e);
+    }
+  }
+  #endregion
+
+  /// <summary>
+  /// Each Fire method passes this component as sender, so handlers can cast sender to Rshell.
+  /// </summary>
+  public delegate void OnConnectedHandler(object sender, RshellConnectedEventArgs e);
+  public delegate void OnDisconnectedHandler(object sender, RshellDisconnectedEventArgs e);
+  public delegate void OnErrorHandler(object sender, RshellErrorEventArgs e);
+  public delegate void OnStderrHandler(object sender, RshellStderrEventArgs e);
+  public delegate void OnStdoutHandler(object sender, RshellStdoutEventArgs e);
+
+}
+
+}

@@ -1,0 +1,26 @@
+namespace nsoftware.IPWorks {
+/// <summary>The argument type of the <see cref="Snmp.OnError" /> event.</summary>
+/// <remarks>
+///	This is the argument type of the Snmp.OnError event.
+/// </remarks>
+public class SnmpErrorEventArgs : System.EventArgs {
+	/// <summary>
+	///	ErrorCode contains the error code reported through the Snmp.OnError event.	
+	/// </summary>
+	public int ErrorCode { get { int retval = this._ErrorCode; return retval; } }
+	/// <summary>
+	/// Set by the raising code inside the assembly. The public property is read-only, so handlers
+	/// cannot alter it. Stays 0 until assigned.
+	/// </summary>
+	internal int _ErrorCode = 0;
+
+	/// <summary>
+	///	Description contains the error description reported through the Snmp.OnError event.	
+	/// </summary>
+	public string Description { get { string retval = this._Description; return retval; } }
+	/// <summary>
+	/// Null, not an empty string, until the raiser assigns it.
+	/// </summary>
+	internal string _Description = null;
+}
+}

@@ -1,0 +1,38 @@
+namespace nsoftware.IPWorks {
+/// <summary>The argument type of the <see cref="Snmp.OnGetRequest" /> event.</summary>
+/// <remarks>
+///	This is the argument type of the Snmp.OnGetRequest event.
+/// </remarks>
+public class SnmpGetRequestEventArgs : System.EventArgs {
+	/// <summary>
+	///	RequestId is the ID of the request (as given by the remote entity).	
+	/// </summary>
+	public int RequestId { get { int retval = this._RequestId; return retval; } }
+	/// <summary>
+	/// Filled in by the raiser before handlers run; the getters expose it read-only. Stays 0 until
+	/// assigned.
+	/// </summary>
+	internal int _RequestId = 0;
+
+	/// <summary>
+	///	Community is the community name supplied in the SNMP PDU.	
+	/// </summary>
+	public string Community { get { string retval = this._Community; return retval; } }
+	/// <summary>
+	/// Null, not empty, when no community was assigned.
+	/// </summary>
+	internal string _Community = null;
+
+	/// <summary>
+	///	SourceAddress is the address of the remote entity.	
+	/// </summary>
+	public string SourceAddress { get { string retval = this._SourceAddress; return retval; } }
+	internal string _SourceAddress = null;
+
+	/// <summary>
+	///	The remote port for a connection.	
+	/// </summary>
+	public int SourcePort { get { int retval = this._SourcePort; return retval; } }
+	internal int _SourcePort = 0;
+}
+}

@@ -1,0 +1,38 @@
+namespace nsoftware.IPWorks {
+/// <summary>The argument type of the <see cref="Snmp.OnSetRequest" /> event.</summary>
+/// <remarks>
+///	This is the argument type of the Snmp.OnSetRequest event.
+/// </remarks>
+public class SnmpSetRequestEventArgs : System.EventArgs {
+	/// <summary>
+	///	RequestId is the ID of the request (as given by the remote entity).	
+	/// </summary>
+	public int RequestId { get { int retval = this._RequestId; return retval; } }
+	/// <summary>
+	/// Filled in before handlers run and exposed read-only. Numbers default to 0 and strings to
+	/// null.
+	/// </summary>
+	internal int _RequestId = 0;
+
+	/// <summary>
+	///	Community is the community name supplied in the SNMP PDU.	
+	/// </summary>
+	public string Community { get { string retval = this._Community; return retval; } }
+	/// <summary>
+	/// Null, not empty, when no community was assigned.
+	/// </summary>
+	internal string _Community = null;
+
+	/// <summary>
+	///	SourceAddress is the address of the remote entity.	
+	/// </summary>
+	public string SourceAddress { get { string retval = this._SourceAddress; return retval; } }
+	internal string _SourceAddress = null;
+
+	/// <summary>
+	///	The remote port for a connection.	
+	/// </summary>
+	public int SourcePort { get { int retval = this._SourcePort; return retval; } }
+	internal int _SourcePort = 0;
+}
+}

@@ -1,0 +1,23 @@
+using System;
+
+namespace nsoftware.IPWorks {
+  /// <summary>The event arguments class for the OnError event of Xmlp.</summary>
+  public class XmlpErrorEventArgs : EventArgs {
+    /// <summary>Returns the error code.</summary>
+    public int ErrorCode {
+      get { int ret = _ErrorCode; return ret; }
+    }
+
+    /// <summary>Returns a description of the reported error.</summary>
+    public string Description {
+      get { string ret = _Description; return ret; }
+    }
+
+    /// <summary>
+    /// The error code is passed through from the parser unchanged. Only the description is
+    /// converted to a string.
+    /// </summary>
+    internal int _ErrorCode;
+    internal string _Description;
+  }
+}

@@ -1,0 +1,16 @@
+using System;
+
+namespace nsoftware.IPWorks {
+  /// <summary>The event arguments class for the OnIgnorableWhitespace event of Xmlp.</summary>
+  public class XmlpIgnorableWhitespaceEventArgs : EventArgs {
+    /// <summary>Returns the whitespace content that will be ignored.</summary>
+    public string Text {
+      get { string ret = _Text; return ret; }
+    }
+
+    /// <summary>
+    /// Set by Xmlp before OnIgnorableWhitespace is raised; handlers can only read it.
+    /// </summary>
+    internal string _Text;
+  }
+}

@@ -1,0 +1,36 @@
+using System;
+
+namespace nsoftware.IPWorks {
+  /// <summary>The event arguments class for the OnStartElement event of Xmlp.</summary>
+  public class XmlpStartElementEventArgs : EventArgs {
+    /// <summary>Returns the namespace URI of the element.</summary>
+    public string Namespace {
+      get { string ret = _Namespace; return ret; }
+    }
+
+    /// <summary>Returns the local name of the element.</summary>
+    public string Element {
+      get { string ret = _Element; return ret; }
+    }
+
+    /// <summary>Returns the qualified name of the element.</summary>
+    public string QName {
+      get { string ret = _QName; return ret; }
+    }
+
+    /// <summary>Returns true if the element is empty.</summary>
+    public bool IsEmpty {
+      // Copied from the flag the parser passes with the start-element callback.
+      get { bool ret = _IsEmpty; return ret; }
+    }
+
+    /// <summary>
+    /// All four fields are filled by Xmlp before OnStartElement is raised, and handlers cannot
+    /// change them.
+    /// </summary>
+    internal string _Namespace;
+    internal string _Element;
+    internal string _QName;
+    internal bool _IsEmpty;
+  }
+}

@@ -1,0 +1,445 @@
+using System.ComponentModel;
+using System.Runtime.CompilerServices;
+using System.Security;
+using System.Security.Permissions;
+using nsoftware.core;
+using nsoftware.core.Interop;
+
+namespace nsoftware.IPWorks {
+public sealed partial class Icmpport : Component, DatagramCallbacks {
+	/// <summary>
+	/// Every property and method below forwards to this socket object; the component keeps no state
+	/// of its own.
+	/// </summary>
+	internal nsoftware.core.DatagramSocket obj = null;
+
+	public Icmpport() : this(null) {
+
+	}
+
+	public delegate void OnDataInHandler(object sender, IcmpportDataInEventArgs e);
+	public delegate void OnErrorHandler(object sender, IcmpportErrorEventArgs e);
+	public delegate void OnReadyToSendHandler(object sender, IcmpportReadyToSendEventArgs e);
+
+	private OnDataInHandler onDataInHandler; 
+	private OnErrorHandler onErrorHandler; 
+	private OnReadyToSendHandler onReadyToSendHandler; 
+
+  /// <summary>
+  /// Runs whether disposing is true or false, so the socket is released on both the explicit and
+  /// the finalizer path before the base Component cleans up.
+  /// </summary>
+  protected override void Dispose(bool disposing)
+  {
+    obj.Dispose();
+    base.Dispose(disposing);
+  }
+
+  private static readonly object licenseManagerLock = new object();
+
+
+
+		public string About {
+			get {
+				string value = "";
+
+				return value;
+			}
+			
+			set {
+
+			}
+		}
+
+
+
+	/// <summary>
+	/// Synchronized accessors lock on this instance, so concurrent subscribe and unsubscribe calls
+	/// cannot lose a handler from the combined delegate.
+	/// </summary>
+	public event OnDataInHandler OnDataIn {
+        [MethodImplAttribute(MethodImplOptions.Synchronized)]
+
+		add {
+			this.onDataInHandler += value;
+		}
+        [MethodImplAttribute(MethodImplOptions.Synchronized)]
+		remove {
+			this.onDataInHandler -= value;
+		}
+	}
+	public event OnErrorHandler OnError {
+        [MethodImplAttribute(MethodImplOptions.Synchronized)]
+
+		add {
+			this.onErrorHandler += value;
+		}
+        [MethodImplAttribute(MethodImplOptions.Synchronized)]
+		remove {
+			this.onErrorHandler -= value;
+		}
+	}
+	public event OnReadyToSendHandler OnReadyToSend {
+        [MethodImplAttribute(MethodImplOptions.Synchronized)]
+
+		add {
+			this.onReadyToSendHandler += value;
+		}
+        [MethodImplAttribute(MethodImplOptions.Synchronized)]
+		remove {
+			this.onReadyToSendHandler -= value;
+		}
+	}
+
+	/// <summary>
+	/// Called by the socket for each incoming message. With no subscriber no event args are built;
+	/// the source address is converted from StringValue to a .NET string before handlers see it.
+	/// </summary>
+	void DatagramCallbacks.FireDataIn(int messageType, int messageSubType, byte[] messageData, int checksum, StringValue sourceAddress) {
+		if (this.onDataInHandler != null ) {
+			IcmpportDataInEventArgs e = new IcmpportDataInEventArgs();
+			e._MessageType =  messageType;   
+
+			e._MessageSubType =  messageSubType;   
+
+			e._MessageDataB =  messageData;   
+
+			e._Checksum =  checksum;   
+
+			e._SourceAddress =  StringValue.ToNativeString(sourceAddress);   
+
+			this.onDataInHandler(this, e);
+		}
+	}
+
+	/// <summary>
+	/// Same pattern as FireDataIn: nothing is allocated when no handler is attached.
+	/// </summary>
+	void DatagramCallbacks.FireError(int errorCode, StringValue description) {
+		if (this.onErrorHandler != null ) {
+			IcmpportErrorEventArgs e = new IcmpportErrorEventArgs();
+			e._ErrorCode =  errorCode;   
+
+			e._Description =  StringValue.ToNativeString(description);   
+
+			this.onErrorHandler(this, e);
+		}
+	}
+
+	void DatagramCallbacks.FireReadyToSend() {
+		if (this.onReadyToSendHandler != null )
+      {
+			IcmpportReadyToSendEventArgs e = new IcmpportReadyToSendEventArgs();
+			this.onReadyToSendHandler(this, e);
+		} 
+	}
+
+		public int CharsetMode {
+		get {  
+					int value = obj.GetTimeout();
+					return value;
+		}
+		
+		set {   
+					obj.SetTimeout(value);
+		}
+		}
+		/// <summary>
+		/// DefaultValue attributes only tell the designer which value needs no serialization; they
+		/// do not set the initial value.
+		/// </summary>
+		[System.ComponentModel.DefaultValueAttribute(true)]
+		public bool AcceptData {
+		get {  
+					bool value = obj.GetReceiveEnabled();
+					return value;
+		}
+		
+		set {   
+					try {
+						obj.SetReceiveEnabled(value);
+					}
+					catch(nsoftware.core.CoreException ex) {
+						throw new IPWorksException(ex);
+					}
+		}
+		}
+		[System.ComponentModel.DefaultValueAttribute(false)]
+		public bool Active {
+		get {  
+					bool value = obj.IsOpen();
+					return value;
+		}
+		
+		set {   
+					try {
+						// True opens the socket and false closes it; the getter asks the socket,
+						// so it reflects the real state rather than a stored flag.
+						obj.SetOpen(value);
+					}
+					catch(nsoftware.core.CoreException ex) {
+						throw new IPWorksException(ex);
+					}
+		}
+		}
+		/// <summary>
+		/// Assigning sends the bytes at once as one packet; the getter never returns them and
+		/// yields a new empty array.
+		/// </summary>
+		public byte[] DataToSendB {
+		get {  
+					byte[] value = new byte[0];
+
+					return value;
+		}
+		
+		set {   
+					try {
+						obj.SendPacket(value);
+					}
+					catch(nsoftware.core.CoreException ex) {
+						throw new IPWorksException(ex);
+					}
+		}
+		}
+
+		/// <summary>
+		/// Text is encoded by TextCodec before sending, so the packet length is the encoded byte
+		/// count, not the character count.
+		/// </summary>
+		public string DataToSend {
+		get {  
+					string value = "";
+
+					return value;
+		}
+		
+		set {   
+					try {
+						obj.SendPacket(TextCodec.EncodeText(value));
+					}
+					catch(nsoftware.core.CoreException ex) {
+						throw new IPWorksException(ex);
+					}
+		}
+		}
+
+
+		/// <summary>
+		/// Sends length bytes of value starting at offset, so a slice can go out without the caller
+		/// building a separate array.
+		/// </summary>
+		public void SetDataToSend(byte[] value, int offset, int length) {
+					try {
+						obj.SendRange(value, offset, length);
+					}
+					catch(nsoftware.core.CoreException ex) {
+						throw new IPWorksException(ex);
+					}
+		}
+
+		[System.ComponentModel.DefaultValueAttribute(false)]
+		public bool DontRoute {
+		get {  
+					bool value = obj.GetDontRoute();
+					return value;
+		}
+		
+		set {   
+					try {
+						obj.SetDontRoute(value);
+					}
+					catch(nsoftware.core.CoreException ex) {
+						throw new IPWorksException(ex);
+					}
+		}
+		}
+		[System.ComponentModel.DefaultValueAttribute(2048)]
+		public int InBufferSize {
+		get {  
+					int value = obj.GetReceiveBufferSize();
+					return value;
+		}
+		
+		set {   
+					try {
+						obj.SetReceiveBufferSize(value);
+					}
+					catch(nsoftware.core.CoreException ex) {
+						throw new IPWorksException(ex);
+					}
+		}
+		}
+		[System.ComponentModel.DefaultValueAttribute("")]
+		public string LocalHost {
+		get {  
+					string value = obj.GetLocalHost();
+					return value;
+		}
+		
+		set {   
+					try {
+						obj.SetLocalHost(value);
+					}
+					catch(nsoftware.core.CoreException ex) {
+						throw new IPWorksException(ex);
+					}
+		}
+		}
+		[System.ComponentModel.DefaultValueAttribute(2048)]
+		public int MaxMessageSize {
+		get {  
+					int value = obj.GetMaxDataLength();
+					return value;
+		}
+		
+		set {   
+					try {
+						obj.SetMaxDataLength(value);
+					}
+					catch(nsoftware.core.CoreException ex) {
+						throw new IPWorksException(ex);
+					}
+		}
+		}
+		[System.ComponentModel.DefaultValueAttribute(0)]
+		public int MessageSubType {
+		get {  
+					int value = obj.GetMessageCode();
+					return value;
+		}
+		
+		set {   
+					try {
+						obj.SetMessageCode(value);
+					}
+					catch(nsoftware.core.CoreException ex) {
+						throw new IPWorksException(ex);
+					}
+		}
+		}
+		[System.ComponentModel.DefaultValueAttribute(0)]
+		public int MessageType {
+		get {  
+					int value = obj.GetMessageType();
+					return value;
+		}
+		
+		set {   
+					try {
+						obj.SetMessageType(value);
+					}
+					catch(nsoftware.core.CoreException ex) {
+						throw new IPWorksException(ex);
+					}
+		}
+		}
+		[System.ComponentModel.DefaultValueAttribute(2048)]
+		public int OutBufferSize {
+		get {  
+					int value = obj.GetSendBufferSize();
+					return value;
+		}
+		
+		set {   
+					try {
+						obj.SetSendBufferSize(value);
+					}
+					catch(nsoftware.core.CoreException ex) {
+						throw new IPWorksException(ex);
+					}
+		}
+		}
+		[System.ComponentModel.DefaultValueAttribute(0)]
+		public int QOSFlags {
+		get {  
+					int value = obj.GetTypeOfService();
+					return value;
+		}
+		
+		set {   
+					try {
+						obj.SetTypeOfService(value);
+					}
+					catch(nsoftware.core.CoreException ex) {
+						throw new IPWorksException(ex);
+					}
+		}
+		}
+		[System.ComponentModel.DefaultValueAttribute("")]
+		public string RemoteHost {
+		get {  
+					string value = obj.GetRemoteHost();
+					return value;
+		}
+		
+		set {   
+					try {
+						obj.SetRemoteHost(value);
+					}
+					catch(nsoftware.core.CoreException ex) {
+						throw new IPWorksException(ex);
+					}
+		}
+		}
+		[System.ComponentModel.DefaultValueAttribute(null)]
+		public object SocketHandle {
+		get {  
+					object value = obj.GetSocket();
+					return value;
+		}
+		
+		}
+		[System.ComponentModel.DefaultValueAttribute(0)]
+		public int TimeToLive {
+		get {  
+					int value = obj.GetTimeToLive();
+					return value;
+		}
+		
+		set {   
+					try {
+						obj.SetTimeToLive(value);
+					}
+					catch(nsoftware.core.CoreException ex) {
+						throw new IPWorksException(ex);
+					}
+		}
+		}
+		[System.ComponentModel.DefaultValueAttribute(false)]
+		public bool UseConnection {
+		get {  
+					bool value = obj.GetUseConnect();
+					return value;
+		}
+		
+		set {   
+					try {
+						obj.SetUseConnect(value);
+					}
+					catch(nsoftware.core.CoreException ex) {
+						throw new IPWorksException(ex);
+					}
+		}
+		}
+		public void DoEvents() {
+					try {
+						obj.ReportHalfProgress();
+					}
+					catch(nsoftware.core.CoreException ex) {
+						throw new IPWorksException(ex);
+					}
+		}
+		/// <summary>
+		/// Sends the bytes as given; unlike DataToSend, no text encoding is applied.
+		/// </summary>
+		public void Send(byte[] text) {
+					try {
+						obj.SendData(text);
+					}
+					catch(nsoftware.core.CoreException ex) {
+						throw new IPWorksException(ex);
+					}
+		}
+ }
+}

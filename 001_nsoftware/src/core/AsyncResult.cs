@@ -1,0 +1,67 @@
+using System;
+using System.Threading;
+
+namespace nsoftware.core
+{
+	internal partial class AsyncResult : System.IAsyncResult 
+	{
+
+		internal object UserState;
+
+		internal bool CompletedSync;
+
+		internal bool Completed;
+		
+		/// <summary>
+		/// These constructors only set the completion flags after the state is stored.
+		/// </summary>
+		internal AsyncResult(object value, bool synch) : this (value) 
+		{
+			this.CompletedSync = synch;
+		}
+		
+		internal AsyncResult(object value, bool synch, bool done) : this (value, synch) 
+		{
+			this.Completed = done;
+		}
+	
+		/// <summary>
+		/// The flags are exposed only through the explicit interface members below.
+		/// </summary>
+		object System.IAsyncResult.AsyncState 
+		{
+			get 
+			{ 
+				object result = UserState;
+				return result; 
+			}
+		}
+		
+		bool System.IAsyncResult.CompletedSynchronously 
+		{
+			get 
+			{ 
+				bool result = CompletedSync;
+				return result; 
+			}
+		}
+		
+		bool System.IAsyncResult.IsCompleted 
+		{
+			get 
+			{ 
+				bool result = Completed;
+				return result; 
+			}
+		}
+		
+		System.Threading.WaitHandle System.IAsyncResult.AsyncWaitHandle
+		{
+			get
+			{
+				System.Threading.WaitHandle result = null;
+				return result;
+			}
+		}
+	}
+}

@@ -1,0 +1,1095 @@
+using System;
+
+using nsoftware.core.Interop;
+
+namespace nsoftware.core
+{
+	internal class SoapClient : HttpRequestControl
+	{
+		internal const int StateStart = 1;
+		internal const int StateBody = 3;
+		internal const int StateHeader = 4;
+		internal const int StateFault = 5;
+		private MarkupParser parser;
+		private ISoapListener listener;
+		private int activeMethod = 0;
+		private int sequenceNumber = 0;
+		private ObjectList attributeNames = new ObjectList();
+		private ObjectList attributeValues = new ObjectList();
+		private StringValue encodingStyle = EncodingNamespace;
+		private StringValue header = StringValue.FromText("");
+		private StringValue methodName = StringValue.FromText("");
+		private StringValue methodNamespace = StringValue.FromText("");
+		private StringValue soapAction = StringValue.FromText("");
+		private ObjectList paramNames = new ObjectList();
+		private ObjectList paramValues = new ObjectList();
+		private ObjectList paramAttributes = new ObjectList();
+
+		public SoapClient(object creator, object data) : base(creator, data)
+		{
+			if (creator is ISoapListener)
+			{
+				listener = (ISoapListener)creator;
+			}
+
+			SetBufferLimit(0);
+
+			SetContentType(StringValue.FromText("text/xml"));
+			parser = new MarkupParser(null, data);
+			try
+			{
+				parser.SetXmlMode(true);
+				parser.SetBuildingTree(true);
+				ResizeParams(0);
+			}
+			catch (CoreException)
+			{
+			}
+			attributeNames.Add(EnvelopePrefix);
+			attributeValues.Add(EnvelopeNamespace);
+		}
+
+		public void WriteEnvelope()
+		{
+			BeginMethod(3);
+		}
+
+		public void ReadFault()
+		{
+			BeginMethod(5);
+		}
+
+		public void Cancel()
+		{
+			BeginMethod(0);
+		}
+
+		public void EndMessage()
+		{
+			BeginMethod(2);
+		}
+
+		public void SendHeaders()
+		{
+			BeginMethod(4);
+		}
+
+		public void StartMessage()
+		{
+			BeginMethod(1);
+		}
+
+		public void AddParameter(StringValue name, StringValue value)
+		{
+			int i = ParamCount() + 1;
+			ResizeParams(i);
+			SetParamName(i, name);
+			SetParamValue(i, value);
+		}
+
+		public int GetActiveMethod()
+		{
+			int retval = activeMethod;
+			return retval;
+		}
+
+		public StringValue SoapAction()
+		{
+			StringValue retval = soapAction;
+			return retval;
+		}
+
+		public void SoapAction(StringValue newValue)
+		{
+			soapAction = newValue != null ? newValue : ComponentBase.EmptyString;
+		}
+
+		public StringValue MethodName()
+		{
+			StringValue retval = methodName;
+			return retval;
+		}
+
+		public void MethodName(StringValue newValue)
+		{
+			methodName = newValue != null ? newValue : ComponentBase.EmptyString;
+			soapAction = StringValue.Concat(StringValue.Concat(methodNamespace, StringValue.FromText("#")), methodName);
+		}
+
+		public StringValue MethodNamespace()
+		{
+			StringValue retval = methodNamespace;
+			return retval;
+		}
+
+		public void MethodNamespace(StringValue newValue)
+		{
+			methodNamespace = newValue != null ? newValue : ComponentBase.EmptyString;
+			soapAction = StringValue.Concat(StringValue.Concat(methodNamespace, StringValue.FromText("#")), methodName);
+		}
+
+		private void ValidateAttributeIndex(int index)
+		{
+			if (index < 0 || index >= attributeValues.Count())
+			{
+				throw new CoreException(170);
+			}
+		}
+
+		public int AttributeCount()
+		{
+			int retval = attributeValues.Count();
+			return retval;
+		}
+
+		public void RemoveAttribute(int count)
+		{
+			if (count < 0)
+			{
+				count = 0;
+			}
+			attributeNames.SetCount(count);
+			attributeValues.SetCount(count);
+		}
+
+		public StringValue GetAttributeName(int index)
+		{
+			index--;
+			ValidateAttributeIndex(index);
+			StringValue retval = (StringValue)attributeNames.GetAt(index);
+			return retval;
+		}
+
+		public void SetAttributeName(int index, StringValue value)
+		{
+			index--;
+			ValidateAttributeIndex(index);
+			attributeNames.SetAt(value, index);
+		}
+
+		public StringValue GetAttributeValue(int index)
+		{
+			index--;
+			ValidateAttributeIndex(index);
+			StringValue retval = (StringValue)attributeValues.GetAt(index);
+			return retval;
+		}
+
+		public void SetAttributeValue(int index, StringValue value)
+		{
+			index--;
+			ValidateAttributeIndex(index);
+			attributeValues.SetAt(value, index);
+		}
+
+		public int ParamCount()
+		{
+			int retval = paramNames.Count() - 1;
+			return retval;
+		}
+
+		public void ResizeParams(int count)
+		{
+			count++;
+			if (count < 0)
+			{
+				count = 0;
+			}
+			paramNames.SetCount(count);
+			paramValues.SetCount(count);
+			paramAttributes.SetCount(count);
+		}
+
+		private void ValidateParamIndex(int index)
+		{
+			if (index < 0 || index >= paramNames.Count())
+			{
+				throw new CoreException(170);
+			}
+		}
+
+		public StringValue GetParamAttribute(int index)
+		{
+			ValidateParamIndex(index);
+			StringValue retval = (StringValue)paramAttributes.GetAt(index);
+			return retval;
+		}
+
+		public void SetParamAttribute(int index, StringValue value)
+		{
+			ValidateParamIndex(index);
+			paramAttributes.SetAt(value, index);
+		}
+
+		public StringValue GetParamName(int index)
+		{
+			ValidateParamIndex(index);
+			StringValue retval = (StringValue)paramNames.GetAt(index);
+			return retval;
+		}
+
+		public void SetParamName(int index, StringValue value)
+		{
+			ValidateParamIndex(index);
+			paramNames.SetAt(value, index);
+		}
+
+		public StringValue GetParamValue(int index)
+		{
+			ValidateParamIndex(index);
+			StringValue retval = (StringValue)paramValues.GetAt(index);
+			return retval;
+		}
+
+		public void SetParamValue(int index, StringValue value)
+		{
+			ValidateParamIndex(index);
+			paramValues.SetAt(value, index);
+		}
+
+		public StringValue GetReturnValue()
+		{
+			try
+			{
+				return GetParamValue(0);
+			}
+			catch (CoreException)
+			{
+				return StringValue.FromText("");
+			}
+		}
+
+		public StringValue EncodingStyle()
+		{
+			StringValue retval = encodingStyle;
+			return retval;
+		}
+
+		public void EncodingStyle(StringValue newValue)
+		{
+			encodingStyle = newValue != null ? newValue : ComponentBase.EmptyString;
+		}
+
+		public StringValue Header()
+		{
+			StringValue retval = header;
+			return retval;
+		}
+
+		public void ExtractBody(StringValue newValue)
+		{
+			header = newValue != null ? newValue : ComponentBase.EmptyString;
+		}
+
+		public StringValue GetRequestText2()
+		{
+			byte[] body = GetBody();
+			byte[] text = body.Length > 0 ? body : GetResponseBody();
+			StringValue retval = MimeHeaderCodec.ToUtf8String(text);
+			return retval;
+		}
+
+		public void SetRequestText(StringValue newValue)
+		{
+			base.SetBody(newValue != null ? MimeHeaderCodec.ToUtf8Bytes(newValue) : ComponentBase.EmptyBytes2);
+		}
+
+		public int SequenceNumber()
+		{
+			int retval = sequenceNumber;
+			return retval;
+		}
+
+		public void SequenceNumber(int newValue)
+		{
+			sequenceNumber = newValue;
+		}
+
+		public int ReadNodeCount()
+		{
+			int retval = parser.GetErrorFlags();
+			return retval;
+		}
+
+		public void MoveToNode(int value)
+		{
+			parser.SetErrorFlags(value);
+		}
+
+		public int NodeDepth()
+		{
+			int retval = parser.GetAttributeCount();
+			return retval;
+		}
+
+		public StringValue ReadNodeValue(int index)
+		{
+			StringValue retval = parser.GetAttributeLocalName(index);
+			return retval;
+		}
+
+		public StringValue ReadNodeName(int index)
+		{
+			StringValue retval = parser.GetAttributeNamespaceAt(index);
+			return retval;
+		}
+
+		public StringValue ReadNodeAttribute(int index)
+		{
+			StringValue retval = parser.GetAttributePrefix(index);
+			return retval;
+		}
+
+		public StringValue ReadNodeChild(int index)
+		{
+			StringValue retval = parser.GetAttributeValueAt(index);
+			return retval;
+		}
+
+		public int ChildNodeCount()
+		{
+			int retval = parser.GetCurrentChildCount();
+			return retval;
+		}
+
+		public StringValue ReadNodeText()
+		{
+			StringValue retval = parser.GetCurrentName();
+			return retval;
+		}
+
+		public StringValue ReadNodeTail()
+		{
+			StringValue retval = parser.GetCurrentValue();
+			return retval;
+		}
+
+		public StringValue ReadNodeData()
+		{
+			StringValue retval = parser.GetParentName();
+			return retval;
+		}
+
+		public StringValue ReadSelectedPath()
+		{
+			StringValue retval = parser.GetCurrentFullPath();
+			return retval;
+		}
+
+		public void SelectNode(StringValue path)
+		{
+			parser.NavigateTo(path);
+		}
+
+		public StringValue ReadNodeKind()
+		{
+			StringValue retval = parser.GetCurrentLocalName();
+			return retval;
+		}
+
+		public StringValue ReadCurrentValue()
+		{
+			StringValue retval = parser.GetCurrentContent();
+			return retval;
+		}
+
+		public void BeginMethod(int action)
+		{
+			RunAction(action);
+		}
+
+		private void RunAction(int action)
+		{
+			if (action == 0)
+			{
+				CancelOperation();
+				return;
+			}
+
+			ThreadLockHelper.AcquireLock(LockObject);
+
+			try
+			{
+				if (activeMethod != 0)
+				{
+					throw new CoreException(168);
+				}
+
+				ResetTicks();
+
+				activeMethod = action;
+			}
+			finally
+			{
+				ThreadLockHelper.ReleaseLock(LockObject);
+			}
+
+			try
+			{
+				switch (action)
+				{
+				case 1:
+					BuildEnvelope();
+					SetExtraHeaders(StringValue.Concat(StringValue.FromText("SOAPAction: "), soapAction));
+					base.BeginMethod(2);
+					base.SetBody(null);
+					ParseFault();
+					break;
+				case 2:
+					base.SetBody(null);
+					parser.ResetParser();
+					ResizeParams(0);
+					base.BeginMethod(4);
+					break;
+				case 3:
+					BuildEnvelope();
+					break;
+				case 4:
+					SetExtraHeaders(StringValue.Concat(StringValue.FromText("SOAPAction: "), soapAction));
+					base.BeginMethod(2);
+					base.SetBody(null);
+					break;
+				case 5:
+					ParseFault();
+					break;
+				default:
+					break;
+				}
+			}
+			catch (CoreException ex)
+			{
+				if (PendingError == null)
+				{
+					PendingError = ex;
+				}
+			}
+			finally
+			{
+				ThreadLockHelper.AcquireLock(LockObject);
+				try
+				{
+					activeMethod = 0;
+
+					if (PendingError != null)
+					{
+						if (PendingError.b() == 201)
+						{
+							try
+							{
+								StartConnection(false, 0L);
+							}
+							catch (CoreException)
+							{
+							}
+						}
+						throw PendingError;
+					}
+				}
+				finally
+				{
+					ThreadLockHelper.ReleaseLock(LockObject);
+				}
+			}
+		}
+
+		internal void BuildEnvelope()
+		{
+			if (methodName.Length() == 0)
+			{
+				throw new CoreException(11171);
+			}
+
+			if (methodNamespace.Length() == 0)
+			{
+				throw new CoreException(11172);
+			}
+
+			StringValue prefix = (attributeNames.Count() == 0) ? EnvelopePrefix : (StringValue)attributeNames.GetAt(0);
+
+			StringValue envelopeNamespace = (attributeValues.Count() == 0) ? EnvelopeNamespace : (StringValue)attributeValues.GetAt(0);
+
+			ByteBuilder builder = new ByteBuilder();
+			builder.Append(StringValue.ToNativeString(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.FromText("<"), prefix), StringValue.FromText(":Envelope xmlns:")), prefix), StringValue.FromText("=\"")), envelopeNamespace), StringValue.FromText("\""))));
+
+			if (encodingStyle.Length() > 0)
+			{
+				builder.Append(StringValue.ToNativeString(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.FromText(" "), prefix), StringValue.FromText(":encodingStyle=\"")), encodingStyle), StringValue.FromText("\""))));
+			}
+
+			for (int i = 1; i < attributeValues.Count(); i++)
+			{
+				builder.Append(StringValue.ToNativeString(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.FromText(""), (StringValue)attributeNames.GetAt(i)), StringValue.FromText("=\"")), (StringValue)attributeValues.GetAt(i)), StringValue.FromText("\""))));
+			}
+
+			builder.Append(">");
+
+			if (header.Length() > 0)
+			{
+				builder.Append(StringValue.ToNativeString(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.FromText("<"), prefix), StringValue.FromText(":Header>")), header), StringValue.FromText("</")), prefix), StringValue.FromText(":Header>"))));
+			}
+
+			builder.Append(StringValue.ToNativeString(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.FromText("<"), prefix), StringValue.FromText(":Body>")), StringValue.FromText("<m:")), methodName), StringValue.FromText("")), methodNamespace), StringValue.FromText("\">"))));
+
+			for (int i = 1; i < paramNames.Count(); i++)
+			{
+				StringValue n = (StringValue)paramNames.GetAt(i);
+
+				if (n == null)
+				{
+					n = StringValue.FromText("");
+				}
+
+				StringValue v = (StringValue)paramValues.GetAt(i);
+
+				if (v == null)
+				{
+					v = StringValue.FromText("");
+				}
+
+				StringValue w = (StringValue)paramAttributes.GetAt(i);
+
+				w = (w != null) ? w.Length() != 0 ? StringValue.Concat(StringValue.FromText(" "), w) : ComponentBase.EmptyString : ComponentBase.EmptyString;
+
+				builder.Append(StringValue.ToNativeString(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.FromText("<"), n), w), StringValue.FromText(">")), v)));
+				builder.Append(StringValue.ToNativeString(StringValue.Concat(StringValue.Concat(StringValue.FromText("</"), n), StringValue.FromText(">"))));
+			}
+
+			builder.Append(StringValue.ToNativeString(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.FromText("</m:"), methodName), StringValue.FromText(">")), StringValue.FromText("</")), prefix), StringValue.FromText(":Body>"))));
+			builder.Append(StringValue.ToNativeString(StringValue.Concat(StringValue.Concat(StringValue.FromText("</"), prefix), StringValue.FromText(":Envelope>"))));
+
+			base.SetBody(MimeHeaderCodec.ToUtf8Bytes(builder.ToByteString()));
+		}
+
+		internal void ParseFault()
+		{
+			parser.ResetParser();
+			parser.FeedBytes(GetResponseBody());
+			parser.VerifyNoOpenElements();
+
+			try
+			{
+				parser.NavigateTo(StringValue.FromText("/Envelope/Body/Fault"));
+				throw new CoreException(11173);
+			}
+			catch (CoreException)
+			{
+			}
+
+			paramNames.SetCount(0);
+			paramValues.SetCount(0);
+			paramAttributes.SetCount(0);
+
+			parser.NavigateTo(StringValue.FromText("/Envelope/Body/[1]"));
+
+			int count = parser.GetCurrentChildCount();
+
+			for (int i = 1; i <= count; i++)
+			{
+				parser.NavigateTo(StringValue.FromText("/Envelope/Body/[1]/[" + i + "]"));
+
+				paramNames.Add(parser.GetCurrentName());
+				paramValues.Add(parser.GetCurrentContent());
+				paramAttributes.Add(StringValue.FromText(""));
+			}
+		}
+
+		public StringValue GetFaultCode()
+		{
+			try
+			{
+				parser.NavigateTo(StringValue.FromText("/Envelope/Body/Fault/faultcode"));
+				return parser.GetCurrentContent();
+			}
+			catch (CoreException)
+			{
+				return StringValue.FromText("");
+			}
+		}
+
+		public StringValue GetFaultString()
+		{
+			try
+			{
+				parser.NavigateTo(StringValue.FromText(""));
+				return parser.GetCurrentContent();
+			}
+			catch (CoreException)
+			{
+				return StringValue.FromText("");
+			}
+		}
+
+		public StringValue GetFaultActor()
+		{
+			try
+			{
+				parser.NavigateTo(StringValue.FromText("/Envelope/Body/Fault/faultactor"));
+				return parser.GetCurrentContent();
+			}
+			catch (CoreException)
+			{
+				return StringValue.FromText("");
+			}
+		}
+
+		public override void NotifyConnectResult(CoreException e)
+		{
+			if (listener != null)
+			{
+				if (e != null)
+				{
+					listener.a(e.b(), e.c());
+				}
+				else
+				{
+					listener.a(0, StringValue.FromText("OK"));
+				}
+			}
+		}
+
+		public override void NotifyDisconnect(CoreException e)
+		{
+			if (listener != null)
+			{
+				if (e != null)
+				{
+					listener.b(e.b(), e.c());
+				}
+				else
+				{
+					listener.b(0, StringValue.FromText("OK"));
+				}
+			}
+		}
+
+		public override void NotifyError(CoreException e)
+		{
+			if (listener != null)
+			{
+				listener.c(e.b(), e.c());
+			}
+		}
+
+		public override void NotifyHeader(StringValue field, StringValue value)
+		{
+			if (listener != null)
+			{
+				listener.a(field, value);
+			}
+		}
+
+		public override void NotifyCookie(StringValue name, StringValue value, StringValue expires, StringValue domain, StringValue path, bool secure)
+		{
+			if (listener != null)
+			{
+				listener.a(name, value, expires, domain, path, secure);
+			}
+		}
+
+		public override void NotifyStatusCode(int type)
+		{
+			if (type == 1 && listener != null && PendingError == null)
+			{
+				listener.b();
+			}
+		}
+
+		public override void NotifyDataChunk(int type, int statusCode, byte[] headers)
+		{
+			if (type == 1 && listener != null && PendingError == null)
+			{
+				listener.a(statusCode);
+			}
+		}
+
+		public override void NotifyProgress(int type)
+		{
+			if (type == 1 && listener != null && PendingError == null)
+			{
+				listener.a();
+			}
+		}
+
+		private static StringValue EnvelopePrefix = StringValue.FromText("SOAP-ENV");
+		private static StringValue EnvelopeNamespace = StringValue.FromText("http://schemas.xmlsoap.org/soap/envelope/");
+		private static StringValue EncodingNamespace = StringValue.FromText("http://schemas.xmlsoap.org/soap/encoding/");
+	}
+
+	internal class ByteFrameDecoder : ConnectionBase
+	{
+		internal const int PlainLimit = 23;
+		internal const int ExtendedLimit = 992;
+		private int segmentStart;
+		private int segmentLength;
+		private byte[] pending;
+		private byte[] input;
+		private int state = 1;
+		private bool passThrough = false;
+		private IDecoderListener listener = null;
+
+		public ByteFrameDecoder(object creator, object data) : base(creator, data)
+		{
+			if (creator is IDecoderListener)
+			{
+				listener = (IDecoderListener)creator;
+			}
+
+			try
+			{
+				SetDestinationPort(creator is MessageSource ? 992 : 23);
+			}
+			catch (CoreException)
+			{
+			}
+		}
+
+		public void ExtractBody(StringValue host)
+		{
+			ResetTicks();
+			SetDestinationHost(host);
+			OpenOrClose(true);
+		}
+
+		public void WriteBytesRange(byte[] p, int pos, int len)
+		{
+		}
+
+		public void WriteTwoBytes(byte type, byte value)
+		{
+			ResetTicks();
+			byte[] command = { Iac, type, value };
+			base.WriteBytes(command);
+		}
+
+		public void SetPassThrough(bool b)
+		{
+			passThrough = b;
+		}
+
+		public bool IsPassThrough()
+		{
+			bool retval = passThrough;
+			return retval;
+		}
+
+		public void WriteBytes2(byte[] p)
+		{
+		}
+
+		public void WriteLengthByte(int type)
+		{
+			ResetTicks();
+			byte[] command = { Iac, (byte)type };
+			base.WriteBytes(command);
+		}
+
+		public void WriteTypeStart(int iCommand)
+		{
+			WriteTwoBytes(Do, (byte)iCommand);
+		}
+
+		public void WriteTypeMiddle(int iCommand)
+		{
+			WriteTwoBytes(Dont, (byte)iCommand);
+		}
+
+		public void WriteTypeNext(int iCommand)
+		{
+			WriteTwoBytes(Will, (byte)iCommand);
+		}
+
+		public void WriteTypeEnd(int iCommand)
+		{
+			WriteTwoBytes(Wont, (byte)iCommand);
+		}
+
+		public void WriteBlock(byte[] p)
+		{
+			WriteBlockRange(p, 0, p.Length);
+		}
+
+		public void WriteBlockRange(byte[] p, int pos, int len)
+		{
+			ResetTicks();
+			byte[] b1 = { Iac, SubBegin };
+			base.WriteBytes(b1);
+			WriteRange(p, pos, len);
+			byte[] b2 = { Iac, SubEnd };
+			base.WriteBytes(b2);
+		}
+
+		private void AppendPending(int len)
+		{
+			byte[] newBuf = null;
+			if (pending != null)
+			{
+				newBuf = new byte[pending.Length + segmentLength + len];
+				SystemHelper.CopyArray(pending, 0, newBuf, 0, pending.Length);
+				SystemHelper.CopyArray(input, segmentStart, newBuf, pending.Length, segmentLength);
+			}
+			else if (segmentLength + len > 0)
+			{
+				newBuf = new byte[segmentLength + len];
+				SystemHelper.CopyArray(input, segmentStart, newBuf, 0, segmentLength);
+			}
+			pending = newBuf;
+		}
+
+		private void FlushPending()
+		{
+			AppendPending(0);
+			if (pending != null)
+			{
+				OnBlockReceived(pending);
+				pending = null;
+			}
+		}
+
+		public override void NotifyData(byte[] data, bool endofdata)
+		{
+			segmentLength = segmentStart = 0;
+			pending = null;
+			input = data;
+			for (int i = 0; i < data.Length; i++)
+			{
+				if (passThrough)
+				{
+					byte[] b = new byte[data.Length - segmentStart];
+					SystemHelper.CopyArray(data, segmentStart, b, 0, b.Length);
+					OnBlockReceived(b);
+					return;
+				}
+				byte c = data[i];
+				switch (state)
+				{
+				case 1: /* Normal */
+					if (c == Iac)
+					{
+						state = 2;
+					}
+					else
+					{
+						segmentLength++;
+					}
+					break;
+				case 2: /* IAC */
+					if (c == Iac)
+					{
+						AppendPending(1);
+						pending[pending.Length - 1] = Iac;
+						segmentStart = i + 1;
+						segmentLength = 0;
+						state = 1;
+					}
+					else
+					{
+						FlushPending();
+						segmentStart = i + 1;
+						segmentLength = 0;
+						if (c == Do)
+						{
+							state = 5;
+						}
+						else if (c == Dont)
+						{
+							state = 6;
+						}
+						else if (c == Will)
+						{
+							state = 7;
+						}
+						else if (c == Wont)
+						{
+							state = 8;
+						}
+						else if (c == SubBegin)
+						{
+							state = 3;
+						}
+						else
+						{
+							OnCodeReceived(c);
+							state = 1;
+						}
+					}
+					break;
+				case 5: /* IAC DO */
+					OnValueReceived(c);
+					segmentStart = i + 1;
+					segmentLength = 0;
+					state = 1;
+					break;
+				case 6: /* IAC DONT */
+					OnCountReceived(c);
+					segmentStart = i + 1;
+					segmentLength = 0;
+					state = 1;
+					break;
+				case 7: /* IAC WILL */
+					OnDataLength(c);
+					segmentStart = i + 1;
+					segmentLength = 0;
+					state = 1;
+					break;
+				case 8: /* IAC WONT */
+					OnDataValue(c);
+					segmentStart = i + 1;
+					segmentLength = 0;
+					state = 1;
+					break;
+				case 3: /* Sub data */
+					if (c == Iac)
+					{
+						state = 4;
+					}
+					else
+					{
+						segmentLength++;
+					}
+					break;
+				case 4: /* Sub data IAC */
+					if (c == Iac)
+					{
+						AppendPending(1);
+						pending[pending.Length - 1] = Iac;
+						segmentStart = i + 1;
+						segmentLength = 0;
+						state = 3;
+					}
+					else if (c == SubEnd)
+					{
+						AppendPending(0);
+						if (pending != null)
+						{
+							OnBytesReceived(pending);
+							pending = null;
+						}
+						segmentStart = i + 1;
+						segmentLength = 0;
+						state = 1;
+					}
+					else
+					{
+						NotifyError(new CoreException(4001));
+						return;
+					}
+					break;
+				default:
+					break;
+				}
+			}
+			FlushPending();
+		}
+
+		public virtual void OnCodeReceived(int type)
+		{
+			if (listener != null)
+			{
+				listener.a(type);
+			}
+		}
+
+		public override void NotifyConnectResult(CoreException e)
+		{
+			if (listener != null)
+			{
+				if (e != null)
+				{
+					listener.a(e.b(), e.c());
+				}
+				else
+				{
+					listener.a(0, StringValue.FromText("OK"));
+				}
+			}
+		}
+
+		public virtual void OnBlockReceived(byte[] data)
+		{
+			if (listener != null)
+			{
+				listener.a(data);
+			}
+		}
+
+		public override void NotifyDisconnect(CoreException e)
+		{
+			if (listener != null)
+			{
+				if (e != null)
+				{
+					listener.b(e.b(), e.c());
+				}
+				else
+				{
+					listener.b(0, StringValue.FromText("OK"));
+				}
+			}
+		}
+
+		public virtual void OnValueReceived(int iCommand)
+		{
+			if (listener != null)
+			{
+				listener.b(iCommand);
+			}
+		}
+
+		public virtual void OnCountReceived(int iCommand)
+		{
+			if (listener != null)
+			{
+				listener.c(iCommand);
+			}
+		}
+
+		public override void NotifyError(CoreException e)
+		{
+			if (listener != null)
+			{
+				listener.c(e.b(), e.c());
+			}
+		}
+
+		public override void NotifyConnected()
+		{
+			base.NotifyConnected();
+			if (listener != null)
+			{
+				listener.a();
+			}
+		}
+
+		public virtual void OnBytesReceived(byte[] data)
+		{
+			if (listener != null)
+			{
+				listener.b(data);
+			}
+		}
+
+		public virtual void OnDataLength(int refnum)
+		{
+			if (listener != null)
+			{
+				listener.d(refnum);
+			}
+		}
+
+		public virtual void OnDataValue(int refnum)
+		{
+			if (listener != null)
+			{
+				listener.e(refnum);
+			}
+		}
+
+		private static byte Iac = 255;
+		private static byte Do = 253;
+		private static byte Dont = 254;
+		private static byte Will = 251;
+		private static byte Wont = 252;
+		private static byte SubBegin = 250;
+		private static byte SubEnd = 240;
+	}
+}

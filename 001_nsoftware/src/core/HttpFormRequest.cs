@@ -1,0 +1,300 @@
+namespace nsoftware.core {
+    using System;
+    using nsoftware.core.Interop;
+    /// <summary>
+    /// Collects form fields and sends them according to formEncoding: 0 as a URL-encoded body, 1 as
+    /// a multipart body, 2 as a query string on the URL. Public field indices are 1-based.
+    /// </summary>
+    internal class HttpFormRequest : HttpRequestControl {
+        private const int ContentIdle = (int) 0;
+        internal const int ContentSending = 1;
+        private const int ContentResetting = 2;
+        internal const int EncodingUrl = (int) 0;
+        internal const int EncodingMultipart = 1;
+        internal const int EncodingRaw = 2;
+        private IFormListener formListener;
+        private int formMethod = 0;
+        private int formEncoding = 0;
+        private ObjectList fieldNames = new ObjectList();
+        private ObjectList fieldValues = new ObjectList();
+        private MimeMessage formMessage;
+        public HttpFormRequest(object owner, object context) : base(owner, context) {
+                if (owner is IFormListener) {
+                    this.formListener = (IFormListener) owner;
+                }
+
+                this.formMessage = new MimeMessage(null, context);
+            }
+
+        /// <summary>
+        /// Names and values are added in step, so one index refers to the same field in both lists.
+        /// </summary>
+        public void AddField(StringValue name, StringValue value) {
+                this.fieldNames.Add(name);
+                this.fieldValues.Add(value);
+            }
+
+        public void Cancel() {
+                this.BeginMethod((int) 0);
+            }
+
+        public void Finish() {
+                this.BeginMethod((int) 2);
+            }
+
+        public void Send() {
+                this.BeginMethod(1);
+            }
+
+        public void ExtractBody(StringValue url) {
+                this.SetRawUrl(url);
+                this.BeginMethod(1);
+            }
+
+        /// <summary>
+        /// Joins URL-encoded name=value pairs with '&amp;' and no trailing separator. Fields a=1
+        /// and b=x give a=1&amp;b=x; no fields give an empty string.
+        /// </summary>
+        private StringValue BuildQuery() {
+                ByteBuilder query = new ByteBuilder();
+                for (int index = 0; index < this.fieldNames.Count(); index++) {
+                    query.Append(UrlEncoder.UrlEncode(StringValue.ToNativeString(this.GetFieldName(index + (int) 1))));
+                    query.Append('=');
+                    query.Append(UrlEncoder.UrlEncode(StringValue.ToNativeString(this.GetFieldValue(index + (int) 1))));
+                    if (index < this.fieldNames.Count() - (int) 1) {
+                        query.Append('&');
+                    }
+                }
+
+                StringValue result = query.ToByteString();
+                return result;
+            }
+
+        public void BeginMethod(int method) {
+                this.RunMethod(method);
+            }
+
+        /// <summary>
+        /// Method 0 cancels without the busy check so it can stop a running request. Any other
+        /// method claims formMethod under the lock and is rejected with 154 while one is active.
+        /// </summary>
+        private void RunMethod(int method) {
+                if (method == (int) 0) {
+                    this.CancelOperation();
+                    return;
+                }
+
+                ThreadLockHelper.AcquireLock(this.LockObject);
+                try {
+                    if (this.formMethod != (int) 0) {
+                        throw new CoreException((int) 154);
+                    }
+
+                    this.ResetTicks();
+                    this.formMethod = method;
+                }
+                finally {
+                    ThreadLockHelper.ReleaseLock(this.LockObject);
+                }
+
+                try {
+                    // Method 2 builds no form content. It clears all fields and resets the
+                    // encoding and Content-Type to URL-encoded before handing 4 to the base.
+                    if (method == (int) 2) {
+                        this.RemoveField((int) 0);
+                        this.SetContentType((int) 0);
+                        base.BeginMethod((int) 4);
+                        // just wipe
+                        return;
+                    }
+
+                    switch (this.formEncoding) {
+                    // switch kind of request
+                    case (int) 0:
+                        // x-www-form-urlencoded
+                        base.SetBody(MimeHeaderCodec.ToDefaultBytes(this.BuildQuery()));
+                        base.BeginMethod((int) 2);
+                        break;
+                    case (int) 1:
+                        // multipart-form
+                        this.formMessage.Run(5);
+                        // One MIME part per field.
+                        this.formMessage.SetPartCount(this.FieldCount());
+                        for (int index = 0; index < this.fieldNames.Count(); index++) {
+                            this.formMessage.SetPartBytes(index, MimeHeaderCodec.ToDefaultBytes(this.GetFieldValue(index + (int) 1)));
+                            this.formMessage.SetPartEncodingIndex(index, (int) 0);
+                            // Each part is named by a form-data Content-Disposition header
+                            // carrying the field name as given.
+                            this.formMessage.SetPartHeader(index, StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.FromText("Content-Disposition: form-data; name=\""), this.GetFieldName(index + (int) 1)), StringValue.FromText("\"")), ComponentBase.NewLine));
+                        }
+
+                        // A form with zero or one field is still built with two parts.
+                        if (this.formMessage.GetPartCount() < (int) 2) {
+                            this.formMessage.SetPartCount((int) 2);
+                        }
+
+                        this.formMessage.Run((int) 4);
+                        // Replaces the plain multipart/form-data type set by SetContentType with
+                        // one carrying the generated boundary in quotes.
+                        this.SetContentType(StringValue.Concat(StringValue.Concat(StringValue.FromText("multipart/form-data; boundary=\""), this.formMessage.GetBoundary()), StringValue.FromText("\"")));
+                        base.SetBody(this.formMessage.GetData());
+                        base.BeginMethod(2);
+                        break;
+                    case (int) 2:
+                        this.SetRawUrl(StringValue.Concat(StringValue.Concat(this.GetRawUrl(), StringValue.FromText("?")), this.BuildQuery()));
+                        base.BeginMethod(1);
+                        break;
+                    }
+                }
+                catch (CoreException error) {
+                    if (this.PendingError == null) {
+                        this.PendingError = error;
+                    }
+                }
+                finally {
+                    ThreadLockHelper.AcquireLock(this.LockObject);
+                    try {
+                        // Cleared before the rethrow so the next call is accepted even after a
+                        // failure.
+                        this.formMethod = 0;
+                        if (this.PendingError != null) {
+                            throw this.PendingError;
+                        }
+                    }
+                    finally {
+                        ThreadLockHelper.ReleaseLock(this.LockObject);
+                    }
+                }
+            }
+
+        public int GetActiveMethod() {
+                int result = this.formMethod;
+                return result;
+            }
+
+        /// <summary>
+        /// Sets the encoding and its default Content-Type, and 2 clears the header. Other values
+        /// change the encoding only, and RunMethod then builds nothing for them.
+        /// </summary>
+        public void SetContentType(int encoding) {
+                this.formEncoding = encoding;
+                switch (this.formEncoding) {
+                case (int) 0:
+                    this.SetContentType(StringValue.FromText("application/x-www-form-urlencoded"));
+                    break;
+                case (int) 1:
+                    this.SetContentType(StringValue.FromText("multipart/form-data"));
+                    break;
+                case (int) 2:
+                    this.SetContentType(StringValue.FromText(""));
+                    break;
+                }
+            }
+
+        public int ContentType() {
+                int result = this.formEncoding;
+                return result;
+            }
+
+        /// <summary>
+        /// Both lists are set to the same count so names and values stay paired; 0 clears all
+        /// fields.
+        /// </summary>
+        public void RemoveField(int count) {
+                this.fieldNames.SetCount(count);
+                this.fieldValues.SetCount(count);
+            }
+
+        public int FieldCount() {
+                int result = this.fieldNames.Count();
+                return result;
+            }
+
+        /// <summary>
+        /// fieldIndex is 1-based.
+        /// </summary>
+        public void SetFieldName(int fieldIndex, StringValue name) {
+                this.fieldNames.SetAt(name, fieldIndex - (int) 1);
+            }
+
+        public StringValue GetFieldName(int fieldIndex) {
+                StringValue result = (StringValue) this.fieldNames.GetAt(fieldIndex - (int) 1);
+                return result;
+            }
+
+        public void SetFieldValue(int fieldIndex, StringValue value) {
+                this.fieldValues.SetAt(value, fieldIndex - (int) 1);
+            }
+
+        public StringValue GetFieldValue(int fieldIndex) {
+                StringValue result = (StringValue) this.fieldValues.GetAt(fieldIndex - (int) 1);
+                return result;
+            }
+
+        /// <summary>
+        /// Listener callbacks pass the error code and description; a null error is reported as 0
+        /// and "OK".
+        /// </summary>
+        public override void NotifyConnectResult(CoreException error) {
+                if (this.formListener != null) {
+                    if (error != null) {
+                        this.formListener.OnConnected(error.GetCode(), error.GetDescription());
+                    }
+                    else {
+                        this.formListener.OnConnected((int) 0, StringValue.FromText("OK"));
+                    }
+                }
+            }
+
+        public override void NotifyDisconnect(CoreException error) {
+                if (this.formListener != null) {
+                    if (error != null) {
+                        this.formListener.OnDisconnected(error.GetCode(), error.GetDescription());
+                    }
+                    else {
+                        this.formListener.OnDisconnected((int) 0, StringValue.FromText("OK"));
+                    }
+                }
+            }
+
+        public override void NotifyError(CoreException error) {
+                if (this.formListener != null) {
+                    this.formListener.OnError(error.GetCode(), error.GetDescription());
+                }
+            }
+
+        public override void NotifyHeader(StringValue field, StringValue value) {
+                if (this.formListener != null) {
+                    this.formListener.OnHeader(field, value);
+                }
+            }
+
+        public override void NotifyCookie(StringValue name, StringValue value, StringValue expires, StringValue domain, StringValue path, bool secure) {
+                if (this.formListener != null) {
+                    this.formListener.OnSetCookie(name, value, expires, domain, path, secure);
+                }
+            }
+
+        /// <summary>
+        /// Only direction 1 is forwarded, and nothing is forwarded once an error is pending. The
+        /// data and progress notifications below follow the same rule.
+        /// </summary>
+        public override void NotifyStatusCode(int direction) {
+                if (direction == (int) 1 && this.formListener != null && this.PendingError == null) {
+                    this.formListener.OnStartTransfer();
+                }
+            }
+
+        public override void NotifyDataChunk(int direction, int bytesTransferred, byte[] data) {
+                if (direction == (int) 1 && this.formListener != null && this.PendingError == null) {
+                    this.formListener.OnTransfer(bytesTransferred, data);
+                }
+            }
+
+        public override void NotifyProgress(int direction) {
+                if (direction == (int) 1 && this.formListener != null && this.PendingError == null) {
+                    this.formListener.OnEndTransfer();
+                }
+            }
+    }
+}

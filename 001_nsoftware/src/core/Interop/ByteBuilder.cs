@@ -1,0 +1,142 @@
+using System;
+
+namespace nsoftware.core.Interop
+{
+	internal partial class ByteBuilder
+	{
+		/// <summary>
+		/// Data holds Capacity bytes, of which only the first Used are valid.
+		/// </summary>
+		protected const int DefaultCapacity = 2048;
+        protected int Used;
+
+        [System.Runtime.CompilerServices.SpecialName]
+        public int Length()
+		{
+			int length = Used;
+            return length;
+		}
+
+		protected byte[] Data;
+
+        [System.Runtime.CompilerServices.SpecialName]
+        public void Length(int length)
+		{
+			// Growing allocates exactly length bytes and keeps the first Used, so the new bytes
+			// read as zero. Shrinking only lowers Used and leaves the old bytes in Data.
+			if (length > Data.Length)
+			{
+				byte[] grown = new byte[length];
+				System.Array.Copy((System.Array) Data, 0, (System.Array) grown, 0, Used);
+				Data = grown;
+				Capacity = length;
+			}
+			Used = length;
+		}
+
+		protected int Capacity;
+        internal ByteBuilder(byte[] data)
+            : this()
+        {
+            this.Append(data);
+        }
+        internal ByteBuilder(string text)
+            : this(MimeHeaderCodec.ToDefaultBytes(StringValue.FromText(text)))
+        {
+        }
+        internal void Resize(int length)
+        {
+            this.Length(length);
+        }
+        public virtual ByteBuilder Append(byte value)
+        {
+            byte[] previous;
+            // A full buffer grows by half. Example: 2048 becomes 3072.
+            if (Used == Capacity)
+            {
+                Capacity += Capacity / 2;
+                previous = Data;
+                Data = new byte[Capacity];
+                System.Array.Copy((Array)previous, 0, (Array)Data, 0, Used);
+            }
+            Data[Used++] = value;
+            return this;
+        }
+        public virtual ByteBuilder Append(object value)
+        {
+            ByteBuilder result = this.Append(value.ToString());
+            return result;
+        }
+        public virtual ByteBuilder Append(ByteBuilder other)
+        {
+            ByteBuilder result = this.Append(StringValue.ToNativeString(other.ToByteString()));
+            return result;
+        }
+        public virtual ByteBuilder Append(byte[] data)
+        {
+            ByteBuilder result = this.Append(data, 0, data.Length);
+            return result;
+        }
+        public virtual ByteBuilder Append(byte[] data, int offset, int length)
+        {
+            byte[] previous;
+            // Grows by half plus length, so a single resize always fits the append. Example:
+            // Capacity 2048, Used 2000, length 100 gives 3172.
+            if (Used + length > Capacity)
+            {
+                Capacity += Capacity / 2 + length;
+                previous = Data;
+                Data = new byte[Capacity];
+                System.Array.Copy((Array)previous, 0, (Array)Data, 0, Used);
+            }
+            System.Array.Copy((Array)data, offset, (Array)Data, Used, length);
+            Used += length;
+            return this;
+        }
+        public virtual ByteBuilder Append(string text)
+        {
+            ByteBuilder result = this.Append(MimeHeaderCodec.ToDefaultBytes(StringValue.FromText(text)));
+            return result;
+        }
+        public virtual ByteBuilder Append(char value)
+        {
+            ByteBuilder result = this.Append((byte)value);
+            return result;
+        }
+        public virtual ByteBuilder Append(char[] chars, int offset, int length)
+        {
+            byte[] bytes = new byte[length];
+            int index;
+            for (index = 0; index < length; index++)
+            {
+                // Each char keeps only its low byte.
+                bytes[index] = (byte)chars[index + offset];
+            }
+            ByteBuilder result = this.Append(bytes, 0, length);
+            return result;
+        }
+        public char CharAt(int index)
+        {
+            char value = (char)Data[index];
+            return value;
+        }
+        public void SetCharAt(int index, char value)
+        {
+            Data[index] = (byte)value;
+        }
+		/// <summary>
+		/// Copies only the Used bytes, not the whole of Data.
+		/// </summary>
+		public virtual byte[] ToArray()
+		{
+			byte[] result = new byte[Used];
+			System.Array.Copy((System.Array) Data, 0, (System.Array) result, 0, Used);
+            return result;
+		}
+        public StringValue ToByteString()
+		{
+			StringValue result = MimeHeaderCodec.ToDefaultStringRange(this.ToArray(), 0, Used);
+            return result;
+		}
+	}
+}

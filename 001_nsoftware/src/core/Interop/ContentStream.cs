@@ -1,0 +1,15 @@
+namespace nsoftware.core.Interop
+{
+	internal class ContentStream : ByteStream
+	{
+        public byte[] GetContents()
+        {
+            // Copy of everything written, since the base is a MemoryStream.
+            byte[] data = ToByteArray();
+            return data;
+        }
+        public ContentStream()
+		{
+		}
+    }
+}

@@ -1,0 +1,16 @@
+namespace nsoftware.core.Interop
+{
+	internal class TextStream : ByteStream
+	{
+		internal TextStream()
+		{
+		}
+        public string ReadString()
+        {
+            // Decodes the whole memory buffer with Encoding.Default, regardless of position.
+            byte[] data = ToByteArray();
+            string text = System.Text.Encoding.Default.GetString(data, 0, data.Length);
+            return text;
+        }
+	}
+}

@@ -1,0 +1,407 @@
+using System;
+using nsoftware.core;
+using nsoftware.core.Interop;
+namespace nsoftware.core
+{
+	/// <summary>
+	/// Builds a multipart/form-data body from the collected fields and files and sends it through
+	/// the base request. Events are forwarded only when the owner implements IUploadEventSink.
+	/// </summary>
+	internal class MultipartUploader:HttpRequestControl {
+	////////// multipart construct
+	private const int StateIdle = 0;
+	internal const int StateActive = 1;
+	private const int StateClearing = 2;
+
+	private int activeMethod = 0;
+	private StringValue[] fieldNames = new StringValue[0];
+	private StringValue[] fieldValues = new StringValue[0];
+	private StringValue[] fileNames = new StringValue[0];
+	private StringValue[] fileContents = new StringValue[0];
+
+	protected internal MimeMessage writer;
+	private long totalLength;
+
+	private IUploadEventSink sink = null;
+
+	public MultipartUploader(object owner, object context):base(owner, context) {
+		if (owner is IUploadEventSink) {
+			sink = (IUploadEventSink)owner;
+		}
+		writer = new MimeMessage(null, context);
+	}
+
+	public void AddFile(StringValue name, StringValue contents) {
+		// Public indexes are 1-based, so the new entry's index is the old count plus one once the
+		// lists have grown by one.
+		int i = this.GetFileCount() + 1;
+		this.ResizeFiles(i);
+		this.SetFileName(i, name);
+		this.SetFileContents(i, contents);
+	}
+
+	public void AddField(StringValue name, StringValue value) {
+		int i = this.GetFieldCount() + 1;
+		this.ResizeFields(i);
+		this.SetFieldName(i, name);
+		this.SetFieldValue(i, value);
+	}
+	
+	public void Cancel() {
+		this.BeginMethod(0);
+	}
+	
+	public void Clear() {
+		this.BeginMethod(2);
+	}
+	
+	public void Send() {
+		this.BeginMethod(1);
+	}
+	
+	public void ExtractBody(StringValue url) {
+		this.SetRawUrl(url);
+		this.BeginMethod(1);
+	}
+
+
+	private void CheckFileIndex(int index) {
+		if (index < 0 || index >= fileNames.Length) {
+			throw new CoreException(158);
+		}
+	}
+	
+	public void ResizeFiles(int count) {
+		// A negative count is treated as zero. Entries are kept up to the smaller of the old and
+		// new lengths, so shrinking drops the tail and growing leaves the new slots null.
+		int i = count < 0 ? (int)0 : count;
+		StringValue[] vec = fileNames;
+		StringValue[] vec2 = fileContents;
+		ThreadLockHelper.AcquireLock(LockObject);
+		try {
+			fileNames = new StringValue[i];
+			fileContents = new StringValue[i];
+
+			int old = vec.Length;
+			if (i > old) {
+				i = old;
+			}
+			while (i-- > 0) {
+				fileNames[i] = vec[i];
+				fileContents[i] = vec2[i];
+			}
+		}
+		finally {
+			ThreadLockHelper.ReleaseLock(LockObject);
+		}
+	}
+	
+	public int GetFileCount() {
+		int i = fileNames.Length;
+		return i;
+	}
+
+	public void SetFileName(int index, StringValue value) {
+		// The 1-based index is turned into a 0-based one before the check, so index 0 or count+1
+		// throws 158.
+		index--;
+		ThreadLockHelper.AcquireLock(LockObject);
+		try {
+			this.CheckFileIndex(index);
+			fileNames[index] = value;
+		}
+		finally {
+			ThreadLockHelper.ReleaseLock(LockObject);
+		}
+	}
+
+	public StringValue GetFileName(int index) {
+		index--;
+		this.CheckFileIndex(index);
+		StringValue i = fileNames[index];
+		return i;
+	}
+
+	public void SetFileContents(int index, StringValue value) {
+		index--;
+		ThreadLockHelper.AcquireLock(LockObject);
+		try {
+			this.CheckFileIndex(index);
+			fileContents[index] = value;
+		}
+		finally {
+			ThreadLockHelper.ReleaseLock(LockObject);
+		}
+	}
+
+	public StringValue GetFileContents(int index) {
+		index--;
+		this.CheckFileIndex(index);
+		StringValue i = fileContents[index];
+		return i;
+	}
+
+	private void CheckFieldIndex(int index) {
+		if (index < 0 || index >= fieldNames.Length) {
+			throw new CoreException(159);
+		}
+	}
+	
+	public void ResizeFields(int count) {
+		int i = count < 0 ? (int)0 : count;
+		StringValue[] vec = fieldNames;
+		StringValue[] vec2 = fieldValues;
+		ThreadLockHelper.AcquireLock(LockObject);
+		try {
+			fieldNames = new StringValue[i];
+			fieldValues = new StringValue[i];
+
+			int old = vec.Length;
+			if (i > old) {
+				i = old;
+			}
+			while (i-- > 0) {
+				fieldNames[i] = vec[i];
+				fieldValues[i] = vec2[i];
+			}
+		}
+		finally {
+			ThreadLockHelper.ReleaseLock(LockObject);
+		}
+	}
+	
+	public int GetFieldCount() {
+		int i = fieldNames.Length;
+		return i;
+	}
+
+	public void SetFieldName(int index, StringValue value) {
+		index--;
+		ThreadLockHelper.AcquireLock(LockObject);
+		try {
+			this.CheckFieldIndex(index);
+			fieldNames[index] = value;
+		}
+		finally {
+			ThreadLockHelper.ReleaseLock(LockObject);
+		}
+	}
+
+	public StringValue GetFieldName(int index) {
+		index--;
+		this.CheckFieldIndex(index);
+		StringValue i = fieldNames[index];
+		return i;
+	}
+
+	public void SetFieldValue(int index, StringValue value) {
+		index--;
+		ThreadLockHelper.AcquireLock(LockObject);
+		try {
+			this.CheckFieldIndex(index);
+			fieldValues[index] = value;
+		}
+		finally {
+			ThreadLockHelper.ReleaseLock(LockObject);
+		}
+	}
+
+	public StringValue GetFieldValue(int index) {
+		index--;
+		this.CheckFieldIndex(index);
+		StringValue i = fieldValues[index];
+		return i;
+	}
+	
+	public int GetActiveMethod() {
+		int i = activeMethod;
+		return i;
+	}
+	
+	public void BeginMethod(int method) {
+		this.RunMethod(method);
+	}
+	
+	private void RunMethod(int method) {
+		// Method 0 skips the busy check, so a cancel can interrupt a running send or clear.
+		if (method == 0) {
+			this.CancelOperation();
+		}
+		else {
+			ThreadLockHelper.AcquireLock(LockObject);
+			try {
+				// Only one method may run at a time. A second one started while another is active
+				// throws 532.
+				if (activeMethod != 0) {
+					throw new CoreException(532);
+				}
+				this.ResetTicks();
+				
+				activeMethod = method;
+			}
+			finally {
+				ThreadLockHelper.ReleaseLock(LockObject);
+			}
+			FileEntry file = null;
+			try {
+				switch (method) {
+					case 2:
+						this.ResizeFields(0);
+						this.ResizeFiles(0);
+						base.BeginMethod(4);
+						break;
+					case 1:
+						writer.Run(5);
+						int fi = this.GetFieldCount();
+						int fo = this.GetFileCount();
+						
+						// Fields take parts 0..fi-1 and files take fi..fi+fo-1. With 2 fields and
+						// 1 file, the file is part 2.
+						writer.SetPartCount(fi + fo);
+						for (int i=0; i<fi; ++i) {
+							writer.SetPartBytes(i,MimeHeaderCodec.ToDefaultBytes(fieldValues[i]));
+							writer.SetPartEncodingIndex(i, 0);
+
+							writer.b(i, StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.FromText("Content-Disposition: form-data; name=\"" ), fieldNames[i]), StringValue.FromText("\"" )), ComponentBase.CrLf));
+						}
+						for (int i=0; i<fo; ++i) {
+							// The value stored as a file's contents is used as the part's file
+							// path and also as its filename in the header.
+							writer.SetPartFilePath(fi+i,fileContents[i]);
+							writer.a(fi+i,StringValue.FromText("form-data"));
+							writer.SetPartContentType(fi+i,StringValue.FromText("application/octet-stream"));
+							writer.SetPartEncodingIndex(fi+i, 4);
+							writer.b(fi+i, StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.FromText("Content-Disposition: form-data; name=\"" ), fileNames[i]), StringValue.FromText("\"; filename=\"" )), fileContents[i]), StringValue.FromText("\"" )), ComponentBase.CrLf), StringValue.FromText("Content-Type: application/octet-stream")), ComponentBase.CrLf));
+						}
+						// With no fields and no files, no temp file is made and no content type or
+						// body file is set.
+						if (fi + fo > 0) {
+							file = FileEntry.CreateTempFile("ipw","tmp");
+							writer.SetData(MimeHeaderCodec.ToDefaultBytes(StringValue.FromText(file.GetPath())));
+							
+							writer.Run(3);
+							
+							SetContentType(StringValue.Concat(StringValue.Concat(StringValue.FromText("multipart/form-data; boundary=\"" ), writer.GetBoundary()), StringValue.FromText("\"" )));
+							SetSecondaryFilePath(StringValue.FromText(file.GetPath()));
+						}
+						// One is added so the progress divisor is never zero. For a 999-byte body
+						// it is 1000, so 500 bytes sent reports 50.
+						totalLength = file == null ? (long)1 : file.Length() + (long)1;
+						base.BeginMethod(2);
+						break;
+					}
+				}
+			catch (CoreException ex) {
+				// The first error is kept, and later ones do not replace it.
+				if (PendingError == null) {
+					PendingError = ex;
+				}
+			}
+			finally {
+				// The temp file is deleted whether or not the send succeeded. Delete errors are
+				// swallowed so they cannot hide the pending error.
+				if (file != null) {
+					try {
+						file.Delete2();
+					}
+					catch (System.Exception) { }
+				}
+				ThreadLockHelper.AcquireLock(LockObject);
+				try {
+					// The active method is cleared before any rethrow, so the component accepts a
+					// new method after a failure.
+					activeMethod = 0;
+					if (PendingError != null) {
+						// For error 201, StartConnection(false, 0) is called first. Its own errors
+						// are ignored so the original error is what surfaces.
+						if (PendingError.b() == 201) {
+							try {
+								((SocksClient)this).StartConnection(false, 0);
+							}
+							catch (CoreException) { }
+						}
+						throw PendingError;
+					}
+				}
+				finally {
+					ThreadLockHelper.ReleaseLock(LockObject);
+				}
+			}
+		}
+	}
+
+	////////// async/multipart events
+
+	public override void NotifyConnectResult(CoreException error) {
+		// A null error is reported as code 0 with the text "OK".
+		if (sink != null) {
+			if (error != null) {
+				sink.a(error.b(),error.c());
+			}
+			else {
+				sink.a(0,((StringValue.FromText("OK"))));
+			}
+		}
+	}
+	
+	public override void NotifyDisconnect(CoreException error) {
+		if (sink != null) {
+			if (error != null) {
+				sink.b(error.b(),error.c());
+			}
+			else {
+				sink.b(0,((StringValue.FromText("OK"))));
+			}
+		}
+	}
+	
+	public override void NotifyError(CoreException error) {
+		if (sink != null) {
+			sink.c(error.b(),error.c());
+		}
+	}
+	
+	public override void NotifyHeader(StringValue name, StringValue value) {
+		if (sink != null) {
+			sink.a(name, value);
+		}
+	}
+	
+	public override void NotifyCookie(StringValue name, StringValue value, StringValue expires, StringValue domain, StringValue path, bool secure) {
+		if (sink != null) {
+			sink.a(name, value, expires, domain, path, secure);
+		}
+	}
+	
+	public override void NotifyStatusCode(int direction) {
+		// Status and progress events are suppressed once an error is pending.
+		if (direction == 0 && sink != null && PendingError == null) {
+			sink.a(0);
+		}
+		if (direction == 1 && sink != null && PendingError == null) {
+			sink.b();
+		}
+	}
+
+	public override void NotifyDataChunk(int direction, int count, byte[] data) {
+		if (direction == 0 && sink != null && PendingError == null) {
+			// The multiply is done in long so count*100 cannot overflow int.
+			sink.a((int)(((long)count * 100) / totalLength));
+		}
+		if (direction == 1 && sink != null && PendingError == null) {
+			sink.a(count, data);
+		}
+	}
+	
+	public override void NotifyProgress(int direction) {
+		if (direction == 0 && sink != null && PendingError == null) {
+			sink.a(100);
+		}
+		if (direction == 1 && sink != null && PendingError == null) {
+			sink.a();
+		}
+	}
+
+	}
+
+}

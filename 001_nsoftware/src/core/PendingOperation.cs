@@ -1,0 +1,77 @@
+namespace nsoftware.core
+{
+	using nsoftware.core.Interop;
+
+	/// <summary>
+	/// Holds one deferred notification. Only states 4 and 5 produce a callback in Dispatch. The key
+	/// and parameter states are cleared without one.
+	/// </summary>
+	internal class PendingOperation
+	{
+		internal void SetSucceeded(CoreException A_1)
+		{
+			state = StateConnectResult;
+			error = A_1;
+		}
+
+		internal void SetFailed(CoreException A_1)
+		{
+			state = StateDisconnect;
+			error = A_1;
+		}
+
+		internal void SetParameters(object A_1, StringValue a2, StringValue A_3, StringValue A_4, bool[] A_5)
+		{
+			state = StateParameters;
+			target = A_1;
+			first = a2;
+			second = A_3;
+			key = A_4;
+			flags = A_5;
+		}
+
+		internal void SetKey(StringValue A_1)
+		{
+			state = StateKey;
+			key = A_1;
+		}
+
+		internal void Dispatch()
+		{
+			switch (state)
+			{
+				case StateConnectResult:
+					owner.NotifyConnectResult(error);
+					break;
+
+				case StateDisconnect:
+					owner.NotifyDisconnect(error);
+					break;
+			}
+			// Dispatch always returns to state 0, so IsIdle is true afterwards whatever the state
+			// was.
+			state = 0;
+		}
+
+		internal bool IsIdle()
+		{
+			bool result = state == 0;
+			return result;
+		}
+
+		private const int StateKey = 2;
+		private const int StateParameters = 3;
+		private const int StateConnectResult = 4;
+		private const int StateDisconnect = 5;
+
+		private SocksClient owner;
+
+		private int state;
+		private CoreException error;
+		private object target;
+		private StringValue first;
+		private StringValue second;
+		private StringValue key;
+		private bool[] flags;
+	}
+}

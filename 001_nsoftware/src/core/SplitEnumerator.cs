@@ -1,0 +1,53 @@
+namespace nsoftware.core {
+    using nsoftware.core.Interop;
+    /// <summary>
+    /// Returns the text piece by piece between occurrences of the delimiter. tokenEnd starts at -1
+    /// so the first token begins at index 0.
+    /// </summary>
+    internal class SplitEnumerator : ComponentBase {
+        private StringValue text;
+        private StringValue delimiter;
+        private int tokenStart;
+        private int tokenEnd = (int) 0 - 1;
+        internal SplitEnumerator(StringValue text, StringValue delimiter) {
+                this.text = (text != null) ? text : ComponentBase.EmptyBuffer;
+                this.delimiter = (delimiter != null) ? delimiter : ComponentBase.EmptyBuffer;
+            }
+
+        internal StringValue NextToken() {
+                // Advances one character past the previous end.
+                this.tokenStart = this.tokenEnd + 1;
+                StringValue token;
+                if (this.tokenStart < this.text.Length()) {
+                    this.tokenEnd = this.text.IndexOfTextFrom(StringValue.ToNativeString(this.delimiter), this.tokenStart);
+                    if (this.tokenEnd == (int) 0 - 1) {
+                        this.tokenEnd = this.text.Length();
+                    }
+
+                    token = StringValue.FromText(this.text.SubstringRange(this.tokenStart, this.tokenEnd));
+                }
+                else {
+                    // End of input is an empty token, the same as an empty piece between adjacent
+                    // delimiters, so callers cannot tell the two apart.
+                    token = StringValue.FromText(""); /* empty string to denote end of input */
+                }
+
+                return token;
+            }
+
+        /// <summary>
+        /// Returns the rest of the text after the current token without advancing.
+        /// </summary>
+        internal StringValue PeekToken() {
+                StringValue rest;
+                if (this.tokenEnd + 1 < this.text.Length()) {
+                    rest = StringValue.FromText(this.text.SubstringFrom(this.tokenEnd + 1));
+                }
+                else {
+                    rest = StringValue.FromText("");
+                }
+
+                return rest;
+            }
+    }
+}
