@@ -26,7 +26,7 @@ Module Module1
 
         ' Every file this helper reads or writes sits in the folder that holds the running
         ' program.
-        aspdir = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetName().CodeBase)
+        aspdir = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location)
         Try
             Dim SymbolReader As New StreamReader(aspdir + "\symbols.sm")
             Fullname = SymbolReader.ReadLine()
