@@ -29,7 +29,7 @@ namespace core
     	private void FindDelimiter()
     	{
     		scanLimit = end - delimiter.Length + 1;
-    		int found = ByteBuffer.b(buffer, delimiter, position, end);
+    		int found = ByteBuffer.IndexOf(buffer, delimiter, position, end);
     		delimiterIndex = found != - 1 ? found : end + 1;
     	}
     
@@ -190,7 +190,7 @@ namespace core
     			int read;
     			while ((read = Read(chunk)) >=  0)
     			{
-    				output.a(chunk, 0, read);
+    				output.Append(chunk, 0, read);
     			}
     			return MimeHeaderCodec.ToAsciiString(output.ToArray());
     		}

@@ -139,7 +139,7 @@ namespace nsoftware.IPWorks {
   /// so an unused event costs no string conversion. The overloads of a, b and c are told apart by
   /// signature. This one raises OnConnected.
   /// </summary>
-  void nsoftware.core.IHttpListener.a(int statusCode, nsoftware.core.Interop.StringValue description) {
+  void nsoftware.core.IHttpListener.OnConnected(int statusCode, nsoftware.core.Interop.StringValue description) {
     if (onConnected != null) {
       HttpConnectedEventArgs e = new HttpConnectedEventArgs();
       e._StatusCode = statusCode;
@@ -151,7 +151,7 @@ namespace nsoftware.IPWorks {
   /// Raises OnDisconnected. It takes the same status code and description as the overload of a
   /// above.
   /// </summary>
-  void nsoftware.core.IHttpListener.b(int statusCode, nsoftware.core.Interop.StringValue description) {
+  void nsoftware.core.IHttpListener.OnDisconnected(int statusCode, nsoftware.core.Interop.StringValue description) {
     if (onDisconnected != null) {
       HttpDisconnectedEventArgs e = new HttpDisconnectedEventArgs();
       e._StatusCode = statusCode;
@@ -162,7 +162,7 @@ namespace nsoftware.IPWorks {
   /// <summary>
   /// This overload raises OnEndTransfer. b(int) below raises OnStartTransfer.
   /// </summary>
-  void nsoftware.core.IHttpListener.a(int direction) {
+  void nsoftware.core.IHttpListener.OnEndTransfer(int direction) {
     if (onEndTransfer != null) {
       HttpEndTransferEventArgs e = new HttpEndTransferEventArgs();
       e._Direction = direction;
@@ -173,7 +173,7 @@ namespace nsoftware.IPWorks {
   /// Errors reported by the core become OnError here. With no handler attached, the callback does
   /// nothing.
   /// </summary>
-  void nsoftware.core.IHttpListener.c(int errorCode, nsoftware.core.Interop.StringValue description) {
+  void nsoftware.core.IHttpListener.OnError(int errorCode, nsoftware.core.Interop.StringValue description) {
     if (onError != null) {
       HttpErrorEventArgs e = new HttpErrorEventArgs();
       e._ErrorCode = errorCode;
@@ -184,7 +184,7 @@ namespace nsoftware.IPWorks {
   /// <summary>
   /// Called once per header field. The field name and value are converted separately.
   /// </summary>
-  void nsoftware.core.IHttpListener.a(nsoftware.core.Interop.StringValue field, nsoftware.core.Interop.StringValue value) {
+  void nsoftware.core.IHttpListener.OnHeader(nsoftware.core.Interop.StringValue field, nsoftware.core.Interop.StringValue value) {
     if (onHeader != null) {
       HttpHeaderEventArgs e = new HttpHeaderEventArgs();
       e._Field = nsoftware.core.Interop.StringValue.ToNativeString(field);
@@ -196,7 +196,7 @@ namespace nsoftware.IPWorks {
   /// All five string parts are converted before the handler runs, so it sees the whole cookie at
   /// once.
   /// </summary>
-  void nsoftware.core.IHttpListener.a(nsoftware.core.Interop.StringValue name, nsoftware.core.Interop.StringValue value, nsoftware.core.Interop.StringValue expires, nsoftware.core.Interop.StringValue domain, nsoftware.core.Interop.StringValue path, bool secure) {
+  void nsoftware.core.IHttpListener.OnSetCookie(nsoftware.core.Interop.StringValue name, nsoftware.core.Interop.StringValue value, nsoftware.core.Interop.StringValue expires, nsoftware.core.Interop.StringValue domain, nsoftware.core.Interop.StringValue path, bool secure) {
     if (onSetCookie != null) {
       HttpSetCookieEventArgs e = new HttpSetCookieEventArgs();
       e._Name = nsoftware.core.Interop.StringValue.ToNativeString(name);
@@ -208,7 +208,7 @@ namespace nsoftware.IPWorks {
       onSetCookie(this, e);
     }
   }
-  void nsoftware.core.IHttpListener.b(int direction) {
+  void nsoftware.core.IHttpListener.OnStartTransfer(int direction) {
     if (onStartTransfer != null) {
       HttpStartTransferEventArgs e = new HttpStartTransferEventArgs();
       e._Direction = direction;
@@ -218,7 +218,7 @@ namespace nsoftware.IPWorks {
   /// <summary>
   /// The byte count and the raw bytes are passed on as the core gives them.
   /// </summary>
-  void nsoftware.core.IHttpListener.a(int direction, int bytesTransferred, byte[] text) {
+  void nsoftware.core.IHttpListener.OnTransfer(int direction, int bytesTransferred, byte[] text) {
     if (onTransfer != null) {
       HttpTransferEventArgs e = new HttpTransferEventArgs();
       e._Direction = direction;

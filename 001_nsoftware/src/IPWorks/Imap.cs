@@ -11,7 +11,7 @@ namespace nsoftware.IPWorks {
     public class ImapEndTransferEventArgs{
   
     }
-
+#if DUPLICATE_EVENT_ARGS // these classes are built from their own Imap*EventArgs.cs files
     /// <summary>
     /// The fields are internal, so only the component fills them before firing. Handlers get
     /// read-only properties, and because one args object goes to every handler in the chain, no
@@ -205,14 +205,14 @@ namespace nsoftware.IPWorks {
         internal string _Message;
 
     }
-
+#endif
     /// <summary>
     /// This type carries no data; a handler learns only that the event fired.
     /// </summary>
     public class ImapStartTransferEventArgs{
   
     }
-
+#if DUPLICATE_EVENT_ARGS
     /// <summary>
     /// BytesTransferred is an int, so a count past 2,147,483,647 bytes cannot be reported.
     /// </summary>
@@ -234,7 +234,7 @@ namespace nsoftware.IPWorks {
         internal string _Text;
 
     }
-
+#endif
   
   /// <summary>
   ///   The Imap component is used to upload and download email messages with an IMAP server.

@@ -64,7 +64,7 @@ namespace nsoftware.IPWorks {
 		/// notification is dropped. description is turned into a managed string with
 		/// StringValue.ToNativeString.
 		/// </summary>
-		void nsoftware.core.ConnectionListener2.a(int errorCode, nsoftware.core.Interop.StringValue description) {
+		void nsoftware.core.ConnectionListener2.OnLookupError(int errorCode, nsoftware.core.Interop.StringValue description) {
 			if (errorHandler != null) {
 				IpinfoErrorEventArgs e = new IpinfoErrorEventArgs();
 					e._ErrorCode = errorCode;
@@ -76,7 +76,7 @@ namespace nsoftware.IPWorks {
 		/// Raises OnRequestComplete with the request id, the status code and the converted
 		/// description. Nothing happens when no handler is attached.
 		/// </summary>
-		void nsoftware.core.ConnectionListener2.a(int requestId, int statusCode, nsoftware.core.Interop.StringValue description) {
+		void nsoftware.core.ConnectionListener2.OnLookupResult(int requestId, int statusCode, nsoftware.core.Interop.StringValue description) {
 			if (requestCompleteHandler != null) {
 				IpinfoRequestCompleteEventArgs e = new IpinfoRequestCompleteEventArgs();
 					e._RequestId = requestId;

@@ -118,7 +118,7 @@ public sealed partial class Mcast : System.ComponentModel.Component, nsoftware.c
 	/// The datagram array is stored by reference, so every handler sees the same array and any
 	/// change one handler makes is visible to the next.
 	/// </summary>
-	void nsoftware.core.IMcastEvents.FireDataIn(byte[] datagram, nsoftware.core.Interop.StringValue sourceAddress, int sourcePort) {
+	void nsoftware.core.IMcastEvents.OnDataIn(byte[] datagram, nsoftware.core.Interop.StringValue sourceAddress, int sourcePort) {
 		if (onDataIn != null) {
 			McastDataInEventArgs e = new McastDataInEventArgs();
 			e._DatagramB = datagram;
@@ -135,7 +135,7 @@ public sealed partial class Mcast : System.ComponentModel.Component, nsoftware.c
 		[System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)]
 		remove { onError -= value; }
 	}
-	void nsoftware.core.IMcastEvents.FireError(int errorCode, nsoftware.core.Interop.StringValue description) {
+	void nsoftware.core.IMcastEvents.OnError(int errorCode, nsoftware.core.Interop.StringValue description) {
 		if (onError != null) {
 			McastErrorEventArgs e = new McastErrorEventArgs();
 			e._ErrorCode = errorCode;
@@ -154,7 +154,7 @@ public sealed partial class Mcast : System.ComponentModel.Component, nsoftware.c
 	/// <summary>
 	/// The args carry no data, and a fresh instance is created for each call.
 	/// </summary>
-	void nsoftware.core.IMcastEvents.FireReadyToSend() {
+	void nsoftware.core.IMcastEvents.OnReadyToSend() {
 		if (onReadyToSend != null) {
 			McastReadyToSendEventArgs e = new McastReadyToSendEventArgs();
 			onReadyToSend(this, e);

@@ -25,6 +25,26 @@ namespace nsoftware.IPWorks {
 		/// <summary>
 		/// Chains to the string-taking constructor with a null argument.
 		/// </summary>
+		public Mime(string runtimeLicense) {
+		  obj = new nsoftware.core.MimeMessage(this, new object());
+		  _PartContentDisposition = new PartContentDispositionIndexer(obj);
+		  _PartContentDispositionAttr = new PartContentDispositionAttrIndexer(obj);
+		  _PartContentId = new PartContentIdIndexer(obj);
+		  _PartContentType = new PartContentTypeIndexer(obj);
+		  _PartContentTypeAttr = new PartContentTypeAttrIndexer(obj);
+		  _PartDecodedFile = new PartDecodedFileIndexer(obj);
+		  _PartDecodedStringB = new PartDecodedStringBIndexer(obj);
+		  _PartDecodedString = new PartDecodedStringIndexer(obj);
+		  _PartEncoding = new PartEncodingIndexer(obj);
+		  _PartFilename = new PartFilenameIndexer(obj);
+		  _PartHeaders = new PartHeadersIndexer(obj);
+		  _PartName = new PartNameIndexer(obj);
+		  _PartSize = new PartSizeIndexer(obj);
+		  lock (licenseManagerLock) {
+		    nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+		  }
+		}
+
 		public Mime() : this((string)null) {
 		}
 
@@ -101,7 +121,7 @@ namespace nsoftware.IPWorks {
 			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetBoundary()); }
 			set {
 				try {
-					obj.g(nsoftware.core.Interop.StringValue.FromText(value));
+					obj.SetBoundary(nsoftware.core.Interop.StringValue.FromText(value));
 				} catch (nsoftware.core.CoreException ex) {
 					throw new IPWorksException(ex);
 				}
@@ -113,7 +133,7 @@ namespace nsoftware.IPWorks {
 			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetContentType()); }
 			set {
 				try {
-					obj.f(nsoftware.core.Interop.StringValue.FromText(value));
+					obj.SetContentType(nsoftware.core.Interop.StringValue.FromText(value));
 				} catch (nsoftware.core.CoreException ex) {
 					throw new IPWorksException(ex);
 				}
@@ -125,7 +145,7 @@ namespace nsoftware.IPWorks {
 			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetContentTypeParams()); }
 			set {
 				try {
-					obj.c(nsoftware.core.Interop.StringValue.FromText(value));
+					obj.SetContentTypeParams(nsoftware.core.Interop.StringValue.FromText(value));
 				} catch (nsoftware.core.CoreException ex) {
 					throw new IPWorksException(ex);
 				}
@@ -178,7 +198,7 @@ namespace nsoftware.IPWorks {
 			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetHeader()); }
 			set {
 				try {
-					obj.e(nsoftware.core.Interop.StringValue.FromText(value));
+					obj.SetHeader(nsoftware.core.Interop.StringValue.FromText(value));
 				} catch (nsoftware.core.CoreException ex) {
 					throw new IPWorksException(ex);
 				}
@@ -244,6 +264,7 @@ namespace nsoftware.IPWorks {
 		/// </summary>
 		public class PartContentDispositionIndexer {
 			private nsoftware.core.MimeMessage obj;
+			internal PartContentDispositionIndexer(nsoftware.core.MimeMessage obj) { this.obj = obj; }
 			/// <summary>The 'Content-Disposition' header (including parameters) of the MIME part.</summary>
 			public string this[int index] {
 				get {
@@ -255,7 +276,7 @@ namespace nsoftware.IPWorks {
 				}
 				set {
 					try {
-						obj.a(index, nsoftware.core.Interop.StringValue.FromText(value));
+						obj.SetPartDisposition(index, nsoftware.core.Interop.StringValue.FromText(value));
 					} catch (nsoftware.core.CoreException ex) {
 						throw new IPWorksException(ex);
 					}
@@ -272,6 +293,7 @@ namespace nsoftware.IPWorks {
 
 		public class PartContentDispositionAttrIndexer {
 			private nsoftware.core.MimeMessage obj;
+			internal PartContentDispositionAttrIndexer(nsoftware.core.MimeMessage obj) { this.obj = obj; }
 			/// <summary>The value from the 'Content-Disposition' header of the part, without parameters.</summary>
 			public string this[int index] {
 				get {
@@ -300,6 +322,7 @@ namespace nsoftware.IPWorks {
 
 		public class PartContentIdIndexer {
 			private nsoftware.core.MimeMessage obj;
+			internal PartContentIdIndexer(nsoftware.core.MimeMessage obj) { this.obj = obj; }
 			/// <summary>The value of the 'Content-ID' header of the MIME part.</summary>
 			public string this[int index] {
 				get {
@@ -328,6 +351,7 @@ namespace nsoftware.IPWorks {
 
 		public class PartContentTypeIndexer {
 			private nsoftware.core.MimeMessage obj;
+			internal PartContentTypeIndexer(nsoftware.core.MimeMessage obj) { this.obj = obj; }
 			/// <summary>The 'Content-Type' header (including parameters) of the MIME part.</summary>
 			public string this[int index] {
 				get {
@@ -356,6 +380,7 @@ namespace nsoftware.IPWorks {
 
 		public class PartContentTypeAttrIndexer {
 			private nsoftware.core.MimeMessage obj;
+			internal PartContentTypeAttrIndexer(nsoftware.core.MimeMessage obj) { this.obj = obj; }
 			/// <summary>The value from the 'Content-Type' header of the part, without parameters.</summary>
 			public string this[int index] {
 				get {
@@ -384,6 +409,7 @@ namespace nsoftware.IPWorks {
 
 		public class PartDecodedFileIndexer {
 			private nsoftware.core.MimeMessage obj;
+			internal PartDecodedFileIndexer(nsoftware.core.MimeMessage obj) { this.obj = obj; }
 			/// <summary>The decoded part file name.</summary>
 			public string this[int index] {
 				get {
@@ -416,6 +442,7 @@ namespace nsoftware.IPWorks {
 		/// </summary>
 		public class PartDecodedStringBIndexer {
 			private nsoftware.core.MimeMessage obj;
+			internal PartDecodedStringBIndexer(nsoftware.core.MimeMessage obj) { this.obj = obj; }
 			/// <summary>The decoded content of the MIME part.</summary>
 			public byte[] this[int index] {
 				get {
@@ -444,6 +471,7 @@ namespace nsoftware.IPWorks {
 
 		public class PartDecodedStringIndexer {
 			private nsoftware.core.MimeMessage obj;
+			internal PartDecodedStringIndexer(nsoftware.core.MimeMessage obj) { this.obj = obj; }
 			/// <summary>The decoded content of the MIME part.</summary>
 			public string this[int index] {
 				get {
@@ -476,6 +504,7 @@ namespace nsoftware.IPWorks {
 		/// </summary>
 		public class PartEncodingIndexer {
 			private nsoftware.core.MimeMessage obj;
+			internal PartEncodingIndexer(nsoftware.core.MimeMessage obj) { this.obj = obj; }
 			/// <summary>The value of the 'Content-Transfer-Encoding' header of the MIME part.</summary>
 			public MimePartEncodings this[int index] {
 				get {
@@ -504,6 +533,7 @@ namespace nsoftware.IPWorks {
 
 		public class PartFilenameIndexer {
 			private nsoftware.core.MimeMessage obj;
+			internal PartFilenameIndexer(nsoftware.core.MimeMessage obj) { this.obj = obj; }
 			/// <summary>The name of the part file (if any).</summary>
 			public string this[int index] {
 				get {
@@ -532,6 +562,7 @@ namespace nsoftware.IPWorks {
 
 		public class PartHeadersIndexer {
 			private nsoftware.core.MimeMessage obj;
+			internal PartHeadersIndexer(nsoftware.core.MimeMessage obj) { this.obj = obj; }
 			/// <summary>The headers of the MIME part.</summary>
 			public string this[int index] {
 				get {
@@ -543,7 +574,7 @@ namespace nsoftware.IPWorks {
 				}
 				set {
 					try {
-						obj.b(index, nsoftware.core.Interop.StringValue.FromText(value));
+						obj.SetPartHeader(index, nsoftware.core.Interop.StringValue.FromText(value));
 					} catch (nsoftware.core.CoreException ex) {
 						throw new IPWorksException(ex);
 					}
@@ -560,6 +591,7 @@ namespace nsoftware.IPWorks {
 
 		public class PartNameIndexer {
 			private nsoftware.core.MimeMessage obj;
+			internal PartNameIndexer(nsoftware.core.MimeMessage obj) { this.obj = obj; }
 			/// <summary>The name of the part (from the 'name' parameter of the 'Content-Type' header).</summary>
 			public string this[int index] {
 				get {
@@ -591,6 +623,7 @@ namespace nsoftware.IPWorks {
 		/// </summary>
 		public class PartSizeIndexer {
 			private nsoftware.core.MimeMessage obj;
+			internal PartSizeIndexer(nsoftware.core.MimeMessage obj) { this.obj = obj; }
 			/// <summary>The size (in bytes) of the MIME part.</summary>
 			public int this[int index] {
 				get {

@@ -17,6 +17,13 @@ namespace nsoftware.IPWorks {
 
 		private static readonly object licenseManagerLock = new object();
 
+		public Netcode(string runtimeLicense) {
+		  obj = new nsoftware.core.ContentCodec(this, new object());
+		  lock (licenseManagerLock) {
+		    nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+		  }
+		}
+
 		public Netcode() : this((string)null) {
 		}
 
@@ -45,7 +52,7 @@ namespace nsoftware.IPWorks {
 		/// Nothing is allocated when OnProgress has no subscriber; the handlers run on the calling
 		/// thread.
 		/// </summary>
-		void nsoftware.core.ProgressSink.a(int percentDone) {
+		void nsoftware.core.ProgressSink.OnProgress(int percentDone) {
 			if (progressHandler != null) {
 				NetcodeProgressEventArgs args = new NetcodeProgressEventArgs();
 				args._PercentDone = percentDone;

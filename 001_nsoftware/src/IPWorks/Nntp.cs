@@ -410,7 +410,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   /// Core callback for the end of a transfer. The args object is built only when a handler is
   /// attached, so with no subscribers the callback does nothing.
   /// </summary>
-  void nsoftware.core.INntpEvents.OnEndTransfer() {
+  void nsoftware.core.INntpEvents.OnEnd() {
     if (OnEndTransferList != null) {
       NntpEndTransferEventArgs args = new NntpEndTransferEventArgs();
       // Handlers run synchronously inside the core callback. A slow handler holds up the core
@@ -431,7 +431,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   /// Text arguments arrive as core StringValue and are converted to .NET strings before the handler
   /// runs. Numeric and boolean values are copied straight across.
   /// </summary>
-  void nsoftware.core.INntpEvents.OnGroupList(nsoftware.core.Interop.StringValue group, int firstArticle, int lastArticle, bool canPost) {
+  void nsoftware.core.INntpEvents.OnGroup(nsoftware.core.Interop.StringValue group, int firstArticle, int lastArticle, bool canPost) {
     if (OnGroupListList != null) {
       NntpGroupListEventArgs args = new NntpGroupListEventArgs();
       args._Group = nsoftware.core.Interop.StringValue.ToNativeString(group);
@@ -441,7 +441,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
       OnGroupListList(this, args);
     }
   }
-  void nsoftware.core.INntpEvents.OnGroupOverview(int articleNumber, nsoftware.core.Interop.StringValue subject, nsoftware.core.Interop.StringValue from, nsoftware.core.Interop.StringValue articleDate, nsoftware.core.Interop.StringValue messageId, nsoftware.core.Interop.StringValue references, int articleSize, int articleLines, nsoftware.core.Interop.StringValue otherHeaders) {
+  void nsoftware.core.INntpEvents.OnOverviewEntry(int articleNumber, nsoftware.core.Interop.StringValue subject, nsoftware.core.Interop.StringValue from, nsoftware.core.Interop.StringValue articleDate, nsoftware.core.Interop.StringValue messageId, nsoftware.core.Interop.StringValue references, int articleSize, int articleLines, nsoftware.core.Interop.StringValue otherHeaders) {
     if (OnGroupOverviewList != null) {
       NntpGroupOverviewEventArgs args = new NntpGroupOverviewEventArgs();
       args._ArticleNumber = articleNumber;
@@ -456,7 +456,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
       OnGroupOverviewList(this, args);
     }
   }
-  void nsoftware.core.INntpEvents.OnGroupSearch(int articleNumber, nsoftware.core.Interop.StringValue header) {
+  void nsoftware.core.INntpEvents.OnResponse(int articleNumber, nsoftware.core.Interop.StringValue header) {
     if (OnGroupSearchList != null) {
       NntpGroupSearchEventArgs args = new NntpGroupSearchEventArgs();
       args._ArticleNumber = articleNumber;
@@ -472,7 +472,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
       OnHeaderList(this, args);
     }
   }
-  void nsoftware.core.INntpEvents.OnPITrail(int direction, nsoftware.core.Interop.StringValue message) {
+  void nsoftware.core.INntpEvents.OnStatus(int direction, nsoftware.core.Interop.StringValue message) {
     if (OnPITrailList != null) {
       NntpPITrailEventArgs args = new NntpPITrailEventArgs();
       args._Direction = direction;
@@ -480,7 +480,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
       OnPITrailList(this, args);
     }
   }
-  void nsoftware.core.INntpEvents.OnStartTransfer() {
+  void nsoftware.core.INntpEvents.OnBegin() {
     if (OnStartTransferList != null) {
       NntpStartTransferEventArgs args = new NntpStartTransferEventArgs();
       OnStartTransferList(this, args);
@@ -490,7 +490,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   /// The byte array from the core is stored as is, with no copy made here. Handlers therefore
   /// receive the same buffer the core passed in.
   /// </summary>
-  void nsoftware.core.INntpEvents.OnTransfer(int bytesTransferred, byte[] text, bool EOL) {
+  void nsoftware.core.INntpEvents.OnArticleData(int bytesTransferred, byte[] text, bool EOL) {
     if (OnTransferList != null) {
       NntpTransferEventArgs args = new NntpTransferEventArgs();
       args._BytesTransferred = bytesTransferred;
@@ -513,7 +513,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   }
   
   // Specifies which action should be performed when Process is called.
-  [System.ComponentModel.DefaultValueAttribute(NntpActions.acNone)] 
+  [System.ComponentModel.DefaultValueAttribute(NntpActions.nntpIdle)] 
   public NntpActions Action {
     get {
       // The core's integer is cast straight to NntpActions. A code with no matching enum member
@@ -755,7 +755,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   }
   
   // Determines the type of firewall to connect through.
-  [System.ComponentModel.DefaultValueAttribute(NntpFirewallTypes.ftNone)] 
+  [System.ComponentModel.DefaultValueAttribute(NntpFirewallTypes.fwNone)] 
   public NntpFirewallTypes FirewallType {
     get {
       // As with Action, the raw core integer is cast without validation.

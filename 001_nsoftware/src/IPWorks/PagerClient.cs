@@ -92,7 +92,7 @@ namespace nsoftware.IPWorks {
 		/// Called by the engine through ISnppListener. The explicit implementation keeps it off
 		/// PagerClient's public surface.
 		/// </summary>
-		void core.ISnppListener.FireError(int errorCode, core.Interop.StringValue description) {
+		void core.ISnppListener.OnError(int errorCode, core.Interop.StringValue description) {
 			// The event data, including the string conversion, is built only when at least one
 			// handler is attached, so nothing is allocated when nobody listens.
 			if (onError != null) {
@@ -124,7 +124,7 @@ namespace nsoftware.IPWorks {
 		/// Works the same way as FireError. The direction value is passed through as the int the
 		/// engine supplied.
 		/// </summary>
-		void core.ISnppListener.FirePITrail(int direction, core.Interop.StringValue message) {
+		void core.ISnppListener.OnStatus(int direction, core.Interop.StringValue message) {
 			if (onPITrail != null) {
 				SnppPITrailEventArgs e = new SnppPITrailEventArgs();
 				e._Direction = direction;

@@ -250,7 +250,7 @@ public sealed partial class Rexec : Component
   /// The relay calls this. The event args are built only when a handler is attached; with none, the
   /// notification is dropped without effect.
   /// </summary>
-  void nsoftware.core.IRexecEvents.FireConnected (int statusCode, nsoftware.core.Interop.StringValue description) {
+  void nsoftware.core.IRexecEvents.a(int statusCode, nsoftware.core.Interop.StringValue description) {
     if (onConnected != null) {
       RexecConnectedEventArgs e = new RexecConnectedEventArgs();
       e._StatusCode = statusCode;
@@ -261,7 +261,7 @@ public sealed partial class Rexec : Component
     }
   }
 
-  void nsoftware.core.IRexecEvents.FireDisconnected (int statusCode, nsoftware.core.Interop.StringValue description) {
+  void nsoftware.core.IRexecEvents.b(int statusCode, nsoftware.core.Interop.StringValue description) {
     if (onDisconnected != null) {
       RexecDisconnectedEventArgs e = new RexecDisconnectedEventArgs();
       e._StatusCode = statusCode;
@@ -270,7 +270,7 @@ public sealed partial class Rexec : Component
     }
   }
 
-  void nsoftware.core.IRexecEvents.FireError (int errorCode, nsoftware.core.Interop.StringValue description) {
+  void nsoftware.core.IRexecEvents.c(int errorCode, nsoftware.core.Interop.StringValue description) {
     if (onError != null) {
       RexecErrorEventArgs e = new RexecErrorEventArgs();
       e._ErrorCode = errorCode;
@@ -283,7 +283,7 @@ public sealed partial class Rexec : Component
   /// The byte array is stored as given and shared by every handler through the same args object, so
   /// a handler that changes it alters what later handlers see.
   /// </summary>
-  void nsoftware.core.IRexecEvents.FireStderr (byte[] text, bool EOL) {
+  void nsoftware.core.IRexecEvents.a(byte[] text, bool EOL) {
     if (onStderr != null) {
       RexecStderrEventArgs e = new RexecStderrEventArgs();
       e._TextB = text;
@@ -296,7 +296,7 @@ public sealed partial class Rexec : Component
   /// This follows the same rule as FireStderr: nothing is built when OnStdout has no handler, and
   /// all handlers share one args instance and one array.
   /// </summary>
-  void nsoftware.core.IRexecEvents.FireStdout (byte[] text, bool EOL) {
+  void nsoftware.core.IRexecEvents.b(byte[] text, bool EOL) {
     if (onStdout != null) {
       RexecStdoutEventArgs e = new RexecStdoutEventArgs();
       e._TextB = text;

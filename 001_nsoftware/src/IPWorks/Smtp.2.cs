@@ -122,7 +122,7 @@ namespace nsoftware.IPWorks {
         /// a(int, StringValue), a(StringValue) and a(int) each raise a different event, so changing
         /// one signature changes which event fires.
         /// </summary>
-        void IProtocolEvents.a() {
+        void IProtocolEvents.FireEndTransfer() {
             if (endTransferHandler != null) {
                 SmtpEndTransferEventArgs e = new SmtpEndTransferEventArgs();
                 endTransferHandler(this, e);
@@ -133,7 +133,7 @@ namespace nsoftware.IPWorks {
         /// The code and the description are copied into the argument object before any handler
         /// runs. The description is converted from StringValue to a native string here.
         /// </summary>
-        void IProtocolEvents.a(int errorCode, StringValue description) {
+        void IProtocolEvents.FireError(int errorCode, StringValue description) {
             if (errorHandler != null) {
                 SmtpErrorEventArgs e = new SmtpErrorEventArgs();
                 e._ErrorCode = errorCode;
@@ -145,7 +145,7 @@ namespace nsoftware.IPWorks {
         /// <summary>
         /// Each call carries exactly one address and produces its own OnExpand event.
         /// </summary>
-        void IProtocolEvents.a(StringValue address) {
+        void IProtocolEvents.FireResponse(StringValue address) {
             if (expandHandler != null) {
                 SmtpExpandEventArgs e = new SmtpExpandEventArgs();
                 e._Address = StringValue.ToNativeString(address);
@@ -156,7 +156,7 @@ namespace nsoftware.IPWorks {
         /// <summary>
         /// The direction value is passed through as the raw integer without mapping.
         /// </summary>
-        void IProtocolEvents.b(int direction, StringValue message) {
+        void IProtocolEvents.FireTrail(int direction, StringValue message) {
             if (piTrailHandler != null) {
                 SmtpPITrailEventArgs e = new SmtpPITrailEventArgs();
                 e._Direction = direction;
@@ -168,7 +168,7 @@ namespace nsoftware.IPWorks {
         /// <summary>
         /// Like the parameterless a(), this event carries no data.
         /// </summary>
-        void IProtocolEvents.b() {
+        void IProtocolEvents.FireStartTransfer() {
             if (startTransferHandler != null) {
                 SmtpStartTransferEventArgs e = new SmtpStartTransferEventArgs();
                 startTransferHandler(this, e);
@@ -178,7 +178,7 @@ namespace nsoftware.IPWorks {
         /// <summary>
         /// bytesTransferred is copied as given; no running total is kept at this level.
         /// </summary>
-        void IProtocolEvents.a(int bytesTransferred) {
+        void IProtocolEvents.FireTransfer(int bytesTransferred) {
             if (transferHandler != null) {
                 SmtpTransferEventArgs e = new SmtpTransferEventArgs();
                 e._BytesTransferred = bytesTransferred;

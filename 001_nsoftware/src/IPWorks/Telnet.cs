@@ -32,7 +32,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
   /// Every fire_ method returns early when no handler is attached, so no event arguments are built
   /// for events nobody observes.
   /// </summary>
-  void IDecoderListener.fire_OnCommand(int commandCode) {
+  void IDecoderListener.a(int commandCode) {
     if (OnCommand == null) {
       return;
     }
@@ -44,7 +44,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
     OnCommand.Invoke(this, e);
   }
 
-  void IDecoderListener.fire_OnConnected(int statusCode, StringValue description) {
+  void IDecoderListener.a(int statusCode, StringValue description) {
     if (OnConnected == null) {
       return;
     }
@@ -56,7 +56,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
     OnConnected.Invoke(this, e);
   }
 
-  void IDecoderListener.fire_OnDataIn(byte[] text) {
+  void IDecoderListener.a(byte[] text) {
     if (OnDataIn == null) {
       return;
     }
@@ -68,7 +68,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
     OnDataIn.Invoke(this, e);
   }
 
-  void IDecoderListener.fire_OnDisconnected(int statusCode, StringValue description) {
+  void IDecoderListener.b(int statusCode, StringValue description) {
     if (OnDisconnected == null) {
       return;
     }
@@ -79,7 +79,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
     OnDisconnected.Invoke(this, e);
   }
 
-  void IDecoderListener.fire_OnDo(int optionCode) {
+  void IDecoderListener.b(int optionCode) {
     if (OnDo == null) {
       return;
     }
@@ -89,7 +89,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
     OnDo.Invoke(this, e);
   }
 
-  void IDecoderListener.fire_OnDont(int optionCode) {
+  void IDecoderListener.c(int optionCode) {
     if (OnDont == null) {
       return;
     }
@@ -99,7 +99,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
     OnDont.Invoke(this, e);
   }
 
-  void IDecoderListener.fire_OnError(int errorCode, StringValue description) {
+  void IDecoderListener.c(int errorCode, StringValue description) {
     if (OnError == null) {
       return;
     }
@@ -110,7 +110,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
     OnError.Invoke(this, e);
   }
 
-  void IDecoderListener.fire_OnReadyToSend() {
+  void IDecoderListener.a() {
     if (OnReadyToSend == null) {
       return;
     }
@@ -119,7 +119,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
     OnReadyToSend.Invoke(this, e);
   }
 
-  void IDecoderListener.fire_OnSubOption(byte[] subOption) {
+  void IDecoderListener.b(byte[] subOption) {
     if (OnSubOption == null) {
       return;
     }
@@ -130,7 +130,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
     OnSubOption.Invoke(this, e);
   }
 
-  void IDecoderListener.fire_OnWill(int optionCode) {
+  void IDecoderListener.d(int optionCode) {
     if (OnWill == null) {
       return;
     }
@@ -140,7 +140,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
     OnWill.Invoke(this, e);
   }
 
-  void IDecoderListener.fire_OnWont(int optionCode) {
+  void IDecoderListener.e(int optionCode) {
     if (OnWont == null) {
       return;
     }

@@ -18,7 +18,7 @@ public sealed partial class Tftp : Component, ITftpEventSink {
   /// <summary>
   /// Same pattern as Telnet: with no handler attached, nothing is allocated or raised.
   /// </summary>
-  void ITftpEventSink.fire_OnEndTransfer() {
+  void ITftpEventSink.OnEndTransfer() {
     if (OnEndTransfer == null) {
       return;
     }
@@ -27,7 +27,7 @@ public sealed partial class Tftp : Component, ITftpEventSink {
     OnEndTransfer.Invoke(this, e);
   }
 
-  void ITftpEventSink.fire_OnError(int errorCode, StringValue description) {
+  void ITftpEventSink.OnError(int errorCode, StringValue description) {
     if (OnError == null) {
       return;
     }
@@ -39,7 +39,7 @@ public sealed partial class Tftp : Component, ITftpEventSink {
     OnError.Invoke(this, e);
   }
 
-  void ITftpEventSink.fire_OnStartTransfer() {
+  void ITftpEventSink.OnStartTransfer() {
     if (OnStartTransfer == null) {
       return;
     }
@@ -48,7 +48,7 @@ public sealed partial class Tftp : Component, ITftpEventSink {
     OnStartTransfer.Invoke(this, e);
   }
 
-  void ITftpEventSink.fire_OnTransfer(int bytesTransferred, byte[] text) {
+  void ITftpEventSink.OnTransfer(int bytesTransferred, byte[] text) {
     if (OnTransfer == null) {
       return;
     }

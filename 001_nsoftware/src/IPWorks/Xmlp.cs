@@ -35,6 +35,20 @@ namespace nsoftware.IPWorks
 
     private static readonly Object licenseManagerLock = new Object();
 
+    public Xmlp(string runtimeLicense) {
+      obj = new nsoftware.core.MarkupParser(this, new object());
+      _AttrName = new AttrNameIndexer(obj);
+      _AttrNamespace = new AttrNamespaceIndexer(obj);
+      _AttrPrefix = new AttrPrefixIndexer(obj);
+      _AttrValue = new AttrValueIndexer(obj);
+      _Elements = new ElementsIndexer(obj);
+      _Namespaces = new NamespacesIndexer(obj);
+      _Prefixes = new PrefixesIndexer(obj);
+      lock (licenseManagerLock) {
+        nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+      }
+    }
+
     public Xmlp() : this(null) {}
     
     /// <summary>
@@ -312,6 +326,7 @@ namespace nsoftware.IPWorks
     /// </summary>
     public class AttrNameIndexer {
       private nsoftware.core.MarkupParser obj;
+      internal AttrNameIndexer(nsoftware.core.MarkupParser obj) { this.obj = obj; }
       
       public string this[int index] {
         get {
@@ -326,6 +341,7 @@ namespace nsoftware.IPWorks
     }   
     public class AttrNamespaceIndexer {
       private nsoftware.core.MarkupParser obj;
+      internal AttrNamespaceIndexer(nsoftware.core.MarkupParser obj) { this.obj = obj; }
       
       public string this[int index] {
         get {
@@ -340,6 +356,7 @@ namespace nsoftware.IPWorks
     }   
     public class AttrPrefixIndexer {
       private nsoftware.core.MarkupParser obj;
+      internal AttrPrefixIndexer(nsoftware.core.MarkupParser obj) { this.obj = obj; }
       
       public string this[int index] {
         get {
@@ -354,6 +371,7 @@ namespace nsoftware.IPWorks
     }   
     public class AttrValueIndexer {
       private nsoftware.core.MarkupParser obj;
+      internal AttrValueIndexer(nsoftware.core.MarkupParser obj) { this.obj = obj; }
       
       public string this[int index] {
         get {
@@ -368,6 +386,7 @@ namespace nsoftware.IPWorks
     }   
     public class ElementsIndexer {
       private nsoftware.core.MarkupParser obj;
+      internal ElementsIndexer(nsoftware.core.MarkupParser obj) { this.obj = obj; }
       
       public string this[int index] {
         get {
@@ -384,6 +403,7 @@ namespace nsoftware.IPWorks
     }   
     public class NamespacesIndexer {
       private nsoftware.core.MarkupParser obj;
+      internal NamespacesIndexer(nsoftware.core.MarkupParser obj) { this.obj = obj; }
       
       public string this[int index] {
         get {
@@ -398,6 +418,7 @@ namespace nsoftware.IPWorks
     }   
     public class PrefixesIndexer {
       private nsoftware.core.MarkupParser obj;
+      internal PrefixesIndexer(nsoftware.core.MarkupParser obj) { this.obj = obj; }
       
       public string this[int index] {
         get {
@@ -875,6 +896,7 @@ namespace nsoftware.IPWorks
   /// <remarks>See the Code property for an explanation of the error condition.</remarks>
   public partial class IPWorksException : Exception {
     private nsoftware.core.CoreException ce;
+    internal IPWorksException(nsoftware.core.CoreException ce) : base(ce.Message, ce) { this.ce = ce; }
     /// <summary>A code paired with the error.</summary>
     public int Code {
       // Returns -1 when no CoreException is attached. The setter discards the value, so Code
@@ -1233,5 +1255,113 @@ namespace nsoftware.IPWorks
     /// </summary>
     protRexec = 0,
     protRshell = 1
+  }
+  /// <summary>
+  /// Possible values for <c>FirewallType</c> in Rexec.
+  /// </summary>
+  public enum RexecFirewallTypes {
+    fwNone = 0,
+    fwTunnel = 1,
+    fwSOCKS4 = 2,
+    fwSOCKS5 = 3
+  }
+  /// <summary>
+  /// Possible values for <c>FirewallType</c> in Rshell.
+  /// </summary>
+  public enum RshellFirewallTypes {
+    fwNone = 0,
+    fwTunnel = 1,
+    fwSOCKS4 = 2,
+    fwSOCKS5 = 3
+  }
+  /// <summary>
+  /// Possible values for <c>FirewallType</c> in Smtp.
+  /// </summary>
+  public enum SmtpFirewallTypes {
+    fwNone = 0,
+    fwTunnel = 1,
+    fwSOCKS4 = 2,
+    fwSOCKS5 = 3
+  }
+  /// <summary>
+  /// Possible values for <c>FirewallType</c> in Snpp.
+  /// </summary>
+  public enum SnppFirewallTypes {
+    fwNone = 0,
+    fwTunnel = 1,
+    fwSOCKS4 = 2,
+    fwSOCKS5 = 3
+  }
+  /// <summary>
+  /// Possible values for <c>FirewallType</c> in Soap.
+  /// </summary>
+  public enum SoapFirewallTypes {
+    fwNone = 0,
+    fwTunnel = 1,
+    fwSOCKS4 = 2,
+    fwSOCKS5 = 3
+  }
+  /// <summary>
+  /// Possible values for <c>FirewallType</c> in Telnet.
+  /// </summary>
+  public enum TelnetFirewallTypes {
+    fwNone = 0,
+    fwTunnel = 1,
+    fwSOCKS4 = 2,
+    fwSOCKS5 = 3
+  }
+  /// <summary>
+  /// Possible values for <c>FirewallType</c> in Webupload.
+  /// </summary>
+  public enum WebuploadFirewallTypes {
+    fwNone = 0,
+    fwTunnel = 1,
+    fwSOCKS4 = 2,
+    fwSOCKS5 = 3
+  }
+  /// <summary>
+  /// Possible values for <c>FirewallType</c> in Whois.
+  /// </summary>
+  public enum WhoisFirewallTypes {
+    fwNone = 0,
+    fwTunnel = 1,
+    fwSOCKS4 = 2,
+    fwSOCKS5 = 3
+  }
+  /// <summary>
+  /// Possible values for <c>Action</c> in Smtp.
+  /// </summary>
+  public enum SmtpActions {
+    smtpIdle = 0
+  }
+  /// <summary>
+  /// Possible values for <c>Action</c> in Snpp.
+  /// </summary>
+  public enum SnppActions {
+    snppIdle = 0
+  }
+  /// <summary>
+  /// Possible values for <c>Action</c> in Soap.
+  /// </summary>
+  public enum SoapActions {
+    soapIdle = 0
+  }
+  /// <summary>
+  /// Possible values for <c>Action</c> in Tftp.
+  /// </summary>
+  public enum TftpActions {
+    tftpIdle = 0
+  }
+  /// <summary>
+  /// Possible values for <c>Action</c> in Webupload.
+  /// </summary>
+  public enum WebuploadActions {
+    webuploadIdle = 0
+  }
+  /// <summary>
+  /// Possible values for <c>ValueFormat</c> in Soap.
+  /// </summary>
+  public enum SoapValueFormats {
+    vfText = 0
   }
 }

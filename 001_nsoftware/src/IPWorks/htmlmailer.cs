@@ -123,7 +123,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 			transferHandler -= value;
 		}
 	}
-	void ClientContext.FireEndTransfer() {
+	void ClientContext.FireDataEnd() {
 		// The args object is allocated only when a handler is attached. With no subscribers,
 		// firing the event costs nothing and cannot throw a null-delegate exception.
 		if (this.endTransferHandler != null) {
@@ -149,7 +149,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	/// The direction is passed through as the raw int received from the core, with no mapping to an
 	/// enum.
 	/// </summary>
-	void ClientContext.FirePITrail(int direction, StringValue message) {
+	void ClientContext.FireProgress(int direction, StringValue message) {
 		if (this.piTrailHandler != null) {
 			HtmlmailerPITrailEventArgs e = new HtmlmailerPITrailEventArgs();
 			e._Direction = direction;
@@ -158,7 +158,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 		}
 	}
 
-	void ClientContext.FireStartTransfer() {
+	void ClientContext.FireDataStart() {
 		if (this.startTransferHandler != null) {
 			HtmlmailerStartTransferEventArgs e = new HtmlmailerStartTransferEventArgs();
 			startTransferHandler(this, e);
@@ -168,7 +168,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	/// <summary>
 	/// The byte count is handed on unchanged as an int.
 	/// </summary>
-	void ClientContext.FireTransfer(int bytesTransferred) {
+	void ClientContext.FirePacket(int bytesTransferred) {
 		if (this.transferHandler != null) {
 			HtmlmailerTransferEventArgs e = new HtmlmailerTransferEventArgs();
 			e._BytesTransferred = bytesTransferred;

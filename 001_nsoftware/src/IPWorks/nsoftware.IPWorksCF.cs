@@ -240,7 +240,7 @@ namespace nsoftware.IPWorks {
 
 		/// <summary>Indicates the processing flow of mail to be handled.</summary>
 		
-		[System.ComponentModel.DefaultValueAttribute(PopActions.paRetrieveBody)]
+		[System.ComponentModel.DefaultValueAttribute(PopActions.popIdle)]
 		public PopActions Action {
 			// The cast accepts any int that obj returns, so a value outside PopActions comes back
 			// unchecked. DefaultValueAttribute only tells the designer which value needs no
@@ -836,7 +836,7 @@ namespace nsoftware.IPWorks {
 
 		/// <summary>A setting indicating the type of action when file transferring.</summary>
 		
-		[System.ComponentModel.DefaultValueAttribute(RcpActions.saPutFile)]
+		[System.ComponentModel.DefaultValueAttribute(RcpActions.rcpIdle)]
 		public RcpActions Action {
 			// The cast accepts any int that obj returns, so a value outside RcpActions comes back
 			// unchecked.
@@ -1037,7 +1037,7 @@ namespace nsoftware.IPWorks {
 
 		/// <summary>The protocol to use in transferring files to and from the server.</summary>
 		
-		[System.ComponentModel.DefaultValueAttribute(RcpProtocols.rpRCP)]
+		[System.ComponentModel.DefaultValueAttribute(RcpProtocols.protRexec)]
 		public RcpProtocols Protocol {
 			get { return (RcpProtocols) obj.GetMode();}
 			set {
@@ -1175,7 +1175,7 @@ namespace nsoftware.IPWorks {
 
 	}
 }
-
+#if DUPLICATE_EVENT_ARGS // these classes are built from Rexec.cs
 namespace nsoftware.IPWorks {
 	public class RexecConnectedEventArgs : System.EventArgs {
 		public int StatusCode {get {return _StatusCode;} }
@@ -1230,3 +1230,4 @@ namespace nsoftware.IPWorks {
 		internal bool _EOL;
 	}
 }
+#endif

@@ -44,7 +44,7 @@ public sealed partial class Udpport : System.ComponentModel.Component, nsoftware
 	/// The datagram array is put into the event arguments as is, not copied. Only the source
 	/// address is converted from the core string type before handlers run.
 	/// </summary>
-	void nsoftware.core.IUdpEvents.FireDataIn(byte[] datagram, nsoftware.core.Interop.StringValue sourceAddress, int sourcePort) {
+	void nsoftware.core.IUdpEvents.DatagramIn(byte[] datagram, nsoftware.core.Interop.StringValue sourceAddress, int sourcePort) {
 		if (_OnDataIn != null) {
 			UdpportDataInEventArgs e = new UdpportDataInEventArgs();
 			e._DatagramB = datagram;
@@ -69,7 +69,7 @@ public sealed partial class Udpport : System.ComponentModel.Component, nsoftware
 		remove {_OnError -= value;}
 	}
 
-	void nsoftware.core.IUdpEvents.FireError(int errorCode, nsoftware.core.Interop.StringValue description) {
+	void nsoftware.core.IUdpEvents.Message(int errorCode, nsoftware.core.Interop.StringValue description) {
 		if (_OnError != null) {
 			UdpportErrorEventArgs e = new UdpportErrorEventArgs();
 			e._ErrorCode = errorCode;

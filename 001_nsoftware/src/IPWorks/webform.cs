@@ -3,7 +3,7 @@ namespace nsoftware.IPWorks {
 /// Fields are internal, so only this assembly fills them before the event is raised. Handlers get
 /// read-only properties.
 /// </summary>
-public class WebformConnectedEventArgs : System.EventArgs {
+public class WebuploadConnectedEventArgs : System.EventArgs {
 	internal int _StatusCode;
 	/// <summary>
 	///   The status code to be returned by the destination HTTP server.
@@ -16,7 +16,7 @@ public class WebformConnectedEventArgs : System.EventArgs {
 	public string Description { get { return _Description; } }
 }
 
-public class WebformDisconnectedEventArgs : System.EventArgs {
+public class WebuploadDisconnectedEventArgs : System.EventArgs {
 	internal int _StatusCode;
 	/// <summary>
 	///   The status code returned by the remote host.
@@ -29,7 +29,7 @@ public class WebformDisconnectedEventArgs : System.EventArgs {
 	public string Description { get { return _Description; } }
 }
 
-public class WebformErrorEventArgs : System.EventArgs {
+public class WebuploadErrorEventArgs : System.EventArgs {
 	internal int _ErrorCode;
 	/// <summary>
 	///   The error code.
@@ -42,7 +42,7 @@ public class WebformErrorEventArgs : System.EventArgs {
 	public string Description { get { return _Description; } }
 }
 
-public class WebformHeaderEventArgs : System.EventArgs {
+public class WebuploadHeaderEventArgs : System.EventArgs {
 	internal string _Field;
 	/// <summary>
 	///   The name of the header field being returned.
@@ -59,7 +59,7 @@ public class WebformHeaderEventArgs : System.EventArgs {
 /// Expires is kept as a string rather than a DateTime, so no date parsing happens here. Secure is
 /// the only field that is not a string.
 /// </summary>
-public class WebformSetCookieEventArgs : System.EventArgs {
+public class WebuploadSetCookieEventArgs : System.EventArgs {
 	internal string _Name;
 	/// <summary>
 	///   The name of the cookie to be set.
@@ -95,7 +95,7 @@ public class WebformSetCookieEventArgs : System.EventArgs {
 /// <summary>
 /// BytesTransferred is a separate field; nothing here ties it to the length of TextB.
 /// </summary>
-public class WebformTransferEventArgs : System.EventArgs {
+public class WebuploadTransferEventArgs : System.EventArgs {
 	internal int _BytesTransferred;
 	/// <summary>
 	///   The number of bytes transferred from the service provider.

@@ -12,6 +12,11 @@ namespace nsoftware.core
 
 		internal bool Completed;
 		
+		internal AsyncResult(object value)
+		{
+			this.UserState = value;
+		}
+
 		/// <summary>
 		/// These constructors only set the completion flags after the state is stored.
 		/// </summary>

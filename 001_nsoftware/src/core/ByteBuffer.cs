@@ -268,6 +268,6 @@ namespace nsoftware.core {
             return result;
         }
 
-        private byte[] buffer;
+        private byte[] buffer = new byte[256];
     }
 }

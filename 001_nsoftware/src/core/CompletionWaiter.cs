@@ -11,8 +11,14 @@ namespace nsoftware.core
 	internal class CompletionWaiter
 	{
 		private System.AsyncCallback callback;
-		private System.Net.Sockets.Socket socket;
+		private SocketProxy socket;
 		internal bool Completed;
+
+		internal CompletionWaiter(SocketProxy socket, System.AsyncCallback callback)
+		{
+			this.socket = socket;
+			this.callback = callback;
+		}
 		internal void  WaitForCallback()
 		{
 			callback.Invoke(new AsyncResult(this.socket, true, true));

@@ -30,12 +30,17 @@ namespace nsoftware.core {
 		public static StringValue KeyStoreAlgorithm;
 
 		public bool IsDisposed;
-		protected internal MimeHeaderCodec Timeouts;
+		protected internal MimeHeaderCodec Timeouts = new MimeHeaderCodec();
 		
 		/// <summary>
 		/// Builds the shared CR/LF buffers once. They are public mutable arrays shared by every
 		/// instance, so nothing may write to them.
 		/// </summary>
+		public ComponentBase()
+		{
+			Timeouts.SetMode(0);
+		}
+
 		static ComponentBase()
 		{
 			EmptyBytes = new byte[0];

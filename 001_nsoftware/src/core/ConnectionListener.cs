@@ -381,7 +381,7 @@ namespace nsoftware.core
 				{
 					throw new CoreException(127);
 				}
-				host = StringValue.ObjectToString(connections[index].GetLocalAddress());
+				host = StringValue.FromText(StringValue.ObjectToString(connections[index].GetLocalAddress()));
 			}
 			return host;
 		}

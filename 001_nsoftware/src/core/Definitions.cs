@@ -101,7 +101,7 @@ namespace nsoftware.core
 
 		public void SoapAction(StringValue newValue)
 		{
-			soapAction = newValue != null ? newValue : ComponentBase.EmptyString;
+			soapAction = newValue != null ? newValue : ComponentBase.EmptyBuffer;
 		}
 
 		public StringValue MethodName()
@@ -112,7 +112,7 @@ namespace nsoftware.core
 
 		public void MethodName(StringValue newValue)
 		{
-			methodName = newValue != null ? newValue : ComponentBase.EmptyString;
+			methodName = newValue != null ? newValue : ComponentBase.EmptyBuffer;
 			soapAction = StringValue.Concat(StringValue.Concat(methodNamespace, StringValue.FromText("#")), methodName);
 		}
 
@@ -124,7 +124,7 @@ namespace nsoftware.core
 
 		public void MethodNamespace(StringValue newValue)
 		{
-			methodNamespace = newValue != null ? newValue : ComponentBase.EmptyString;
+			methodNamespace = newValue != null ? newValue : ComponentBase.EmptyBuffer;
 			soapAction = StringValue.Concat(StringValue.Concat(methodNamespace, StringValue.FromText("#")), methodName);
 		}
 
@@ -267,7 +267,7 @@ namespace nsoftware.core
 
 		public void EncodingStyle(StringValue newValue)
 		{
-			encodingStyle = newValue != null ? newValue : ComponentBase.EmptyString;
+			encodingStyle = newValue != null ? newValue : ComponentBase.EmptyBuffer;
 		}
 
 		public StringValue Header()
@@ -278,7 +278,7 @@ namespace nsoftware.core
 
 		public void ExtractBody(StringValue newValue)
 		{
-			header = newValue != null ? newValue : ComponentBase.EmptyString;
+			header = newValue != null ? newValue : ComponentBase.EmptyBuffer;
 		}
 
 		public StringValue GetRequestText2()
@@ -291,7 +291,7 @@ namespace nsoftware.core
 
 		public void SetRequestText(StringValue newValue)
 		{
-			base.SetBody(newValue != null ? MimeHeaderCodec.ToUtf8Bytes(newValue) : ComponentBase.EmptyBytes2);
+			base.SetBody(newValue != null ? MimeHeaderCodec.ToUtf8Bytes(newValue) : ComponentBase.EmptyBytes);
 		}
 
 		public int SequenceNumber()
@@ -548,7 +548,7 @@ namespace nsoftware.core
 
 				StringValue w = (StringValue)paramAttributes.GetAt(i);
 
-				w = (w != null) ? w.Length() != 0 ? StringValue.Concat(StringValue.FromText(" "), w) : ComponentBase.EmptyString : ComponentBase.EmptyString;
+				w = (w != null) ? w.Length() != 0 ? StringValue.Concat(StringValue.FromText(" "), w) : ComponentBase.EmptyBuffer : ComponentBase.EmptyBuffer;
 
 				builder.Append(StringValue.ToNativeString(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.FromText("<"), n), w), StringValue.FromText(">")), v)));
 				builder.Append(StringValue.ToNativeString(StringValue.Concat(StringValue.Concat(StringValue.FromText("</"), n), StringValue.FromText(">"))));

@@ -167,11 +167,11 @@ namespace nsoftware.core
 						// The next byte is taken literally; hex escapes are not decoded.
 						case backslash: // special char
 							c = filterBytes[index++];
-							attribute.a(c);
+							attribute.WriteByte(c);
 							break;
 
 						default:
-							attribute.a(c);
+							attribute.WriteByte(c);
 							break;
 					}
 				}

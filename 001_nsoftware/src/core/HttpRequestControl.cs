@@ -179,10 +179,10 @@ namespace nsoftware.core {
 
 		private void SendRequestWithBody(StringValue method) {
 			this.OpenConnection();
-			ByteBuffer request = new ByteBuffer().Load(this.BuildRequest(method));
+			ByteBuffer request = new ByteBuffer().SetBuffer(this.BuildRequest(method));
 			long datasize = body.Length + this.GetSecondaryFileLength();
 			if (datasize > 0) {
-				request.SetLength(request.Length() - 2);
+				request.Truncate(request.Length() - 2);
 				if (contentType.Length() > 0) {
 					request.Append(MimeHeaderCodec.ToAsciiBytes(StringValue.Concat(StringValue.Concat(StringValue.FromText("Content-Type: "), contentType), ComponentBase.NewLine)));
 				}
@@ -268,7 +268,7 @@ namespace nsoftware.core {
 				break;
 			case 1:
 				if (data.Length > 0) {
-					this.headerText.Write(data).Append(ComponentBase.CrLfPattern);
+					this.headerText.Append(data).Append(ComponentBase.CrLfPattern);
 					StringValue headerLine = MimeHeaderCodec.ToAsciiString(data);
 					StringValue headerName = HeaderParser.ExtractHeaderName(headerLine);
 					StringValue headerValue = HeaderParser.ExtractHeaderValue(headerLine);
@@ -346,7 +346,7 @@ namespace nsoftware.core {
 				bytesReceived += data.Length;
 				if (bodyTarget == 1) {
 					if (bufferLimit == 0 || bytesReceived <= bufferLimit) {
-						this.responseBody.Write(data);
+						this.responseBody.Append(data);
 					}
 					else
 					{

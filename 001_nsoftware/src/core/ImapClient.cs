@@ -46,15 +46,15 @@ namespace nsoftware.core {
     private StringValue user = StringValue.FromText("");
     private bool mailboxSelected = false;
     private int commandTag = 1;
-    internal ImapListener Listener = null;
+    internal IImapEvents Listener = null;
 
     public ImapClient(object owner, object settings) : base(owner, settings) {
-      this.Listener = (owner is ImapListener)?(ImapListener)owner:null;
+      this.Listener = (owner is IImapEvents)?(IImapEvents)owner:null;
       base.SetInitialData(ComponentBase.CrLfPattern);
       try {
         this.SetSendTimeout(20000);
         this.SetBufferSize(20000);
-        this.SetDestinationPort((owner is SecureConnection)?993:143);
+        this.SetDestinationPort((owner is MessageSource)?993:143);
       }
       catch (CoreException) {
       }

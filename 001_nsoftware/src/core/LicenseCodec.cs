@@ -386,6 +386,65 @@ namespace nsoftware.core {
         }
 
 		/// <summary>
+		/// Splits the first bitCount bits into 5-bit values, one a byte, in place (most
+		/// significant bit first). data needs room for bitCount / 5 bytes.
+		/// </summary>
+		internal static void ToQuintets(byte[] data, int bitCount)
+		{
+			int count = bitCount / 5;
+			byte[] values = new byte[count];
+			for (int i = 0; i < count; i++)
+			{
+				int value = 0;
+				for (int bit = i * 5; bit < i * 5 + 5; bit++)
+				{
+					value = (value << 1) | ((data[bit / 8] >> (7 - bit % 8)) & 1);
+				}
+				values[i] = (byte)value;
+			}
+			System.Array.Copy(values, data, count);
+		}
+
+		/// <summary>
+		/// The inverse of ToQuintets: packs the 5-bit values that make up bitCount bits back
+		/// into bytes, in place.
+		/// </summary>
+		internal static void FromQuintets(byte[] data, int bitCount)
+		{
+			byte[] bytes = new byte[(bitCount + 7) / 8];
+			for (int bit = 0; bit < bitCount; bit++)
+			{
+				if (((data[bit / 5] >> (4 - bit % 5)) & 1) != 0)
+				{
+					bytes[bit / 8] |= (byte)(0x80 >> (bit % 8));
+				}
+			}
+			System.Array.Copy(bytes, data, System.Math.Min(bytes.Length, data.Length));
+		}
+
+		/// <summary>The SHA-1 digest of the three parts in turn.</summary>
+		internal static byte[] ComputeDigest(byte[] first, byte[] second, byte[] key)
+		{
+			byte[] all = new byte[first.Length + second.Length + key.Length];
+			System.Array.Copy(first, 0, all, 0, first.Length);
+			System.Array.Copy(second, 0, all, first.Length, second.Length);
+			System.Array.Copy(key, 0, all, first.Length + second.Length, key.Length);
+			return new Sha1Hasher().ComputeHash(all);
+		}
+
+		/// <summary>
+		/// The inverse of ToHexString: decodes length hex digits in place into length / 2 bytes.
+		/// </summary>
+		public static byte[] FromHexString(byte[] data, int length)
+		{
+			for (int i = 0; i < length / 2; i++)
+			{
+				data[i] = (byte)(System.Convert.ToInt32(((char)data[2 * i]).ToString() + (char)data[2 * i + 1], 16));
+			}
+			return data;
+		}
+
+		/// <summary>
 		/// Expands in place, reading from the last byte back so each byte is read before its slot
 		/// is overwritten. data needs 2*length bytes; 0x3C becomes "3C".
 		/// </summary>

@@ -101,7 +101,7 @@ namespace nsoftware.core
 			// tail, so the continuation line starts with a space or tab.
 			if (lineLength > 65) 			{
 				int breakAt = Math.Max(output.LastIndexOf(SpaceByte), output.LastIndexOf(TabByte));
-				byte[] tail = output.SubArrayFrom(breakAt);
+				byte[] tail = output.Slice(breakAt);
 				output.Truncate(breakAt).Append(CrLfBytes).Append(tail);
 				lineLength = tail.Length;
 			}
@@ -148,7 +148,7 @@ namespace nsoftware.core
 					}
 				}
 				else {
-					encoded.Assign(SpaceByte);
+					encoded.SetBuffer(SpaceByte);
 				}
 				while (position < text.Length()) 				{
 					try 					{
@@ -179,7 +179,7 @@ namespace nsoftware.core
 						encoded.Append(ToAsciiBytes(StringValue.Concat(StringValue.Concat(StringValue.FromText("=?"), charset), StringValue.FromText("?B?")))).Append(codec.GetFilePathBytes()).Append(ToAsciiBytes(StringValue.FromText("?=")));
 						lineLength = AppendFolded(output, encoded.ToArray(), lineLength);
 						position = end;
-						encoded.Assign(SpaceByte);
+						encoded.SetBuffer(SpaceByte);
 					}
 					catch (Exception) 					{
 					}
@@ -388,10 +388,10 @@ namespace nsoftware.core
 			}
 			// Resuming at next + 2 skips the "\n." just written, so the same dot is never doubled
 			// twice.
-			for (int next; (next = data.IndexOfFrom(lineDot, position)) > 0; position = next + 2) 			{
-				result.Append(data.SubArray(position, next)).Append(lineDot).Append(dot);
+			for (int next; (next = data.IndexOf(lineDot, position)) > 0; position = next + 2) 			{
+				result.Append(data.Slice(position, next)).Append(lineDot).Append(dot);
 			}
-			return result.Append(data.SubArray(position, data.Length()));
+			return result.Append(data.Slice(position, data.Length()));
 		}
 
 		/// <summary>

@@ -10,16 +10,16 @@ namespace nsoftware.core
 	{
 		internal const int ModePlain = 0;
 		internal const int ModeMime = 1;
-		private IMailEvents mailEvents;
+		private IMailerEvents mailEvents;
 		private MimeMessage message;
 		private int currentTask = 0;
 		private StringValue mimeHeaders = ComponentBase.EmptyBuffer;
 		public MimeMailer(Object owner, Object context) : 
 			base(owner, context)
 		{
-			if (owner is IMailEvents)
+			if (owner is IMailerEvents)
 			{
-				mailEvents = (IMailEvents) owner;
+				mailEvents = (IMailerEvents) owner;
 			}
 			message = new MimeMessage(null, context);
 			try
@@ -230,7 +230,7 @@ namespace nsoftware.core
 			message.SetPartBytes(0, text == null ? ComponentBase.EmptyBytes : ((ComponentBase) this).Timeouts.GetBytes2(text));
 		}
 		/// <summary>
-		/// These handlers report only to IMailEvents, without the lock or the pending-error check
+		/// These handlers report only to IMailerEvents, without the lock or the pending-error check
 		/// the base applies.
 		/// </summary>
 		public override void NotifyError(CoreException error)
@@ -244,7 +244,7 @@ namespace nsoftware.core
 		{
 			if (mailEvents != null)
 			{
-				mailEvents.FireTrail(code, text);
+				mailEvents.FirePITrail(code, text);
 			}
 		}
 		public override void OnDataStart()

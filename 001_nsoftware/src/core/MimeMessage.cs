@@ -520,7 +520,7 @@ namespace nsoftware.core {
 		/// "A: b" becomes "A: b\r\n\r\n" and is cut back to "A: b\r\n"; a trailing lone CR is
 		/// completed to CRLF the same way.
 		/// </summary>
-		private static StringValue NormalizeHeader(StringValue header) {
+		internal static StringValue NormalizeHeader(StringValue header) {
 			StringValue text;
 			int end;
 			StringValue result;

@@ -262,16 +262,16 @@ namespace nsoftware.core
 							writer.SetPartBytes(i,MimeHeaderCodec.ToDefaultBytes(fieldValues[i]));
 							writer.SetPartEncodingIndex(i, 0);
 
-							writer.b(i, StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.FromText("Content-Disposition: form-data; name=\"" ), fieldNames[i]), StringValue.FromText("\"" )), ComponentBase.CrLf));
+							writer.SetPartHeader(i, StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.FromText("Content-Disposition: form-data; name=\"" ), fieldNames[i]), StringValue.FromText("\"" )), ComponentBase.NewLine));
 						}
 						for (int i=0; i<fo; ++i) {
 							// The value stored as a file's contents is used as the part's file
 							// path and also as its filename in the header.
 							writer.SetPartFilePath(fi+i,fileContents[i]);
-							writer.a(fi+i,StringValue.FromText("form-data"));
+							writer.SetPartDisposition(fi+i,StringValue.FromText("form-data"));
 							writer.SetPartContentType(fi+i,StringValue.FromText("application/octet-stream"));
 							writer.SetPartEncodingIndex(fi+i, 4);
-							writer.b(fi+i, StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.FromText("Content-Disposition: form-data; name=\"" ), fileNames[i]), StringValue.FromText("\"; filename=\"" )), fileContents[i]), StringValue.FromText("\"" )), ComponentBase.CrLf), StringValue.FromText("Content-Type: application/octet-stream")), ComponentBase.CrLf));
+							writer.SetPartHeader(fi+i, StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.FromText("Content-Disposition: form-data; name=\"" ), fileNames[i]), StringValue.FromText("\"; filename=\"" )), fileContents[i]), StringValue.FromText("\"" )), ComponentBase.NewLine), StringValue.FromText("Content-Type: application/octet-stream")), ComponentBase.NewLine));
 						}
 						// With no fields and no files, no temp file is made and no content type or
 						// body file is set.

@@ -922,7 +922,7 @@ class NntpClient : ConnectionBase {
 
     internal void SetArticleBytes(byte[] value)
     {
-        articleText = new ByteBuffer().SetData(value);
+        articleText = new ByteBuffer().SetBuffer(value);
     }
 
     internal byte[] GetArticleBytes()
@@ -939,7 +939,7 @@ class NntpClient : ConnectionBase {
         else
         {
             // The text is stored together with the decoding charset used for posting.
-            articleText = new ByteBuffer().Write(value.GetBytes());
+            articleText = new ByteBuffer().Append(value.GetBytes());
             articleText.SetEncoding(Timeouts.GetDecodingCharset());
         }
     }
@@ -1230,7 +1230,7 @@ class NntpClient : ConnectionBase {
 
                 if (articleText != null)
                 {
-                    articleText.Append(aBytes).Write(aEol ? ComponentBase.CrLfPattern : ComponentBase.EmptyBytes);
+                    articleText.Append(aBytes).Append(aEol ? ComponentBase.CrLfPattern : ComponentBase.EmptyBytes);
                 }
 
                 if (Timeouts.GetEncodingCharset().Length() > 0)

@@ -66,6 +66,11 @@ namespace nsoftware.core
 
 		private SocksClient owner;
 
+		internal PendingOperation(SocksClient owner)
+		{
+			this.owner = owner;
+		}
+
 		private int state;
 		private CoreException error;
 		private object target;

@@ -18,6 +18,26 @@ namespace nsoftware.core
 		internal ByteBuilder index;
 
 		/// <summary>
+		/// A node of the document tree: its namespace, qualified and local names, and the names,
+		/// namespaces and values of its attributes. Children and text start empty.
+		/// </summary>
+		internal ScopedTable(ScopedTable parent, StringValue primary, StringValue secondary, StringValue tertiary, ObjectList flags, ObjectList marks, ObjectList codes) {
+			this.parent = parent;
+			this.primary = primary;
+			this.secondary = secondary;
+			this.tertiary = tertiary;
+			this.flags = flags;
+			this.marks = marks;
+			this.codes = codes;
+			this.keys = new ObjectList();
+			this.values = new ObjectList();
+			this.tags = new ObjectList();
+			this.ranks = new ObjectList();
+			this.weights = new ObjectList();
+			this.index = new ByteBuilder();
+		}
+
+		/// <summary>
 		/// Matches names case-insensitively, and the first match wins. If nothing matches, the
 		/// parent chain is searched, and 202 is thrown when no table has the name.
 		/// </summary>

@@ -275,7 +275,7 @@ namespace nsoftware.core
 			{
 				base.fileOffset = 0;
 				OnDataStart();
-				ByteBuffer buffer = new ByteBuffer().Load(body);
+				ByteBuffer buffer = new ByteBuffer().SetBuffer(body);
 				// Dot-stuffed because a body line holding only "." would end DATA early.
 				SendChunk(MimeHeaderCodec.DotStuff(buffer).ToArray(), 2);
 				OnDataEnd();

@@ -821,16 +821,16 @@ namespace nsoftware.core
                     if (data[data.Length - 1] == 13)
                     {
                         length--;
-                        this.statusLine = this.headerBuffer.a(data, 0, length).ToArray();
+                        this.statusLine = this.headerBuffer.Append(data, 0, length).ToArray();
                     }
                     else
                     {
-                        this.statusLine = (this.headerBuffer.Length() == 0) ? data : this.headerBuffer.c(data).ToArray();
+                        this.statusLine = (this.headerBuffer.Length() == 0) ? data : this.headerBuffer.Append(data).ToArray();
                     }
                 }
                 else
                 {
-                    this.headerBuffer.c(data);
+                    this.headerBuffer.Append(data);
                 }
             }
             else if (lineComplete && ((data.Length == 0) || (data[0] == 13)))

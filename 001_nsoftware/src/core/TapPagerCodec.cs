@@ -366,7 +366,7 @@ internal class TapPagerCodec : UdpSocket
     {
         // Null is stored as the empty string, and the same holds for the other StringValue
         // setters.
-        scope = A_0 != null ? A_0 : ComponentBase.EmptyString;
+        scope = A_0 != null ? A_0 : ComponentBase.EmptyBuffer;
     }
 
     public int MessageNumber()
@@ -435,14 +435,14 @@ internal class TapPagerCodec : UdpSocket
         // same indexes with 6301.
         StringValue ret = IsValidIndex(A_0) ?
             fieldValues[A_0 - 1] :
-            ComponentBase.EmptyString;
+            ComponentBase.EmptyBuffer;
         return ret;
     }
 
     public void SetFieldValue(int A_0, StringValue A_1)
     {
         CheckIndex(A_0);
-        fieldValues[A_0 - 1] = A_1 != null ? A_1 : ComponentBase.EmptyString;
+        fieldValues[A_0 - 1] = A_1 != null ? A_1 : ComponentBase.EmptyBuffer;
     }
 
     public int FieldType(int A_0)
@@ -463,7 +463,7 @@ internal class TapPagerCodec : UdpSocket
     {
         byte[] ret = IsValidIndex(A_0) ?
             fieldBytes[A_0 - 1] :
-            ComponentBase.EmptyBytes2;
+            ComponentBase.EmptyBytes;
         return ret;
     }
 
@@ -472,7 +472,7 @@ internal class TapPagerCodec : UdpSocket
         CheckIndex(A_0);
 
         if (A_1 == null) {
-            fieldBytes[A_0 - 1] = ComponentBase.EmptyBytes2;
+            fieldBytes[A_0 - 1] = ComponentBase.EmptyBytes;
         }
         else {
             // The bytes are copied, so the caller can reuse its array afterwards.
@@ -487,7 +487,7 @@ internal class TapPagerCodec : UdpSocket
         CheckIndex(A_0);
 
         if (A_1 == null) {
-            fieldBytes[A_0 - 1] = ComponentBase.EmptyBytes2;
+            fieldBytes[A_0 - 1] = ComponentBase.EmptyBytes;
         }
         else {
             // Copies A_3 bytes starting at offset A_2 of the source.
@@ -516,7 +516,7 @@ internal class TapPagerCodec : UdpSocket
 
     public void SetSenderName(StringValue A_0)
     {
-        senderName = A_0 != null ? A_0 : ComponentBase.EmptyString;
+        senderName = A_0 != null ? A_0 : ComponentBase.EmptyBuffer;
     }
 
     public StringValue RecipientName()
@@ -527,7 +527,7 @@ internal class TapPagerCodec : UdpSocket
 
     public void SetRecipientName(StringValue A_0)
     {
-        recipientName = A_0 != null ? A_0 : ComponentBase.EmptyString;
+        recipientName = A_0 != null ? A_0 : ComponentBase.EmptyBuffer;
     }
 
     public int ReservedA()
@@ -962,7 +962,7 @@ internal class SnppClient : ConnectionBase
             listener = (ISnppListener)A_0;
         }
 
-        this.SetLineTerminator(ComponentBase.BoundaryLine);
+        this.SetLineTerminator(ComponentBase.CrLfPattern);
 
         // A failure to set the default port is ignored, so construction still succeeds.
         try {
@@ -1002,7 +1002,7 @@ internal class SnppClient : ConnectionBase
         if (A_0 != null) {
             this.OnStatus(0, A_0);
         }
-        this.SendPrefixed(A_0, ComponentBase.CrLf);
+        this.SendPrefixed(A_0, ComponentBase.NewLine);
 
         bool failed = false;
         for (;;) {
@@ -1214,7 +1214,7 @@ internal class SnppClient : ConnectionBase
 
     public void SetPagerNumber(StringValue A_0)
     {
-        this.pagerNumber = A_0 != null ? A_0 : ComponentBase.EmptyString;
+        this.pagerNumber = A_0 != null ? A_0 : ComponentBase.EmptyBuffer;
     }
 
     public StringValue MessageText()
@@ -1225,7 +1225,7 @@ internal class SnppClient : ConnectionBase
 
     public void SetMessageText(StringValue A_0)
     {
-        this.messageText = A_0 != null ? A_0 : ComponentBase.EmptyString;
+        this.messageText = A_0 != null ? A_0 : ComponentBase.EmptyBuffer;
     }
 
     public StringValue CallbackNumber()
@@ -1236,12 +1236,12 @@ internal class SnppClient : ConnectionBase
 
     public void ExtractBody(StringValue A_0)
     {
-        callbackNumber = A_0 != null ? A_0 : ComponentBase.EmptyString;
+        callbackNumber = A_0 != null ? A_0 : ComponentBase.EmptyBuffer;
     }
 
     public void SetPendingData(StringValue A_0)
     {
-        pendingData = A_0 != null ? A_0 : ComponentBase.EmptyString;
+        pendingData = A_0 != null ? A_0 : ComponentBase.EmptyBuffer;
         // Storing the data sends it at once as a command when it is non-empty. This fails with 323
         // while another action is running.
         this.PerformAction(5);

@@ -114,7 +114,7 @@ namespace nsoftware.core
 					// the normal end of the reply; any other error propagates.
 					for(;;) {
 						this.WaitForResponse();
-						this.response.Append(StringValue.ToNativeString(receivedData)).Append(StringValue.ToNativeString(ComponentBase.CrLf));
+						this.response.Append(StringValue.ToNativeString(receivedData)).Append(StringValue.ToNativeString(ComponentBase.NewLine));
 					}
 				}
 				catch (CoreException ex) {
@@ -162,7 +162,7 @@ namespace nsoftware.core
 				throw new CoreException(531);
 			}
 			// A null value is stored as the empty string. This is refused while a query runs.
-			this.referralServer = value != null ? value : ComponentBase.EmptyString;
+			this.referralServer = value != null ? value : ComponentBase.EmptyBuffer;
 		}
 		finally {
 			ThreadLockHelper.ReleaseLock(LockObject);
@@ -181,7 +181,7 @@ namespace nsoftware.core
 				throw new CoreException(531);
 			}
 			// A null value is stored as the empty string. This is refused while a query runs.
-			this.server = value != null ? value : ComponentBase.EmptyString;
+			this.server = value != null ? value : ComponentBase.EmptyBuffer;
 		}
 		finally {
 			ThreadLockHelper.ReleaseLock(LockObject);

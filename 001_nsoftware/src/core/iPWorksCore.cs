@@ -49,7 +49,7 @@ namespace nsoftware.core
 
 		private bool loginFlag;
 
-		private IPop3Events pop3Events;
+		private ac pop3Events;
 
 		private int currentAction = 0;
 
@@ -71,9 +71,9 @@ namespace nsoftware.core
 
 		public Pop3Client(object A_0, object A_1) : base(A_0, A_1)
 		{
-			if (A_0 is IPop3Events)
+			if (A_0 is ac)
 			{
-				this.pop3Events = (IPop3Events)A_0;
+				this.pop3Events = (ac)A_0;
 			}
 
 			this.SetInitialData(ComponentBase.CrLfPattern);
@@ -612,7 +612,7 @@ namespace nsoftware.core
 
 		internal void SetMessageBytes(byte[] A_0)
 		{
-			bodyBuffer = new ByteBuffer().a(A_0);
+			bodyBuffer = new ByteBuffer().SetBuffer(A_0);
 		}
 
 		internal byte[] GetMessageBytes()
@@ -753,7 +753,7 @@ namespace nsoftware.core
 
 					if (bodyBuffer != null)
 					{
-						bodyBuffer.c(A_0).e(A_1 ? ComponentBase.CrLfPattern : ComponentBase.EmptyBytes);
+						bodyBuffer.Append(A_0).Append(A_1 ? ComponentBase.CrLfPattern : ComponentBase.EmptyBytes);
 					}
 
 					if (Timeouts.GetEncodingCharset().Length() > 0)
@@ -861,7 +861,7 @@ namespace nsoftware.core
 
 		private WriteFileStream outputFile;
 
-		private ITransferSink transferSink;
+		private a transferSink;
 
 		private StringValue permissions = StringValue.FromText("0600");
 
@@ -877,9 +877,9 @@ namespace nsoftware.core
 
 		public RemoteFileUploader(object A_0, object A_1) : base(A_1)
 		{
-			if (A_0 is ITransferSink)
+			if (A_0 is a)
 			{
-				transferSink = (ITransferSink)A_0;
+				transferSink = (a)A_0;
 			}
 		}
 
@@ -1100,7 +1100,7 @@ namespace nsoftware.core
 					{
 						try
 						{
-							outputFile.a();
+							outputFile.Close();
 						}
 						catch (IOException e)
 						{
@@ -1135,7 +1135,7 @@ namespace nsoftware.core
 
 			try
 			{
-				outputFile.c(A_0);
+				outputFile.Write(A_0);
 			}
 			catch (IOException)
 			{
@@ -1175,7 +1175,7 @@ namespace nsoftware.core
 
 		public override void OnPayload(byte[] A_0, bool A_1)
 		{
-			errorBuffer.e(A_0);
+			errorBuffer.Append(A_0);
 		}
 	}
 

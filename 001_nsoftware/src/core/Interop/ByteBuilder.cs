@@ -35,6 +35,11 @@ namespace nsoftware.core.Interop
 		}
 
 		protected int Capacity;
+        internal ByteBuilder()
+        {
+            Capacity = DefaultCapacity;
+            Data = new byte[Capacity];
+        }
         internal ByteBuilder(byte[] data)
             : this()
         {

@@ -7,6 +7,11 @@ namespace nsoftware.core.Interop
 		/// </summary>
 		protected internal System.IO.Stream BaseStream;
 
+		internal ByteStream(System.IO.Stream stream)
+		{
+			BaseStream = stream;
+		}
+
 		internal ByteStream()
             : this((System.IO.Stream)new System.IO.MemoryStream())
 		{

@@ -6,6 +6,10 @@ internal partial class FileEntry {
 	FileInfo Value;
 	FileNotFoundException _Exception;
 
+	internal FileEntry(string path) {
+		Value = new FileInfo(path);
+	}
+
 	internal StringValue GetName() {
 		return (this.Value==null ? StringValue.FromText("") : StringValue.FromText(this.Value.Name));
 	}

@@ -4,7 +4,7 @@ using System.Collections;
 
 
 internal class ObjectList {
-	ArrayList Value;
+	ArrayList Value = new ArrayList();
 
 	internal int Count() {
 			return this.Value.Count;

@@ -23,6 +23,33 @@ using System.Security.Cryptography;
 			return num;
 		}
 
+		/// <summary>Runs the SHA-1 compression over the 64 buffered bytes and empties the buffer.</summary>
+		private void ProcessBlock()
+		{
+			uint[] w = new uint[80];
+			for (int i = 0; i < 16; i++)
+			{
+				w[i] = (uint)this.buffer[i * 4] << 24 | (uint)this.buffer[i * 4 + 1] << 16 | (uint)this.buffer[i * 4 + 2] << 8 | this.buffer[i * 4 + 3];
+			}
+			for (int i = 16; i < 80; i++)
+			{
+				w[i] = this.RotateLeft(1, w[i - 3] ^ w[i - 8] ^ w[i - 14] ^ w[i - 16]);
+			}
+			uint a = this.state[0], b = this.state[1], c = this.state[2], d = this.state[3], e = this.state[4];
+			for (int i = 0; i < 80; i++)
+			{
+				uint f, k;
+				if (i < 20) { f = (b & c) | (~b & d); k = 0x5A827999u; }
+				else if (i < 40) { f = b ^ c ^ d; k = 0x6ED9EBA1u; }
+				else if (i < 60) { f = (b & c) | (b & d) | (c & d); k = 0x8F1BBCDCu; }
+				else { f = b ^ c ^ d; k = 0xCA62C1D6u; }
+				uint t = this.RotateLeft(5, a) + f + e + k + w[i];
+				e = d; d = c; c = this.RotateLeft(30, b); b = a; a = t;
+			}
+			this.state[0] += a; this.state[1] += b; this.state[2] += c; this.state[3] += d; this.state[4] += e;
+			this.bufferOffset = 0;
+		}
+
 		public byte[] ComputeHash(byte[] A_0)
 		{
 			// Resetting first makes each call independent of earlier input.

@@ -5,6 +5,19 @@ using System.Text;
 internal partial class StringValue{
 	string Value;
 
+	internal StringValue(string value) {
+		Value = value;
+	}
+
+	internal StringValue(byte[] data, int offset, int count) {
+		Value = System.Text.Encoding.Default.GetString(data, offset, count);
+	}
+
+	/// <summary>Equal when the other value holds the same text.</summary>
+	internal bool b(object other) {
+		return other is StringValue && this.Value == ((StringValue) other).Value;
+	}
+
 	internal int Length() {
 		return Value.Length;
 	}

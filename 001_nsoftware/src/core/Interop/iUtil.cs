@@ -9,6 +9,11 @@ namespace nsoftware.core.Interop
     {
         private System.IO.FileStream file;
 
+        internal RandomAccessStream(StringValue path, StringValue mode)
+        {
+            Open(path, mode);
+        }
+
         private void Open(StringValue path, StringValue mode)
         {
             try
@@ -201,5 +206,13 @@ namespace nsoftware.core.Interop
         }
         private System.Net.Sockets.Socket socket;
         private int acceptTimeout;
+
+        /// <summary>Listens on the address and port (0 picks a free port).</summary>
+        internal ListenSocket(int port, int backlog, System.Net.IPAddress address)
+        {
+            socket = new System.Net.Sockets.Socket(address.AddressFamily, System.Net.Sockets.SocketType.Stream, System.Net.Sockets.ProtocolType.Tcp);
+            socket.Bind(new System.Net.IPEndPoint(address, port));
+            socket.Listen(backlog);
+        }
     }
 }

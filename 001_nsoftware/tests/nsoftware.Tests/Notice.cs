@@ -1,0 +1,34 @@
+using System;
+using System.Linq;
+using System.Threading;
+using System.Windows.Forms;
+
+namespace nsoftware.Tests
+{
+    /// <summary>
+    /// Every component shows the evaluation notice when it is created. This watcher closes the
+    /// notice's message box as a user would, so that tests go on behind it.
+    /// </summary>
+    public abstract class ComponentTest
+    {
+        private static int started;
+
+        protected ComponentTest()
+        {
+            if (Interlocked.Exchange(ref started, 1) == 1) return;
+            new Thread(() =>
+            {
+                for (;;)
+                {
+                    Thread.Sleep(100);
+                    try
+                    {
+                        foreach (Form form in Application.OpenForms.Cast<Form>().ToArray())
+                            form.BeginInvoke(new Action(form.Close));
+                    }
+                    catch (Exception) { }
+                }
+            }) { IsBackground = true }.Start();
+        }
+    }
+}
