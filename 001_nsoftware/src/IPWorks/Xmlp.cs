@@ -873,7 +873,8 @@ namespace nsoftware.IPWorks
     [DefaultValue("")]
     public string XPrefix {
       get {
-        string retval = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetCurrentLocalName());
+        string qname = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetCurrentName());
+        string retval = qname.IndexOf(':') < 0 ? "" : qname.Substring(0, qname.IndexOf(':'));
         return retval;
       }
     }

@@ -66,6 +66,11 @@ namespace nsoftware.core
 			this.attributeName = StringValue.FromText("");
 			this.namespacePrefixes = new ObjectList();
 			this.namespaceUris = new ObjectList();
+			// The empty prefix (no namespace) and "xml" are bound before any declaration.
+			this.namespacePrefixes.Add((object)StringValue.FromText(""));
+			this.namespaceUris.Add((object)StringValue.FromText(""));
+			this.namespacePrefixes.Add((object)StringValue.FromText("xml"));
+			this.namespaceUris.Add((object)StringValue.FromText("http://www.w3.org/XML/1998/namespace"));
 			this.openElements = new ObjectList();
 			this.namespaceMarks = new ObjectList();
 			this.attributeNames = new ObjectList();
@@ -551,11 +556,21 @@ namespace nsoftware.core
 				{
 					throw new CoreException(207);
 				}
+				position = int.Parse(step.SubstringRange(bracket + 1, step.Length() - 1)) - 1;
 				if (bracket > 0)
 				{
-					this.NavigateStep(StringValue.FromText(step.SubstringRange(0, bracket)), false);
+					// "b[2]" is the second child named b, counted among the children of this node.
+					StringValue name = StringValue.FromText(step.SubstringRange(0, bracket));
+					int found = -1;
+					for (int i = 0, seen = 0; i < this.currentNode.tags.Count() && found < 0; i++)
+					{
+						if ((name.Equals(this.currentNode.ranks.GetAt(i)) || name.Equals(this.currentNode.weights.GetAt(i))) && seen++ == position)
+						{
+							found = i;
+						}
+					}
+					position = found;
 				}
-				position = int.Parse(step.SubstringRange(bracket + 1, step.Length() - 1)) - 1;
 				this.currentNode = (ScopedTable)this.currentNode.tags.GetAt(position);
 			}
 			else

@@ -10,7 +10,7 @@ namespace nsoftware.Tests
         [Fact]
         public void ParsesTextAndWalksTheDocument()
         {
-            var xmlp = new Xmlp();
+            var xmlp = new Xmlp { BuildDOM = true };
             var events = new List<string>();
             xmlp.OnStartElement += (s, e) => events.Add("<" + e.Element);
             xmlp.OnEndElement += (s, e) => events.Add("/" + e.Element);

@@ -13,9 +13,13 @@ internal partial class StringValue{
 		Value = System.Text.Encoding.Default.GetString(data, offset, count);
 	}
 
-	/// <summary>Equal when the other value holds the same text.</summary>
+	/// <summary>Equal when the other value holds the same text (lists search by this).</summary>
 	internal bool b(object other) {
 		return other is StringValue && this.Value == ((StringValue) other).Value;
+	}
+
+	public override bool Equals(object other) {
+		return b(other);
 	}
 
 	internal int Length() {
