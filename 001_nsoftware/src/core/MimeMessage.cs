@@ -61,8 +61,8 @@ namespace nsoftware.core {
 
 		private static System.Collections.Hashtable CreateExtensionTable() {
 			System.Collections.Hashtable table = new System.Collections.Hashtable();
-			StringValue[] htm = new StringValue[] { StringValue.FromText("plain/text"), Encodings[1] };
-			StringValue[] txt = new StringValue[] { StringValue.FromText("plain/text"), Encodings[1] };
+			StringValue[] htm = new StringValue[] { StringValue.FromText("text/html"), Encodings[1] };
+			StringValue[] txt = new StringValue[] { StringValue.FromText("text/plain"), Encodings[1] };
 			StringValue[] jpg = new StringValue[] { StringValue.FromText("image/jpg"), Encodings[2] };
 			StringValue[] gif = new StringValue[] { StringValue.FromText("image/gif"), Encodings[1] };
 			StringValue[] bmp = new StringValue[] { StringValue.FromText("image/bmp"), Encodings[1] };
@@ -434,7 +434,7 @@ namespace nsoftware.core {
 				SetPartEncodingIndex(index, 2);
 				SetPartContentType(index, StringValue.FromText("application/octet-stream"));
 				try {
-					StringValue extension = StringValue.FromText(fileName.SubstringFrom(fileName.LastIndexOfChar('.')));
+					string extension = fileName.SubstringFrom(fileName.LastIndexOfChar('.') + 1);
 					StringValue[] known;
 					if ((known = (StringValue[])extensionTypes[extension]) != null) {
 						partFields[index][1] = known[0];
