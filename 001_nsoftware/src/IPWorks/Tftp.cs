@@ -73,6 +73,13 @@ public sealed partial class Tftp : Component, ITftpEventSink {
 
  internal TftpClient obj;
 
+ public Tftp(string runtimeLicense) {
+   obj = new TftpClient(this, new object());
+   lock (licenseManagerLock) {
+     nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+   }
+ }
+
  public Tftp() : this((string)null) {
  }
 

@@ -1350,7 +1350,9 @@ namespace nsoftware.IPWorks
   /// Possible values for <c>Action</c> in Tftp.
   /// </summary>
   public enum TftpActions {
-    tftpIdle = 0
+    tftpIdle = 0,
+    tftpGetFile = 1,
+    tftpPutFile = 2
   }
   /// <summary>
   /// Possible values for <c>Action</c> in Webupload.

@@ -11,6 +11,13 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 
 	private static readonly object licenseManagerLock = new object();
 
+	public Ftp(string runtimeLicense) {
+		obj = new nsoftware.core.FtpClient(this, new object());
+		lock (licenseManagerLock) {
+			nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+		}
+	}
+
 	public Ftp() : this( null ) {}
 
 	/// <summary>
