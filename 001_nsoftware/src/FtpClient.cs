@@ -971,12 +971,16 @@ namespace nsoftware {
 
 			internal DataConnection( FtpClient A_0, Object A_1 ) : base( null, A_1 ) {
 				owner = A_0;
+				// Nothing is read until BeginReading turns receiving on.
+				SetKeepAlive( false );
 
 				SetPercent( ((OperationContext)A_0).Percent );
 			}
 
 			internal DataConnection( FtpClient A_0, Socket A_1, Object A_2 ) : base( null, A_1, A_2 ) {
 				owner = A_0;
+				// Nothing is read until BeginReading turns receiving on.
+				SetKeepAlive( false );
 
 				SetPercent( ((OperationContext)A_0).Percent );
 			}

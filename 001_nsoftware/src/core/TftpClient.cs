@@ -239,8 +239,8 @@ namespace nsoftware.core {
                         for (;
                          ; ) {
                             // Overall limit: Percent is read as whole seconds counted from
-                            // startTime. Once it is exceeded the transfer fails with 201.
-                            if (this.startTime + this.Percent * 1000 - SystemHelper.CurrentTimeMillis() <= (int) 0) {
+                            // startTime (0: no limit). Once it is exceeded the transfer fails with 201.
+                            if (this.startTime != 0 && this.startTime + this.Percent * 1000 - SystemHelper.CurrentTimeMillis() <= (int) 0) {
                                 throw new CoreException((int) 201);
                             }
 
@@ -313,13 +313,13 @@ namespace nsoftware.core {
                         this.RaiseStarted();
                         this.sendBuffer[0] = (byte) 0;
                         this.sendBuffer[1] = OpData;
-                        // -1 forces the first pass. The loop ends only after a block of 0 bytes
-                        // has been sent and acknowledged.
+                        // -1 forces the first pass. The loop ends after a block shorter than 512
+                        // bytes (0 bytes for a multiple of 512) has been sent and acknowledged.
                         read = -1;
                         this.blockNumber = (int) 1;
                         // begin data send loop
-                        while (read != 0) {
-                            if (this.startTime + this.Percent * 1000 - SystemHelper.CurrentTimeMillis() <= (int) 0) {
+                        while (read == -1 || read == (int) 512) {
+                            if (this.startTime != 0 && this.startTime + this.Percent * 1000 - SystemHelper.CurrentTimeMillis() <= (int) 0) {
                                 throw new CoreException((int) 201);
                             }
 
@@ -545,10 +545,10 @@ namespace nsoftware.core {
                 this.receiveLength = data.Length;
                 SystemHelper.CopyArray(data, (int) 0, this.receiveBuffer, (int) 0, this.receiveLength);
                 this.lastOpcode = ((this.receiveBuffer[0] & 255) << (int) 8) + (this.receiveBuffer[1] & 255);
-                // A packet counts as the awaited reply only when bytes 2 and 3 equal blockNumber.
-                // A packet with another number still overwrites receiveBuffer and lastOpcode but
-                // leaves the wait running.
-                this.packetReceived = this.blockNumber == (int) ((this.receiveBuffer[2] << 8) + this.receiveBuffer[3]);
+                // An error packet, or a packet whose bytes 2 and 3 equal blockNumber, is the awaited
+                // reply. A packet with another number still overwrites receiveBuffer and lastOpcode
+                // but leaves the wait running.
+                this.packetReceived = this.lastOpcode == OpError || this.blockNumber == (int) ((this.receiveBuffer[2] << 8) + this.receiveBuffer[3]);
                 if (this.packetReceived) {
                     this.SetReceiveReady(false);
                     ThreadLockHelper.Pause(this.LockObject);
