@@ -21,6 +21,14 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
 
     private Filemailer.AttachmentsIndexer _Attachments;
 
+    public Filemailer(string runtimeLicense) {
+      obj = new nsoftware.core.MimeMailer(this, new object());
+      _Attachments = new AttachmentsIndexer(obj);
+      lock (licenseManagerLock) {
+        nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+      }
+    }
+
     /// <summary>
     /// The cast to string picks the string-taking constructor overload, since a bare null would
     /// match any reference-typed parameter.
@@ -683,6 +691,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     /// </summary>
     public class AttachmentsIndexer {
       private nsoftware.core.MimeMailer obj;
+      internal AttachmentsIndexer(nsoftware.core.MimeMailer obj) { this.obj = obj; }
       public string this[int index] {
         get {
           try {

@@ -23,6 +23,13 @@ namespace nsoftware.IPWorks {
         private OnStartTransferHandler startTransferHandler;
         private OnTransferHandler transferHandler;
         /// <include file='DocTags.xml' path='DocTags/method[@name="P:Smtp.Smtp"]/section[@name="doc"]/*' />
+        public Smtp(string runtimeLicense) {
+          obj = new SmtpMailer(this, new object());
+          lock (licenseManagerLock) {
+            nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+          }
+        }
+
         public Smtp() : this(null) {
         }
         /// <include file='DocTags.xml' path='DocTags/method[@name="M:Smtp.Dispose"]/section[@name="doc"]/*' />

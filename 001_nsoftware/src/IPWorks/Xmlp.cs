@@ -1332,7 +1332,17 @@ namespace nsoftware.IPWorks
   /// Possible values for <c>Action</c> in Smtp.
   /// </summary>
   public enum SmtpActions {
-    smtpIdle = 0
+    smtpIdle = 0,
+    smtpConnect = 1,
+    smtpDisconnect = 2,
+    smtpSend = 3,
+    smtpResetHeaders = 4,
+    smtpExpand = 5,
+    smtpVerify = 6,
+    smtpSendToTerminalAndEmail = 7,
+    smtpSendToTerminalOrEmail = 8,
+    smtpSendToTerminalOnly = 9,
+    smtpCommand = 10
   }
   /// <summary>
   /// Possible values for <c>Action</c> in Snpp.

@@ -32,6 +32,15 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	public delegate void OnTransferHandler(object sender,HtmlmailerTransferEventArgs e);
 	private OnTransferHandler transferHandler;
 	/// <summary>Creates an instance of Htmlmailer.</summary>
+	public Htmlmailer(string runtimeLicense) {
+	  obj = new HtmlMailMessage(this, new object());
+	  _ImageIds = new ImageIdsIndexer(obj);
+	  _Images = new ImagesIndexer(obj);
+	  lock (licenseManagerLock) {
+	    nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+	  }
+	}
+
 	public Htmlmailer() : this((string)null) {}
 
 	/// <summary>
@@ -422,6 +431,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	/// <include file="IPWorksCF.xml" path="docs/doc[@for='Htmlmailer.ImageIds']/*" />
 	public class ImageIdsIndexer {
 		private HtmlMailMessage obj;
+		internal ImageIdsIndexer(HtmlMailMessage obj) { this.obj = obj; }
 		/// <summary>
 		/// Each indexed access goes straight to the message object with the given index. Range
 		/// checking is left to that object, and its CoreException is rewrapped.
@@ -463,6 +473,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	/// <include file="IPWorksCF.xml" path="docs/doc[@for='Htmlmailer.Images']/*" />
 	public class ImagesIndexer {
 		private HtmlMailMessage obj;
+		internal ImagesIndexer(HtmlMailMessage obj) { this.obj = obj; }
 		/// <summary>
 		/// This works like ImageIds, but it reads and writes the image entry at the index instead
 		/// of its content id.

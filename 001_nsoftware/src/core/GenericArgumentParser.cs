@@ -3,7 +3,7 @@ namespace nsoftware.core {
     /// <summary>
     /// Splits a comma-separated list. Commas inside double quotes do not split, and where an entry
     /// holds &lt;...&gt;, only the bracketed text is returned. The input "A, B" &lt;a@x&gt;, c
-    /// yields a@x, then " c"; surrounding spaces are kept.
+    /// yields a@x, then "c"; surrounding spaces are dropped.
     /// </summary>
     internal class GenericArgumentParser : TokenEnumerator {
         private const int StateQuoted = (int) 1;
@@ -32,7 +32,7 @@ namespace nsoftware.core {
                         if (this.state == StateBare && this.start < this.position) {
                             int from = this.start;
                             this.start = this.position;
-                            return this.text.SubstringRange(from, this.position);
+                            return this.text.SubstringRange(from, this.position).Trim();
                         }
 
                         return null;
@@ -87,7 +87,7 @@ namespace nsoftware.core {
                             this.start = this.position;
                             // position - 1 excludes the comma; adjacent commas yield an empty
                             // entry.
-                            return this.text.SubstringRange(from, this.position - (int) 1);
+                            return this.text.SubstringRange(from, this.position - (int) 1).Trim();
                         }
 
                         break;

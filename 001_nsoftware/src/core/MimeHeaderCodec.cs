@@ -388,7 +388,7 @@ namespace nsoftware.core
 			}
 			// Resuming at next + 2 skips the "\n." just written, so the same dot is never doubled
 			// twice.
-			for (int next; (next = data.IndexOf(lineDot, position)) > 0; position = next + 2) 			{
+			for (int next; (next = data.IndexOf(lineDot, position)) >= 0; position = next + 2) 			{
 				result.Append(data.Slice(position, next)).Append(lineDot).Append(dot);
 			}
 			return result.Append(data.Slice(position, data.Length()));
