@@ -687,7 +687,8 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
 
     /// <summary>
     /// Each get and set goes straight to the wrapped mailer by position, so the indexer itself
-    /// keeps no copy of attachment names.
+    /// keeps no copy of attachment names. Index 0 is the first attachment (the mailer's part 1;
+    /// its part 0 is the body).
     /// </summary>
     public class AttachmentsIndexer {
       private nsoftware.core.MimeMailer obj;
@@ -695,7 +696,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
       public string this[int index] {
         get {
           try {
-            return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPart(index));
+            return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPart(index + 1));
           }
           catch (nsoftware.core.CoreException e) {
             throw new IPWorksException(e);
@@ -703,7 +704,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
         }
         set {
           try {
-            obj.SetPartValue(index, nsoftware.core.Interop.StringValue.FromText(value));
+            obj.SetPartValue(index + 1, nsoftware.core.Interop.StringValue.FromText(value));
           }
           catch (nsoftware.core.CoreException e) {
             throw new IPWorksException(e);

@@ -103,7 +103,9 @@ namespace nsoftware.core
 					}
 					else
 					{
-						// Without attachments, part 0 is decoded back and sent as plain text.
+						// Without attachments, part 0 is decoded back and sent as plain text, under the
+						// user's headers.
+						base.CustomHeaders(CustomHeaders());
 						base.SetText(BodyText());
 						SetSecondaryFilePath(ComponentBase.EmptyBuffer);
 					}
@@ -190,7 +192,7 @@ namespace nsoftware.core
 		}
 		public StringValue GetPart(int index)
 		{
-			StringValue value = MimeHeaderCodec.ToDefaultString(message.GetPartBytes(index));
+			StringValue value = message.GetPartFilePath(index);
 			return value;
 		}
 		public void SetPartValue(int index, StringValue path)

@@ -43,5 +43,68 @@ namespace nsoftware.Tests
                 Assert.Contains("1:250 queued", trail);
             }
         }
+
+        [Fact]
+        public void LogsInAndSendsAFileAfterTheBody()
+        {
+            string file = Path.GetTempFileName();
+            File.WriteAllText(file, "file text\r\n.\r\nmore\r\n");
+            using (var peer = new SmtpPeer())
+            using (var smtp = NewSmtp(peer))
+            {
+                smtp.User = "user";
+                smtp.Password = "secret";
+                smtp.MessageText = "body\r\n";
+                smtp.AttachedFile = file;
+                var transfer = new List<string>();
+                smtp.OnStartTransfer += (s, e) => transfer.Add("start");
+                smtp.OnTransfer += (s, e) => transfer.Add(e.BytesTransferred.ToString());
+                smtp.OnEndTransfer += (s, e) => transfer.Add("end");
+                smtp.Send();
+                Assert.Equal(new[] { "AUTH LOGIN", "dXNlcg==", "c2VjcmV0" }, peer.Commands.Skip(1).Take(3));
+                Assert.Equal("250 queued", smtp.LastReply);
+                Assert.Equal(new[] { "start", "6", "end", "start", "21", "end" }, transfer);
+                Assert.StartsWith("body\r\nfile text\r\n..\r\nmore\r\n", SmtpPeer.Split(peer.Messages.Single()).body);
+            }
+            File.Delete(file);
+        }
+
+        [Fact]
+        public void VerifiesAndExpandsAddresses()
+        {
+            using (var peer = new SmtpPeer())
+            using (var smtp = NewSmtp(peer))
+            {
+                var expanded = new List<string>();
+                smtp.OnExpand += (s, e) => expanded.Add(e.Address);
+                smtp.Verify("jo@x.test");
+                Assert.Equal("250 Jo <jo@x.test>", smtp.LastReply);
+                Assert.Equal("250 Jo <jo@x.test>", smtp.SendTo);
+                smtp.Expand("list@x.test");
+                Assert.Equal(new[] { "One <one@x.test>", "Two <two@x.test>" }, expanded);
+                smtp.Command = "NOOP";
+                Assert.True(smtp.Connected);
+                smtp.Disconnect();
+                Assert.False(smtp.Connected);
+                Assert.Equal(new[] { "EHLO client.test", "VRFY jo@x.test", "EXPN list@x.test", "NOOP", "QUIT" }, peer.Commands);
+            }
+        }
+
+        [Theory]
+        [InlineData("SAML")]
+        [InlineData("SOML")]
+        [InlineData("SEND")]
+        public void SendsToTerminals(string verb)
+        {
+            using (var peer = new SmtpPeer())
+            using (var smtp = NewSmtp(peer))
+            {
+                if (verb == "SAML") smtp.SendToTerminalAndEmail();
+                if (verb == "SOML") smtp.SendToTerminalOrEmail();
+                if (verb == "SEND") smtp.SendToTerminalOnly();
+                Assert.Contains(verb + " FROM: <me@x.test>", peer.Commands);
+                Assert.Single(peer.Messages);
+            }
+        }
     }
 }
