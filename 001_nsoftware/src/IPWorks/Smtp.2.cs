@@ -125,9 +125,8 @@ namespace nsoftware.IPWorks {
         }
 
         /// <summary>
-        /// The IProtocolEvents callbacks differ only by parameter list. a() with no arguments,
-        /// a(int, StringValue), a(StringValue) and a(int) each raise a different event, so changing
-        /// one signature changes which event fires.
+        /// Each IProtocolEvents callback raises the event of its name; FireResponse raises
+        /// OnExpand and FireTrail raises OnPITrail.
         /// </summary>
         void IProtocolEvents.FireEndTransfer() {
             if (endTransferHandler != null) {
@@ -173,7 +172,7 @@ namespace nsoftware.IPWorks {
         }
 
         /// <summary>
-        /// Like the parameterless a(), this event carries no data.
+        /// Like FireEndTransfer, this event carries no data.
         /// </summary>
         void IProtocolEvents.FireStartTransfer() {
             if (startTransferHandler != null) {

@@ -116,7 +116,8 @@ internal class HtmlMailMessage : SmtpMailer {
     m_tree_attachment.SetPartHeader(i + 1, buf.ToByteString());
     }
     m_tree_attachment.Run(4);
-    CustomHeaders(m_tree_attachment.GetHeader());
+    // The MIME headers follow the user's own headers.
+    CustomHeaders(nsoftware.core.Interop.StringValue.Concat(CustomHeaders(), m_tree_attachment.GetHeader()));
     // This preamble line precedes the MIME data in the text handed to the base mailer.
     nsoftware.core.Interop.StringValue boundary = nsoftware.core.Interop.StringValue.Concat(nsoftware.core.Interop.StringValue.Concat(nsoftware.core.ComponentBase.NewLine, nsoftware.core.Interop.StringValue.FromText("This is a message encoded in MIME format.")), nsoftware.core.ComponentBase.NewLine);
     base.SetText(nsoftware.core.Interop.StringValue.Concat(boundary, nsoftware.core.MimeHeaderCodec.ToAsciiString(m_tree_attachment.GetData())));
@@ -364,10 +365,10 @@ internal class HtmlMailMessage : SmtpMailer {
     }
     }
     m_htmlbuf.Append(">");
-    // P adds a blank line to the plain text; the listed block tags add one line break.
+    // P adds a blank line to the plain text; the listed block tags and H1-H6 add one line break.
     if (type.EqualsIgnoreCase("P")) m_textbuf.Append(nsoftware.core.Interop.StringValue.ToNativeString(nsoftware.core.Interop.StringValue.Concat(nsoftware.core.ComponentBase.NewLine, nsoftware.core.ComponentBase.NewLine)));
     else if (type.EqualsIgnoreCase("BR") || type.EqualsIgnoreCase("LI") || type.EqualsIgnoreCase("DT") || type.EqualsIgnoreCase("DD")
-    || type.EqualsIgnoreCase("UL") || type.EqualsIgnoreCase("H"))
+    || type.EqualsIgnoreCase("UL") || (type.Length() == 2 && char.ToUpperInvariant(type.CharAt(0)) == 'H' && char.IsDigit(type.CharAt(1))))
     m_textbuf.Append(nsoftware.core.Interop.StringValue.ToNativeString(nsoftware.core.ComponentBase.NewLine));
     }
 
