@@ -57,5 +57,18 @@ namespace nsoftware.Tests
                 Assert.StartsWith("plain\r\n", body);
             }
         }
+
+        [Fact]
+        public void AMissingAttachmentFailsTheSend()
+        {
+            using (var peer = new SmtpPeer())
+            using (var mailer = new Filemailer { MailServer = "127.0.0.1", MailPort = peer.Port, Timeout = 5,
+                From = "me@x.test", SendTo = "a@x.test" })
+            {
+                mailer.AddAttachment(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName()));
+                Assert.Throws<IPWorksException>(() => mailer.Send());
+                Assert.Empty(peer.Messages);
+            }
+        }
     }
 }

@@ -106,5 +106,55 @@ namespace nsoftware.Tests
                 Assert.Single(peer.Messages);
             }
         }
+
+        [Theory]
+        [InlineData("MAIL", "451 try later")]
+        [InlineData("RCPT TO: <b@x.test>", "550 no such user")]
+        [InlineData("DATA", "554 no data")]
+        [InlineData("AUTH", "535 bad login")]
+        public void ARefusalEndsTheSendWithTheReply(string command, string reply)
+        {
+            using (var peer = new SmtpPeer())
+            using (var smtp = NewSmtp(peer))
+            {
+                peer.Reject[command] = reply;
+                smtp.User = "user";
+                smtp.Password = "secret";
+                var e = Assert.Throws<IPWorksException>(() => smtp.Send());
+                Assert.Equal(161, e.Code);
+                Assert.Contains(reply, e.Message);
+                Assert.Empty(peer.Messages);
+            }
+        }
+
+        [Fact]
+        public void FallsBackToHeloAndSkipsARefusedBcc()
+        {
+            using (var peer = new SmtpPeer())
+            using (var smtp = NewSmtp(peer))
+            {
+                peer.Reject["EHLO"] = "502 unknown";
+                peer.Reject["RCPT TO: <d@x.test>"] = "550 no such user";
+                smtp.BCc = "d@x.test";
+                smtp.Send();
+                Assert.Equal(new[] { "EHLO client.test", "HELO client.test" }, peer.Commands.Take(2));
+                Assert.Single(peer.Messages);
+            }
+        }
+
+        [Fact]
+        public void FailsOnARefusedConnectionAndAMissingFile()
+        {
+            int port;
+            using (var closed = new SmtpPeer()) port = closed.Port;
+            using (var smtp = new Smtp { MailServer = "127.0.0.1", MailPort = port, Timeout = 5, From = "me@x.test", SendTo = "a@x.test" })
+                Assert.Throws<IPWorksException>(() => smtp.Send());
+            using (var peer = new SmtpPeer())
+            using (var smtp = NewSmtp(peer))
+            {
+                smtp.AttachedFile = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
+                Assert.Throws<IPWorksException>(() => smtp.Send());
+            }
+        }
     }
 }
