@@ -156,5 +156,20 @@ namespace nsoftware.Tests
                 Assert.Throws<IPWorksException>(() => smtp.Send());
             }
         }
+
+        [Theory]
+        [InlineData(".\r\nx\r\n", "..\r\nx\r\n")]
+        [InlineData("\n.\nx\r\n.\r\n", "\r\n..\r\nx\r\n..\r\n")]
+        public void DotStuffsLinesThatStartWithADot(string text, string received)
+        {
+            using (var peer = new SmtpPeer())
+            using (var smtp = NewSmtp(peer))
+            {
+                smtp.MessageText = text;
+                smtp.Send();
+                Assert.StartsWith(received, SmtpPeer.Split(peer.Messages.Single()).body);
+                Assert.Equal("DATA", peer.Commands.Last());
+            }
+        }
     }
 }
