@@ -21,6 +21,14 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
 
     private Filemailer.AttachmentsIndexer _Attachments;
 
+    public Filemailer(string runtimeLicense) {
+      obj = new nsoftware.core.MimeMailer(this, new object());
+      _Attachments = new AttachmentsIndexer(obj);
+      lock (licenseManagerLock) {
+        nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+      }
+    }
+
     /// <summary>
     /// The cast to string picks the string-taking constructor overload, since a bare null would
     /// match any reference-typed parameter.
@@ -679,14 +687,16 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
 
     /// <summary>
     /// Each get and set goes straight to the wrapped mailer by position, so the indexer itself
-    /// keeps no copy of attachment names.
+    /// keeps no copy of attachment names. Index 0 is the first attachment (the mailer's part 1;
+    /// its part 0 is the body).
     /// </summary>
     public class AttachmentsIndexer {
       private nsoftware.core.MimeMailer obj;
+      internal AttachmentsIndexer(nsoftware.core.MimeMailer obj) { this.obj = obj; }
       public string this[int index] {
         get {
           try {
-            return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPart(index));
+            return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPart(index + 1));
           }
           catch (nsoftware.core.CoreException e) {
             throw new IPWorksException(e);
@@ -694,7 +704,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
         }
         set {
           try {
-            obj.SetPartValue(index, nsoftware.core.Interop.StringValue.FromText(value));
+            obj.SetPartValue(index + 1, nsoftware.core.Interop.StringValue.FromText(value));
           }
           catch (nsoftware.core.CoreException e) {
             throw new IPWorksException(e);
