@@ -17,6 +17,13 @@ namespace nsoftware.IPWorks {
 		/// <summary>
 		/// Chains to the constructor that takes a string, passing null.
 		/// </summary>
+		public Ipport(string runtimeLicense) {
+		  obj = new nsoftware.core.SocksClient(this, new object());
+		  lock (licenseManagerLock) {
+		    nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+		  }
+		}
+
 		public Ipport() : this((string)null) { }
 
 		/// <summary>

@@ -73,6 +73,13 @@ public sealed partial class Mcast : System.ComponentModel.Component, nsoftware.c
 	public delegate void OnReadyToSendHandler(object sender, McastReadyToSendEventArgs e);
 #endregion
 
+	public Mcast(string runtimeLicense) {
+	  obj = new nsoftware.core.UdpSocket2(this, new object());
+	  lock (licenseManagerLock) {
+	    nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+	  }
+	}
+
 	public Mcast() : this((string)null) {
 	}
 	

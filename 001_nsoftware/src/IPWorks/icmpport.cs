@@ -13,6 +13,13 @@ public sealed partial class Icmpport : Component, DatagramCallbacks {
 	/// </summary>
 	internal nsoftware.core.DatagramSocket obj = null;
 
+	public Icmpport(string runtimeLicense) {
+	  obj = new nsoftware.core.DatagramSocket(this, new object());
+	  lock (licenseManagerLock) {
+	    nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+	  }
+	}
+
 	public Icmpport() : this(null) {
 
 	}

@@ -6,6 +6,13 @@ public sealed partial class Udpport : System.ComponentModel.Component, nsoftware
 	internal nsoftware.core.UdpSocket obj;
 
 	private static readonly object licenseManagerLock;
+	public Udpport(string runtimeLicense) {
+	  obj = new nsoftware.core.UdpSocket(this, new object());
+	  lock (licenseManagerLock) {
+	    nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+	  }
+	}
+
 	public Udpport() : this(null) {
 	
 	}

@@ -233,7 +233,7 @@ namespace nsoftware.core
                 this.proxyType = value;
                 if (this.proxyPort == 0)
                 {
-                    this.proxyPort = (value == 1) ? 0x438 : 80;
+                    this.proxyPort = (value == 1) ? 80 : 0x438;
                 }
             }
             finally
@@ -630,7 +630,7 @@ namespace nsoftware.core
                 {
                     throw new CoreException(0x475);
                 }
-                this.socket.SendWithTimeout(data, (long) offset, count);
+                this.socket.SendCore(data, offset, count, 0L, 0);
             }
             finally
             {

@@ -177,7 +177,7 @@ namespace nsoftware.core
 						localHost = System.Net.Dns.GetHostName();
 					}
 					var ep = new System.Net.IPEndPoint(System.Net.Dns.GetHostByName(localHost).AddressList[0], localPort);
-					socket = new System.Net.Sockets.Socket(System.Net.Sockets.AddressFamily.Unspecified, System.Net.Sockets.SocketType.Dgram, System.Net.Sockets.ProtocolType.Udp);
+					socket = new System.Net.Sockets.Socket(ep.AddressFamily, System.Net.Sockets.SocketType.Dgram, System.Net.Sockets.ProtocolType.Udp);
 					// Must come before Bind to affect it. A later SetReuseAddress only applies at
 					// the next open.
 					if (reuseAddress)
