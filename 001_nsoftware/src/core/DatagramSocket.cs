@@ -351,7 +351,7 @@ namespace nsoftware.core
 		{
 			if (socket != null)
 			{
-				socket.SetSocketOption(System.Net.Sockets.SocketOptionLevel.Socket, System.Net.Sockets.SocketOptionName.DontRoute, (Object) (value));
+				socket.SetSocketOption(System.Net.Sockets.SocketOptionLevel.Socket, System.Net.Sockets.SocketOptionName.DontRoute, value);
 			}
 			dontRoute = value;
 		}

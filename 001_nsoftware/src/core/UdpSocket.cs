@@ -303,7 +303,7 @@ namespace nsoftware.core
                 // The socket is updated before the field, so a value the socket rejects is not
                 // stored.
                 if (socket != null)
-                    socket.SetSocketOption(System.Net.Sockets.SocketOptionLevel.IP, System.Net.Sockets.SocketOptionName.DontRoute, dontRoute);
+                    socket.SetSocketOption(System.Net.Sockets.SocketOptionLevel.Socket, System.Net.Sockets.SocketOptionName.DontRoute, dontRoute);
                 this.dontRoute = dontRoute;
             }
             finally
@@ -314,7 +314,7 @@ namespace nsoftware.core
         internal bool GetDontRoute()
         {
             if (socket != null)
-                this.dontRoute = (int)socket.GetSocketOption(System.Net.Sockets.SocketOptionLevel.IP, System.Net.Sockets.SocketOptionName.DontRoute) != 0;
+                this.dontRoute = (int)socket.GetSocketOption(System.Net.Sockets.SocketOptionLevel.Socket, System.Net.Sockets.SocketOptionName.DontRoute) != 0;
             return this.dontRoute;
         }
         public virtual bool GetReuseAddress()

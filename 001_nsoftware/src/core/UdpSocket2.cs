@@ -74,7 +74,7 @@ namespace nsoftware.core
 		{
 			if (socket != null)
 			{
-				timeToLive = (int) socket.GetSocketOption(System.Net.Sockets.SocketOptionLevel.IP, System.Net.Sockets.SocketOptionName.IpTimeToLive);
+				timeToLive = (int) socket.GetSocketOption(System.Net.Sockets.SocketOptionLevel.IP, System.Net.Sockets.SocketOptionName.MulticastTimeToLive);
 			}
 			int result = timeToLive;
 			return result;
@@ -92,7 +92,7 @@ namespace nsoftware.core
 		{
 			if (socket != null)
 			{
-				broadcast = (bool) socket.GetSocketOption(System.Net.Sockets.SocketOptionLevel.Socket, System.Net.Sockets.SocketOptionName.MulticastLoopback);
+				broadcast = (int) socket.GetSocketOption(System.Net.Sockets.SocketOptionLevel.IP, System.Net.Sockets.SocketOptionName.MulticastLoopback) != 0;
 			}
 			bool result = broadcast;
 			return result;
@@ -101,7 +101,7 @@ namespace nsoftware.core
 		{
 			if (socket != null)
 			{
-				socket.SetSocketOption(System.Net.Sockets.SocketOptionLevel.Socket, System.Net.Sockets.SocketOptionName.MulticastLoopback, value);
+				socket.SetSocketOption(System.Net.Sockets.SocketOptionLevel.IP, System.Net.Sockets.SocketOptionName.MulticastLoopback, value);
 			}
 			broadcast = value;
 		}
@@ -362,7 +362,7 @@ namespace nsoftware.core
 			{
 				if (socket != null)
 				{
-					multicastInterface = (string) socket.GetSocketOption(System.Net.Sockets.SocketOptionLevel.IP, System.Net.Sockets.SocketOptionName.MulticastInterface);
+					multicastInterface = new System.Net.IPAddress((long)(uint)(int) socket.GetSocketOption(System.Net.Sockets.SocketOptionLevel.IP, System.Net.Sockets.SocketOptionName.MulticastInterface)).ToString();
 				}
 				return multicastInterface;
 			}
@@ -495,7 +495,7 @@ namespace nsoftware.core
 				{
 					try
 					{
-						socket.SetSocketOption(System.Net.Sockets.SocketOptionLevel.Udp, System.Net.Sockets.SocketOptionName.SendBuffer, value);
+						socket.SetSocketOption(System.Net.Sockets.SocketOptionLevel.Socket, System.Net.Sockets.SocketOptionName.SendBuffer, value);
 					}
 					catch (System.Net.Sockets.SocketException ex)
 					{
@@ -553,12 +553,12 @@ namespace nsoftware.core
 					}
 					else
 					{
-						socket.SetSocketOption(System.Net.Sockets.SocketOptionLevel.IP, System.Net.Sockets.SocketOptionName.DropMembership, new System.Net.Sockets.MulticastOption(groupAddress));
+						socket.SetSocketOption(System.Net.Sockets.SocketOptionLevel.IP, System.Net.Sockets.SocketOptionName.DropMembership, multicastGroup.Length > 0 ? new System.Net.Sockets.MulticastOption(groupAddress, System.Net.Dns.Resolve(multicastGroup).AddressList[0]) : new System.Net.Sockets.MulticastOption(groupAddress));
 					}
 				}
-				catch (System.Exception)
+				catch (System.Exception e)
 				{
-					throw new CoreException();
+					throw new CoreException(e);
 				}
 				multicastAddress = group.SubstringFrom(start);
 			}

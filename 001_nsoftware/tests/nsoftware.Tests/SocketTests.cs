@@ -58,5 +58,76 @@ namespace nsoftware.Tests
             Assert.Equal(new[] { "one|", "two|", "par" }, lines);
             Assert.Equal(new[] { "connected 0", "disconnected" }, events);
         }
+
+        [Fact]
+        public void UdpportSendsAndReceivesDatagrams()
+        {
+            using (var peer = new UdpClient(new IPEndPoint(IPAddress.Loopback, 0)))
+            {
+                int peerPort = ((IPEndPoint)peer.Client.LocalEndPoint).Port;
+                var udp = new Udpport();
+                var got = new List<string>();
+                udp.OnDataIn += (s, e) => { lock (got) got.Add(e.Datagram + "@" + e.SourceAddress + ":" + e.SourcePort); };
+                udp.LocalHost = "127.0.0.1";
+                udp.RemoteHost = "127.0.0.1";
+                udp.RemotePort = peerPort;
+                udp.Active = true;
+                udp.DataToSend = "ping";
+                peer.Client.ReceiveTimeout = 5000;
+                var from = new IPEndPoint(IPAddress.Any, 0);
+                Assert.Equal("ping", Encoding.ASCII.GetString(peer.Receive(ref from)));
+                Assert.Equal(udp.LocalPort, from.Port);
+                peer.Send(Encoding.ASCII.GetBytes("pong"), 4, from);
+                Until(() => { lock (got) return got.Count > 0; });
+                udp.Active = false;
+                Assert.Equal(new[] { "pong@127.0.0.1:" + peerPort }, got);
+            }
+        }
+
+        [Fact]
+        public void McastJoinsAGroupAndReceives()
+        {
+            const string group = "239.255.42.99";
+            int port;
+            using (var probe = new UdpClient(0)) port = ((IPEndPoint)probe.Client.LocalEndPoint).Port;
+            var mcast = new Mcast();
+            var got = new List<string>();
+            mcast.OnDataIn += (s, e) => { lock (got) got.Add(e.Datagram + "@" + e.SourceAddress); };
+            mcast.LocalHost = "0.0.0.0";
+            mcast.LocalPort = port;
+            mcast.Active = true;
+            mcast.ReceiveInterface = "127.0.0.1";
+            mcast.MulticastGroup = group;
+            mcast.SendInterface = "127.0.0.1";
+            mcast.TimeToLive = 3;
+            Assert.Equal(3, mcast.TimeToLive);
+            Assert.Equal("127.0.0.1", mcast.SendInterface);
+            mcast.Loopback = true;
+            Assert.True(mcast.Loopback);
+            mcast.RemoteHost = group;
+            mcast.RemotePort = port;
+            mcast.DataToSend = "to the group";
+            Until(() => { lock (got) return got.Count > 0; });
+            mcast.MulticastGroup = "-" + group;
+            mcast.Active = false;
+            Assert.Equal(new[] { "to the group@127.0.0.1" }, got);
+        }
+
+        [Fact]
+        public void IcmpportSendsAnEchoRequestAndGetsTheReply()
+        {
+            var icmp = new Icmpport();
+            var got = new List<string>();
+            icmp.OnDataIn += (s, e) => { lock (got) got.Add(e.MessageType + "/" + e.MessageSubType + " " + e.Checksum + " " + e.SourceAddress + " " + e.MessageData); };
+            icmp.LocalHost = "127.0.0.1";
+            icmp.RemoteHost = "127.0.0.1";
+            icmp.Active = true;
+            icmp.MessageType = 8;
+            icmp.MessageSubType = 0;
+            icmp.DataToSend = "\u0001\u0002\u0000\u0001echo";
+            Until(() => { lock (got) return got.Any(g => g.StartsWith("0/")); });
+            icmp.Active = false;
+            Assert.Contains("0/0 1 127.0.0.1 \u0001\u0002\u0000\u0001echo", got);
+        }
     }
 }
