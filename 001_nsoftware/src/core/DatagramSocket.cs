@@ -362,6 +362,17 @@ namespace nsoftware.core
 			return result;
 		}
 
+		/// <summary>Dispose closes the socket.</summary>
+		protected override void Dispose2(bool fullfinalize)
+		{
+			try
+			{
+				SetOpen(false);
+			}
+			catch (CoreException)
+			{
+			}
+		}
 		internal void SetOpen(bool open)
 		{
 			ThreadLockHelper.AcquireLock(LockObject);
@@ -474,7 +485,7 @@ namespace nsoftware.core
 				receiveBuffer = new byte[bufferLength];
 				BeginReceive();
 			}
-			catch (System.IO.IOException e)
+			catch (System.Net.Sockets.SocketException e)
 			{
 				Close();
 				throw new CoreException(e);
@@ -507,7 +518,7 @@ namespace nsoftware.core
 				senderEndPoint = new System.Net.IPEndPoint(System.Net.IPAddress.Any, 0);
 				socket.BeginReceiveFrom(receiveBuffer, 0, bufferLength, System.Net.Sockets.SocketFlags.None, ref senderEndPoint, receiveCallback, (Object) (socket));
 			}
-			catch (System.IO.IOException e)
+			catch (System.Net.Sockets.SocketException e)
 			{
 				OnError(new CoreException(e));
 			}
@@ -670,7 +681,7 @@ namespace nsoftware.core
 					}
 					socket.SendTo(packet, 0, packet.Length, System.Net.Sockets.SocketFlags.None, remoteEndPoint);
 				}
-				catch (System.IO.IOException e)
+				catch (System.Net.Sockets.SocketException e)
 				{
 					throw new CoreException(e);
 				}

@@ -171,6 +171,25 @@ namespace nsoftware.core
             this.OpenOrClose(false);
         }
 
+        /// <summary>
+        /// Dispose drops the connection without waiting.
+        /// </summary>
+        protected override void Dispose2(bool fullfinalize)
+        {
+            ThreadLockHelper.AcquireLock(LockObject);
+            try
+            {
+                this.StartConnection(false, 0L);
+            }
+            catch (CoreException)
+            {
+            }
+            finally
+            {
+                ThreadLockHelper.ReleaseLock(LockObject);
+            }
+        }
+
         public void SendBytes(byte[] data)
         {
             this.WriteBytes(data);

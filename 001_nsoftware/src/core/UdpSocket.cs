@@ -97,6 +97,17 @@ namespace nsoftware.core
             if (socket != null)
                 socket.SetSocketOption(System.Net.Sockets.SocketOptionLevel.IP, System.Net.Sockets.SocketOptionName.TypeOfService, value);
         }
+        /// <summary>Dispose closes the socket.</summary>
+        protected override void Dispose2(bool fullfinalize)
+        {
+            try
+            {
+                SetOpen(false);
+            }
+            catch (CoreException)
+            {
+            }
+        }
         /// <summary>
         /// Opening an already open socket throws 2104. Closing a closed one does nothing.
         /// </summary>
@@ -184,9 +195,9 @@ namespace nsoftware.core
                 buffer = new byte[receiveBufSize];
                 BeginReceive();
             }
-            catch (System.IO.IOException e)
+            catch (System.Net.Sockets.SocketException e)
             {
-                // Only IOException is caught here; the socket is released before the error is
+                // Only SocketException is caught here; the socket is released before the error is
                 // rethrown as CoreException.
                 CloseSocket();
                 throw new CoreException(e);
@@ -275,7 +286,7 @@ namespace nsoftware.core
                         }
                         socket.SendTo(data, iOffset, iLength, System.Net.Sockets.SocketFlags.None, remoteIpe);
                     }
-                    catch (System.IO.IOException e)
+                    catch (System.Net.Sockets.SocketException e)
                     {
                         throw new CoreException(e);
                     }
@@ -610,7 +621,7 @@ namespace nsoftware.core
                 // be recognised and ignored.
                 socket.BeginReceiveFrom(buffer, 0, receiveBufSize, System.Net.Sockets.SocketFlags.None, ref this.localIpe, beginReceiveCB, socket);
             }
-            catch (System.IO.IOException e)
+            catch (System.Net.Sockets.SocketException e)
             {
                 OnError(new CoreException(e));
             }

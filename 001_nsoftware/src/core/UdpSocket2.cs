@@ -122,6 +122,17 @@ namespace nsoftware.core
 				socket.SetSocketOption(System.Net.Sockets.SocketOptionLevel.IP, System.Net.Sockets.SocketOptionName.TypeOfService, value);
 			}
 		}
+		/// <summary>Dispose closes the socket.</summary>
+		protected override void Dispose2(bool fullfinalize)
+		{
+			try
+			{
+				SetOpen(false);
+			}
+			catch (CoreException)
+			{
+			}
+		}
 		internal void  SetOpen(bool open)
 		{
 			nsoftware.core.Interop.ThreadLockHelper.AcquireLock(LockObject);
@@ -244,7 +255,7 @@ namespace nsoftware.core
 				receiveBuffer = new byte[receiveBufferLength];
 				this.BeginReceive();
 			}
-			catch (System.IO.IOException ex)
+			catch (System.Net.Sockets.SocketException ex)
 			{
 				this.CloseSocket();
 				throw new CoreException(ex);
@@ -403,7 +414,7 @@ namespace nsoftware.core
 						}
 						socket.SendTo(data, offset, count, System.Net.Sockets.SocketFlags.None, remoteEndPoint);
 					}
-					catch (System.IO.IOException ex)
+					catch (System.Net.Sockets.SocketException ex)
 					{
 						throw new CoreException(ex);
 					}
@@ -809,7 +820,7 @@ namespace nsoftware.core
 				senderEndPoint = new System.Net.IPEndPoint(System.Net.IPAddress.Any, 0);
 				socket.BeginReceiveFrom(receiveBuffer, 0, receiveBufferLength, 0, ref senderEndPoint, receiveCallback, socket);
 			}
-			catch (System.IO.IOException ex)
+			catch (System.Net.Sockets.SocketException ex)
 			{
 				this.OnError(new CoreException(ex));
 			}

@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.IO;
 using System.Linq;
 using System.Net;
 using System.Net.Sockets;
@@ -128,6 +129,114 @@ namespace nsoftware.Tests
             Until(() => { lock (got) return got.Any(g => g.StartsWith("0/")); });
             icmp.Active = false;
             Assert.Contains("0/0 1 127.0.0.1 \u0001\u0002\u0000\u0001echo", got);
+        }
+
+        static byte[] ReadExactly(NetworkStream s, int n)
+        {
+            var buf = new byte[n];
+            for (int got = 0; got < n;)
+            {
+                int r = s.Read(buf, got, n - got);
+                if (r == 0) throw new EndOfStreamException();
+                got += r;
+            }
+            return buf;
+        }
+
+        static string ReadHeader(NetworkStream s)
+        {
+            var sb = new StringBuilder();
+            while (!sb.ToString().EndsWith("\r\n\r\n")) sb.Append((char)ReadExactly(s, 1)[0]);
+            return sb.ToString();
+        }
+
+        [Theory]
+        [InlineData(IpportFirewallTypes.fwSOCKS5, 1080)]
+        [InlineData(IpportFirewallTypes.fwTunnel, 80)]
+        public void IpportConnectsThroughAFirewall(IpportFirewallTypes type, int defaultPort)
+        {
+            var listener = new TcpListener(IPAddress.Loopback, 0);
+            listener.Start();
+            int port = ((IPEndPoint)listener.LocalEndpoint).Port;
+            string request = null, data = null;
+            var proxy = Task.Run(() =>
+            {
+                using (var c = listener.AcceptTcpClient())
+                {
+                    var s = c.GetStream();
+                    if (type == IpportFirewallTypes.fwSOCKS5)
+                    {
+                        request = BitConverter.ToString(ReadExactly(s, 4));
+                        s.Write(new byte[] { 5, 0 }, 0, 2);
+                        request += " " + BitConverter.ToString(ReadExactly(s, 10));
+                        s.Write(new byte[] { 5, 0, 0, 1, 127, 0, 0, 1, 0x10, 0xE1 }, 0, 10);
+                    }
+                    else
+                    {
+                        request = ReadHeader(s);
+                        var ok = Encoding.ASCII.GetBytes("HTTP/1.0 200 Connection established\r\n\r\n");
+                        s.Write(ok, 0, ok.Length);
+                    }
+                    data = Encoding.ASCII.GetString(ReadExactly(s, 2));
+                    var reply = Encoding.ASCII.GetBytes("hello\r\n");
+                    s.Write(reply, 0, reply.Length);
+                    Thread.Sleep(500);
+                }
+            });
+            var ipport = new Ipport();
+            var lines = new List<string>();
+            ipport.OnDataIn += (s, e) => { lock (lines) lines.Add(e.Text); };
+            ipport.Timeout = 5;
+            ipport.EOL = "\r\n";
+            ipport.FirewallType = type;
+            Assert.Equal(defaultPort, ipport.FirewallPort);
+            ipport.FirewallHost = "127.0.0.1";
+            ipport.FirewallPort = port;
+            ipport.Connect("127.0.0.1", 4321);
+            ipport.DataToSend = "hi";
+            Until(() => { lock (lines) return lines.Count > 0; });
+            ipport.Disconnect();
+            proxy.Wait(5000);
+            listener.Stop();
+            Assert.Equal(type == IpportFirewallTypes.fwSOCKS5 ? "05-02-00-02 05-01-00-01-7F-00-00-01-10-E1" : "CONNECT 127.0.0.1:4321 HTTP/1.0\r\n\r\n", request);
+            Assert.Equal("hi", data);
+            Assert.Equal(new[] { "hello" }, lines);
+        }
+
+        [Theory]
+        [InlineData("refused", 10061)]
+        [InlineData("timeout", 201)]
+        [InlineData("portInUse", 10048)]
+        public void IpportReportsConnectFailures(string fault, int code)
+        {
+            var listener = new TcpListener(IPAddress.Loopback, 0);
+            listener.Start();
+            int port = ((IPEndPoint)listener.LocalEndpoint).Port;
+            var ipport = new Ipport();
+            ipport.Timeout = 2;
+            if (fault == "refused") listener.Stop();
+            if (fault == "timeout") { ipport.FirewallType = IpportFirewallTypes.fwSOCKS5; ipport.FirewallHost = "127.0.0.1"; ipport.FirewallPort = port; }
+            if (fault == "portInUse") { ipport.LocalHost = "127.0.0.1"; ipport.LocalPort = port; }
+            var ex = Assert.Throws<IPWorksException>(() => ipport.Connect("127.0.0.1", fault == "timeout" ? 4321 : port));
+            listener.Stop();
+            Assert.False(ipport.Connected);
+            Assert.Equal(code, ex.Code);
+        }
+
+        [Fact]
+        public void UdpportBindToAPortInUseFailsAndStaysInactive()
+        {
+            using (var peer = new Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp))
+            {
+                peer.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, false);
+                peer.Bind(new IPEndPoint(IPAddress.Loopback, 0));
+                var udp = new Udpport();
+                udp.LocalHost = "127.0.0.1";
+                udp.LocalPort = ((IPEndPoint)peer.LocalEndPoint).Port;
+                var ex = Assert.Throws<IPWorksException>(() => udp.Active = true);
+                Assert.False(udp.Active);
+                Assert.Equal(10048, ex.Code);
+            }
         }
     }
 }
