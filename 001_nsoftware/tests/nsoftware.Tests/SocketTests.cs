@@ -60,8 +60,10 @@ namespace nsoftware.Tests
             Assert.Equal(new[] { "connected 0", "disconnected" }, events);
         }
 
-        [Fact]
-        public void UdpportSendsAndReceivesDatagrams()
+        [Theory]
+        [InlineData(false)]
+        [InlineData(true)]
+        public void UdpportSendsAndReceivesDatagrams(bool useConnection)
         {
             using (var peer = new UdpClient(new IPEndPoint(IPAddress.Loopback, 0)))
             {
@@ -72,6 +74,7 @@ namespace nsoftware.Tests
                 udp.LocalHost = "127.0.0.1";
                 udp.RemoteHost = "127.0.0.1";
                 udp.RemotePort = peerPort;
+                udp.UseConnection = useConnection;
                 udp.Active = true;
                 udp.DataToSend = "ping";
                 peer.Client.ReceiveTimeout = 5000;
@@ -237,6 +240,29 @@ namespace nsoftware.Tests
                 Assert.False(udp.Active);
                 Assert.Equal(10048, ex.Code);
             }
+        }
+
+        [Fact]
+        public void OptionsSetWhileActiveReachTheSocket()
+        {
+            var udp = new Udpport { LocalHost = "127.0.0.1" };
+            udp.Active = true;
+            udp.DontRoute = true;
+            Assert.True(udp.DontRoute);
+            udp.Active = false;
+            var mcast = new Mcast { LocalHost = "0.0.0.0" };
+            mcast.Active = true;
+            mcast.OutBufferSize = 16384;
+            Assert.Equal(16384, mcast.OutBufferSize);
+            mcast.Loopback = false;
+            Assert.False(mcast.Loopback);
+            mcast.Active = false;
+            var icmp = new Icmpport { LocalHost = "127.0.0.1" };
+            icmp.Active = true;
+            icmp.DontRoute = true;
+            Assert.True(icmp.DontRoute);
+            icmp.Dispose();
+            Assert.False(icmp.Active);
         }
     }
 }
