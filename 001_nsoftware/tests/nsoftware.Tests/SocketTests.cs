@@ -46,6 +46,7 @@ namespace nsoftware.Tests
             ipport.OnConnected += (s, e) => events.Add("connected " + e.StatusCode);
             ipport.OnDataIn += (s, e) => { lock (lines) lines.Add(e.Text + (e.EOL ? "|" : "")); };
             ipport.OnDisconnected += (s, e) => events.Add("disconnected");
+            ipport.OnReadyToSend += (s, e) => events.Add("ready");
             ipport.Timeout = 5;
             ipport.EOL = "\r\n";
             ipport.Connect("127.0.0.1", port);
@@ -57,7 +58,7 @@ namespace nsoftware.Tests
             listener.Stop();
             Assert.Equal("hello", got);
             Assert.Equal(new[] { "one|", "two|", "par" }, lines);
-            Assert.Equal(new[] { "connected 0", "disconnected" }, events);
+            Assert.Equal(new[] { "connected 0", "ready", "disconnected" }, events);
         }
 
         [Theory]
