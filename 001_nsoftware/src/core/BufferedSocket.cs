@@ -874,6 +874,9 @@ namespace nsoftware.core
 			{
 				waiter = new CompletionWaiter( socket, connectCallback );
 				Thread td = new Thread( new ThreadStart( waiter.WaitForCallback ) );
+				// A socket closed before its first receive completes never releases the waiter;
+				// as a background thread it does not keep the process alive.
+				td.IsBackground = true;
 				td.Start();
 			} 
 			else 

@@ -171,7 +171,9 @@ namespace nsoftware.Tests
                     if (type == IpportFirewallTypes.fwSOCKS5)
                     {
                         request = BitConverter.ToString(ReadExactly(s, 4));
-                        s.Write(new byte[] { 5, 0 }, 0, 2);
+                        s.Write(new byte[] { 5, 2 }, 0, 2);
+                        request += " " + BitConverter.ToString(ReadExactly(s, 5));
+                        s.Write(new byte[] { 1, 0 }, 0, 2);
                         request += " " + BitConverter.ToString(ReadExactly(s, 10));
                         s.Write(new byte[] { 5, 0, 0, 1, 127, 0, 0, 1, 0x10, 0xE1 }, 0, 10);
                     }
@@ -196,13 +198,15 @@ namespace nsoftware.Tests
             Assert.Equal(defaultPort, ipport.FirewallPort);
             ipport.FirewallHost = "127.0.0.1";
             ipport.FirewallPort = port;
+            ipport.FirewallUser = "u";
+            ipport.FirewallPassword = "p";
             ipport.Connect("127.0.0.1", 4321);
             ipport.DataToSend = "hi";
             Until(() => { lock (lines) return lines.Count > 0; });
             ipport.Disconnect();
             proxy.Wait(5000);
             listener.Stop();
-            Assert.Equal(type == IpportFirewallTypes.fwSOCKS5 ? "05-02-00-02 05-01-00-01-7F-00-00-01-10-E1" : "CONNECT 127.0.0.1:4321 HTTP/1.0\r\n\r\n", request);
+            Assert.Equal(type == IpportFirewallTypes.fwSOCKS5 ? "05-02-00-02 01-01-75-01-70 05-01-00-01-7F-00-00-01-10-E1" : "CONNECT 127.0.0.1:4321 HTTP/1.0\r\nProxy-authorization: basic dTpw\r\n\r\n", request);
             Assert.Equal("hi", data);
             Assert.Equal(new[] { "hello" }, lines);
         }
