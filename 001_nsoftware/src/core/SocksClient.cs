@@ -171,6 +171,25 @@ namespace nsoftware.core
             this.OpenOrClose(false);
         }
 
+        /// <summary>
+        /// Dispose drops the connection without waiting.
+        /// </summary>
+        protected override void Dispose2(bool fullfinalize)
+        {
+            ThreadLockHelper.AcquireLock(LockObject);
+            try
+            {
+                this.StartConnection(false, 0L);
+            }
+            catch (CoreException)
+            {
+            }
+            finally
+            {
+                ThreadLockHelper.ReleaseLock(LockObject);
+            }
+        }
+
         public void SendBytes(byte[] data)
         {
             this.WriteBytes(data);
@@ -233,7 +252,7 @@ namespace nsoftware.core
                 this.proxyType = value;
                 if (this.proxyPort == 0)
                 {
-                    this.proxyPort = (value == 1) ? 0x438 : 80;
+                    this.proxyPort = (value == 1) ? 80 : 0x438;
                 }
             }
             finally
@@ -630,7 +649,7 @@ namespace nsoftware.core
                 {
                     throw new CoreException(0x475);
                 }
-                this.socket.SendWithTimeout(data, (long) offset, count);
+                this.socket.SendCore(data, offset, count, 0L, 0);
             }
             finally
             {

@@ -74,7 +74,7 @@ namespace nsoftware.core
 		{
 			if (socket != null)
 			{
-				timeToLive = (int) socket.GetSocketOption(System.Net.Sockets.SocketOptionLevel.IP, System.Net.Sockets.SocketOptionName.IpTimeToLive);
+				timeToLive = (int) socket.GetSocketOption(System.Net.Sockets.SocketOptionLevel.IP, System.Net.Sockets.SocketOptionName.MulticastTimeToLive);
 			}
 			int result = timeToLive;
 			return result;
@@ -92,7 +92,7 @@ namespace nsoftware.core
 		{
 			if (socket != null)
 			{
-				broadcast = (bool) socket.GetSocketOption(System.Net.Sockets.SocketOptionLevel.Socket, System.Net.Sockets.SocketOptionName.MulticastLoopback);
+				broadcast = (int) socket.GetSocketOption(System.Net.Sockets.SocketOptionLevel.IP, System.Net.Sockets.SocketOptionName.MulticastLoopback) != 0;
 			}
 			bool result = broadcast;
 			return result;
@@ -101,7 +101,7 @@ namespace nsoftware.core
 		{
 			if (socket != null)
 			{
-				socket.SetSocketOption(System.Net.Sockets.SocketOptionLevel.Socket, System.Net.Sockets.SocketOptionName.MulticastLoopback, value);
+				socket.SetSocketOption(System.Net.Sockets.SocketOptionLevel.IP, System.Net.Sockets.SocketOptionName.MulticastLoopback, value);
 			}
 			broadcast = value;
 		}
@@ -120,6 +120,17 @@ namespace nsoftware.core
 			if (socket != null)
 			{
 				socket.SetSocketOption(System.Net.Sockets.SocketOptionLevel.IP, System.Net.Sockets.SocketOptionName.TypeOfService, value);
+			}
+		}
+		/// <summary>Dispose closes the socket.</summary>
+		protected override void Dispose2(bool fullfinalize)
+		{
+			try
+			{
+				SetOpen(false);
+			}
+			catch (CoreException)
+			{
 			}
 		}
 		internal void  SetOpen(bool open)
@@ -177,7 +188,7 @@ namespace nsoftware.core
 						localHost = System.Net.Dns.GetHostName();
 					}
 					var ep = new System.Net.IPEndPoint(System.Net.Dns.GetHostByName(localHost).AddressList[0], localPort);
-					socket = new System.Net.Sockets.Socket(System.Net.Sockets.AddressFamily.Unspecified, System.Net.Sockets.SocketType.Dgram, System.Net.Sockets.ProtocolType.Udp);
+					socket = new System.Net.Sockets.Socket(ep.AddressFamily, System.Net.Sockets.SocketType.Dgram, System.Net.Sockets.ProtocolType.Udp);
 					// Must come before Bind to affect it. A later SetReuseAddress only applies at
 					// the next open.
 					if (reuseAddress)
@@ -244,7 +255,7 @@ namespace nsoftware.core
 				receiveBuffer = new byte[receiveBufferLength];
 				this.BeginReceive();
 			}
-			catch (System.IO.IOException ex)
+			catch (System.Net.Sockets.SocketException ex)
 			{
 				this.CloseSocket();
 				throw new CoreException(ex);
@@ -362,7 +373,7 @@ namespace nsoftware.core
 			{
 				if (socket != null)
 				{
-					multicastInterface = (string) socket.GetSocketOption(System.Net.Sockets.SocketOptionLevel.IP, System.Net.Sockets.SocketOptionName.MulticastInterface);
+					multicastInterface = new System.Net.IPAddress((long)(uint)(int) socket.GetSocketOption(System.Net.Sockets.SocketOptionLevel.IP, System.Net.Sockets.SocketOptionName.MulticastInterface)).ToString();
 				}
 				return multicastInterface;
 			}
@@ -403,7 +414,7 @@ namespace nsoftware.core
 						}
 						socket.SendTo(data, offset, count, System.Net.Sockets.SocketFlags.None, remoteEndPoint);
 					}
-					catch (System.IO.IOException ex)
+					catch (System.Net.Sockets.SocketException ex)
 					{
 						throw new CoreException(ex);
 					}
@@ -495,7 +506,7 @@ namespace nsoftware.core
 				{
 					try
 					{
-						socket.SetSocketOption(System.Net.Sockets.SocketOptionLevel.Udp, System.Net.Sockets.SocketOptionName.SendBuffer, value);
+						socket.SetSocketOption(System.Net.Sockets.SocketOptionLevel.Socket, System.Net.Sockets.SocketOptionName.SendBuffer, value);
 					}
 					catch (System.Net.Sockets.SocketException ex)
 					{
@@ -553,12 +564,12 @@ namespace nsoftware.core
 					}
 					else
 					{
-						socket.SetSocketOption(System.Net.Sockets.SocketOptionLevel.IP, System.Net.Sockets.SocketOptionName.DropMembership, new System.Net.Sockets.MulticastOption(groupAddress));
+						socket.SetSocketOption(System.Net.Sockets.SocketOptionLevel.IP, System.Net.Sockets.SocketOptionName.DropMembership, multicastGroup.Length > 0 ? new System.Net.Sockets.MulticastOption(groupAddress, System.Net.Dns.Resolve(multicastGroup).AddressList[0]) : new System.Net.Sockets.MulticastOption(groupAddress));
 					}
 				}
-				catch (System.Exception)
+				catch (System.Exception e)
 				{
-					throw new CoreException();
+					throw new CoreException(e);
 				}
 				multicastAddress = group.SubstringFrom(start);
 			}
@@ -809,7 +820,7 @@ namespace nsoftware.core
 				senderEndPoint = new System.Net.IPEndPoint(System.Net.IPAddress.Any, 0);
 				socket.BeginReceiveFrom(receiveBuffer, 0, receiveBufferLength, 0, ref senderEndPoint, receiveCallback, socket);
 			}
-			catch (System.IO.IOException ex)
+			catch (System.Net.Sockets.SocketException ex)
 			{
 				this.OnError(new CoreException(ex));
 			}
