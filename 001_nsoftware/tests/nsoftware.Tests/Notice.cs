@@ -3,6 +3,10 @@ using System.Linq;
 using System.Threading;
 using System.Windows.Forms;
 
+// The notice's modal loop and the peers of the network tests don't share the process well with
+// other test classes running at the same time.
+[assembly: Xunit.CollectionBehavior(DisableTestParallelization = true)]
+
 namespace nsoftware.Tests
 {
     /// <summary>
@@ -23,8 +27,11 @@ namespace nsoftware.Tests
                     Thread.Sleep(100);
                     try
                     {
+                        // Only a notice that is already shown as modal is closed; closing it earlier
+                        // breaks Mono's modal loop.
                         foreach (Form form in Application.OpenForms.Cast<Form>().ToArray())
-                            form.BeginInvoke(new Action(form.Close));
+                            if (form.Modal && form.Visible)
+                                form.BeginInvoke(new Action(form.Close));
                     }
                     catch (Exception) { }
                 }
