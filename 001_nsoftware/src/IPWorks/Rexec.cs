@@ -175,6 +175,13 @@ public sealed partial class Rexec : Component
    public Rexec() : this(null) {
   }
 
+   public Rexec(string runtimeLicense) {
+     obj = new nsoftware.core.ClientEventRelay(this, new object());
+     lock (licenseManagerLock) {
+       nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+     }
+   }
+
   /// <summary>
   /// The relay is released before the base Component disposal, for both values of disposing. If obj
   /// was never assigned, this throws NullReferenceException.

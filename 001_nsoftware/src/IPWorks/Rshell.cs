@@ -175,6 +175,13 @@ public sealed partial class Rshell : Component
    public Rshell() : this(null) {
   }
 
+   public Rshell(string runtimeLicense) {
+     obj = new nsoftware.core.ServerEventRelay(this, new object());
+     lock (licenseManagerLock) {
+       nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+     }
+   }
+
   /// <summary>
   /// The relay is released before the base Component disposal, for both values of disposing. If obj
   /// was never assigned, this throws NullReferenceException.

@@ -166,6 +166,13 @@ public sealed partial class Telnet : Component, IDecoderListener {
  /// </summary>
  internal ByteFrameDecoder obj;
 
+ public Telnet(string runtimeLicense) {
+   obj = new ByteFrameDecoder(this, new object());
+   lock (licenseManagerLock) {
+     nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+   }
+ }
+
  public Telnet() : this((string)null) {
  }
 
