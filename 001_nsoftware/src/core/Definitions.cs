@@ -750,8 +750,28 @@ namespace nsoftware.core
 			OpenOrClose(true);
 		}
 
+		/// <summary>Sends urgent data: TCP out-of-band, on the connection's socket.</summary>
 		public void WriteBytesRange(byte[] p, int pos, int len)
 		{
+			ResetTicks();
+			System.Net.Sockets.Socket s = Read() as System.Net.Sockets.Socket;
+			if (s == null)
+			{
+				throw new CoreException(0x475);
+			}
+			ThreadLockHelper.AcquireLock(LockObject);
+			try
+			{
+				s.Send(p, pos, len, System.Net.Sockets.SocketFlags.OutOfBand);
+			}
+			catch (Exception e)
+			{
+				throw new CoreException(e);
+			}
+			finally
+			{
+				ThreadLockHelper.ReleaseLock(LockObject);
+			}
 		}
 
 		public void WriteTwoBytes(byte type, byte value)
@@ -774,6 +794,7 @@ namespace nsoftware.core
 
 		public void WriteBytes2(byte[] p)
 		{
+			WriteBytesRange(p, 0, p.Length);
 		}
 
 		public void WriteLengthByte(int type)

@@ -867,6 +867,8 @@ namespace nsoftware.core
 
 		private int remaining = 0;
 
+		private int size = 0;
+
 		private StringValue remotePath = StringValue.FromText("");
 
 		private ByteBuffer errorBuffer = new ByteBuffer();
@@ -1036,6 +1038,7 @@ namespace nsoftware.core
 							try
 							{
 								remaining = int.Parse(receivedData.SubstringRange(start, end));
+								size = remaining;
 							}
 							catch (Exception)
 							{
@@ -1060,6 +1063,7 @@ namespace nsoftware.core
 						{
 							RunScan(StringValue.Concat(StringValue.FromText(""), remotePath), false);
 							FileEntry file = new FileEntry(StringValue.ToNativeString(filePath));
+							size = (int)file.Length();
 							SetInitialData(DatagramClient.NullTerminatorBytes);
 							StringValue header = StringValue.Concat(StringValue.FromText("C"), permissions);
 							header = StringValue.Concat(header, StringValue.FromText(" "));
@@ -1133,6 +1137,12 @@ namespace nsoftware.core
 				return;
 			}
 
+			if (A_0.Length > remaining)
+			{
+				byte[] part = new byte[remaining];
+				SystemHelper.CopyArray(A_0, 0, part, 0, remaining);
+				A_0 = part;
+			}
 			try
 			{
 				outputFile.Write(A_0);
@@ -1154,6 +1164,10 @@ namespace nsoftware.core
 			}
 
 			remaining -= A_0.Length;
+			if (transferSink != null && size > 0)
+			{
+				transferSink.a((int)((long)(size - remaining) * 100 / size));
+			}
 			if (remaining <= 0)
 			{
 				try
@@ -1176,6 +1190,59 @@ namespace nsoftware.core
 		public override void OnPayload(byte[] A_0, bool A_1)
 		{
 			errorBuffer.Append(A_0);
+		}
+
+		internal override bool UsesReservedPorts()
+		{
+			return mode == 1;
+		}
+
+		public override void OnPacket(int A_0, byte[] A_1)
+		{
+			if (transferSink != null && size > 0)
+			{
+				transferSink.a((int)((long)A_0 * 100 / size));
+			}
+		}
+
+		public override void NotifyConnectResult(CoreException A_0)
+		{
+			base.NotifyConnectResult(A_0);
+			if (transferSink != null)
+			{
+				if (A_0 != null)
+				{
+					transferSink.a(A_0.b(), A_0.c());
+				}
+				else
+				{
+					transferSink.a(0, StringValue.FromText("OK"));
+				}
+			}
+		}
+
+		public override void NotifyDisconnect(CoreException A_0)
+		{
+			base.NotifyDisconnect(A_0);
+			if (transferSink != null)
+			{
+				if (A_0 != null)
+				{
+					transferSink.b(A_0.b(), A_0.c());
+				}
+				else
+				{
+					transferSink.b(0, StringValue.FromText("OK"));
+				}
+			}
+		}
+
+		public override void NotifyError(CoreException A_0)
+		{
+			if (transferSink != null)
+			{
+				transferSink.c(A_0.b(), A_0.c());
+			}
 		}
 	}
 
@@ -1528,6 +1595,11 @@ namespace nsoftware.core
 		public void ExtractBody(StringValue A_0)
 		{
 			SetHostname(A_0);
+		}
+
+		internal override bool UsesReservedPorts()
+		{
+			return true;
 		}
 
 		public override void NotifyConnectResult(CoreException A_0)
