@@ -628,6 +628,7 @@ namespace nsoftware.core
 				terminator = value;
 				// Buffered data is rescanned for the new terminator right away. An empty
 				// terminator makes received data be delivered as it arrives.
+				scanPosition = bufferStart;
 				ProcessReceived();
 			} 
 			finally 
