@@ -98,6 +98,7 @@ namespace nsoftware.core
 		/// </summary>
 		internal void RunScan(StringValue cmd, bool wait)
 		{
+			CloseStderr();
 			reply = ComponentBase.EmptyBuffer;
 			statusText.Reset();
 			stderrBuffer.Reset();

@@ -175,7 +175,7 @@ namespace nsoftware.Tests
                     p.Main.Send(Bytes("hello\0"));
                     p.Main.Receive(b);
                 });
-                var rcp = new Rcp { RemoteHost = "127.0.0.1", Protocol = RcpProtocols.protRexec, User = "u", Password = "p", Timeout = 5, EnableStderr = false };
+                var rcp = new Rcp { RemoteHost = "127.0.0.1", Protocol = RcpProtocols.protRexec, User = "u", Password = "p", Timeout = 5 };
                 rcp.RemotePort = port;
                 var progress = new List<int>();
                 rcp.OnProgress += (s, e) => progress.Add(e.PercentDone);
@@ -218,6 +218,26 @@ namespace nsoftware.Tests
                 Assert.Equal("upload!\0", data);
             }
             finally { Directory.Delete(dir, true); }
+        }
+
+        [Fact]
+        public void RcpFailsWhenTheSourceReportsAnError()
+        {
+            var st = new Startup();
+            int port;
+            var peer = Peer(out port, st, p =>
+            {
+                var b = new byte[1];
+                p.Main.Send(new byte[] { 0 });
+                p.Main.Receive(b);
+                p.Main.Send(Bytes("\u0001rcp: /r/none: No such file or directory\n"));
+            });
+            var rcp = new Rcp { RemoteHost = "127.0.0.1", User = "u", Password = "p", Timeout = 5, EnableStderr = false, RemoteFile = "/r/none", LocalFile = Path.Combine(Path.GetTempPath(), "rcp-none.txt") };
+            rcp.RemotePort = port;
+            Assert.Throws<IPWorksException>(() => rcp.GetFile());
+            Assert.True(peer.Join(5000));
+            Assert.Null(st.Failure);
+            Assert.False(File.Exists(rcp.LocalFile));
         }
     }
 }
