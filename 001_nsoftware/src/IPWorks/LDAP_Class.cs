@@ -18,6 +18,17 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	public delegate void OnSearchResultHandler(object sender, LdapSearchResultEventArgs e);
 #endregion
 
+	public Ldap(string runtimeLicense) {
+	  obj = new nsoftware.core.LdapConnection(this, new object());
+	  _AttrModOp = new AttrModOpIndexer(obj);
+	  _AttrType = new AttrTypeIndexer(obj);
+	  _AttrValueB = new AttrValueBIndexer(obj);
+	  _AttrValue = new AttrValueIndexer(obj);
+	  lock (licenseManagerLock) {
+	    nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+	  }
+	}
+
 	public Ldap() : this((string)null) {
 	}
 	
@@ -232,6 +243,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	/// </summary>
 	public class AttrModOpIndexer {
 		private nsoftware.core.LdapConnection obj;
+		internal AttrModOpIndexer(nsoftware.core.LdapConnection obj) { this.obj = obj; }
 		public LdapAttrModOps this[int index] {
 			get {
 				try {
@@ -262,6 +274,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	}
 	public class AttrTypeIndexer {
 		private nsoftware.core.LdapConnection obj;
+		internal AttrTypeIndexer(nsoftware.core.LdapConnection obj) { this.obj = obj; }
 		public string this[int index] {
 			get {
 				try {
@@ -295,6 +308,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	/// </summary>
 	public class AttrValueBIndexer {
 		private nsoftware.core.LdapConnection obj;
+		internal AttrValueBIndexer(nsoftware.core.LdapConnection obj) { this.obj = obj; }
 		public byte[] this[int index] {
 			get {
 				try {
@@ -329,6 +343,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	/// </summary>
 	public class AttrValueIndexer {
 		private nsoftware.core.LdapConnection obj;
+		internal AttrValueIndexer(nsoftware.core.LdapConnection obj) { this.obj = obj; }
 		public string this[int index] {
 			get {
 				try {

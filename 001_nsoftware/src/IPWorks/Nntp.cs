@@ -260,6 +260,13 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
 
   ///#region Constructors and Destructors
 
+  public Nntp(string runtimeLicense) {
+    obj = new nsoftware.core.NntpClient(this, new object());
+    lock (licenseManagerLock) {
+      nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+    }
+  }
+
   public Nntp() : this((string)null){
   }
 
@@ -1297,6 +1304,13 @@ public sealed partial class Ping : System.ComponentModel.Component, nsoftware.co
   private OnErrorHandler OnErrorList;
 
   ///#region Constructors and Destructors
+
+  public Ping(string runtimeLicense) {
+    obj = new nsoftware.core.IcmpPing(this, new object());
+    lock (licenseManagerLock) {
+      nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+    }
+  }
 
   public Ping() : this((string)null){
   }

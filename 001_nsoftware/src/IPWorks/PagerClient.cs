@@ -41,6 +41,13 @@ namespace nsoftware.IPWorks {
 
 		#region Constructors & Destructor
 
+		public PagerClient(string runtimeLicense) {
+		  obj = new core.SnppClient(this, new object());
+		  lock (licenseManagerLock) {
+		    nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+		  }
+		}
+
 		/// <summary>
 		///   Creates an instance of PagerClient.
 		/// </summary>
@@ -477,7 +484,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValue("")]
 		public string ServerName {
 			get {
-				string retVal = core.Interop.StringValue.ToNativeString(obj.ServerAddress());
+				string retVal = core.Interop.StringValue.ToNativeString(obj.ServerHost());
 				return retVal;
 			}
 			set {

@@ -1338,7 +1338,12 @@ namespace nsoftware.IPWorks
   /// Possible values for <c>Action</c> in Snpp.
   /// </summary>
   public enum SnppActions {
-    snppIdle = 0
+    snppIdle = 0,
+    snppConnect = 1,
+    snppDisconnect = 2,
+    snppSend = 3,
+    snppReset = 4,
+    snppCommand = 5
   }
   /// <summary>
   /// Possible values for <c>Action</c> in Soap.

@@ -53,6 +53,22 @@ namespace nsoftware.core
 		internal int tag;
 		internal int length;
 
+		internal BerBuffer()
+		{
+			_encoded = new ContentStream();
+		}
+
+		internal BerBuffer(byte[] data)
+		{
+			_data = data;
+			_dataLength = data.Length;
+		}
+
+		internal BerBuffer(byte[] data, int tag) : this(data)
+		{
+			this.tag = tag;
+		}
+
 		/// <summary>
 		/// Grows the data by copying. The read position and element cursor are unchanged, so partly
 		/// read data stays valid.
@@ -177,13 +193,13 @@ namespace nsoftware.core
 		internal void WriteBoolTagged(bool value, int code)
 		{
 			tag = code;
-			WriteIntegerContent(value ? ByteMask : 0);
+			WriteRawBytes(new byte[] { (byte) (value ? ByteMask : 0) });
 		}
 
 		internal void WriteBool(bool value)
 		{
 			tag = TagBoolean;
-			WriteIntegerContent(value ? ByteMask : 0);
+			WriteRawBytes(new byte[] { (byte) (value ? ByteMask : 0) });
 		}
 
 		internal void WriteUnsignedTagged(int value, int code)
@@ -282,7 +298,7 @@ namespace nsoftware.core
 
 		internal void WriteSet()
 		{
-			tag = TagSet;
+			tag = TagSet | FormConstructed;
 			WrapWithTag();
 		}
 
@@ -864,7 +880,7 @@ namespace nsoftware.core
 			int retVal;
 			if (_position < _dataLength)
 			{
-				retVal = _data[_position];
+				retVal = (sbyte) _data[_position];
 			}
 			else
 			{

@@ -40,6 +40,12 @@ namespace nsoftware.core
 		private int index;
 		private BerBuffer encoded;
 
+		internal FilterParser(byte[] filterBytes, int index)
+		{
+			this.filterBytes = filterBytes;
+			this.index = index;
+		}
+
 		/// <summary>
 		/// At "(" scans to the matching ")". A backslash skips the next byte, so escaped
 		/// parentheses are not counted. Returns null when the current byte is not "(", which ends
@@ -105,8 +111,8 @@ namespace nsoftware.core
 					case char_greater: type = lFilterGEorEQ; break;
 					case char_less: type = lFilterLEorEQ; break;
 					case char_equal:     // determine if PRESENT or EQUALITY filter
-					// "=" followed directly by "*" marks a presence filter.
-					default: type = ((filterBytes[index + 1] == char_star) ? lFilterPresent : lFilterEquality); break;
+					// "=*" followed directly by ")" marks a presence filter.
+					default: type = ((filterBytes[index + 1] == char_star && filterBytes[index + 2] == close_paren) ? lFilterPresent : lFilterEquality); break;
 				}
 				index++;// skip the '='
 
@@ -127,7 +133,8 @@ namespace nsoftware.core
 							{
 								type = lFilterSubstring;
 								filter = new BerBuffer();
-								filter.WriteTaggedBytes(attribute.GetContents(), lSubInitial);
+								// An empty initial part is left out, so "cn=*a)" has only a final part.
+								if (attribute.GetContents().Length > 0) filter.WriteTaggedBytes(attribute.GetContents(), lSubInitial);
 							}
 							else if (type == lFilterSubstring)
 							{

@@ -276,7 +276,8 @@ namespace nsoftware.core
 
 				case 2:
 					{
-						operation.WriteOctetString(MimeHeaderCodec.ToUtf8Bytes(baseDn));
+						// UnbindRequest is [APPLICATION 2] NULL (66 = 0x42).
+						operation.WriteEmptyTagged(66);
 						break;
 					}
 
@@ -314,7 +315,7 @@ namespace nsoftware.core
 				case 5:
 					{
 						operation.WriteOctetString(MimeHeaderCodec.ToUtf8Bytes(baseDn));
-						operation.WriteTaggedBytes(MimeHeaderCodec.ToUtf8Bytes(newRdn), 128);
+						operation.WriteOctetString(MimeHeaderCodec.ToUtf8Bytes(newRdn));
 						operation.WriteBool(deleteOldRdn);
 						operation.WriteConstructedTagged(108);
 						break;
@@ -388,7 +389,7 @@ namespace nsoftware.core
 						if (scope != -1)
 						{
 							thisOne = new BerBuffer();
-							thisOne.WriteInteger(scope);
+							thisOne.WriteEnumerated(scope);
 							thisOne.WriteRaw(filter.GetEncoded());
 							thisOne.WriteSequence();
 							result.WriteRaw(thisOne.GetEncoded());
