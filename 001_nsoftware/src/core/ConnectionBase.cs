@@ -50,7 +50,9 @@ namespace nsoftware.core
 
 		/// <summary>
 		/// Collects reply lines. A line ends where the socket found its terminator; the lines
-		/// wait in order until WaitForResponse takes them.
+		/// wait in order until WaitForResponse takes them. Receiving pauses after each line, so
+		/// that an engine can switch its own NotifyData state (e.g. to a listing) before the
+		/// data that follows the reply is delivered; WaitForResponse resumes it.
 		/// </summary>
 		public override void NotifyData(byte[] data, bool lineComplete)
 		{
@@ -59,6 +61,7 @@ namespace nsoftware.core
 			{
 				lines.Enqueue(MimeHeaderCodec.ToDefaultString(partialLine.ToArray()));
 				partialLine.Reset();
+				SetKeepAlive(false);
 			}
 		}
 
@@ -133,6 +136,11 @@ namespace nsoftware.core
 					{
 						receivedData = (StringValue) lines.Dequeue();
 						return;
+					}
+					if (!GetKeepAlive())
+					{
+						SetKeepAlive(true);
+						continue;
 					}
 					if (PendingError != null)
 					{

@@ -566,11 +566,12 @@ class NntpClient : ConnectionBase {
     {
         try
         {
-            // An XPAT line is an article number followed by the matched value. Any parse failure
-            // becomes a CoreException, which the data handler reports before going on.
+            // An XPAT line is an article number followed by the matched value (the rest of the
+            // line, spaces included). Any parse failure becomes a CoreException, which the data
+            // handler reports before going on.
             StringTokenizer sp = new StringTokenizer(aStr);
             int index = int.Parse(StringValue.ToNativeString(sp.NextToken()));
-            OnResponse(index, sp.NextToken());
+            OnResponse(index, sp.NextTokenWithDelims(ComponentBase.NewLine).Trimmed());
         }
         catch (System.Exception e)
         {

@@ -95,6 +95,7 @@ namespace nsoftware.Tests
         readonly TcpListener listener = new TcpListener(IPAddress.Loopback, 0);
         readonly Thread thread;
         NetworkStream stream;
+        TcpClient client;
         public readonly List<string> Received = new List<string>();
         public Exception Error;
 
@@ -105,7 +106,7 @@ namespace nsoftware.Tests
             {
                 try
                 {
-                    using (var client = listener.AcceptTcpClient())
+                    using (client = listener.AcceptTcpClient())
                     {
                         client.ReceiveTimeout = 5000;
                         stream = client.GetStream();
@@ -161,6 +162,7 @@ namespace nsoftware.Tests
         public void Dispose()
         {
             listener.Stop();
+            if (client != null) client.Close();
             thread.Join(5000);
         }
     }
