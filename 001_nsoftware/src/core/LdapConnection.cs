@@ -148,7 +148,10 @@ namespace nsoftware.core
 			if (action == 0)
 			{ CancelOperation(); return; }
 
-			lock (base.LockObject)
+			// Locks go through ThreadLockHelper (here and below), so the connect and close waits
+			// can yield them to the socket's callbacks.
+			ThreadLockHelper.AcquireLock(LockObject);
+			try
 			{
 				if (activeOperation != 0)
 				{ throw new CoreException(334); }
@@ -161,6 +164,8 @@ namespace nsoftware.core
 
 				activeOperation = action;
 			}
+			finally
+			{ ThreadLockHelper.ReleaseLock(LockObject); }
 			// Cleared before each request so values from an earlier reply are not reported again.
 			matchedDn = StringValue.FromText("");
 			diagnosticMessage = StringValue.FromText("");
@@ -172,7 +177,8 @@ namespace nsoftware.core
 				switch (action)
 				{
 					case 1:
-						lock (base.LockObject)
+						ThreadLockHelper.AcquireLock(LockObject);
+						try
 						{
 							if (!IsConnected())
 							{
@@ -184,10 +190,13 @@ namespace nsoftware.core
 							}
 							SendRequest(action);
 						}
+						finally
+						{ ThreadLockHelper.ReleaseLock(LockObject); }
 						break;
 
 					case 2:
-						lock (base.LockObject)
+						ThreadLockHelper.AcquireLock(LockObject);
+						try
 						{
 							if (IsConnected())
 							{
@@ -197,6 +206,8 @@ namespace nsoftware.core
 								OpenOrClose(false);
 							}
 						}
+						finally
+						{ ThreadLockHelper.ReleaseLock(LockObject); }
 						break;
 
 					case 4:
@@ -225,7 +236,8 @@ namespace nsoftware.core
 			}
 			finally
 			{
-				lock (base.LockObject)
+				ThreadLockHelper.AcquireLock(LockObject);
+				try
 				{
 					// Cleared before rethrowing so a failed operation does not block the next one.
 					activeOperation = 0;
@@ -247,6 +259,8 @@ namespace nsoftware.core
 						throw PendingError;
 					}
 				}
+				finally
+				{ ThreadLockHelper.ReleaseLock(LockObject); }
 			}
 		}
 
