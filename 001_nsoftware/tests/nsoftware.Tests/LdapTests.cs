@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using System.IO;
 using System.Linq;
 using System.Text;
 using System.Threading;
@@ -54,8 +53,8 @@ namespace nsoftware.Tests
             }
             var v = d.Skip(i).Take(len).ToArray();
             i = end;
-            return s + ":" + (v.Length > 0 && v.All(b => b >= 0x20 && b < 0x7f && b != '\'') && tag != 2 && tag != 1 && tag != 0x0a && tag != 0x50
-                ? "'" + Encoding.ASCII.GetString(v) + "'" : string.Concat(v.Select(b => b.ToString("x2"))));
+            bool text = v.Length > 0 && v.All(b => b >= 0x20 && b < 0x7f) && new[] { 1, 2, 0x0a, 0x50 }.All(t => t != tag);
+            return s + ":" + (text ? "'" + Encoding.ASCII.GetString(v) + "'" : string.Concat(v.Select(b => b.ToString("x2"))));
         }
 
         // A directory peer: records each request rendered, answers by its operation.
@@ -111,7 +110,7 @@ namespace nsoftware.Tests
         }
 
         [Fact]
-        public void BindsAndUnbinds()
+        public void BindsAbandonsAndUnbinds()
         {
             var requests = new List<string>();
             var results = new List<string>();
@@ -121,10 +120,12 @@ namespace nsoftware.Tests
                 Bind(ldap, results);
                 Assert.Equal("1 0 [ok]", results[0]);
                 Assert.True(ldap.Connected);
+                ldap.AbandonMessageId = 1;
+                ldap.Abandon();
                 ldap.Unbind();
                 peer.Finish();
                 Assert.False(ldap.Connected);
-                Assert.Equal(new[] { "30{02:01 60{02:03 04:'cn=admin,dc=x' 80:'secret'}}", "30{02:02 42:}" }, requests);
+                Assert.Equal(new[] { "30{02:01 60{02:03 04:'cn=admin,dc=x' 80:'secret'}}", "30{02:02 50:01}", "30{02:03 42:}" }, requests);
             }
         }
 
@@ -212,24 +213,6 @@ namespace nsoftware.Tests
                 Wait(ldap, () => results.Count == 2);
                 Assert.Equal(result, results[1]);
                 Assert.Equal("30{02:02 " + expected + "}", requests[1]);
-            }
-        }
-
-        [Fact]
-        public void AbandonsARequest()
-        {
-            var requests = new List<string>();
-            var results = new List<string>();
-            using (var peer = Directory(requests))
-            {
-                var ldap = Client(peer, results);
-                Bind(ldap, results);
-                ldap.AbandonMessageId = 1;
-                ldap.Abandon();
-                ldap.Delete();
-                Wait(ldap, () => results.Count == 2);
-                Assert.Equal("30{02:02 50:01}", requests[1]);
-                Assert.Equal("3 0 [ok]", results[1]);
             }
         }
 

@@ -108,7 +108,7 @@ namespace nsoftware.Tests
                 news.SearchPattern = "*Hello*";
                 news.GroupSearch();
                 Assert.Equal(new[] { "1 Hello", "2 Re: Hello" }, found);
-                Assert.Equal(new[] { "GROUP misc.test", "XOVER 1-2", "XPAT Subject 1-3 *Hello*" }, peer.Received.Skip(0).ToArray());
+                Assert.Equal(new[] { "GROUP misc.test", "XOVER 1-2", "XPAT Subject 1-3 *Hello*" }, peer.Received);
             }
         }
 
