@@ -275,6 +275,16 @@ namespace nsoftware.IPWorks {
         public Imap() : this((string)null) {
         }
 
+        public Imap(string runtimeLicense) {
+          obj = new ImapClient(this, new object());
+          _MessageBCc = new MessageBCcIndexer(obj);
+          _MessageCc = new MessageCcIndexer(obj);
+          _MessageTo = new MessageToIndexer(obj);
+          lock (licenseManagerLock) {
+            nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+          }
+        }
+
         /// <summary>
         /// The client is released before the base component's disposal runs.
         /// </summary>
@@ -487,14 +497,14 @@ namespace nsoftware.IPWorks {
         [DefaultValue(0)]
         public ImapActions Action {
             get {
-                ImapActions retVal = (ImapActions)obj.GetAction();
+                ImapActions retVal = (ImapActions)obj.GetCurrentAction();
                 return retVal;
             }
             set {
                 // Setters and methods translate CoreException into IPWorksException, so callers of
                 // these members handle one exception type.
                 try {
-                    obj.SetAction((int)value);
+                    obj.DoAction((int)value);
                 } catch (CoreException ex) {
                     throw new IPWorksException(ex);
                 }
@@ -531,12 +541,12 @@ namespace nsoftware.IPWorks {
         [DefaultValue(0)]
         public int EndByte {
             get {
-                int retVal = obj.GetEndByte();
+                int retVal = obj.GetRangeEnd();
                 return retVal;
             }
             set {
                 try {
-                    obj.SetEndByte(value);
+                    obj.SetRangeEnd(value);
                 } catch (CoreException ex) {
                     throw new IPWorksException(ex);
                 }
@@ -835,7 +845,7 @@ namespace nsoftware.IPWorks {
         [DefaultValue("")]
         public string MessageDeliveryTime {
             get {
-                string retVal = StringValue.ToNativeString(obj.GetMessageDeliveryTime());
+                string retVal = StringValue.ToNativeString(obj.GetMessageInternalDate());
                 return retVal;
             }
         }
@@ -984,12 +994,12 @@ namespace nsoftware.IPWorks {
         [DefaultValue("")]
         public string NewMailbox {
             get {
-                string retVal = StringValue.ToNativeString(obj.GetNewMailbox());
+                string retVal = StringValue.ToNativeString(obj.GetNewName());
                 return retVal;
             }
             set {
                 try {
-                    obj.SetNewMailbox(StringValue.FromText(value));
+                    obj.SetNewName(StringValue.FromText(value));
                 } catch (CoreException ex) {
                     throw new IPWorksException(ex);
                 }
@@ -1075,12 +1085,12 @@ namespace nsoftware.IPWorks {
         [DefaultValue(0)]
         public int StartByte {
             get {
-                int retVal = obj.GetStartByte();
+                int retVal = obj.GetRangeStart();
                 return retVal;
             }
             set {
                 try {
-                    obj.SetStartByte(value);
+                    obj.SetRangeStart(value);
                 } catch (CoreException ex) {
                     throw new IPWorksException(ex);
                 }
@@ -1105,12 +1115,12 @@ namespace nsoftware.IPWorks {
         [DefaultValue(false)]
         public bool UIDMode {
             get {
-                bool retVal = obj.GetUIDMode();
+                bool retVal = obj.IsUidMode();
                 return retVal;
             }
             set {
                 try {
-                    obj.SetUIDMode(value);
+                    obj.SetUidMode(value);
                 } catch (CoreException ex) {
                     throw new IPWorksException(ex);
                 }
@@ -1233,7 +1243,7 @@ namespace nsoftware.IPWorks {
 
         public void FetchMessageHeaders() {
             try {
-                obj.FetchMessageHeaders();
+                obj.RetrieveMessageHeaders();
             } catch (CoreException ex) {
                 throw new IPWorksException(ex);
             }
@@ -1241,7 +1251,7 @@ namespace nsoftware.IPWorks {
 
         public void FetchMessageInfo() {
             try {
-                obj.FetchMessageInfo();
+                obj.RetrieveMessageInfo();
             } catch (CoreException ex) {
                 throw new IPWorksException(ex);
             }
@@ -1249,7 +1259,7 @@ namespace nsoftware.IPWorks {
 
         public void FetchMessagePart() {
             try {
-                obj.FetchMessagePart();
+                obj.RetrieveMessagePart();
             } catch (CoreException ex) {
                 throw new IPWorksException(ex);
             }
@@ -1257,7 +1267,7 @@ namespace nsoftware.IPWorks {
 
         public void FetchMessageText() {
             try {
-                obj.FetchMessageText();
+                obj.RetrieveMessageText();
             } catch (CoreException ex) {
                 throw new IPWorksException(ex);
             }
@@ -1305,7 +1315,7 @@ namespace nsoftware.IPWorks {
 
         public void ResetMessageFlags() {
             try {
-                obj.ResetMessageFlags();
+                obj.StoreMessageFlags();
             } catch (CoreException ex) {
                 throw new IPWorksException(ex);
             }
@@ -1337,7 +1347,7 @@ namespace nsoftware.IPWorks {
 
         public void UnsetMessageFlags() {
             try {
-                obj.UnsetMessageFlags();
+                obj.RemoveMessageFlags();
             } catch (CoreException ex) {
                 throw new IPWorksException(ex);
             }
@@ -1358,11 +1368,12 @@ namespace nsoftware.IPWorks {
         /// </summary>
         public class MessageBCcIndexer {
             private ImapClient obj;
+            internal MessageBCcIndexer(ImapClient obj) { this.obj = obj; }
 
             public string this[int index] {
                 get {
                     try {
-                        return StringValue.ToNativeString(obj.GetMessageBCc(index));
+                        return StringValue.ToNativeString(obj.GetMessageBcc(index));
                     } catch (CoreException ex) {
                         throw new IPWorksException(ex);
                     }
@@ -1372,6 +1383,7 @@ namespace nsoftware.IPWorks {
 
         public class MessageCcIndexer {
             private ImapClient obj;
+            internal MessageCcIndexer(ImapClient obj) { this.obj = obj; }
 
             public string this[int index] {
                 get {
@@ -1386,6 +1398,7 @@ namespace nsoftware.IPWorks {
 
         public class MessageToIndexer {
             private ImapClient obj;
+            internal MessageToIndexer(ImapClient obj) { this.obj = obj; }
 
             public string this[int index] {
                 get {

@@ -1530,6 +1530,7 @@ public sealed partial class Ping : System.ComponentModel.Component, nsoftware.co
 
 }
 
+#if DUPLICATE_EVENT_ARGS // these classes are built from nsoftware.IPWorksCF.cs
 /// <summary>
 /// Error code and description for the POP component, set through the internal fields below.
 /// </summary>
@@ -1573,4 +1574,5 @@ public class PopHeaderEventArgs : System.EventArgs {
   internal string _Field;
   internal string _Value;
 }
+#endif
 }

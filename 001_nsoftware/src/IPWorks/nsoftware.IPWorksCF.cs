@@ -33,6 +33,50 @@ namespace nsoftware.IPWorks {
 		internal byte[] _TextB;
 		internal bool _EOL;
 	}
+
+	/// <summary>
+	/// Error code and description for the POP component, set through the internal fields below.
+	/// </summary>
+	public class PopErrorEventArgs : System.EventArgs {
+		public int ErrorCode {
+			get {
+				int value = _ErrorCode;
+				return value;
+			}
+		}
+
+		public string Description {
+			get {
+				string value = _Description;
+				return value;
+			}
+		}
+
+		internal int _ErrorCode;
+		internal string _Description;
+	}
+
+	/// <summary>
+	/// Header field name and value for the POP component, each kept as a separate string.
+	/// </summary>
+	public class PopHeaderEventArgs : System.EventArgs {
+		public string Field {
+			get {
+				string value = _Field;
+				return value;
+			}
+		}
+
+		public string Value {
+			get {
+				string value = _Value;
+				return value;
+			}
+		}
+
+		internal string _Field;
+		internal string _Value;
+	}
 }
 
 namespace nsoftware.IPWorks {
@@ -52,6 +96,13 @@ namespace nsoftware.IPWorks {
 		/// Dispose and every member below call it without a null check.
 		/// </summary>
 		public Pop() : this(null) {}
+
+		public Pop(string runtimeLicense) {
+		  obj = new nsoftware.core.Pop3Client(this, new object());
+		  lock (licenseManagerLock) {
+		    nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+		  }
+		}
 
 		internal nsoftware.core.Pop3Client obj;
 		/// <summary>
@@ -697,6 +748,13 @@ namespace nsoftware.IPWorks {
 		/// Chains to the one-argument constructor with null. obj must be assigned there, because
 		/// every member below calls it without a null check.
 		/// </summary>
+		public Rcp(string runtimeLicense) {
+		  obj = new nsoftware.core.RemoteFileUploader(this, new object());
+		  lock (licenseManagerLock) {
+		    nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+		  }
+		}
+
 		public Rcp() : this(null) {}
 
 		internal nsoftware.core.RemoteFileUploader obj;

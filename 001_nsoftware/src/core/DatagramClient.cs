@@ -21,6 +21,12 @@ namespace nsoftware.core
 		internal void SetHostname(StringValue value) { hostname = value; }
 		internal StringValue GetDomain() { return domain; }
 		internal void SetDomain(StringValue value) { domain = value; }
+		private int port;
+		private bool autoPort = true;
+		internal int GetPort() { return port; }
+		internal void SetPort(int value) { port = value; }
+		internal bool IsAutoPort() { return autoPort; }
+		internal void SetAutoPort(bool value) { autoPort = value; }
 
 		internal void RunScan(StringValue command, bool stderr)
 		{

@@ -21,6 +21,7 @@ namespace nsoftware.core {
     private ObjectList messageBcc = new ObjectList();
     private StringValue messageContentParameters = StringValue.FromText("");
     private StringValue messageContentType = StringValue.FromText("");
+    private StringValue messageContentEncoding = StringValue.FromText("");
     private int messageCount = 0;
     private StringValue messageDate = StringValue.FromText("");
     private StringValue messageInternalDate = StringValue.FromText("");
@@ -421,6 +422,12 @@ namespace nsoftware.core {
       return _r;
     }
     #endregion PROPERTY MessageContentType ...
+    #region PROPERTY MessageContentEncoding ...
+    public StringValue GetMessageContentEncoding() {
+      StringValue _r = messageContentEncoding;
+      return _r;
+    }
+    #endregion PROPERTY MessageContentEncoding ...
     #region PROPERTY MessageCount ...
     public int GetMessageCount() {
       int _r = messageCount;
@@ -765,7 +772,7 @@ namespace nsoftware.core {
         messageContentParameters = reader.ReadToken();
         reader.ReadToken();
         reader.ReadToken();
-        reader.ReadToken();
+        messageContentEncoding = reader.ReadToken();
         messageSize = ParseInt(reader.ReadToken());
       }
     }
@@ -821,6 +828,7 @@ namespace nsoftware.core {
       messageSubject = StringValue.FromText("");
       messageContentType = StringValue.FromText("");
       messageContentParameters = StringValue.FromText("");
+      messageContentEncoding = StringValue.FromText("");
       this.messageId = messageInReplyTo = StringValue.FromText("");
       messageNetId = StringValue.FromText("");
       messageFlags = StringValue.FromText("");
@@ -1159,7 +1167,7 @@ namespace nsoftware.core {
               section = StringValue.Concat(StringValue.Concat(StringValue.FromText(string.Concat("BODY", peekMode ? ".PEEK" : "", "[")), partId), StringValue.FromText("]"));
               range = StringValue.FromText("");
               if (rangeStart > 0 || rangeEnd > 0) {
-                range = StringValue.FromText(string.Concat("<", (rangeStart == 0) ? 0 : rangeStart - 1, ".", (rangeEnd > 0) ? rangeEnd - rangeStart + 1 : 0, ">"));
+                range = StringValue.FromText(string.Concat("<", (rangeStart == 0) ? 0 : rangeStart - 1, ".", (rangeEnd > 0) ? rangeEnd - Math.Max(rangeStart, 1) + 1 : 0, ">"));
               }
               this.ExecuteCommand(fetch, messageSet, StringValue.Concat(section, range));
               break;

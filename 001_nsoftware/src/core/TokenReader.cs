@@ -32,7 +32,7 @@ namespace nsoftware.core
 				if (type == SequenceOpen)
 				{ // sequence type
 					int close = text.IndexOfCharFrom(SequenceClose, position);
-					int len = ImapClient.i(StringValue.FromText(text.SubstringRange(start + 1, close)));
+					int len = ImapClient.ParseInt(StringValue.FromText(text.SubstringRange(start + 1, close)));
 					// The number inside the braces counts the bytes that follow the "}" and the
 					// newline. For "{5}", a newline and "hello", position lands just past "hello".
 					position = close + 1 + NewLine.Length() + len;
@@ -61,7 +61,7 @@ namespace nsoftware.core
 
 							case SequenceOpen:  // sequence
 								close = text.IndexOfCharFrom(SequenceClose, position);
-								int size = ImapClient.i(StringValue.FromText(text.SubstringRange(position, close)));
+								int size = ImapClient.ParseInt(StringValue.FromText(text.SubstringRange(position, close)));
 								position = close + 1 + NewLine.Length() + size;
 								break;
 
