@@ -50,7 +50,9 @@ namespace nsoftware.core
 
 		/// <summary>
 		/// Collects reply lines. A line ends where the socket found its terminator; the lines
-		/// wait in order until WaitForResponse takes them.
+		/// wait in order until WaitForResponse takes them. After each line the socket holds the
+		/// rest back (SetKeepAlive(false)) until WaitForResponse asks for more or the engine
+		/// resumes it, so the engine can change its terminator or receive state first.
 		/// </summary>
 		public override void NotifyData(byte[] data, bool lineComplete)
 		{
@@ -59,6 +61,7 @@ namespace nsoftware.core
 			{
 				lines.Enqueue(MimeHeaderCodec.ToDefaultString(partialLine.ToArray()));
 				partialLine.Reset();
+				SetKeepAlive(false);
 			}
 		}
 
@@ -137,6 +140,11 @@ namespace nsoftware.core
 					if (PendingError != null)
 					{
 						throw PendingError;
+					}
+					if (!GetKeepAlive())
+					{
+						SetKeepAlive(true);
+						continue;
 					}
 					if (!IsConnected())
 					{
