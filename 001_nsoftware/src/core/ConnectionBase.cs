@@ -52,12 +52,13 @@ namespace nsoftware.core
 		/// Collects reply lines. A line ends where the socket found its terminator; the lines
 		/// wait in order until WaitForResponse takes them. After each line the socket holds the
 		/// rest back (SetKeepAlive(false)) until WaitForResponse asks for more or the engine
-		/// resumes it, so the engine can change its terminator or receive state first.
+		/// resumes it, so the engine can change its terminator or receive state first. With no
+		/// terminator, a block of BufferSize bytes counts as the line (an IMAP literal).
 		/// </summary>
 		public override void NotifyData(byte[] data, bool lineComplete)
 		{
 			partialLine.Append(data);
-			if (lineComplete)
+			if (lineComplete || GetInitialData().Length == 0 && partialLine.Length() >= GetBufferSize())
 			{
 				lines.Enqueue(MimeHeaderCodec.ToDefaultString(partialLine.ToArray()));
 				partialLine.Reset();
