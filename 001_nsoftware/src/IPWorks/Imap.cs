@@ -8,7 +8,7 @@ namespace nsoftware.IPWorks {
     /// <summary>
     /// This type carries no data; a handler learns only that the event fired.
     /// </summary>
-    public class ImapEndTransferEventArgs{
+    public class ImapEndTransferEventArgs : EventArgs {
   
     }
 #if DUPLICATE_EVENT_ARGS // these classes are built from their own Imap*EventArgs.cs files
@@ -209,7 +209,7 @@ namespace nsoftware.IPWorks {
     /// <summary>
     /// This type carries no data; a handler learns only that the event fired.
     /// </summary>
-    public class ImapStartTransferEventArgs{
+    public class ImapStartTransferEventArgs : EventArgs {
   
     }
 #if DUPLICATE_EVENT_ARGS
