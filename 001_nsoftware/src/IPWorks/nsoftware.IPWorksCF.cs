@@ -95,14 +95,14 @@ namespace nsoftware.IPWorks {
 		/// Chains to the one-argument constructor with null. obj must be assigned there, because
 		/// Dispose and every member below call it without a null check.
 		/// </summary>
-		public Pop() : this(null) {}
-
 		public Pop(string runtimeLicense) {
 		  obj = new nsoftware.core.Pop3Client(this, new object());
 		  lock (licenseManagerLock) {
 		    nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
 		  }
 		}
+
+		public Pop() : this(null) {}
 
 		internal nsoftware.core.Pop3Client obj;
 		/// <summary>

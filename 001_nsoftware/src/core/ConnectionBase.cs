@@ -50,14 +50,14 @@ namespace nsoftware.core
 
 		/// <summary>
 		/// Collects reply lines. A line ends where the socket found its terminator; the lines
-		/// wait in order until WaitForResponse takes them. After each line the socket holds the
-		/// rest back (SetKeepAlive(false)) until WaitForResponse asks for more or the engine
-		/// resumes it, so the engine can change its terminator or receive state first. With no
-		/// terminator, a block of BufferSize bytes counts as the line (an IMAP literal).
+		/// wait in order until WaitForResponse takes them. Receiving pauses after each line, so
+		/// that an engine can switch its own NotifyData state (e.g. to a listing) before the
+		/// data that follows the reply is delivered; WaitForResponse resumes it.
 		/// </summary>
 		public override void NotifyData(byte[] data, bool lineComplete)
 		{
 			partialLine.Append(data);
+			// With no terminator, a block of BufferSize bytes counts as the line (an IMAP literal).
 			if (lineComplete || GetInitialData().Length == 0 && partialLine.Length() >= GetBufferSize())
 			{
 				lines.Enqueue(MimeHeaderCodec.ToDefaultString(partialLine.ToArray()));
@@ -138,14 +138,14 @@ namespace nsoftware.core
 						receivedData = (StringValue) lines.Dequeue();
 						return;
 					}
-					if (PendingError != null)
-					{
-						throw PendingError;
-					}
 					if (!GetKeepAlive())
 					{
 						SetKeepAlive(true);
 						continue;
+					}
+					if (PendingError != null)
+					{
+						throw PendingError;
 					}
 					if (!IsConnected())
 					{
