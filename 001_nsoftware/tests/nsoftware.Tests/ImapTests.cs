@@ -20,12 +20,13 @@ namespace nsoftware.Tests
             + " BODY ((\"TEXT\" \"PLAIN\" (\"CHARSET\" \"US-ASCII\") NIL NIL \"7BIT\" 10 1)"
             + "(\"APPLICATION\" \"OCTET-STREAM\" (\"NAME\" \"a.bin\") NIL NIL \"BASE64\" 40) \"MIXED\"))\r\n";
 
+        private static readonly string[] PlainVerbs = { "LOGIN", "CREATE", "RENAME", "DELETE", "SUBSCRIBE", "STORE", "COPY", "EXPUNGE", "CLOSE", "NOOP", "LOGOUT" };
+
         /// <summary>The untagged lines for each command (the text after the tag); null: answer BAD.</summary>
         private static string Untagged(string command)
         {
             switch (command)
             {
-                case "LOGIN joe wrong": return null;
                 case "LIST \"\" *": return "* LIST (\\HasNoChildren) \"/\" \"INBOX\"\r\n* LIST () \"/\" Work\r\n";
                 case "SELECT Inbox": return "* FLAGS (\\Seen \\Deleted)\r\n* 3 EXISTS\r\n* 1 RECENT\r\n";
                 case "SEARCH FROM ann": return "* SEARCH 1 3\r\n";
@@ -34,13 +35,8 @@ namespace nsoftware.Tests
                 case "FETCH 1 RFC822.HEADER": return "* 1 FETCH (RFC822.HEADER {" + Headers.Length + "}\r\n" + Headers + ")\r\n";
                 case "FETCH 1 RFC822.TEXT": return "* 1 FETCH (RFC822.TEXT {" + Body.Length + "}\r\n" + Body + ")\r\n";
                 case "FETCH 1 BODY[1]<0.4>": return "* 1 FETCH (BODY[1]<0> {4}\r\nline)\r\n";
-                case "FETCH 9 FULL": return null;
             }
-            return command.StartsWith("LOGIN joe") || command.StartsWith("CREATE") || command.StartsWith("RENAME")
-                || command.StartsWith("DELETE") || command.StartsWith("SUBSCRIBE") || command.StartsWith("STORE")
-                || command.StartsWith("COPY") || command.StartsWith("APPEND") || command.StartsWith("EXPUNGE")
-                || command.StartsWith("CLOSE") || command.StartsWith("NOOP") || command.StartsWith("LOGOUT")
-                ? "" : null;
+            return PlainVerbs.Contains(command.Split(' ')[0]) ? "" : null;
         }
 
         /// <summary>An IMAP peer: echoes the client's tag, and takes an APPEND literal after "+ Ready".</summary>
@@ -64,9 +60,9 @@ namespace nsoftware.Tests
                     appendTag = tag;
                     return "+ Ready\r\n";
                 }
-                string untagged = Untagged(command);
                 if (command == "LOGIN joe wrong") return tag + " NO login failed\r\n";
                 if (command == "FETCH 9 FULL") return tag + " NO no such message\r\n";
+                string untagged = Untagged(command);
                 return untagged == null ? tag + " BAD unknown command\r\n" : untagged + tag + " OK done\r\n";
             });
         }
