@@ -57,7 +57,8 @@ namespace nsoftware.core
 		public override void NotifyData(byte[] data, bool lineComplete)
 		{
 			partialLine.Append(data);
-			if (lineComplete)
+			// With no terminator, a block of BufferSize bytes counts as the line (an IMAP literal).
+			if (lineComplete || GetInitialData().Length == 0 && partialLine.Length() >= GetBufferSize())
 			{
 				lines.Enqueue(MimeHeaderCodec.ToDefaultString(partialLine.ToArray()));
 				partialLine.Reset();
