@@ -17,6 +17,15 @@ namespace nsoftware.IPWorks {
   private Http.CookieValueIndexer _CookieValue;
   
   // Construct a new instance of the component.
+  public Http(string runtimeLicense) {
+    obj = new nsoftware.core.HttpRequestControl(this, new object());
+    _CookieName = new CookieNameIndexer(obj);
+    _CookieValue = new CookieValueIndexer(obj);
+    lock (licenseManagerLock) {
+      nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+    }
+  }
+
   public Http() : this(null) {}
 
   /// <summary>
@@ -1045,6 +1054,7 @@ namespace nsoftware.IPWorks {
   /// </summary>
   public class CookieNameIndexer {
     private nsoftware.core.HttpRequestControl obj;
+    internal CookieNameIndexer(nsoftware.core.HttpRequestControl obj) { this.obj = obj; }
     
     public string this[int index] {
       get {
@@ -1070,6 +1080,7 @@ namespace nsoftware.IPWorks {
   /// </summary>
   public class CookieValueIndexer {
     private nsoftware.core.HttpRequestControl obj;
+    internal CookieValueIndexer(nsoftware.core.HttpRequestControl obj) { this.obj = obj; }
     
     public string this[int index] {
       get {

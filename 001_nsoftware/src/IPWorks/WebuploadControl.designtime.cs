@@ -170,6 +170,19 @@ namespace nsoftware.IPWorks
    /// <summary>
    /// Parameterless form for designers. It delegates to the one-argument constructor with null.
    /// </summary>
+   public Webupload(string runtimeLicense) {
+     obj = new nsoftware.core.MultipartUploader(this, new object());
+     _CookieName = new CookieNameIndexer(obj);
+     _CookieValue = new CookieValueIndexer(obj);
+     _FileNames = new FileNamesIndexer(obj);
+     _FileVarNames = new FileVarNamesIndexer(obj);
+     _FormVarNames = new FormVarNamesIndexer(obj);
+     _FormVarValues = new FormVarValuesIndexer(obj);
+     lock (licenseManagerLock) {
+       nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+     }
+   }
+
    public Webupload() : this(null) {
    }
 
@@ -1082,6 +1095,7 @@ namespace nsoftware.IPWorks
    public class CookieNameIndexer {
 
      private nsoftware.core.MultipartUploader obj;
+     internal CookieNameIndexer(nsoftware.core.MultipartUploader obj) { this.obj = obj; }
 
      /// <summary>
      /// The index goes to the uploader unchanged. Any CoreException raised for that index is
@@ -1110,6 +1124,7 @@ namespace nsoftware.IPWorks
    public class CookieValueIndexer {
 
      private nsoftware.core.MultipartUploader obj;
+     internal CookieValueIndexer(nsoftware.core.MultipartUploader obj) { this.obj = obj; }
 
      public string this[int index] { 
        get { 
@@ -1134,6 +1149,7 @@ namespace nsoftware.IPWorks
    public class FileNamesIndexer {
 
      private nsoftware.core.MultipartUploader obj;
+     internal FileNamesIndexer(nsoftware.core.MultipartUploader obj) { this.obj = obj; }
 
      public string this[int index] { 
        get { 
@@ -1158,6 +1174,7 @@ namespace nsoftware.IPWorks
    public class FileVarNamesIndexer {
 
      private nsoftware.core.MultipartUploader obj;
+     internal FileVarNamesIndexer(nsoftware.core.MultipartUploader obj) { this.obj = obj; }
 
      /// <summary>
      /// The HTTP variable name for the corresponding file being uploaded.
@@ -1185,6 +1202,7 @@ namespace nsoftware.IPWorks
    public class FormVarNamesIndexer {
 
      private nsoftware.core.MultipartUploader obj;
+     internal FormVarNamesIndexer(nsoftware.core.MultipartUploader obj) { this.obj = obj; }
 
      /// <summary>
      /// Array of the form variable names.
@@ -1212,6 +1230,7 @@ namespace nsoftware.IPWorks
    public class FormVarValuesIndexer {
 
      private nsoftware.core.MultipartUploader obj;
+     internal FormVarValuesIndexer(nsoftware.core.MultipartUploader obj) { this.obj = obj; }
 
      /// <summary>
      /// Array of the form variable values.

@@ -868,6 +868,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		/// </summary>
 		public class CookieNameIndexer {
 			private nsoftware.core.SoapClient obj;
+			internal CookieNameIndexer(nsoftware.core.SoapClient obj) { this.obj = obj; }
 			public string this[int index] {
 				
 				get { try{
@@ -890,6 +891,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		
 		public class CookieValueIndexer {
 			private nsoftware.core.SoapClient obj;
+			internal CookieValueIndexer(nsoftware.core.SoapClient obj) { this.obj = obj; }
 			public string this[int index] {
 				
 				get { try{
@@ -942,6 +944,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 
 		public class NamespacesIndexer {
 			private nsoftware.core.SoapClient obj;
+			internal NamespacesIndexer(nsoftware.core.SoapClient obj) { this.obj = obj; }
 			public string this[int index] {
 				
 				get { try{
@@ -963,6 +966,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 
 		public class ParamAttrIndexer {
 			private nsoftware.core.SoapClient obj;
+			internal ParamAttrIndexer(nsoftware.core.SoapClient obj) { this.obj = obj; }
 			public string this[int index] {
 				
 				get { try{
@@ -984,6 +988,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 
 		public class ParamNameIndexer {
 			private nsoftware.core.SoapClient obj;
+			internal ParamNameIndexer(nsoftware.core.SoapClient obj) { this.obj = obj; }
 			public string this[int index] {
 				
 				get { try{
@@ -1005,6 +1010,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 
 		public class ParamValueIndexer {
 			private nsoftware.core.SoapClient obj;
+			internal ParamValueIndexer(nsoftware.core.SoapClient obj) { this.obj = obj; }
 			public string this[int index] {
 				
 				get { try{
@@ -1026,6 +1032,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 
 		public class PrefixesIndexer {
 			private nsoftware.core.SoapClient obj;
+			internal PrefixesIndexer(nsoftware.core.SoapClient obj) { this.obj = obj; }
 			public string this[int index] {
 				
 				get { try{
@@ -1059,6 +1066,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		/// </summary>
 		public class XAttrNameIndexer {
 			private nsoftware.core.SoapClient obj;
+			internal XAttrNameIndexer(nsoftware.core.SoapClient obj) { this.obj = obj; }
 			public string this[int index] {
 				
 				get { try{
@@ -1074,6 +1082,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 
 		public class XAttrNamespaceIndexer {
 			private nsoftware.core.SoapClient obj;
+			internal XAttrNamespaceIndexer(nsoftware.core.SoapClient obj) { this.obj = obj; }
 			public string this[int index] {
 				
 				get { try{
@@ -1089,6 +1098,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 
 		public class XAttrPrefixIndexer {
 			private nsoftware.core.SoapClient obj;
+			internal XAttrPrefixIndexer(nsoftware.core.SoapClient obj) { this.obj = obj; }
 			public string this[int index] {
 				
 				get { try{
@@ -1104,6 +1114,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 
 		public class XAttrValueIndexer {
 			private nsoftware.core.SoapClient obj;
+			internal XAttrValueIndexer(nsoftware.core.SoapClient obj) { this.obj = obj; }
 			public string this[int index] {
 				
 				get { try{
@@ -1237,6 +1248,24 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		/// <summary>
 		/// Delegates to the constructor overload that takes a string, passing null.
 		/// </summary>
+		public Soap(string runtimeLicense) {
+		  obj = new nsoftware.core.SoapClient(this, new object());
+		  _CookieName = new CookieNameIndexer(obj);
+		  _CookieValue = new CookieValueIndexer(obj);
+		  _Namespaces = new NamespacesIndexer(obj);
+		  _ParamAttr = new ParamAttrIndexer(obj);
+		  _ParamName = new ParamNameIndexer(obj);
+		  _ParamValue = new ParamValueIndexer(obj);
+		  _Prefixes = new PrefixesIndexer(obj);
+		  _XAttrName = new XAttrNameIndexer(obj);
+		  _XAttrNamespace = new XAttrNamespaceIndexer(obj);
+		  _XAttrPrefix = new XAttrPrefixIndexer(obj);
+		  _XAttrValue = new XAttrValueIndexer(obj);
+		  lock (licenseManagerLock) {
+		    nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+		  }
+		}
+
 		public Soap() : this((string) null) {
 		}
 		/// <summary>
