@@ -104,5 +104,137 @@ namespace nsoftware.Tests
                 Assert.Equal(new[] { "Content-Type=text/plain", "Connection=close", "start1", "data:hello world", "end1" }, events);
             }
         }
+
+        [Fact]
+        public void GetsIntoAFileAndHeads()
+        {
+            string file = Path.GetTempFileName();
+            File.WriteAllText(file, "old content that is longer");
+            using (var peer = new HttpPeer("HTTP/1.0 200 OK\r\n\r\nfile body", "HTTP/1.0 200 OK\r\nContent-Length: 9\r\n\r\n"))
+            {
+                Http http = NewHttp();
+                http.LocalFile = file;
+                http.Get(peer.Url + "/f.txt");
+                Assert.Equal("file body", File.ReadAllText(file));
+                Assert.Equal("", http.TransferredData);
+                http.LocalFile = "";
+                http.Head(peer.Url + "/f.txt");
+                Assert.StartsWith("HEAD /f.txt HTTP/1.0\r\n", peer.Request(1));
+                Assert.Equal("HTTP/1.0 200 OK", http.StatusLine);
+                Assert.Equal("Content-Length: 9\r\n", http.TransferredHeaders);
+            }
+            File.Delete(file);
+        }
+
+        [Fact]
+        public void PostsABodyAndPutsAFile()
+        {
+            string file = Path.GetTempFileName();
+            File.WriteAllText(file, "file to put");
+            using (var peer = new HttpPeer("HTTP/1.0 201 Created\r\n\r\nposted", "HTTP/1.0 200 OK\r\n\r\nput"))
+            {
+                Http http = NewHttp();
+                http.ContentType = "application/x-www-form-urlencoded";
+                http.PostData = "a=1&b=2";
+                http.Post(peer.Url + "/form");
+                string post = peer.Request(0);
+                Assert.StartsWith("POST /form HTTP/1.0\r\n", post);
+                Assert.Contains("\r\nContent-Type: application/x-www-form-urlencoded\r\nContent-Length: 7\r\n\r\na=1&b=2", post);
+                Assert.Equal("posted", http.TransferredData);
+                http.PostData = "";
+                http.AttachedFile = file;
+                http.Put(peer.Url + "/up");
+                string put = peer.Request(1);
+                Assert.StartsWith("PUT /up HTTP/1.0\r\n", put);
+                Assert.EndsWith("Content-Length: 11\r\n\r\nfile to put", put);
+                Assert.Equal("put", http.TransferredData);
+            }
+            File.Delete(file);
+        }
+
+        [Fact]
+        public void SendsRequestHeadersAndBasicAuth()
+        {
+            using (var peer = new HttpPeer("HTTP/1.0 200 OK\r\n\r\n"))
+            {
+                Http http = NewHttp();
+                http.User = "joe";
+                http.Password = "secret";
+                http.Accept = "text/html";
+                http.Referer = "http://127.0.0.1/from";
+                http.UserAgent = "tester";
+                http.OtherHeaders = "X-One: 1\r\nX-Two: 2";
+                http.Get(peer.Url + "/");
+                string request = peer.Request(0);
+                Assert.Contains("\r\nAuthorization: Basic am9lOnNlY3JldA==\r\n", request);
+                Assert.Contains("\r\nAccept: text/html\r\n", request);
+                Assert.Contains("\r\nUser-Agent: tester\r\n", request);
+                Assert.Contains("\r\nReferer: http://127.0.0.1/from\r\n", request);
+                Assert.EndsWith("\r\nX-One: 1\r\nX-Two: 2\r\n\r\n", request);
+            }
+        }
+
+        [Fact]
+        public void SendsAndReceivesCookies()
+        {
+            using (var peer = new HttpPeer("HTTP/1.0 200 OK\r\nSet-Cookie: sid=42; path=/app; domain=127.0.0.1; secure\r\n\r\n"))
+            {
+                Http http = NewHttp();
+                var cookies = new List<string>();
+                http.OnSetCookie += (s, e) => cookies.Add(e.Name + "|" + e.Value + "|" + e.Path + "|" + e.Domain + "|" + e.Secure);
+                http.AddCookie("a", "1");
+                http.AddCookie("b", "2");
+                http.Get(peer.Url + "/");
+                Assert.Contains("\r\nCookie: a=1; b=2\r\n", peer.Request(0));
+                Assert.Equal(new[] { "sid|42|/app|127.0.0.1|True" }, cookies);
+            }
+        }
+
+        [Fact]
+        public void FollowsARedirect()
+        {
+            using (var peer = new HttpPeer("HTTP/1.0 302 Found\r\nLocation: /moved\r\n\r\ngone", "HTTP/1.0 200 OK\r\n\r\nhere"))
+            {
+                Http http = NewHttp();
+                http.FollowRedirects = HttpFollowRedirects.frAlways;
+                http.Get(peer.Url + "/old");
+                Assert.StartsWith("GET /moved HTTP/1.0\r\n", peer.Request(1));
+                Assert.Equal("here", http.TransferredData);
+            }
+        }
+
+        [Fact]
+        public void GoesThroughAProxy()
+        {
+            using (var peer = new HttpPeer("HTTP/1.0 200 OK\r\n\r\nvia proxy"))
+            {
+                Http http = NewHttp();
+                http.ProxyServer = "127.0.0.1";
+                http.ProxyPort = peer.Port;
+                http.ProxyUser = "p";
+                http.ProxyPassword = "q";
+                http.Get("http://origin.test:8080/page");
+                string request = peer.Request(0);
+                Assert.StartsWith("GET http://origin.test:8080/page HTTP/1.0\r\nHost: origin.test:8080\r\n", request);
+                Assert.Contains("\r\nProxy-Authorization: Basic cDpx\r\n", request);
+                Assert.Equal("via proxy", http.TransferredData);
+            }
+        }
+
+        [Fact]
+        public void ReportsHttpAndConnectionErrors()
+        {
+            using (var peer = new HttpPeer("HTTP/1.0 404 Not Found\r\n\r\nnope"))
+            {
+                var e = Assert.Throws<IPWorksException>(() => NewHttp().Get(peer.Url + "/missing"));
+                Assert.Equal(151, e.Code);
+                Assert.StartsWith("404 Not Found", e.Message);
+            }
+            var listener = new TcpListener(IPAddress.Loopback, 0);
+            listener.Start();
+            int port = ((IPEndPoint)listener.LocalEndpoint).Port;
+            listener.Stop();
+            Assert.Throws<IPWorksException>(() => NewHttp().Get("http://127.0.0.1:" + port + "/"));
+        }
     }
 }
