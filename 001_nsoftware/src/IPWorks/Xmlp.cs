@@ -1344,7 +1344,12 @@ namespace nsoftware.IPWorks
   /// Possible values for <c>Action</c> in Soap.
   /// </summary>
   public enum SoapActions {
-    soapIdle = 0
+    soapIdle = 0,
+    soapSendRequest = 1,
+    soapReset = 2,
+    soapBuildPacket = 3,
+    soapSendPacket = 4,
+    soapEvalPacket = 5
   }
   /// <summary>
   /// Possible values for <c>Action</c> in Tftp.
@@ -1356,7 +1361,9 @@ namespace nsoftware.IPWorks
   /// Possible values for <c>Action</c> in Webupload.
   /// </summary>
   public enum WebuploadActions {
-    webuploadIdle = 0
+    webuploadIdle = 0,
+    webuploadUpload = 1,
+    webuploadReset = 2
   }
   /// <summary>
   /// Possible values for <c>ValueFormat</c> in Soap.
