@@ -518,7 +518,7 @@ namespace nsoftware.core
 
 			for (int i = 1; i < attributeValues.Count(); i++)
 			{
-				builder.Append(StringValue.ToNativeString(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.FromText(""), (StringValue)attributeNames.GetAt(i)), StringValue.FromText("=\"")), (StringValue)attributeValues.GetAt(i)), StringValue.FromText("\""))));
+				builder.Append(StringValue.ToNativeString(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.FromText(" xmlns:"), (StringValue)attributeNames.GetAt(i)), StringValue.FromText("=\"")), (StringValue)attributeValues.GetAt(i)), StringValue.FromText("\""))));
 			}
 
 			builder.Append(">");
@@ -528,7 +528,7 @@ namespace nsoftware.core
 				builder.Append(StringValue.ToNativeString(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.FromText("<"), prefix), StringValue.FromText(":Header>")), header), StringValue.FromText("</")), prefix), StringValue.FromText(":Header>"))));
 			}
 
-			builder.Append(StringValue.ToNativeString(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.FromText("<"), prefix), StringValue.FromText(":Body>")), StringValue.FromText("<m:")), methodName), StringValue.FromText("")), methodNamespace), StringValue.FromText("\">"))));
+			builder.Append(StringValue.ToNativeString(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.FromText("<"), prefix), StringValue.FromText(":Body>")), StringValue.FromText("<m:")), methodName), StringValue.FromText(" xmlns:m=\"")), methodNamespace), StringValue.FromText("\">"))));
 
 			for (int i = 1; i < paramNames.Count(); i++)
 			{
@@ -571,8 +571,9 @@ namespace nsoftware.core
 				parser.NavigateTo(StringValue.FromText("/Envelope/Body/Fault"));
 				throw new CoreException(11173);
 			}
-			catch (CoreException)
+			catch (CoreException e)
 			{
+				if (e.b() == 11173) throw;
 			}
 
 			paramNames.SetCount(0);
@@ -610,7 +611,7 @@ namespace nsoftware.core
 		{
 			try
 			{
-				parser.NavigateTo(StringValue.FromText(""));
+				parser.NavigateTo(StringValue.FromText("/Envelope/Body/Fault/faultstring"));
 				return parser.GetCurrentContent();
 			}
 			catch (CoreException)

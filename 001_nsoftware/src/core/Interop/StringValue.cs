@@ -65,6 +65,7 @@ internal partial class StringValue{
 	internal bool StartsWithText(string str) {return this.Value.StartsWith(str);}
 	internal bool EndsWithText(string str) {return this.Value.EndsWith(str);}
 	public override int GetHashCode() {return this.Value.GetHashCode();}
+	public override bool Equals(object other) {return b(other);}
 	internal bool Equals(string str) {return this.Value.Equals(str);}
 	/// <summary>
 	/// This is a case-insensitive comparison that uses the current culture.
