@@ -145,8 +145,7 @@ namespace nsoftware.IPWorks {
 
   /// <summary>
   /// Callbacks from the core listener. Event arguments are built only when a handler is attached,
-  /// so an unused event costs no string conversion. The overloads of a, b and c are told apart by
-  /// signature. This one raises OnConnected.
+  /// so an unused event costs no string conversion. This one raises OnConnected.
   /// </summary>
   void nsoftware.core.IHttpListener.OnConnected(int statusCode, nsoftware.core.Interop.StringValue description) {
     if (onConnected != null) {
@@ -157,8 +156,7 @@ namespace nsoftware.IPWorks {
     }
   }
   /// <summary>
-  /// Raises OnDisconnected. It takes the same status code and description as the overload of a
-  /// above.
+  /// Raises OnDisconnected. It takes the same status code and description as OnConnected above.
   /// </summary>
   void nsoftware.core.IHttpListener.OnDisconnected(int statusCode, nsoftware.core.Interop.StringValue description) {
     if (onDisconnected != null) {
@@ -169,7 +167,7 @@ namespace nsoftware.IPWorks {
     }
   }
   /// <summary>
-  /// This overload raises OnEndTransfer. b(int) below raises OnStartTransfer.
+  /// Raises OnEndTransfer. OnStartTransfer below raises OnStartTransfer.
   /// </summary>
   void nsoftware.core.IHttpListener.OnEndTransfer(int direction) {
     if (onEndTransfer != null) {
