@@ -46,8 +46,12 @@ namespace nsoftware.Tests
 
         public string Request(int i)
         {
-            task.Wait(5000);
-            lock (Requests) return Requests[i];
+            for (int t = 0; t < 100; t++)
+            {
+                lock (Requests) if (Requests.Count > i) return Requests[i];
+                Thread.Sleep(50);
+            }
+            throw new TimeoutException("no request " + i);
         }
 
         private static string ReadRequest(NetworkStream stream)
@@ -78,6 +82,14 @@ namespace nsoftware.Tests
         }
     }
 
+    /// <summary>
+    /// The web component tests run one at a time: each component shows the evaluation notice, and
+    /// message boxes shown at once from parallel tests can crash libgdiplus under Mono.
+    /// </summary>
+    [CollectionDefinition("Web")]
+    public class WebCollection { }
+
+    [Collection("Web")]
     public class HttpTests : ComponentTest
     {
         private static Http NewHttp()

@@ -6,6 +6,7 @@ using Xunit;
 
 namespace nsoftware.Tests
 {
+    [Collection("Web")]
     public class WebuploadTests : ComponentTest
     {
         [Fact]
