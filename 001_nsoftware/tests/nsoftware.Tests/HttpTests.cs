@@ -82,14 +82,6 @@ namespace nsoftware.Tests
         }
     }
 
-    /// <summary>
-    /// The web component tests run one at a time: each component shows the evaluation notice, and
-    /// message boxes shown at once from parallel tests can crash libgdiplus under Mono.
-    /// </summary>
-    [CollectionDefinition("Web")]
-    public class WebCollection { }
-
-    [Collection("Web")]
     public class HttpTests : ComponentTest
     {
         private static Http NewHttp()

@@ -3,7 +3,6 @@ using Xunit;
 
 namespace nsoftware.Tests
 {
-    [Collection("Web")]
     public class SoapTests : ComponentTest
     {
         private const string Open = "<SOAP-ENV:Envelope xmlns:SOAP-ENV=\"http://schemas.xmlsoap.org/soap/envelope/\"";

@@ -6,7 +6,6 @@ using Xunit;
 
 namespace nsoftware.Tests
 {
-    [Collection("Web")]
     public class WebuploadTests : ComponentTest
     {
         [Fact]
