@@ -630,7 +630,7 @@ namespace nsoftware.core
                 {
                     throw new CoreException(0x475);
                 }
-                this.socket.SendWithTimeout(data, (long) offset, count);
+                this.socket.SendCore(data, offset, count, 0L, 0);
             }
             finally
             {

@@ -12,7 +12,8 @@ namespace nsoftware.Tests
         public void UploadsFilesAndFormFieldsAsMultipart()
         {
             string file = Path.GetTempFileName();
-            File.WriteAllText(file, "file content\r\nline 2");
+            string content = new string('x', 20000) + "\r\nend";
+            File.WriteAllText(file, content);
             using (var peer = new HttpPeer("HTTP/1.0 200 OK\r\n\r\nstored"))
             {
                 var upload = new Webupload { Timeout = 5 };
@@ -33,8 +34,9 @@ namespace nsoftware.Tests
                 Assert.Contains("\r\nContent-Length: " + body.Length + "\r\n", request);
                 Assert.EndsWith("--" + boundary + "\r\nContent-Disposition: form-data; name=\"name\"\r\n\r\nJoe\r\n"
                     + "--" + boundary + "\r\nContent-Disposition: form-data; name=\"doc\"; filename=\"" + file + "\"\r\n"
-                    + "Content-Type: application/octet-stream\r\n\r\nfile content\r\nline 2\r\n--" + boundary + "--\r\n", body);
+                    + "Content-Type: application/octet-stream\r\n\r\n" + content + "\r\n--" + boundary + "--\r\n", body);
                 Assert.Equal(0, progress[0]);
+                Assert.Contains(progress, p => p > 0 && p < 100);
                 Assert.Equal(100, progress[progress.Count - 1]);
                 Assert.Equal(new[] { "start", "stored", "end" }, events);
                 Assert.Equal("HTTP/1.0 200 OK", upload.StatusLine);
