@@ -17,6 +17,15 @@ namespace nsoftware.IPWorks {
   private Http.CookieValueIndexer _CookieValue;
   
   // Construct a new instance of the component.
+  public Http(string runtimeLicense) {
+    obj = new nsoftware.core.HttpRequestControl(this, new object());
+    _CookieName = new CookieNameIndexer(obj);
+    _CookieValue = new CookieValueIndexer(obj);
+    lock (licenseManagerLock) {
+      nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+    }
+  }
+
   public Http() : this(null) {}
 
   /// <summary>
@@ -136,8 +145,7 @@ namespace nsoftware.IPWorks {
 
   /// <summary>
   /// Callbacks from the core listener. Event arguments are built only when a handler is attached,
-  /// so an unused event costs no string conversion. The overloads of a, b and c are told apart by
-  /// signature. This one raises OnConnected.
+  /// so an unused event costs no string conversion. This one raises OnConnected.
   /// </summary>
   void nsoftware.core.IHttpListener.OnConnected(int statusCode, nsoftware.core.Interop.StringValue description) {
     if (onConnected != null) {
@@ -148,8 +156,7 @@ namespace nsoftware.IPWorks {
     }
   }
   /// <summary>
-  /// Raises OnDisconnected. It takes the same status code and description as the overload of a
-  /// above.
+  /// Raises OnDisconnected. It takes the same status code and description as OnConnected above.
   /// </summary>
   void nsoftware.core.IHttpListener.OnDisconnected(int statusCode, nsoftware.core.Interop.StringValue description) {
     if (onDisconnected != null) {
@@ -160,7 +167,7 @@ namespace nsoftware.IPWorks {
     }
   }
   /// <summary>
-  /// This overload raises OnEndTransfer. b(int) below raises OnStartTransfer.
+  /// Raises OnEndTransfer. OnStartTransfer below raises OnStartTransfer.
   /// </summary>
   void nsoftware.core.IHttpListener.OnEndTransfer(int direction) {
     if (onEndTransfer != null) {
@@ -1045,6 +1052,7 @@ namespace nsoftware.IPWorks {
   /// </summary>
   public class CookieNameIndexer {
     private nsoftware.core.HttpRequestControl obj;
+    internal CookieNameIndexer(nsoftware.core.HttpRequestControl obj) { this.obj = obj; }
     
     public string this[int index] {
       get {
@@ -1070,6 +1078,7 @@ namespace nsoftware.IPWorks {
   /// </summary>
   public class CookieValueIndexer {
     private nsoftware.core.HttpRequestControl obj;
+    internal CookieValueIndexer(nsoftware.core.HttpRequestControl obj) { this.obj = obj; }
     
     public string this[int index] {
       get {
