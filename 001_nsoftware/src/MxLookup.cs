@@ -182,6 +182,7 @@ class MxLookup : UdpSocket {
         if (answerCount == 0)
         {
             this.status = Interop.StringValue.FromText("No mail servers were found.");
+            ReadName(packet, offset, question);
             OnResult(id, question.ToByteString(), Interop.StringValue.FromText(""), 0, 0, 100, this.status);
             return ;
         }
@@ -190,6 +191,7 @@ class MxLookup : UdpSocket {
             offset = ReadName(packet, offset, question) + 4;
         }
         Interop.StringValue bestHost = Interop.StringValue.FromText("");
+        int bestPreference = MaxPreference;
         for (int answer = 0; answer < answerCount; answer++)
         {
             Interop.ByteBuilder record = new Interop.ByteBuilder();
@@ -222,8 +224,9 @@ class MxLookup : UdpSocket {
                      (packet[offset + 1] & 255);
                 record = new Interop.ByteBuilder();
                 ReadName(packet, offset + 2, record);
-                if (preference < 65535)
+                if (preference < bestPreference)
                 {
+                    bestPreference = preference;
                     bestHost = record.ToByteString();
                 }
                 OnResult(id, question.ToByteString(), record.ToByteString(), preference, ttl, code, Interop.StringValue.FromText("OK"));

@@ -54,6 +54,9 @@ class TimeClient : UdpSocket {
     private void ClearResults()
     {
         utcText = localText = Interop.StringValue.FromText("");
+        // A new request starts with no error left over from an earlier one (such as the lookup
+        // of the default server in the constructor).
+        PendingError = null;
         startTime = Percent == 0 ? 0 : Interop.SystemHelper.CurrentTimeMillis();
     }
     

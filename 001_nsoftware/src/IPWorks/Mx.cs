@@ -19,6 +19,13 @@ namespace nsoftware.IPWorks {
 
 		private static readonly object licenseManagerLock = new object();
 
+		public Mx(string runtimeLicense) {
+		  obj = new nsoftware.core.MxLookup(this, new object());
+		  lock (licenseManagerLock) {
+		    nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+		  }
+		}
+
 		public Mx() : this((string)null) {
 		}
 

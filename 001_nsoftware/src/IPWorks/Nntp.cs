@@ -1298,6 +1298,13 @@ public sealed partial class Ping : System.ComponentModel.Component, nsoftware.co
 
   ///#region Constructors and Destructors
 
+  public Ping(string runtimeLicense) {
+    obj = new nsoftware.core.IcmpPing(this, new object());
+    lock (licenseManagerLock) {
+      nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+    }
+  }
+
   public Ping() : this((string)null){
   }
 

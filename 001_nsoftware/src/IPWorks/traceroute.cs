@@ -6,6 +6,16 @@ public sealed partial class Traceroute : System.ComponentModel.Component, nsoftw
 	internal nsoftware.core.TraceRouteClient obj;
 
 	private static readonly object licenseManagerLock;
+	public Traceroute(string runtimeLicense) {
+	  obj = new nsoftware.core.TraceRouteClient(this, new object());
+	  _HopHostAddress = new HopHostAddressIndexer(obj);
+	  _HopHostName = new HopHostNameIndexer(obj);
+	  _HopTime = new HopTimeIndexer(obj);
+	  lock (licenseManagerLock) {
+	    nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+	  }
+	}
+
 	public Traceroute() : this(null) {
 	
 	}
@@ -148,6 +158,7 @@ public sealed partial class Traceroute : System.ComponentModel.Component, nsoftw
 	/// </summary>
 	public class HopHostAddressIndexer {
 		private nsoftware.core.TraceRouteClient obj;
+		internal HopHostAddressIndexer(nsoftware.core.TraceRouteClient obj) { this.obj = obj; }
 		public string this[int index] { 
 			get {
 				try {
@@ -178,6 +189,7 @@ public sealed partial class Traceroute : System.ComponentModel.Component, nsoftw
 
 	public class HopHostNameIndexer {
 		private nsoftware.core.TraceRouteClient obj;
+		internal HopHostNameIndexer(nsoftware.core.TraceRouteClient obj) { this.obj = obj; }
 		public string this[int index] { 
 			get {
 				try {
@@ -228,6 +240,7 @@ public sealed partial class Traceroute : System.ComponentModel.Component, nsoftw
 
 	public class HopTimeIndexer {
 		private nsoftware.core.TraceRouteClient obj;
+		internal HopTimeIndexer(nsoftware.core.TraceRouteClient obj) { this.obj = obj; }
 		public int this[int index] { 
 			get {
 				try {

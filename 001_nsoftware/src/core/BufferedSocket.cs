@@ -866,7 +866,7 @@ namespace nsoftware.core
 
 			// An accepted socket passed to the constructor is reused; without one, a new TCP
 			// stream socket is created.
-			socket = initialSocket is SocketProxy ? (SocketProxy)(object) initialSocket : new SocketProxy(initialSocket == null ? new Socket( AddressFamily.Unspecified, SocketType.Stream, ProtocolType.Tcp ) : initialSocket);
+			socket = initialSocket is SocketProxy ? (SocketProxy)(object) initialSocket : new SocketProxy(initialSocket == null ? new Socket( remoteAddress != null ? remoteAddress.AddressFamily : AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp ) : initialSocket);
 
 			// An already connected socket skips BeginConnect. Instead, a CompletionWaiter on its
 			// own thread is given connectCallback, and OnReceiveCompleted marks it done.

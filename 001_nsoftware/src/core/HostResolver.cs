@@ -32,6 +32,7 @@ namespace nsoftware.core
 
 		private ConnectionListener2 listener = null;     // DNS Event
 		private int[] requestTypes = new int[MaxRequests]; //lookup type per slot; 0 indicates the slot is empty
+		private CoreException[] slotErrors = new CoreException[MaxRequests]; //error of the last lookup per slot
 		#endregion
 
 		#region Ctor
@@ -50,14 +51,27 @@ namespace nsoftware.core
 
 		internal string ResolveHostName(string host)
 		{
-			LookupHostName(host);
+			WaitForSlot(StartLookup(host, HostLookup));
 			return hostName;
 		}
 
 		internal string ResolveAddresses(string host)
 		{
-			LookupAddresses(host);
+			WaitForSlot(StartLookup(host, AddressLookup));
 			return firstAddress;
+		}
+
+		// Waits until the lookup in this slot has completed, and throws its error if it failed.
+		private void WaitForSlot(int slot)
+		{
+			while (requestTypes[slot] != 0)
+			{
+				System.Threading.Thread.Sleep(10);
+			}
+			if (slotErrors[slot] != null)
+			{
+				throw slotErrors[slot];
+			}
 		}
 
 		#endregion
@@ -69,7 +83,7 @@ namespace nsoftware.core
 
 		#region private Methods
 
-		private void StartLookup(string host, int lookupType)
+		private int StartLookup(string host, int lookupType)
 		{
 			nsoftware.core.Interop.ThreadLockHelper.AcquireLock(syncRoot);
 			try
@@ -96,12 +110,14 @@ namespace nsoftware.core
 
 				currentSlot = free;
 				requestTypes[currentSlot] = lookupType;
+				slotErrors[currentSlot] = null;
 				pendingCount++;
 
 				// The slot number is passed as the async state and later reported as the request
 				// ID.
 				int state = currentSlot;
 				Dns.BeginResolve(host, new System.AsyncCallback(this.OnLookupCompleted), state);
+				return state;
 			}
 			finally
 			{
@@ -117,7 +133,7 @@ namespace nsoftware.core
 			// case, and its result is dropped.
 			int slot = (int)result.AsyncState;
 			int lookupType = requestTypes[slot];
-			IPHostEntry entry = Dns.EndResolve(result);
+			IPHostEntry entry;
 
 			CoreException error = null;
 			String all = "";		// further addresses
@@ -130,10 +146,11 @@ namespace nsoftware.core
 							// the host name and first address
 					try 
 					{
+						entry = Dns.EndResolve(result);
 						name = entry.HostName;
 						first = entry.AddressList.Length > 0 ? entry.AddressList[0].ToString() : "";
 					} 
-					catch (System.IO.IOException e) 
+					catch (System.Exception e) 
 					{ 
 						error = new CoreException(e);
 					}	
@@ -152,6 +169,7 @@ namespace nsoftware.core
 						{
 							pendingCount--;
 						}
+						slotErrors[slot] = error;
 						requestTypes[slot] = 0;
 
 						// An error is reported twice: through OnLookupError, and again in the
@@ -175,6 +193,7 @@ namespace nsoftware.core
 				
 					try 
 					{
+						entry = Dns.EndResolve(result);
 						name = entry.HostName;
 						IPAddress[] addrs = entry.AddressList;
 						int numAddrs = addrs.Length;
@@ -195,7 +214,7 @@ namespace nsoftware.core
 						all = sb.ToString();
 						first = numAddrs > 0 ? addrs[0].ToString() : "";
 					} 
-					catch (System.IO.IOException e) 
+					catch (System.Exception e) 
 					{ 
 						error = new CoreException (e);
 					}
@@ -212,6 +231,7 @@ namespace nsoftware.core
 						{
 							pendingCount--;
 						}
+						slotErrors[slot] = error;
 						requestTypes[slot] = 0;
 
 						if (error != null) 

@@ -142,7 +142,7 @@ namespace nsoftware.core
                     if (localHost.Length == 0)
                         localHost = System.Net.Dns.GetHostName();
                     System.Net.IPEndPoint localEndPoint = new System.Net.IPEndPoint(System.Net.Dns.GetHostByName(localHost).AddressList[0], localPort);
-                    socket = new System.Net.Sockets.Socket(System.Net.Sockets.AddressFamily.Unspecified, System.Net.Sockets.SocketType.Dgram, System.Net.Sockets.ProtocolType.Udp);
+                    socket = new System.Net.Sockets.Socket(localEndPoint.AddressFamily, System.Net.Sockets.SocketType.Dgram, System.Net.Sockets.ProtocolType.Udp);
                     socket.Bind(localEndPoint);
                     if (reuseAddress)
                         socket.SetSocketOption(System.Net.Sockets.SocketOptionLevel.Socket, System.Net.Sockets.SocketOptionName.ReuseAddress, 1);

@@ -145,6 +145,20 @@ namespace nsoftware.core
 		}
 	}
 
+	// Lines are split at LF; the CR of a CRLF line end is dropped with it.
+	public override void NotifyData(byte[] data, bool lineComplete) {
+		if (lineComplete && data.Length > 0 && data[data.Length - 1] == (byte)'\r') {
+			System.Array.Resize(ref data, data.Length - 1);
+		}
+		base.NotifyData(data, lineComplete);
+	}
+
+	public override void NotifyError(CoreException e) {
+		if (this.owner != null) {
+			this.owner.FireError(e.GetCode(), e.GetDescription());
+		}
+	}
+
 	public StringValue GetResponse() {
 		StringValue i = this.response.ToByteString();
 		return i;
