@@ -20,6 +20,8 @@ namespace nsoftware.core
 			unreachableCode = - 1;
 			this.SetTimeout4(8);
 			this.SetUseConnect(true);
+			// Ping's documented default Timeout is 10 s; DatagramSocket starts at 1000.
+			this.SetPercent(10);
 		}
 		private long sendTime;
 		private int packetSize;
