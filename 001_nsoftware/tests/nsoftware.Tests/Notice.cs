@@ -3,6 +3,10 @@ using System.Linq;
 using System.Threading;
 using System.Windows.Forms;
 
+// Every component shows the evaluation notice; message boxes shown at once from parallel tests
+// crash libgdiplus under Mono, so the tests run one at a time.
+[assembly: Xunit.CollectionBehavior(DisableTestParallelization = true)]
+
 namespace nsoftware.Tests
 {
     /// <summary>

@@ -7,7 +7,7 @@ internal class ThreadLockHelper{
 	/// For each thread, maps every object it holds to its count of Monitor.Enter calls, so a yield
 	/// can drop re-entrant locks completely.
 	/// </summary>
-	static Hashtable TL=new Hashtable();
+	static Hashtable TL=Hashtable.Synchronized(new Hashtable());
 
 	/// <summary>
 	/// Exits each recorded monitor once per entry. The counts are left as they are so ReacquireAll
