@@ -1544,7 +1544,6 @@ public sealed partial class Ping : System.ComponentModel.Component, nsoftware.co
 
 }
 
-#if DUPLICATE_EVENT_ARGS // these classes are built from nsoftware.IPWorksCF.cs
 /// <summary>
 /// Error code and description for the POP component, set through the internal fields below.
 /// </summary>
@@ -1588,5 +1587,4 @@ public class PopHeaderEventArgs : System.EventArgs {
   internal string _Field;
   internal string _Value;
 }
-#endif
 }

@@ -33,50 +33,6 @@ namespace nsoftware.IPWorks {
 		internal byte[] _TextB;
 		internal bool _EOL;
 	}
-
-	/// <summary>
-	/// Error code and description for the POP component, set through the internal fields below.
-	/// </summary>
-	public class PopErrorEventArgs : System.EventArgs {
-		public int ErrorCode {
-			get {
-				int value = _ErrorCode;
-				return value;
-			}
-		}
-
-		public string Description {
-			get {
-				string value = _Description;
-				return value;
-			}
-		}
-
-		internal int _ErrorCode;
-		internal string _Description;
-	}
-
-	/// <summary>
-	/// Header field name and value for the POP component, each kept as a separate string.
-	/// </summary>
-	public class PopHeaderEventArgs : System.EventArgs {
-		public string Field {
-			get {
-				string value = _Field;
-				return value;
-			}
-		}
-
-		public string Value {
-			get {
-				string value = _Value;
-				return value;
-			}
-		}
-
-		internal string _Field;
-		internal string _Value;
-	}
 }
 
 namespace nsoftware.IPWorks {
