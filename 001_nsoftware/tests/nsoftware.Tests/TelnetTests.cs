@@ -57,6 +57,8 @@ namespace nsoftware.Tests
                         while (urgent == null && sw.ElapsedMilliseconds < 3000)
                             try { if (s.Receive(b, 0, 1, SocketFlags.OutOfBand) == 1) urgent = ((char)b[0]).ToString(); }
                             catch (SocketException) { Thread.Sleep(20); }
+                        // Bytes left unread would make the close a reset instead of an end.
+                        while (s.Poll(200000, SelectMode.SelectRead) && s.Available > 0) s.Receive(b);
                     }
                 }
                 catch (Exception ex) { failure = ex.ToString(); }
