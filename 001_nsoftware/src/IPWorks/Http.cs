@@ -167,7 +167,7 @@ namespace nsoftware.IPWorks {
     }
   }
   /// <summary>
-  /// Raises OnEndTransfer. OnStartTransfer below raises OnStartTransfer.
+  /// Raises OnEndTransfer with the direction of the transfer.
   /// </summary>
   void nsoftware.core.IHttpListener.OnEndTransfer(int direction) {
     if (onEndTransfer != null) {

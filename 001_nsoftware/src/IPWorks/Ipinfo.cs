@@ -12,14 +12,14 @@ namespace nsoftware.IPWorks {
 		/// <summary>
 		/// Chains to the constructor that takes a string, passing null.
 		/// </summary>
-		public Ipinfo(string runtimeLicense) {
-		  obj = new nsoftware.core.HostResolver(this, new object());
-		  lock (licenseManagerLock) {
-		    nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
-		  }
-		}
-
 		public Ipinfo() : this((string)null) { }
+
+		public Ipinfo(string runtimeLicense) {
+			obj = new nsoftware.core.HostResolver(this, new object());
+			lock (licenseManagerLock) {
+				nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+			}
+		}
 
 		/// <summary>
 		/// obj is disposed first, whatever the value of disposing, and then the component base.

@@ -17,14 +17,14 @@ namespace nsoftware.IPWorks {
 		/// <summary>
 		/// Chains to the constructor that takes a string, passing null.
 		/// </summary>
-		public Ipport(string runtimeLicense) {
-		  obj = new nsoftware.core.SocksClient(this, new object());
-		  lock (licenseManagerLock) {
-		    nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
-		  }
-		}
-
 		public Ipport() : this((string)null) { }
+
+		public Ipport(string runtimeLicense) {
+			obj = new nsoftware.core.SocksClient(this, new object());
+			lock (licenseManagerLock) {
+				nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+			}
+		}
 
 		/// <summary>
 		/// obj is disposed first, whatever the value of disposing, and then the component base.

@@ -19,14 +19,14 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 #endregion
 
 	public Ldap(string runtimeLicense) {
-	  obj = new nsoftware.core.LdapConnection(this, new object());
-	  _AttrModOp = new AttrModOpIndexer(obj);
-	  _AttrType = new AttrTypeIndexer(obj);
-	  _AttrValueB = new AttrValueBIndexer(obj);
-	  _AttrValue = new AttrValueIndexer(obj);
-	  lock (licenseManagerLock) {
-	    nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
-	  }
+		obj = new nsoftware.core.LdapConnection(this, new object());
+		_AttrModOp = new AttrModOpIndexer(obj);
+		_AttrType = new AttrTypeIndexer(obj);
+		_AttrValueB = new AttrValueBIndexer(obj);
+		_AttrValue = new AttrValueIndexer(obj);
+		lock (licenseManagerLock) {
+			nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+		}
 	}
 
 	public Ldap() : this((string)null) {
@@ -113,7 +113,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 		remove { onSearchComplete -= value; }
 	}
 	/// <summary>
-	/// This event has the same shape as FireResult but its own handler list, so subscribing only to
+	/// This event has the same shape as the OnResult callback above but its own handler list, so subscribing only to
 	/// OnResult does not observe search completion.
 	/// </summary>
 	void nsoftware.core.ILdapEvents.b(int messageId, nsoftware.core.Interop.StringValue DN, int resultCode, nsoftware.core.Interop.StringValue description) {

@@ -74,10 +74,10 @@ public sealed partial class Mcast : System.ComponentModel.Component, nsoftware.c
 #endregion
 
 	public Mcast(string runtimeLicense) {
-	  obj = new nsoftware.core.UdpSocket2(this, new object());
-	  lock (licenseManagerLock) {
-	    nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
-	  }
+		obj = new nsoftware.core.UdpSocket2(this, new object());
+		lock (licenseManagerLock) {
+			nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+		}
 	}
 
 	public Mcast() : this((string)null) {

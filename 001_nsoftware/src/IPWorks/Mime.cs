@@ -25,27 +25,27 @@ namespace nsoftware.IPWorks {
 		/// <summary>
 		/// Chains to the string-taking constructor with a null argument.
 		/// </summary>
-		public Mime(string runtimeLicense) {
-		  obj = new nsoftware.core.MimeMessage(this, new object());
-		  _PartContentDisposition = new PartContentDispositionIndexer(obj);
-		  _PartContentDispositionAttr = new PartContentDispositionAttrIndexer(obj);
-		  _PartContentId = new PartContentIdIndexer(obj);
-		  _PartContentType = new PartContentTypeIndexer(obj);
-		  _PartContentTypeAttr = new PartContentTypeAttrIndexer(obj);
-		  _PartDecodedFile = new PartDecodedFileIndexer(obj);
-		  _PartDecodedStringB = new PartDecodedStringBIndexer(obj);
-		  _PartDecodedString = new PartDecodedStringIndexer(obj);
-		  _PartEncoding = new PartEncodingIndexer(obj);
-		  _PartFilename = new PartFilenameIndexer(obj);
-		  _PartHeaders = new PartHeadersIndexer(obj);
-		  _PartName = new PartNameIndexer(obj);
-		  _PartSize = new PartSizeIndexer(obj);
-		  lock (licenseManagerLock) {
-		    nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
-		  }
+		public Mime() : this((string)null) {
 		}
 
-		public Mime() : this((string)null) {
+		public Mime(string runtimeLicense) {
+			obj = new nsoftware.core.MimeMessage(this, new object());
+			_PartContentDisposition = new PartContentDispositionIndexer(obj);
+			_PartContentDispositionAttr = new PartContentDispositionAttrIndexer(obj);
+			_PartContentId = new PartContentIdIndexer(obj);
+			_PartContentType = new PartContentTypeIndexer(obj);
+			_PartContentTypeAttr = new PartContentTypeAttrIndexer(obj);
+			_PartDecodedFile = new PartDecodedFileIndexer(obj);
+			_PartDecodedStringB = new PartDecodedStringBIndexer(obj);
+			_PartDecodedString = new PartDecodedStringIndexer(obj);
+			_PartEncoding = new PartEncodingIndexer(obj);
+			_PartFilename = new PartFilenameIndexer(obj);
+			_PartHeaders = new PartHeadersIndexer(obj);
+			_PartName = new PartNameIndexer(obj);
+			_PartSize = new PartSizeIndexer(obj);
+			lock (licenseManagerLock) {
+				nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+			}
 		}
 
 		/// <summary>

@@ -20,10 +20,10 @@ namespace nsoftware.IPWorks {
 		private static readonly object licenseManagerLock = new object();
 
 		public Mx(string runtimeLicense) {
-		  obj = new nsoftware.core.MxLookup(this, new object());
-		  lock (licenseManagerLock) {
-		    nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
-		  }
+			obj = new nsoftware.core.MxLookup(this, new object());
+			lock (licenseManagerLock) {
+				nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+			}
 		}
 
 		public Mx() : this((string)null) {

@@ -18,10 +18,10 @@ namespace nsoftware.IPWorks {
 		private static readonly object licenseManagerLock = new object();
 
 		public Netclock(string runtimeLicense) {
-		  obj = new nsoftware.core.TimeClient(this, new object());
-		  lock (licenseManagerLock) {
-		    nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
-		  }
+			obj = new nsoftware.core.TimeClient(this, new object());
+			lock (licenseManagerLock) {
+				nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+			}
 		}
 
 		public Netclock() : this((string)null) {

@@ -18,10 +18,10 @@ namespace nsoftware.IPWorks {
 		private static readonly object licenseManagerLock = new object();
 
 		public Netcode(string runtimeLicense) {
-		  obj = new nsoftware.core.ContentCodec(this, new object());
-		  lock (licenseManagerLock) {
-		    nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
-		  }
+			obj = new nsoftware.core.ContentCodec(this, new object());
+			lock (licenseManagerLock) {
+				nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+			}
 		}
 
 		public Netcode() : this((string)null) {

@@ -42,10 +42,10 @@ namespace nsoftware.IPWorks {
 		#region Constructors & Destructor
 
 		public PagerClient(string runtimeLicense) {
-		  obj = new core.SnppClient(this, new object());
-		  lock (licenseManagerLock) {
-		    nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
-		  }
+			obj = new core.SnppClient(this, new object());
+			lock (licenseManagerLock) {
+				nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+			}
 		}
 
 		/// <summary>
@@ -128,7 +128,7 @@ namespace nsoftware.IPWorks {
 		}
 
 		/// <summary>
-		/// Works the same way as FireError. The direction value is passed through as the int the
+		/// Works the same way as the OnError callback above. The direction value is passed through as the int the
 		/// engine supplied.
 		/// </summary>
 		void core.ISnppListener.OnStatus(int direction, core.Interop.StringValue message) {

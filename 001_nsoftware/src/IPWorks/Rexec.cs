@@ -85,7 +85,7 @@ public class RexecErrorEventArgs : System.EventArgs {
 }
 
 /// <summary>
-/// Holds one chunk of Standard Error output. TextB is the byte array handed to FireStderr, and Text
+/// Holds one chunk of Standard Error output. TextB is the byte array handed to the OnStderr callback, and Text
 /// is a decoded view of it.
 /// </summary>
 public class RexecStderrEventArgs : System.EventArgs {
@@ -300,7 +300,7 @@ public sealed partial class Rexec : Component
   }
 
   /// <summary>
-  /// This follows the same rule as FireStderr: nothing is built when OnStdout has no handler, and
+  /// This follows the same rule as the OnStderr callback above: nothing is built when OnStdout has no handler, and
   /// all handlers share one args instance and one array.
   /// </summary>
   void nsoftware.core.IRexecEvents.b(byte[] text, bool EOL) {

@@ -29,7 +29,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
  public event OnWontHandler OnWont;
 
   /// <summary>
-  /// Every fire_ method returns early when no handler is attached, so no event arguments are built
+  /// Every listener callback returns early when no handler is attached, so no event arguments are built
   /// for events nobody observes.
   /// </summary>
   void IDecoderListener.a(int commandCode) {

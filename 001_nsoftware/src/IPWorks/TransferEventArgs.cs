@@ -1,7 +1,7 @@
 namespace nsoftware.IPWorks {
 /// <summary>
-/// Event arguments that carry no data: the start and end of a transfer, and the ready-to-send
-/// notice of the socket components.
+/// Event arguments of the start and end of a transfer and of the socket components' ready-to-send
+/// notice, which carry no data, and of the upload progress and the SNPP error and PI trail.
 /// </summary>
 public class FilemailerStartTransferEventArgs : System.EventArgs {}
 public class FilemailerEndTransferEventArgs : System.EventArgs {}

@@ -170,6 +170,9 @@ namespace nsoftware.IPWorks
    /// <summary>
    /// Parameterless form for designers. It delegates to the one-argument constructor with null.
    /// </summary>
+   public Webupload() : this(null) {
+   }
+
    public Webupload(string runtimeLicense) {
      obj = new nsoftware.core.MultipartUploader(this, new object());
      _CookieName = new CookieNameIndexer(obj);
@@ -181,9 +184,6 @@ namespace nsoftware.IPWorks
      lock (licenseManagerLock) {
        nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
      }
-   }
-
-   public Webupload() : this(null) {
    }
 
    /// <summary>

@@ -42,14 +42,14 @@ namespace nsoftware.IPWorks
    /// <summary>
    /// Parameterless form for designers. It delegates to the one-argument constructor with null.
    /// </summary>
+   public Whois() : this(null) {
+   }
+
    public Whois(string runtimeLicense) {
      obj = new nsoftware.core.WhoisClient(this, new object());
      lock (licenseManagerLock) {
        nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
      }
-   }
-
-   public Whois() : this(null) {
    }
 
    /// <summary>

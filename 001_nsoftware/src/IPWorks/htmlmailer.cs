@@ -33,12 +33,12 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	private OnTransferHandler transferHandler;
 	/// <summary>Creates an instance of Htmlmailer.</summary>
 	public Htmlmailer(string runtimeLicense) {
-	  obj = new HtmlMailMessage(this, new object());
-	  _ImageIds = new ImageIdsIndexer(obj);
-	  _Images = new ImagesIndexer(obj);
-	  lock (licenseManagerLock) {
-	    nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
-	  }
+		obj = new HtmlMailMessage(this, new object());
+		_ImageIds = new ImageIdsIndexer(obj);
+		_Images = new ImagesIndexer(obj);
+		lock (licenseManagerLock) {
+			nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+		}
 	}
 
 	public Htmlmailer() : this((string)null) {}

@@ -14,10 +14,10 @@ public sealed partial class Icmpport : Component, DatagramCallbacks {
 	internal nsoftware.core.DatagramSocket obj = null;
 
 	public Icmpport(string runtimeLicense) {
-	  obj = new nsoftware.core.DatagramSocket(this, new object());
-	  lock (licenseManagerLock) {
-	    nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
-	  }
+		obj = new nsoftware.core.DatagramSocket(this, new object());
+		lock (licenseManagerLock) {
+			nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+		}
 	}
 
 	public Icmpport() : this(null) {
@@ -120,7 +120,7 @@ public sealed partial class Icmpport : Component, DatagramCallbacks {
 	}
 
 	/// <summary>
-	/// Same pattern as FireDataIn: nothing is allocated when no handler is attached.
+	/// Same pattern as the OnDataIn callback above: nothing is allocated when no handler is attached.
 	/// </summary>
 	void DatagramCallbacks.a(int errorCode, StringValue description) {
 		if (this.onErrorHandler != null ) {

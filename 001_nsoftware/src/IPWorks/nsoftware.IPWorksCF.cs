@@ -51,14 +51,14 @@ namespace nsoftware.IPWorks {
 		/// Chains to the one-argument constructor with null. obj must be assigned there, because
 		/// Dispose and every member below call it without a null check.
 		/// </summary>
-		public Pop(string runtimeLicense) {
-		  obj = new nsoftware.core.Pop3Client(this, new object());
-		  lock (licenseManagerLock) {
-		    nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
-		  }
-		}
-
 		public Pop() : this(null) {}
+
+		public Pop(string runtimeLicense) {
+			obj = new nsoftware.core.Pop3Client(this, new object());
+			lock (licenseManagerLock) {
+				nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+			}
+		}
 
 		internal nsoftware.core.Pop3Client obj;
 		/// <summary>
@@ -704,14 +704,14 @@ namespace nsoftware.IPWorks {
 		/// Chains to the one-argument constructor with null. obj must be assigned there, because
 		/// every member below calls it without a null check.
 		/// </summary>
-		public Rcp(string runtimeLicense) {
-		  obj = new nsoftware.core.RemoteFileUploader(this, new object());
-		  lock (licenseManagerLock) {
-		    nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
-		  }
-		}
-
 		public Rcp() : this(null) {}
+
+		public Rcp(string runtimeLicense) {
+			obj = new nsoftware.core.RemoteFileUploader(this, new object());
+			lock (licenseManagerLock) {
+				nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+			}
+		}
 
 		internal nsoftware.core.RemoteFileUploader obj;
 		/// <summary>

@@ -1248,25 +1248,25 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		/// <summary>
 		/// Delegates to the constructor overload that takes a string, passing null.
 		/// </summary>
-		public Soap(string runtimeLicense) {
-		  obj = new nsoftware.core.SoapClient(this, new object());
-		  _CookieName = new CookieNameIndexer(obj);
-		  _CookieValue = new CookieValueIndexer(obj);
-		  _Namespaces = new NamespacesIndexer(obj);
-		  _ParamAttr = new ParamAttrIndexer(obj);
-		  _ParamName = new ParamNameIndexer(obj);
-		  _ParamValue = new ParamValueIndexer(obj);
-		  _Prefixes = new PrefixesIndexer(obj);
-		  _XAttrName = new XAttrNameIndexer(obj);
-		  _XAttrNamespace = new XAttrNamespaceIndexer(obj);
-		  _XAttrPrefix = new XAttrPrefixIndexer(obj);
-		  _XAttrValue = new XAttrValueIndexer(obj);
-		  lock (licenseManagerLock) {
-		    nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
-		  }
+		public Soap() : this((string) null) {
 		}
 
-		public Soap() : this((string) null) {
+		public Soap(string runtimeLicense) {
+			obj = new nsoftware.core.SoapClient(this, new object());
+			_CookieName = new CookieNameIndexer(obj);
+			_CookieValue = new CookieValueIndexer(obj);
+			_Namespaces = new NamespacesIndexer(obj);
+			_ParamAttr = new ParamAttrIndexer(obj);
+			_ParamName = new ParamNameIndexer(obj);
+			_ParamValue = new ParamValueIndexer(obj);
+			_Prefixes = new PrefixesIndexer(obj);
+			_XAttrName = new XAttrNameIndexer(obj);
+			_XAttrNamespace = new XAttrNamespaceIndexer(obj);
+			_XAttrPrefix = new XAttrPrefixIndexer(obj);
+			_XAttrValue = new XAttrValueIndexer(obj);
+			lock (licenseManagerLock) {
+				nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+			}
 		}
 		/// <summary>
 		/// The core client is disposed first, then Component's own cleanup runs. This happens

@@ -7,13 +7,13 @@ public sealed partial class Traceroute : System.ComponentModel.Component, nsoftw
 
 	private static readonly object licenseManagerLock;
 	public Traceroute(string runtimeLicense) {
-	  obj = new nsoftware.core.TraceRouteClient(this, new object());
-	  _HopHostAddress = new HopHostAddressIndexer(obj);
-	  _HopHostName = new HopHostNameIndexer(obj);
-	  _HopTime = new HopTimeIndexer(obj);
-	  lock (licenseManagerLock) {
-	    nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
-	  }
+		obj = new nsoftware.core.TraceRouteClient(this, new object());
+		_HopHostAddress = new HopHostAddressIndexer(obj);
+		_HopHostName = new HopHostNameIndexer(obj);
+		_HopTime = new HopTimeIndexer(obj);
+		lock (licenseManagerLock) {
+			nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+		}
 	}
 
 	public Traceroute() : this(null) {

@@ -7,10 +7,10 @@ public sealed partial class Udpport : System.ComponentModel.Component, nsoftware
 
 	private static readonly object licenseManagerLock;
 	public Udpport(string runtimeLicense) {
-	  obj = new nsoftware.core.UdpSocket(this, new object());
-	  lock (licenseManagerLock) {
-	    nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
-	  }
+		obj = new nsoftware.core.UdpSocket(this, new object());
+		lock (licenseManagerLock) {
+			nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
+		}
 	}
 
 	public Udpport() : this(null) {

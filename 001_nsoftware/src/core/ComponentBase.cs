@@ -32,15 +32,15 @@ namespace nsoftware.core {
 		public bool IsDisposed;
 		protected internal MimeHeaderCodec Timeouts = new MimeHeaderCodec();
 		
-		/// <summary>
-		/// Builds the shared CR/LF buffers once. They are public mutable arrays shared by every
-		/// instance, so nothing may write to them.
-		/// </summary>
 		public ComponentBase()
 		{
 			Timeouts.SetMode(0);
 		}
 
+		/// <summary>
+		/// Builds the shared CR/LF buffers once. They are public mutable arrays shared by every
+		/// instance, so nothing may write to them.
+		/// </summary>
 		static ComponentBase()
 		{
 			EmptyBytes = new byte[0];

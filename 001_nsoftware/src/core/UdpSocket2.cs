@@ -567,9 +567,9 @@ namespace nsoftware.core
 						socket.SetSocketOption(System.Net.Sockets.SocketOptionLevel.IP, System.Net.Sockets.SocketOptionName.DropMembership, multicastGroup.Length > 0 ? new System.Net.Sockets.MulticastOption(groupAddress, System.Net.Dns.Resolve(multicastGroup).AddressList[0]) : new System.Net.Sockets.MulticastOption(groupAddress));
 					}
 				}
-				catch (System.Exception e)
+				catch (System.Exception)
 				{
-					throw new CoreException(e);
+					throw new CoreException();
 				}
 				multicastAddress = group.SubstringFrom(start);
 			}

@@ -66,7 +66,7 @@ namespace nsoftware.Tests
                 From = "me@x.test", SendTo = "a@x.test" })
             {
                 mailer.AddAttachment(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName()));
-                Assert.Throws<IPWorksException>(() => mailer.Send());
+                Assert.Equal(4, Assert.Throws<IPWorksException>(() => mailer.Send()).Code);
                 Assert.Empty(peer.Messages);
             }
         }

@@ -238,7 +238,7 @@ namespace nsoftware.Tests
             listener.Start();
             int port = ((IPEndPoint)listener.LocalEndpoint).Port;
             listener.Stop();
-            Assert.Throws<IPWorksException>(() => NewHttp().Get("http://127.0.0.1:" + port + "/"));
+            Assert.Equal(10061, Assert.Throws<IPWorksException>(() => NewHttp().Get("http://127.0.0.1:" + port + "/")).Code);
         }
     }
 }

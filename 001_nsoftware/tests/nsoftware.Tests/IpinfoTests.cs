@@ -39,7 +39,7 @@ namespace nsoftware.Tests
             Assert.True(done.Wait(10000));
             Assert.NotEqual(0, errorCode);
             Assert.Equal(errorCode, status);
-            Assert.Throws<IPWorksException>(() => ip.ResolveName(bad));
+            Assert.Equal(11001, Assert.Throws<IPWorksException>(() => ip.ResolveName(bad)).Code);
             Assert.Equal("127.0.0.1", ip.ResolveName("localhost"));
         }
     }

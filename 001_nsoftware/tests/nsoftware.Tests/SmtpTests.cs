@@ -148,12 +148,12 @@ namespace nsoftware.Tests
             int port;
             using (var closed = new SmtpPeer()) port = closed.Port;
             using (var smtp = new Smtp { MailServer = "127.0.0.1", MailPort = port, Timeout = 5, From = "me@x.test", SendTo = "a@x.test" })
-                Assert.Throws<IPWorksException>(() => smtp.Send());
+                Assert.Equal(10061, Assert.Throws<IPWorksException>(() => smtp.Send()).Code);
             using (var peer = new SmtpPeer())
             using (var smtp = NewSmtp(peer))
             {
                 smtp.AttachedFile = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
-                Assert.Throws<IPWorksException>(() => smtp.Send());
+                Assert.Equal(0, Assert.Throws<IPWorksException>(() => smtp.Send()).Code);
             }
         }
 

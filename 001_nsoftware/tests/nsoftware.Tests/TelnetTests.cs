@@ -96,7 +96,7 @@ namespace nsoftware.Tests
             int port = ((IPEndPoint)l.LocalEndpoint).Port;
             l.Stop();
             var t = new Telnet { RemotePort = port, Timeout = 5 };
-            Assert.Throws<IPWorksException>(() => t.Connect("127.0.0.1"));
+            Assert.Equal(10061, Assert.Throws<IPWorksException>(() => t.Connect("127.0.0.1")).Code);
             Assert.False(t.Connected);
         }
     }

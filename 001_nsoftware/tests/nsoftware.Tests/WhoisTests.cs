@@ -77,7 +77,7 @@ namespace nsoftware.Tests
             }
             finally { listener.Stop(); }
             // No server on the port: the query fails.
-            Assert.Throws<IPWorksException>(() => NewWhois().Query("example.com"));
+            Assert.Equal(125, Assert.Throws<IPWorksException>(() => NewWhois().Query("example.com")).Code);
         }
     }
 }
