@@ -478,6 +478,7 @@ namespace nsoftware.core {
 					if (c < ' ' && c != '\r' && c != '\n' && c != '\t') {
 						partFields[index][6] = Encodings[2];
 						partFields[index][1] = StringValue.FromText("application/octet-stream");
+						BuildHeader(index);
 						return;
 					}
 					if (c > '~') {
@@ -486,6 +487,7 @@ namespace nsoftware.core {
 				}
 				partFields[index][6] = hasEightBit ? Encodings[1] : Encodings[2];
 				partFields[index][1] = StringValue.FromText("text/plain");
+				BuildHeader(index);
 			}
 		}
 

@@ -41,6 +41,17 @@ namespace nsoftware.Tests
             Assert.Equal("attached text", fromFile.PartDecodedString[1]);
         }
 
+        [Fact]
+        public void TextPartWithNoContentTypeIsReadBackAsText()
+        {
+            var mime = new Mime { PartCount = 1 };
+            mime.PartDecodedString[0] = "Hello there";
+            mime.EncodeToString();
+            var back = new Mime { MessageHeaders = mime.MessageHeaders, Message = mime.Message };
+            back.DecodeFromString();
+            Assert.Equal("Hello there", back.PartDecodedString[0]);
+        }
+
         [Theory]
         [InlineData("Content-Type: multipart/mixed; boundary=\"abc\r\n", "--abc\r\n\r\nx\r\n--abc--\r\n", 289)]
         [InlineData("MIME-Version: 2.0\r\nContent-Type: multipart/mixed; boundary=abc\r\n", "--abc\r\n\r\nx\r\n--abc--\r\n", 281)]
