@@ -770,7 +770,7 @@ namespace nsoftware.core
 				buffer.Append(chunk, 0, count);
 			}
 			ReportProgress(50);
-			Output.Write(MimeHeaderCodec.EncodeWithCharsetName(StringValue.ToNativeString(MimeHeaderCodec.ToAsciiString(buffer.ToArray())), "ISO-2022-JP"));
+			Output.Write(MimeHeaderCodec.EncodeWithCharsetName(StringValue.ToNativeString(MimeHeaderCodec.ToDefaultString(buffer.ToArray())), "ISO-2022-JP"));
 			ReportProgress(100);
 		}
 

@@ -8,21 +8,23 @@ namespace nsoftware.Tests
     public class NetcodeTests : ComponentTest
     {
         [Theory]
-        [InlineData(NetcodeFormats.fmtBASE64, "SGVsbG8sIHdvcmxkIQ==")]
-        [InlineData(NetcodeFormats.fmtQP, "Hello, world!")]
-        [InlineData(NetcodeFormats.fmtURL, "Hello%2C%20world%21")]
-        [InlineData(NetcodeFormats.fmtUUEncode, null)]
-        [InlineData(NetcodeFormats.fmtJIS, null)]
-        public void EncodesAndDecodesStrings(NetcodeFormats format, string expected)
+        [InlineData(NetcodeFormats.fmtBASE64, "Hello, world!", "SGVsbG8sIHdvcmxkIQ==")]
+        [InlineData(NetcodeFormats.fmtQP, "1 + 1 = 2", "1 + 1 =3D 2")]
+        [InlineData(NetcodeFormats.fmtURL, "Hello, world!", "Hello%2C%20world%21")]
+        [InlineData(NetcodeFormats.fmtUUEncode, "Hello, world!", null)]
+        // The ISO-2022-JP form of the text: ESC $ B, the JIS X 0208 codes, ESC ( B.
+        [InlineData(NetcodeFormats.fmtJIS, "日本語", "\u001b$BF|K\\8l\u001b(B")]
+        public void EncodesAndDecodesStrings(NetcodeFormats format, string text, string expected)
         {
             var codec = new Netcode { Format = format };
-            codec.DecodedData = "Hello, world!";
+            codec.DecodedData = text;
             codec.EncodeToString();
-            if (expected != null) Assert.Equal(expected, codec.EncodedData.TrimEnd('\r', '\n'));
+            // Quoted-printable hex digits may come in either case.
+            if (expected != null) Assert.Equal(expected, codec.EncodedData.TrimEnd('\r', '\n'), ignoreCase: format == NetcodeFormats.fmtQP);
             string encoded = codec.EncodedData;
             var back = new Netcode { Format = format, EncodedData = encoded };
             back.DecodeToString();
-            Assert.Equal("Hello, world!", back.DecodedData);
+            Assert.Equal(text, back.DecodedData);
         }
 
         [Fact]
