@@ -1157,9 +1157,9 @@ namespace nsoftware {
 							cm = cq.NextToken();
 							
 							try {
-								// If the token after a numeric one is also numeric, it is skipped
-								// too, so the date text starts at the following token.
-								int.Parse( nsoftware.core.Interop.StringValue.ToNativeString(cm) );
+								// If the token after a numeric one is also numeric, the fourth was a
+								// numeric group and this is the size; the date text follows it.
+								co = int.Parse( nsoftware.core.Interop.StringValue.ToNativeString(cm) );
 								cm = cq.NextToken();
 							}
 							catch( Exception e ) {}

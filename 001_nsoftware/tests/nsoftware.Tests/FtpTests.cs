@@ -18,6 +18,7 @@ namespace nsoftware.Tests
         public readonly Dictionary<string, byte[]> Files = new Dictionary<string, byte[]>();
         public readonly List<string> Commands = new List<string>();
         public string Cwd = "/";
+        public string OwnerGroup = "ftp ftp";
         TcpListener pasv;
         IPEndPoint port;
         int rest;
@@ -81,8 +82,8 @@ namespace nsoftware.Tests
                             case "LIST": case "NLST":
                                 w.WriteLine("150 listing");
                                 var text = cmd == "NLST" ? string.Concat(Files.Keys.Select(k => k + "\r\n"))
-                                    : "total 2\r\ndrwxr-xr-x   2 ftp ftp     4096 Feb 03 10:00 sub dir\r\n"
-                                      + string.Concat(Files.Keys.Select(k => "-rw-r--r--   1 ftp ftp " + Files[k].Length + " Jan 02 03:04 " + k + "\r\n"));
+                                    : "total 2\r\ndrwxr-xr-x   2 " + OwnerGroup + "     4096 Feb 03 10:00 sub dir\r\n"
+                                      + string.Concat(Files.Keys.Select(k => "-rw-r--r--   1 " + OwnerGroup + " " + Files[k].Length + " Jan 02 03:04 " + k + "\r\n"));
                                 using (var d = Data()) d.GetStream().Write(Encoding.ASCII.GetBytes(text), 0, text.Length);
                                 w.WriteLine("226 listed");
                                 break;
@@ -236,6 +237,20 @@ namespace nsoftware.Tests
             Assert.Equal(new[] { "sub dir", "a.txt", "b.txt" }, entries.Select(e => e.FileName));
             Assert.Equal(new[] { true, false, false }, entries.Select(e => e.IsDir));
             Assert.Equal(new[] { 4096, 1234, 5 }, entries.Select(e => e.FileSize));
+            Assert.Equal("Jan 02 03:04", entries[1].FileTime);
+            ftp.Logoff();
+        }
+
+        [Fact]
+        public void LongListingWithNumericOwnerAndGroupGivesTheSize()
+        {
+            peer.Files["bin1.dat"] = new byte[13009];
+            peer.OwnerGroup = "1001 1001";
+            var ftp = Client();
+            var entries = new List<FtpDirListEventArgs>();
+            ftp.OnDirList += (s, e) => entries.Add(e);
+            ftp.ListDirectoryLong();
+            Assert.Equal(new[] { 4096, 13009 }, entries.Select(e => e.FileSize));
             Assert.Equal("Jan 02 03:04", entries[1].FileTime);
             ftp.Logoff();
         }
