@@ -44,6 +44,8 @@ namespace nsoftware.IPWorks
       _Elements = new ElementsIndexer(obj);
       _Namespaces = new NamespacesIndexer(obj);
       _Prefixes = new PrefixesIndexer(obj);
+      BuildDOM = true;
+      Validate = true;
       lock (licenseManagerLock) {
         nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
       }

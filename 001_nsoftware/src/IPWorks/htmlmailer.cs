@@ -36,6 +36,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	  obj = new HtmlMailMessage(this, new object());
 	  _ImageIds = new ImageIdsIndexer(obj);
 	  _Images = new ImagesIndexer(obj);
+		ParseHTML = true;
 	  lock (licenseManagerLock) {
 	    nsoftware.core.EvaluationNotice.ValidateLicenseText(runtimeLicense);
 	  }

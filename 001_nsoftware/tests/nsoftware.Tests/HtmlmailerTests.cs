@@ -37,5 +37,16 @@ namespace nsoftware.Tests
             }
             Directory.Delete(dir, true);
         }
+
+        [Fact]
+        public void FreshMailerDerivesTextAndFindsImages()
+        {
+            using (var mailer = new Htmlmailer())
+            {
+                mailer.MessageHTML = "<p>Hello <b>World</b></p><img src=\"logo.png\"/>";
+                Assert.Equal("Hello World", mailer.MessageText.Trim());
+                Assert.Equal(1, mailer.ImageCount);
+            }
+        }
     }
 }

@@ -49,11 +49,23 @@ namespace nsoftware.Tests
             var xmlp = new Xmlp { Validate = true };
             int reported = 0;
             xmlp.OnError += (s, e) => reported = e.ErrorCode;
-            Assert.Throws<IPWorksException>(() => { xmlp.Input("<a><b></a>"); xmlp.Flush(); });
+            Assert.Equal(10201, Assert.Throws<IPWorksException>(() => { xmlp.Input("<a><b></a>"); xmlp.Flush(); }).Code);
             xmlp.Reset();
             xmlp.Input("<q:a/>");
             xmlp.Flush();
             Assert.Equal(202, reported);
+        }
+
+        [Fact]
+        public void FreshParserBuildsTheTreeAndValidates()
+        {
+            var xmlp = new Xmlp();
+            xmlp.Input("<a><b>hi</b></a>");
+            xmlp.Flush();
+            xmlp.XPath = "/a/b";
+            Assert.Equal("hi", xmlp.XText);
+            xmlp.Reset();
+            Assert.Equal(10201, Assert.Throws<IPWorksException>(() => { xmlp.Input("<a><b></a>"); xmlp.Flush(); }).Code);
         }
     }
 }
