@@ -29,6 +29,7 @@ namespace nsoftware.core
 		private StringValue extraWhitespaceChars = StringValue.FromText("");
 		private ObjectList namespacePrefixes;
 		private ObjectList namespaceUris;
+		private const string XmlNamespaceUri = "http://www.w3.org/XML/1998/namespace";
 		private ObjectList openElements;
 		private ObjectList namespaceMarks;
 		private ObjectList attributeNames;
@@ -66,11 +67,6 @@ namespace nsoftware.core
 			this.attributeName = StringValue.FromText("");
 			this.namespacePrefixes = new ObjectList();
 			this.namespaceUris = new ObjectList();
-			// The empty prefix (no namespace) and "xml" are bound before any declaration.
-			this.namespacePrefixes.Add((object)StringValue.FromText(""));
-			this.namespaceUris.Add((object)StringValue.FromText(""));
-			this.namespacePrefixes.Add((object)StringValue.FromText("xml"));
-			this.namespaceUris.Add((object)StringValue.FromText("http://www.w3.org/XML/1998/namespace"));
 			this.openElements = new ObjectList();
 			this.namespaceMarks = new ObjectList();
 			this.attributeNames = new ObjectList();
@@ -901,8 +897,10 @@ namespace nsoftware.core
 		{
 			int colon = name.IndexOfChar(':');
 			localName.Append(name.SubstringFrom(colon + 1));
-			int position = this.namespacePrefixes.LastIndexOfItem((object)(colon > 0 ? name.SubstringRange(0, colon) : ""));
-			if (position < 0)
+			string prefix = colon > 0 ? name.SubstringRange(0, colon) : "";
+			int position = this.namespacePrefixes.LastIndexOfItem((object)prefix);
+			// Undeclared, the empty prefix means no namespace and "xml" is bound by definition.
+			if (position < 0 && prefix != "" && prefix != "xml")
 			{
 				if ((this.errorFlags & 2) != 0)
 				{
@@ -912,7 +910,7 @@ namespace nsoftware.core
 			}
 			else
 			{
-				namespaceUri.Append(StringValue.ToNativeString((StringValue)this.namespaceUris.GetAt(position)));
+				namespaceUri.Append(position >= 0 ? StringValue.ToNativeString((StringValue)this.namespaceUris.GetAt(position)) : prefix == "" ? "" : XmlNamespaceUri);
 			}
 		}
 		private int ResolveAttributeName(StringValue name, ByteBuilder prefixBuffer, ByteBuilder namespaceUri)
@@ -929,7 +927,7 @@ namespace nsoftware.core
 			{
 				prefix = StringValue.FromText(name.SubstringRange(0, colon));
 				position = this.namespacePrefixes.LastIndexOfItem((object)prefix);
-				if (position < 0)
+				if (position < 0 && !prefix.Equals("xml"))
 				{
 					if ((this.errorFlags & 1) != 0)
 					{
@@ -939,7 +937,7 @@ namespace nsoftware.core
 				}
 				else
 				{
-					namespaceUri.Append(StringValue.ToNativeString((StringValue)this.namespaceUris.GetAt(position)));
+					namespaceUri.Append(position >= 0 ? StringValue.ToNativeString((StringValue)this.namespaceUris.GetAt(position)) : XmlNamespaceUri);
 					prefixBuffer.Append(StringValue.ToNativeString(prefix));
 				}
 				result = position;

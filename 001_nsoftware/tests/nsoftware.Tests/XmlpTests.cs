@@ -67,5 +67,18 @@ namespace nsoftware.Tests
             xmlp.Reset();
             Assert.Equal(10201, Assert.Throws<IPWorksException>(() => { xmlp.Input("<a><b></a>"); xmlp.Flush(); }).Code);
         }
+
+        [Fact]
+        public void NamespaceListHoldsOnlyTheDocumentsDeclarations()
+        {
+            var xmlp = new Xmlp();
+            var seen = new List<string>();
+            xmlp.OnStartElement += (s, e) => seen.Add(e.Element + xmlp.NamespaceCount
+                + (xmlp.NamespaceCount > 0 ? " " + xmlp.Prefixes[1] + "=" + xmlp.Namespaces[1] : ""));
+            xmlp.OnError += (s, e) => seen.Add("error " + e.ErrorCode);
+            xmlp.Input("<a xml:lang=\"en\"><b xmlns:p=\"urn:x\"/></a>");
+            xmlp.Flush();
+            Assert.Equal(new[] { "a0", "b1 p=urn:x" }, seen);
+        }
     }
 }
