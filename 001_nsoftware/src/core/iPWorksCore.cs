@@ -1023,7 +1023,7 @@ namespace nsoftware.core
 					{
 						case 1:
 						{
-							RunScan(StringValue.Concat(StringValue.FromText(""), remotePath), false);
+							RunScan(StringValue.Concat(StringValue.FromText("rcp -f "), remotePath), false);
 							SendBytes2(DatagramClient.NullTerminatorBytes);
 							if (receivedData.StartsWithText("D"))
 							{
@@ -1061,7 +1061,7 @@ namespace nsoftware.core
 						break;
 						case 2:
 						{
-							RunScan(StringValue.Concat(StringValue.FromText(""), remotePath), false);
+							RunScan(StringValue.Concat(StringValue.FromText("rcp -t "), remotePath), false);
 							FileEntry file = new FileEntry(StringValue.ToNativeString(filePath));
 							size = (int)file.Length();
 							SetInitialData(DatagramClient.NullTerminatorBytes);
