@@ -103,6 +103,8 @@ namespace nsoftware.core
 			statusText.Reset();
 			stderrBuffer.Reset();
 			streaming = false;
+			// A reply line of the last transfer may have left receiving paused (ConnectionBase).
+			SetKeepAlive(true);
 			streamAfterStatus = wait;
 			savedTerminator = GetInitialData();
 			SetInitialData(NullTerminatorBytes);
