@@ -33,10 +33,11 @@ namespace nsoftware.Tests
         static byte[] Bytes(string s) { return Encoding.ASCII.GetBytes(s); }
 
         /// <summary>
-        /// Starts a peer that reads the start-up (connecting back to the stderr port when one is
-        /// given), then runs the job with the two sockets; it closes both afterwards.
+        /// Starts a peer that, for each of its connections in turn, reads the start-up (connecting
+        /// back to the stderr port when one is given), then runs the job with the two sockets; it
+        /// closes both afterwards.
         /// </summary>
-        static Thread Peer(out int port, Startup st, Action<Startup> job)
+        static Thread Peer(out int port, Startup st, Action<Startup> job, int connections = 1)
         {
             var l = new TcpListener(IPAddress.Loopback, 0);
             l.Start();
@@ -45,26 +46,30 @@ namespace nsoftware.Tests
             {
                 try
                 {
-                    if (!l.Server.Poll(10000000, SelectMode.SelectRead)) return;
-                    using (var s = l.AcceptSocket())
+                    for (int i = 0; i < connections; i++)
                     {
-                        s.ReceiveTimeout = 10000;
-                        st.Main = s;
-                        st.ClientPort = ((IPEndPoint)s.RemoteEndPoint).Port;
-                        st.StderrPort = ReadZ(s);
-                        if (st.StderrPort.Length > 0)
+                        if (!l.Server.Poll(10000000, SelectMode.SelectRead)) return;
+                        using (var s = l.AcceptSocket())
                         {
-                            var e = new Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp);
-                            e.Connect(IPAddress.Loopback, int.Parse(st.StderrPort));
-                            st.Err = e;
-                            st.StderrSourcePort = int.Parse(st.StderrPort);
+                            s.ReceiveTimeout = 10000;
+                            st.Main = s;
+                            st.Err = null;
+                            st.ClientPort = ((IPEndPoint)s.RemoteEndPoint).Port;
+                            st.StderrPort = ReadZ(s);
+                            if (st.StderrPort.Length > 0)
+                            {
+                                var e = new Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp);
+                                e.Connect(IPAddress.Loopback, int.Parse(st.StderrPort));
+                                st.Err = e;
+                                st.StderrSourcePort = int.Parse(st.StderrPort);
+                            }
+                            st.User = ReadZ(s);
+                            st.Second = ReadZ(s);
+                            st.Command = ReadZ(s);
+                            job(st);
+                            if (st.Err != null) st.Err.Close();
+                            s.Shutdown(SocketShutdown.Both);
                         }
-                        st.User = ReadZ(s);
-                        st.Second = ReadZ(s);
-                        st.Command = ReadZ(s);
-                        job(st);
-                        if (st.Err != null) st.Err.Close();
-                        s.Shutdown(SocketShutdown.Both);
                     }
                 }
                 catch (Exception ex) { st.Failure = ex.ToString(); }
@@ -151,71 +156,91 @@ namespace nsoftware.Tests
                 Assert.Equal(311, ex.Code);
                 Assert.Equal("Login incorrect.", r.ErrorMessage);
             }
+            else Assert.Equal(10061, ex.Code);
             Assert.False(r.Connected);
         }
 
-        /// <summary>An rcp peer over rexec: the status byte, then the source or sink exchange.</summary>
-        [Fact]
-        public void RcpGetsAndPutsAFile()
+        static string ReadLine(Socket s)
+        {
+            var sb = new StringBuilder();
+            var b = new byte[1];
+            while (s.Receive(b) == 1 && b[0] != '\n') sb.Append((char)b[0]);
+            return sb.ToString();
+        }
+
+        /// <summary>
+        /// The rcp program behind the peer (after the daemon's status byte): the sink for
+        /// "rcp -t NAME" keeps the file in files, the source for "rcp -f NAME" sends it back; any
+        /// other command line is refused with the rcp error byte and text.
+        /// </summary>
+        static void RcpProgram(Startup p, Dictionary<string, byte[]> files)
+        {
+            var b = new byte[1];
+            p.Main.Send(new byte[] { 0 });
+            string[] args = p.Command.Split(' ');
+            if (args.Length != 3 || args[0] != "rcp" || args[1] != "-t" && args[1] != "-f")
+            {
+                p.Main.Send(Bytes("\u0001rcp: bad command: " + p.Command + "\n"));
+                return;
+            }
+            string name = args[2];
+            if (args[1] == "-t")
+            {
+                p.Main.Send(new byte[] { 0 });
+                string[] header = ReadLine(p.Main).Split(' ');
+                Assert.Equal(new[] { "C0600", name }, new[] { header[0], header[2] });
+                p.Main.Send(new byte[] { 0 });
+                var data = new byte[int.Parse(header[1]) + 1];
+                int n = 0;
+                while (n < data.Length) n += p.Main.Receive(data, n, data.Length - n, SocketFlags.None);
+                Assert.Equal(0, data[data.Length - 1]);
+                Array.Resize(ref data, data.Length - 1);
+                files[name] = data;
+                p.Main.Send(new byte[] { 0 });
+                p.Main.Receive(b);
+                return;
+            }
+            p.Main.Receive(b);
+            if (!files.ContainsKey(name))
+            {
+                p.Main.Send(Bytes("\u0001rcp: " + name + ": No such file or directory\n"));
+                return;
+            }
+            p.Main.Send(Bytes("C0644 " + files[name].Length + " " + name + "\n"));
+            p.Main.Receive(b);
+            // The data and the source's closing zero byte come in one write.
+            var sent = new byte[files[name].Length + 1];
+            files[name].CopyTo(sent, 0);
+            p.Main.Send(sent);
+            p.Main.Receive(b);
+        }
+
+        [Theory]
+        [InlineData(RcpProtocols.protRexec)]
+        [InlineData(RcpProtocols.protRshell)]
+        public void RcpPutsAFileAndGetsItBack(RcpProtocols protocol)
         {
             string dir = Path.Combine(Path.GetTempPath(), "rcp" + Guid.NewGuid().ToString("N"));
             Directory.CreateDirectory(dir);
             try
             {
-                // Download: the data and the source's closing zero byte come in one write.
+                var bytes = new byte[10000];
+                new Random(1).NextBytes(bytes);
+                File.WriteAllBytes(Path.Combine(dir, "up1.bin"), bytes);
                 var st = new Startup();
+                var files = new Dictionary<string, byte[]>();
                 int port;
-                var peer = Peer(out port, st, p =>
-                {
-                    var b = new byte[1];
-                    p.Main.Send(new byte[] { 0 });
-                    p.Main.Receive(b);
-                    p.Main.Send(Bytes("C0644 5 a.txt\n"));
-                    p.Main.Receive(b);
-                    p.Main.Send(Bytes("hello\0"));
-                    p.Main.Receive(b);
-                });
-                var rcp = new Rcp { RemoteHost = "127.0.0.1", Protocol = RcpProtocols.protRexec, User = "u", Password = "p", Timeout = 5 };
+                var peer = Peer(out port, st, p => RcpProgram(p, files), 2);
+                var rcp = new Rcp { RemoteHost = "127.0.0.1", Protocol = protocol, User = "u", Password = "p", Timeout = 5 };
                 rcp.RemotePort = port;
-                var progress = new List<int>();
-                rcp.OnProgress += (s, e) => progress.Add(e.PercentDone);
-                rcp.RemoteFile = "/r/a.txt";
-                rcp.LocalFile = Path.Combine(dir, "got.txt");
+                rcp.RemoteFile = "up1.bin";
+                rcp.LocalFile = Path.Combine(dir, "up1.bin");
+                rcp.PutFile();
+                rcp.LocalFile = Path.Combine(dir, "got.bin");
                 rcp.GetFile();
                 Assert.True(peer.Join(5000));
                 Assert.Null(st.Failure);
-                Assert.Equal("/r/a.txt", st.Command);
-                Assert.Equal("hello", File.ReadAllText(rcp.LocalFile));
-                Assert.Equal(100, progress[progress.Count - 1]);
-
-                // Upload: the sink answers each step with a zero byte.
-                File.WriteAllText(Path.Combine(dir, "up.txt"), "upload!");
-                st = new Startup();
-                string header = null, data = null;
-                peer = Peer(out port, st, p =>
-                {
-                    p.Main.Send(new byte[] { 0, 0 });
-                    var sb = new StringBuilder();
-                    var b = new byte[1];
-                    while (p.Main.Receive(b) == 1 && b[0] != '\n') sb.Append((char)b[0]);
-                    header = sb.ToString();
-                    p.Main.Send(new byte[] { 0 });
-                    var buf = new byte[8];
-                    int n = 0;
-                    while (n < 8) n += p.Main.Receive(buf, n, 8 - n, SocketFlags.None);
-                    data = Encoding.ASCII.GetString(buf);
-                    p.Main.Send(new byte[] { 0 });
-                    p.Main.Receive(b);
-                });
-                rcp.RemotePort = port;
-                rcp.FileMode = "0640";
-                rcp.RemoteFile = "/r/up.txt";
-                rcp.LocalFile = Path.Combine(dir, "up.txt");
-                rcp.PutFile();
-                Assert.True(peer.Join(5000));
-                Assert.Null(st.Failure);
-                Assert.Equal("C0640 7 /r/up.txt", header);
-                Assert.Equal("upload!\0", data);
+                Assert.Equal(bytes, File.ReadAllBytes(rcp.LocalFile));
             }
             finally { Directory.Delete(dir, true); }
         }
@@ -225,18 +250,14 @@ namespace nsoftware.Tests
         {
             var st = new Startup();
             int port;
-            var peer = Peer(out port, st, p =>
-            {
-                var b = new byte[1];
-                p.Main.Send(new byte[] { 0 });
-                p.Main.Receive(b);
-                p.Main.Send(Bytes("\u0001rcp: /r/none: No such file or directory\n"));
-            });
+            var peer = Peer(out port, st, p => RcpProgram(p, new Dictionary<string, byte[]>()));
             var rcp = new Rcp { RemoteHost = "127.0.0.1", User = "u", Password = "p", Timeout = 5, EnableStderr = false, RemoteFile = "/r/none", LocalFile = Path.Combine(Path.GetTempPath(), "rcp-none.txt") };
             rcp.RemotePort = port;
-            Assert.Throws<IPWorksException>(() => rcp.GetFile());
+            var ex = Assert.Throws<IPWorksException>(() => rcp.GetFile());
+            Assert.Equal(0, ex.Code);
             Assert.True(peer.Join(5000));
             Assert.Null(st.Failure);
+            Assert.Equal("rcp -f /r/none", st.Command);
             Assert.False(File.Exists(rcp.LocalFile));
         }
     }
