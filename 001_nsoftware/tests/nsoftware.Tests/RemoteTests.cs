@@ -22,11 +22,12 @@ namespace nsoftware.Tests
             public string Failure;
         }
 
-        static string ReadZ(Socket s)
+        /// <summary>Reads up to the terminator (a zero byte unless another is given).</summary>
+        static string ReadZ(Socket s, byte end = 0)
         {
             var sb = new StringBuilder();
             var b = new byte[1];
-            while (s.Receive(b) == 1 && b[0] != 0) sb.Append((char)b[0]);
+            while (s.Receive(b) == 1 && b[0] != end) sb.Append((char)b[0]);
             return sb.ToString();
         }
 
@@ -160,14 +161,6 @@ namespace nsoftware.Tests
             Assert.False(r.Connected);
         }
 
-        static string ReadLine(Socket s)
-        {
-            var sb = new StringBuilder();
-            var b = new byte[1];
-            while (s.Receive(b) == 1 && b[0] != '\n') sb.Append((char)b[0]);
-            return sb.ToString();
-        }
-
         /// <summary>
         /// The rcp program behind the peer (after the daemon's status byte): the sink for
         /// "rcp -t NAME" keeps the file in files, the source for "rcp -f NAME" sends it back; any
@@ -187,7 +180,7 @@ namespace nsoftware.Tests
             if (args[1] == "-t")
             {
                 p.Main.Send(new byte[] { 0 });
-                string[] header = ReadLine(p.Main).Split(' ');
+                string[] header = ReadZ(p.Main, (byte)'\n').Split(' ');
                 Assert.Equal(new[] { "C0600", name }, new[] { header[0], header[2] });
                 p.Main.Send(new byte[] { 0 });
                 var data = new byte[int.Parse(header[1]) + 1];
