@@ -111,7 +111,7 @@ namespace core
     			FindDelimiter();
     			result =  - 2;
     		}
-    		else if (position == scanLimit)
+    		else if (position >= scanLimit)
     		{
     			FillBuffer();
     			FindDelimiter();
