@@ -28,7 +28,7 @@ namespace core
     	private void AddProgress(int count)
     	{
     		bytesRead += count;
-    		if (bytesRead - lastReported > reportStep)
+    		if (totalLength > 0 && bytesRead - lastReported > reportStep)
     		{
     			 Interop.ThreadLockHelper.AcquireLock(lockObject); try { {
     				message.OnProgress(startPercent + (int)(bytesRead * (endPercent - startPercent) / totalLength));
