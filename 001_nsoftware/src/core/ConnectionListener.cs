@@ -513,7 +513,6 @@ namespace nsoftware.core
 
 		private void StartListening()
 		{
-			listenSocket = new System.Net.Sockets.Socket(System.Net.Sockets.AddressFamily.Unspecified, System.Net.Sockets.SocketType.Stream, System.Net.Sockets.ProtocolType.Tcp);
 			System.Net.IPAddress ipaddr = System.Net.IPAddress.Any;
 			// The bind address is resolved by DNS and its first address used. If no address comes
 			// back, the socket binds to any address.
@@ -525,6 +524,7 @@ namespace nsoftware.core
 					ipaddr = hostEnt.AddressList[0];
 				}
 			}
+			listenSocket = new System.Net.Sockets.Socket(ipaddr.AddressFamily, System.Net.Sockets.SocketType.Stream, System.Net.Sockets.ProtocolType.Tcp);
 			listenSocket.Bind(new System.Net.IPEndPoint(ipaddr, listenPort));
 			listenSocket.Listen(backlog);
 			listenSocket.BeginAccept(new System.AsyncCallback(this.OnAccept), listenSocket);
