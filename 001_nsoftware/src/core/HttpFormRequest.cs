@@ -141,8 +141,14 @@ namespace nsoftware.core {
                         base.BeginMethod(2);
                         break;
                     case (int) 2:
-                        this.SetRawUrl(StringValue.Concat(StringValue.Concat(this.GetRawUrl(), StringValue.FromText("?")), this.BuildQuery()));
-                        base.BeginMethod(1);
+                        StringValue baseUrl = this.GetRawUrl();
+                        this.SetRawUrl(StringValue.Concat(StringValue.Concat(baseUrl, StringValue.FromText(StringValue.ToNativeString(baseUrl).IndexOf('?') >= 0 ? "&" : "?")), this.BuildQuery()));
+                        try {
+                            base.BeginMethod(1);
+                        }
+                        finally {
+                            this.SetRawUrl(baseUrl);
+                        }
                         break;
                     }
                 }
