@@ -133,7 +133,7 @@ namespace nsoftware.core.Interop
 			}
 			else if (readIndex == Used)
 			{
-				space = Capacity;
+				space = 0;
 			}
 			else if (readIndex < Used)
 			{
@@ -171,6 +171,7 @@ namespace nsoftware.core.Interop
 					}
 					else
 					{
+						scanned -= matched;
 						matched = 0;
 					}
 					position = (readIndex + (scanned = scanned + 1)) % Capacity;
