@@ -44,8 +44,8 @@ internal partial class FileEntry {
 	}
 
 	internal long LastModified() {
-		// Milliseconds since 1970 of the local last-write time.
-		long dt = EpochTime.FromTicks(this.Value.LastWriteTime.Ticks);
+		// Milliseconds since 1970 of the UTC last-write time.
+		long dt = EpochTime.FromTicks(this.Value.LastWriteTimeUtc.Ticks);
 		return dt;
 	}
 
@@ -55,8 +55,8 @@ internal partial class FileEntry {
 	}
 
 	internal static FileEntry CreateTempFile(string filename, string extension) {
-		// The name is the temp folder plus ticks mod 100003, so only 0 to 100002 occur.
-		FileEntry F=new FileEntry(Path.GetTempPath()+DateTime.Now.Ticks%100003+".tmp");
+		// The name is the temp folder plus the given name, a unique id, a dot and the extension.
+		FileEntry F=new FileEntry(Path.GetTempPath()+filename+Guid.NewGuid().ToString("N")+"."+extension);
 
 		return F;
 	}
