@@ -12,8 +12,14 @@ internal class UrlEncoder {
 				res=res+ch;
 			} else {
 				res=res+"%";
-				// The cast keeps only the low 8 bits of the character.
-				res=res+((byte)ch).ToString("X2");
+				// Characters up to 0xFF become one escape; wider ones are escaped as their UTF-8 bytes.
+				if (ch>0xFF) {
+					int n=char.IsSurrogatePair(Value,x)?2:1;
+					res=res+System.BitConverter.ToString(System.Text.Encoding.UTF8.GetBytes(Value.Substring(x,n))).Replace("-","%");
+					x+=n-1;
+				} else {
+					res=res+((byte)ch).ToString("X2");
+				}
 			}
 		}
 		return res;
