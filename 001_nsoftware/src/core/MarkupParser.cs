@@ -103,7 +103,7 @@ namespace nsoftware.core
 		{
 			int position = this.localPrefixes.IndexOfItem((object)prefix);
 			StringValue uri;
-			if (position > 0)
+			if (position >= 0)
 			{
 				uri = (StringValue)this.localUris.ItemAt(position);
 			}
@@ -1544,7 +1544,7 @@ namespace nsoftware.core
 				}
 				case 18:
 				{
-					if (this.xmlMode)
+					if (this.xmlMode && !this.IsWhitespace(character) && character != '>')
 					{
 						throw new CoreException(204);
 					}
