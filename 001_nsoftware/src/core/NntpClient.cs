@@ -680,6 +680,20 @@ class NntpClient : ConnectionBase {
                         }
 
                         ReadLines(StringValue.Concat(StringValue.FromText("BODY "), articleId));
+                        if (filePath.Length() > 0)
+                        {
+                            try
+                            {
+                                OpenFile();
+                            }
+                            catch (CoreException ex)
+                            {
+                                NotifyError(ex);
+                            }
+                        }
+
+                        atLineStart = true;
+                        OnBegin();
                         ReceiveUntilDone(2);
                         break;
                     case 10:
