@@ -342,6 +342,7 @@ namespace nsoftware.core
 		private void ClearFields()
 		{
 			from = toAddresses = ccAddresses = bccAddresses = replyTo = date = subject = customHeaders = bodyText = base.secondaryFilePath = username = password = StringValue.FromText("");
+			bodyBytes = null;
 		}
 		/// <summary>
 		/// Does nothing when already connected. An empty LocalHost is replaced by the local address
@@ -700,8 +701,8 @@ namespace nsoftware.core
 			customHeaders = ConnectionBase.ExtractBody(value);
 		}
 		/// <summary>
-		/// Converts bodyText through the charset once and caches the result until SetText. A
-		/// conversion error yields an empty body without raising.
+		/// Converts bodyText through the charset once and caches the result until SetText or
+		/// ClearFields. A conversion error yields an empty body without raising.
 		/// </summary>
 		internal byte[] GetBodyBytes()
 		{
