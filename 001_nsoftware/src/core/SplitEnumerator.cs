@@ -14,9 +14,16 @@ namespace nsoftware.core {
                 this.delimiter = (delimiter != null) ? delimiter : ComponentBase.EmptyBuffer;
             }
 
+        /// <summary>
+        /// Index just past the delimiter that ended the current token, or 0 before the first token.
+        /// </summary>
+        private int RestStart() {
+                int start = this.tokenEnd + ((this.tokenEnd < 0 || this.delimiter.Length() < 1) ? 1 : this.delimiter.Length());
+                return start;
+            }
+
         internal StringValue NextToken() {
-                // Advances one character past the previous end.
-                this.tokenStart = this.tokenEnd + 1;
+                this.tokenStart = this.RestStart();
                 StringValue token;
                 if (this.tokenStart < this.text.Length()) {
                     this.tokenEnd = this.text.IndexOfTextFrom(StringValue.ToNativeString(this.delimiter), this.tokenStart);
@@ -40,8 +47,8 @@ namespace nsoftware.core {
         /// </summary>
         internal StringValue PeekToken() {
                 StringValue rest;
-                if (this.tokenEnd + 1 < this.text.Length()) {
-                    rest = StringValue.FromText(this.text.SubstringFrom(this.tokenEnd + 1));
+                if (this.RestStart() < this.text.Length()) {
+                    rest = StringValue.FromText(this.text.SubstringFrom(this.RestStart()));
                 }
                 else {
                     rest = StringValue.FromText("");
