@@ -57,6 +57,8 @@ namespace nsoftware.core
 							// the depth count right.
 							case Quote:  // quoted text, skip to its end
 								position = text.IndexOfCharFrom(Quote, position) + 1;
+								if (position == 0)
+								{ position = length; }
 								break;
 
 							case SequenceOpen:  // sequence
