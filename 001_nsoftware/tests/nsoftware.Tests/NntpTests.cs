@@ -136,6 +136,7 @@ namespace nsoftware.Tests
                 Assert.Equal(2, headers.Count);
                 news.FetchArticleBody();
                 Assert.Equal("line one\r\n", news.ArticleText);
+                Assert.Equal(new[] { 2, 2 }, new[] { starts, ends });
                 Assert.Equal(new[] { "ARTICLE 1", "HEAD 1", "BODY 1" }, peer.Received);
             }
         }

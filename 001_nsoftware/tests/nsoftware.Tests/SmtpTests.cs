@@ -90,6 +90,22 @@ namespace nsoftware.Tests
             }
         }
 
+        [Fact]
+        public void ResetHeadersAlsoDropsTheSentBody()
+        {
+            using (var peer = new SmtpPeer())
+            using (var smtp = NewSmtp(peer))
+            {
+                smtp.MessageText = "first body\r\n";
+                smtp.Send();
+                smtp.ResetHeaders();
+                smtp.From = "me@x.test";
+                smtp.SendTo = "a@x.test";
+                smtp.Send();
+                Assert.DoesNotContain("first body", SmtpPeer.Split(peer.Messages.Last()).body);
+            }
+        }
+
         [Theory]
         [InlineData("SAML")]
         [InlineData("SOML")]

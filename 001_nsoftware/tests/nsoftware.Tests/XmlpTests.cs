@@ -44,6 +44,17 @@ namespace nsoftware.Tests
         }
 
         [Fact]
+        public void AcceptsSpaceBeforeTheCloseOfAnEndTag()
+        {
+            var xmlp = new Xmlp();
+            var seen = new List<string>();
+            xmlp.OnEndElement += (s, e) => seen.Add("/" + e.Element);
+            xmlp.Input("<a><b>x</b ></a>");
+            xmlp.Flush();
+            Assert.Equal(new[] { "/b", "/a" }, seen);
+        }
+
+        [Fact]
         public void MalformedXmlIsReported()
         {
             var xmlp = new Xmlp { Validate = true };
