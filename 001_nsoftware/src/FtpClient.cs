@@ -57,14 +57,14 @@ namespace nsoftware
 			/****************************************************************
 			 * constructor
 			 ***************************************************************/
-			public FtpClient( Object A_0, Object A_1 ) : base(A_0, A_1) {
-            if( A_0 is IFtpEventSink ) {
-                this.eventSink = (IFtpEventSink)A_0;
+			public FtpClient( Object owner, Object context ) : base(owner, context) {
+            if( owner is IFtpEventSink ) {
+                this.eventSink = (IFtpEventSink)owner;
             }
 
 				// The default port depends on the kind of host object: 990 for a MessageSource, 21
 				// otherwise. A failure to set it is ignored.
-				if( A_0 is MessageSource ) {
+				if( owner is MessageSource ) {
 					try {
 						SetDestinationPort( ImplicitFtpsPort );
 					}
@@ -131,14 +131,14 @@ namespace nsoftware
 			/****************************************************************
 			* Universal messages
 			***************************************************************/
-			public void SetPercent( int A_0 ) {
+			public void SetPercent( int value ) {
 				nsoftware.core.Interop.ThreadLockHelper.AcquireLock( LockObject );
 				try {
 					// Progress is forwarded to an open data connection as well as to this one.
 					if( dataConnection != null ) {
-						dataConnection.SetPercent(A_0);
+						dataConnection.SetPercent(value);
 					}
-					base.SetPercent(A_0);
+					base.SetPercent(value);
 				}
 				finally {
 					nsoftware.core.Interop.ThreadLockHelper.ReleaseLock( LockObject );
@@ -156,18 +156,18 @@ namespace nsoftware
 			/// Callers pass null to collect the next reply without reporting a command of their
 			/// own, for example after a data transfer.
 			/// </summary>
-			private void SendCommand( nsoftware.core.Interop.StringValue A_0 ) {
-				if( A_0 != null ) {
+			private void SendCommand( nsoftware.core.Interop.StringValue command ) {
+				if( command != null ) {
 					// The password is never echoed to the host; the PASS line is reported masked.
-					if( A_0.StartsWithText( "PASS " ) ) {
+					if( command.StartsWithText( "PASS " ) ) {
 						OnMessage( 0, nsoftware.core.Interop.StringValue.FromText( "PASS ****" ) );
 					}
 					else {
-						OnMessage( 0, A_0 );
+						OnMessage( 0, command );
 					}
 				}
 
-				SendPrefixed(A_0, nsoftware.core.ComponentBase.NewLine );
+				SendPrefixed(command, nsoftware.core.ComponentBase.NewLine );
 
 				bool cl = false;
 
@@ -216,7 +216,7 @@ namespace nsoftware
 									// A 426 after ABOR is expected, because it reports the
 									// transfer just aborted. Reading continues to the reply that
 									// follows.
-									if( A_0 != null && A_0.EqualsIgnoreCase("ABOR") && receivedData.StartsWithText("426") ) {
+									if( command != null && command.EqualsIgnoreCase("ABOR") && receivedData.StartsWithText("426") ) {
 										// this is ok, just keep going
 									}
 									else {
@@ -239,8 +239,8 @@ namespace nsoftware
 				}
 			}
 
-			public void SetUserName2(nsoftware.core.Interop.StringValue A_0) {
-				userName = A_0 != null ? A_0 : nsoftware.core.ComponentBase.EmptyBuffer;
+			public void SetUserName2(nsoftware.core.Interop.StringValue value) {
+				userName = value != null ? value : nsoftware.core.ComponentBase.EmptyBuffer;
 			}
 
 			public nsoftware.core.Interop.StringValue GetUserName2() {
@@ -249,8 +249,8 @@ namespace nsoftware
 				return( cl );
 			}
 
-			public void SetPassword2(nsoftware.core.Interop.StringValue A_0) {
-				password = A_0 != null ? A_0 : nsoftware.core.ComponentBase.EmptyBuffer;
+			public void SetPassword2(nsoftware.core.Interop.StringValue value) {
+				password = value != null ? value : nsoftware.core.ComponentBase.EmptyBuffer;
 			}
 
 			public nsoftware.core.Interop.StringValue GetPassword2() {
@@ -259,11 +259,11 @@ namespace nsoftware
 				return( cl );
 			}
 
-			public void SetCurrentDirectory(nsoftware.core.Interop.StringValue A_0) {
+			public void SetCurrentDirectory(nsoftware.core.Interop.StringValue value) {
 				nsoftware.core.Interop.ThreadLockHelper.AcquireLock( LockObject );
 				try {
 					
-					currentDirectory = A_0 != null ? A_0 : nsoftware.core.ComponentBase.EmptyBuffer;
+					currentDirectory = value != null ? value : nsoftware.core.ComponentBase.EmptyBuffer;
 
 					// The field is updated before CWD or CDUP is sent, so it keeps the new value
 					// even if the server rejects the change.
@@ -303,8 +303,8 @@ namespace nsoftware
 				}
 			}
 			
-			public void SetRemoteFile(nsoftware.core.Interop.StringValue A_0) {
-				remoteFile = A_0 != null ? A_0 : nsoftware.core.ComponentBase.EmptyBuffer;
+			public void SetRemoteFile(nsoftware.core.Interop.StringValue value) {
+				remoteFile = value != null ? value : nsoftware.core.ComponentBase.EmptyBuffer;
 			}
 
 			public nsoftware.core.Interop.StringValue GetRemoteFile() {
@@ -313,8 +313,8 @@ namespace nsoftware
 				return( cl );
 			}
 
-			public void SetRenameTo(nsoftware.core.Interop.StringValue A_0) {
-				renameTo = A_0 != null ? A_0 : nsoftware.core.ComponentBase.EmptyBuffer;
+			public void SetRenameTo(nsoftware.core.Interop.StringValue value) {
+				renameTo = value != null ? value : nsoftware.core.ComponentBase.EmptyBuffer;
 			}
 
 			public nsoftware.core.Interop.StringValue GetRenameTo() {
@@ -323,8 +323,8 @@ namespace nsoftware
 				return cl;
 			}
 
-			public virtual void SetPassiveMode(bool A_0) {
-				passiveMode = A_0;
+			public virtual void SetPassiveMode(bool value) {
+				passiveMode = value;
 			}
 
 			public bool IsPassiveMode() {
@@ -333,21 +333,21 @@ namespace nsoftware
 				return cl;
 			}
 
-			public void SetTransferMode( int A_0 ) {
+			public void SetTransferMode( int value ) {
 				nsoftware.core.Interop.ThreadLockHelper.AcquireLock( LockObject );
 				try {
 					if( IsConnected() ) {
 						// Value 1 sends TYPE A and value 2 sends TYPE I. Any other value is only
 						// stored.
-						if( A_0 == TraceError ) {
+						if( value == TraceError ) {
 							Execute( OpSetAsciiType );
 						}
-						else if ( A_0 == TraceVerbose ) {
+						else if ( value == TraceVerbose ) {
 							Execute( OpSetBinaryType );
 						}
 					}
 
-					transferMode = A_0;
+					transferMode = value;
 				}
 				finally {
 					nsoftware.core.Interop.ThreadLockHelper.ReleaseLock( LockObject );
@@ -366,12 +366,12 @@ namespace nsoftware
 				return( cl );
 			}
 
-			public void SetRestartOffset( nsoftware.core.Interop.StringValue A_0 ) {
+			public void SetRestartOffset( nsoftware.core.Interop.StringValue value ) {
 				// A null or empty offset becomes "0", the value that suppresses REST.
-				restartOffset = A_0 == null || A_0.Length() == 0 ? nsoftware.core.Interop.StringValue.FromText("0") : A_0;
+				restartOffset = value == null || value.Length() == 0 ? nsoftware.core.Interop.StringValue.FromText("0") : value;
 			}
 
-			private void OpenPassiveData( nsoftware.core.Interop.StringValue A_0 ) {
+			private void OpenPassiveData( nsoftware.core.Interop.StringValue command ) {
 				SendCommand( nsoftware.core.Interop.StringValue.FromText("PASV") );
 
 				int cl = receivedData.IndexOfText( "(" );
@@ -439,11 +439,11 @@ namespace nsoftware
 
 				// The transfer command is sent without waiting for a reply, so the data connection
 				// can be opened before the preliminary reply is read.
-				SendLine( nsoftware.core.Interop.StringValue.Concat( A_0, nsoftware.core.ComponentBase.NewLine ) );
+				SendLine( nsoftware.core.Interop.StringValue.Concat( command, nsoftware.core.ComponentBase.NewLine ) );
 
 				dataConnection.RunReceiveLoop();
 
-				OnMessage( 0, A_0 );
+				OnMessage( 0, command );
 
 				// This reads the server's reply to the transfer command once the data link is up.
 				SendCommand( null );
@@ -452,7 +452,7 @@ namespace nsoftware
 				}
 			}
 
-			private void OpenActiveData( nsoftware.core.Interop.StringValue A_0 ) {
+			private void OpenActiveData( nsoftware.core.Interop.StringValue command ) {
 				nsoftware.core.Interop.ListenSocket cl = null;
 
 
@@ -487,10 +487,10 @@ namespace nsoftware
 						}
 					}
 
-					SendLine( nsoftware.core.Interop.StringValue.Concat( A_0, nsoftware.core.ComponentBase.NewLine ) );
+					SendLine( nsoftware.core.Interop.StringValue.Concat( command, nsoftware.core.ComponentBase.NewLine ) );
 
 
-					OnMessage(  0, A_0 );
+					OnMessage(  0, command );
 
 					SendCommand( null );
 					if( receivedData.StartsWithText("5") ) { 
@@ -536,13 +536,13 @@ namespace nsoftware
 				}
 			}
 
-			private void OpenDataConnection( nsoftware.core.Interop.StringValue A_0 ) {
+			private void OpenDataConnection( nsoftware.core.Interop.StringValue command ) {
 				
 				if( passiveMode ) {
-					OpenPassiveData( A_0 );
+					OpenPassiveData( command );
 				}
 				else {
-					OpenActiveData( A_0 );
+					OpenActiveData( command );
 				}
 			}
 
@@ -570,12 +570,12 @@ namespace nsoftware
 				SendCommand( null );
 			}
 
-			private void SendFile( int A_0 ) {
+			private void SendFile( int operation ) {
 				nsoftware.core.Interop.StringValue cl = null;
 				
 				// STOU lets the server pick the name, so it needs no remote file; STOR and APPE
 				// fail with 146 when none is set.
-				if( A_0 == OpStoreUnique ) {
+				if( operation == OpStoreUnique ) {
 					cl = nsoftware.core.Interop.StringValue.FromText("STOU");
 				}
 				else {
@@ -583,11 +583,11 @@ namespace nsoftware
 						throw new CoreException( 146 );
 					}
 
-					if( A_0 == OpPutFile ) {
+					if( operation == OpPutFile ) {
 
 						cl = nsoftware.core.Interop.StringValue.Concat( nsoftware.core.Interop.StringValue.FromText( "STOR " ), remoteFile );
 					}
-					else if ( A_0 == OpAppendFile ) {
+					else if ( operation == OpAppendFile ) {
 						cl = nsoftware.core.Interop.StringValue.Concat( nsoftware.core.Interop.StringValue.FromText( "APPE " ), remoteFile );
 					}
 				}
@@ -627,7 +627,7 @@ namespace nsoftware
 				OnTransferEnd();
 			}
 
-			private void ListDirectory( int A_0 ) {
+			private void ListDirectory( int operation ) {
 				// Listings always run in ASCII type. A binary setting is restored in the finally
 				// block, even when the listing fails.
 				bool cm = transferMode == TraceVerbose;
@@ -637,7 +637,7 @@ namespace nsoftware
 						SetTransferMode( TraceError );
 					}
 
-					int cn = A_0;
+					int cn = operation;
 
 					switch( cn ) {
 						case OpListNames :
@@ -701,8 +701,8 @@ namespace nsoftware
 				}
 			}
 
-			public void SendRawCommand( nsoftware.core.Interop.StringValue A_0) {
-				rawCommand = A_0 != null ? A_0 : nsoftware.core.ComponentBase.EmptyBuffer;
+			public void SendRawCommand( nsoftware.core.Interop.StringValue command) {
+				rawCommand = command != null ? command : nsoftware.core.ComponentBase.EmptyBuffer;
 				Execute( OpSendRaw );
 			}
 
@@ -726,15 +726,15 @@ namespace nsoftware
 				return( cl );
 			}
 
-			public void RunOperation( int A_0 ) {
-				Execute( A_0 );
+			public void RunOperation( int operation ) {
+				Execute( operation );
 			}
 
 			
-			private void Execute( int A_0 ) {
+			private void Execute( int operation ) {
 
 				// Reset skips the busy check and the lock so it can cancel a running operation.
-				if( A_0 == OpReset ) {
+				if( operation == OpReset ) {
 					CancelOperation();
 				}
 				else {
@@ -747,7 +747,7 @@ namespace nsoftware
 					try {
 						// Only one operation runs at a time. ASCII and binary type changes are
 						// exempt because they run inside other operations.
-						if( currentOperation != 0 && A_0 != OpSetAsciiType && A_0 != OpSetBinaryType ) {
+						if( currentOperation != 0 && operation != OpSetAsciiType && operation != OpSetBinaryType ) {
 							throw new CoreException( 143 );
 						}
 
@@ -756,18 +756,18 @@ namespace nsoftware
 						// Any operation other than connect or disconnect first connects and logs
 						// in. This nested call runs before currentOperation is set, so it passes
 						// the busy check.
-						if( !IsConnected() && A_0 != OpConnect && A_0 != OpDisconnect ) {
+						if( !IsConnected() && operation != OpConnect && operation != OpDisconnect ) {
 							Execute( OpConnect );
 						}
 
-						currentOperation = A_0;
+						currentOperation = operation;
 					}
 					finally {
 						nsoftware.core.Interop.ThreadLockHelper.ReleaseLock( LockObject );
 					}
 
 					try {
-						int cp = A_0;
+						int cp = operation;
 
 						switch( cp ) {
 		
@@ -790,7 +790,7 @@ namespace nsoftware
 							case OpPutFile :
 							case OpAppendFile :
 							case OpStoreUnique :
-								SendFile( A_0 );
+								SendFile( operation );
 							break;
 		
 							case OpDeleteFile :
@@ -804,7 +804,7 @@ namespace nsoftware
 		
 							case OpListNames :
 							case OpListDetails :
-								ListDirectory( A_0 );
+								ListDirectory( operation );
 							break;
 		
 							case OpMakeDirectory :
@@ -884,13 +884,13 @@ namespace nsoftware
 				}
 			}
 
-			public virtual void OnMessage( int A_0, nsoftware.core.Interop.StringValue A_1 ) {
+			public virtual void OnMessage( int direction, nsoftware.core.Interop.StringValue message ) {
 				nsoftware.core.Interop.ThreadLockHelper.AcquireLock( LockObject );
 				try {
 					// Once an error is pending, events are no longer passed to the host; the same
 					// rule holds for every callback below.
 					if( PendingError == null && eventSink != null ) {
-						eventSink.b( A_0, A_1 );
+						eventSink.b( direction, message );
 					}
 				}
 				finally {
@@ -910,9 +910,9 @@ namespace nsoftware
 				}
 			}
 
-			public override void OnPacket( int A_0, byte[] A_1 ) {
+			public override void OnPacket( int count, byte[] data ) {
 				if( PendingError == null && eventSink != null ) {
-					eventSink.a( A_0, A_1 );
+					eventSink.a( count, data );
 				}
 			}
 
@@ -928,16 +928,16 @@ namespace nsoftware
 				}
 			}
 
-			public virtual void OnListEntry( nsoftware.core.Interop.StringValue A_0, nsoftware.core.Interop.StringValue A_1, bool A_2, int A_3, nsoftware.core.Interop.StringValue A_4 ) {
+			public virtual void OnListEntry( nsoftware.core.Interop.StringValue dirEntry, nsoftware.core.Interop.StringValue fileName, bool isDir, int fileSize, nsoftware.core.Interop.StringValue fileTime ) {
 				if( PendingError == null && eventSink != null ) {
-					eventSink.a( A_0, A_1, A_2, A_3, A_4 );
+					eventSink.a( dirEntry, fileName, isDir, fileSize, fileTime );
 				}
 			}
 
-			public override void NotifyError( CoreException A_0 ) {
+			public override void NotifyError( CoreException error ) {
 				if( PendingError == null && eventSink != null ) {
-					if( A_0 != null ) {
-						eventSink.a( A_0.b(), A_0.c() );
+					if( error != null ) {
+						eventSink.a( error.b(), error.c() );
 					}
 					else {
 						// A null error is reported to the host as code 0 with "OK".
@@ -969,20 +969,20 @@ namespace nsoftware {
 			internal int byteCount = 0;
 			private int mode = ModeIdle;
 
-			internal DataConnection( FtpClient A_0, Object A_1 ) : base( null, A_1 ) {
-				owner = A_0;
+			internal DataConnection( FtpClient client, Object context ) : base( null, context ) {
+				owner = client;
 				// Nothing is read until BeginReading turns receiving on.
 				SetKeepAlive( false );
 
-				SetPercent( ((OperationContext)A_0).Percent );
+				SetPercent( ((OperationContext)client).Percent );
 			}
 
-			internal DataConnection( FtpClient A_0, Socket A_1, Object A_2 ) : base( null, A_1, A_2 ) {
-				owner = A_0;
+			internal DataConnection( FtpClient client, Socket acceptedSocket, Object context ) : base( null, acceptedSocket, context ) {
+				owner = client;
 				// Nothing is read until BeginReading turns receiving on.
 				SetKeepAlive( false );
 
-				SetPercent( ((OperationContext)A_0).Percent );
+				SetPercent( ((OperationContext)client).Percent );
 			}
 
 			private void BeginReading() {
@@ -1018,8 +1018,8 @@ namespace nsoftware {
 				}
 			}
 
-			internal void BeginMode( int A_0 ) {
-				mode = A_0;
+			internal void BeginMode( int listMode ) {
+				mode = listMode;
 
 				// Listings are split on CRLF, so each NotifyData call carries one entry line.
 				SetInitialData( nsoftware.core.ComponentBase.CrLfPattern );
@@ -1033,7 +1033,7 @@ namespace nsoftware {
 				owner.OnTransferEnd();
 			}
 
-			public override void NotifyData( byte[] A_0, bool A_1 ) {
+			public override void NotifyData( byte[] data, bool lineComplete ) {
 
 				switch( mode ) {
 
@@ -1044,20 +1044,20 @@ namespace nsoftware {
 						// The count covers received bytes plus the CRLF length for each flagged
 						// line end. This is because the delimiter is stripped from the data and
 						// written back separately.
-						byteCount += A_0.Length;
+						byteCount += data.Length;
 
 						try {
 							if( writeToFile ) {
-								WriteToFile( A_0, A_1 ? nsoftware.core.ComponentBase.CrLfBytes : nsoftware.core.ComponentBase.EmptyBytes );
-								if( A_1 ) {
+								WriteToFile( data, lineComplete ? nsoftware.core.ComponentBase.CrLfBytes : nsoftware.core.ComponentBase.EmptyBytes );
+								if( lineComplete ) {
 									byteCount += nsoftware.core.ComponentBase.CrLfPattern.Length;
 								}
 
 								((ConnectionBase)owner).OnPacket( byteCount, nsoftware.core.ComponentBase.EmptyBytes );
 							}
 							else {
-								((ConnectionBase)owner).OnPacket( byteCount, A_0 );
-								if( A_1 ) {
+								((ConnectionBase)owner).OnPacket( byteCount, data );
+								if( lineComplete ) {
 									byteCount += nsoftware.core.ComponentBase.CrLfPattern.Length;
 									((ConnectionBase)owner).OnPacket( byteCount, nsoftware.core.ComponentBase.CrLfPattern );
 								}
@@ -1079,21 +1079,21 @@ namespace nsoftware {
 					break;
 
 					case ModeListNames :
-						owner.OnListEntry( nsoftware.core.MimeHeaderCodec.ToAsciiString( A_0 ), nsoftware.core.ComponentBase.EmptyBuffer, false, 0, nsoftware.core.ComponentBase.EmptyBuffer );
+						owner.OnListEntry( nsoftware.core.MimeHeaderCodec.ToAsciiString( data ), nsoftware.core.ComponentBase.EmptyBuffer, false, 0, nsoftware.core.ComponentBase.EmptyBuffer );
 					break;
 
 					case ModeListDetails :
-						ExtractBody( nsoftware.core.MimeHeaderCodec.ToAsciiString( A_0 ) );
+						ExtractBody( nsoftware.core.MimeHeaderCodec.ToAsciiString( data ) );
 					break;
 
 				}
 			}
 			
 
-			internal void ExtractBody( nsoftware.core.Interop.StringValue A_0 ) {
+			internal void ExtractBody( nsoftware.core.Interop.StringValue line ) {
 
 				// The "total" summary line of a Unix-style listing is not an entry.
-				if( A_0.StartsWithText("total") ) {
+				if( line.StartsWithText("total") ) {
 					return;
 				}
 
@@ -1106,9 +1106,9 @@ namespace nsoftware {
 
 				try {
 
-					nsoftware.core.Interop.StringTokenizer cq = new nsoftware.core.Interop.StringTokenizer( A_0 );
+					nsoftware.core.Interop.StringTokenizer cq = new nsoftware.core.Interop.StringTokenizer( line );
 					nsoftware.core.Interop.ByteBuilder cr;
-					char cs = A_0.CharAt(0);
+					char cs = line.CharAt(0);
 
 					// A leading digit marks a DOS-style line: date, time, then "<DIR>" or a size,
 					// then the name.
@@ -1190,15 +1190,15 @@ namespace nsoftware {
 				finally {
 					// The entry is reported even when parsing fails part way, with whatever fields
 					// were filled so far.
-					owner.OnListEntry( A_0, cl, cp, co, cm );
+					owner.OnListEntry( line, cl, cp, co, cm );
 				}
 			}
 			/// <summary>
 			/// Only the offset is forwarded, with an empty payload.
 			/// </summary>
-			public override void OnPacket(int A_0, byte[] A_1) 
+			public override void OnPacket(int count, byte[] data) 
 			{
-				((ConnectionBase)owner).OnPacket( A_0, nsoftware.core.ComponentBase.EmptyBytes );
+				((ConnectionBase)owner).OnPacket( count, nsoftware.core.ComponentBase.EmptyBytes );
 			}
 
 		} // end class DataConnection

@@ -941,9 +941,9 @@ namespace nsoftware.core
 		/// Appends the data and decodes every complete message in the buffer. A partial message
 		/// waits for more bytes. Returning while keep-alive is off leaves unread messages buffered.
 		/// </summary>
-		public override void NotifyData(byte[] A_1, bool A_2)
+		public override void NotifyData(byte[] data, bool lineComplete)
 		{
-			responseBuffer.AppendBytes(A_1);
+			responseBuffer.AppendBytes(data);
 
 			try
 			{
@@ -1037,18 +1037,18 @@ namespace nsoftware.core
 			responseBuffer.DiscardRead();
 		}
 
-		public virtual void NotifyResult(int A_1, StringValue A_2, int A_3, StringValue A_4)
-		{ if (Listener != null) { Listener.a(A_1, A_2, A_3, A_4); } }
+		public virtual void NotifyResult(int id, StringValue dn, int code, StringValue description)
+		{ if (Listener != null) { Listener.a(id, dn, code, description); } }
 
-		public virtual void NotifyEntry(int A_1, StringValue A_2)
-		{ if (Listener != null) { Listener.b(A_1, A_2); } }
+		public virtual void NotifyEntry(int id, StringValue dn)
+		{ if (Listener != null) { Listener.b(id, dn); } }
 
-		public virtual void NotifySearchResult(int A_1, StringValue A_2, int A_3, StringValue A_4)
-		{ if (Listener != null) { Listener.b(A_1, A_2, A_3, A_4); } }
+		public virtual void NotifySearchResult(int id, StringValue dn, int code, StringValue description)
+		{ if (Listener != null) { Listener.b(id, dn, code, description); } }
 
-		public override void NotifyError(CoreException A_1)
+		public override void NotifyError(CoreException error)
 		{
-			if (Listener != null) Listener.a(A_1.b(), A_1.c());
+			if (Listener != null) Listener.a(error.b(), error.c());
 		}
 
 		internal ILdapEvents Listener = null;

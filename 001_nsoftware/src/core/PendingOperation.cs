@@ -8,32 +8,32 @@ namespace nsoftware.core
 	/// </summary>
 	internal class PendingOperation
 	{
-		internal void SetSucceeded(CoreException A_1)
+		internal void SetSucceeded(CoreException exception)
 		{
 			state = StateConnectResult;
-			error = A_1;
+			error = exception;
 		}
 
-		internal void SetFailed(CoreException A_1)
+		internal void SetFailed(CoreException exception)
 		{
 			state = StateDisconnect;
-			error = A_1;
+			error = exception;
 		}
 
-		internal void SetParameters(object A_1, StringValue a2, StringValue A_3, StringValue A_4, bool[] A_5)
+		internal void SetParameters(object newTarget, StringValue newFirst, StringValue newSecond, StringValue newKey, bool[] newFlags)
 		{
 			state = StateParameters;
-			target = A_1;
-			first = a2;
-			second = A_3;
-			key = A_4;
-			flags = A_5;
+			target = newTarget;
+			first = newFirst;
+			second = newSecond;
+			key = newKey;
+			flags = newFlags;
 		}
 
-		internal void SetKey(StringValue A_1)
+		internal void SetKey(StringValue newKey)
 		{
 			state = StateKey;
-			key = A_1;
+			key = newKey;
 		}
 
 		internal void Dispatch()

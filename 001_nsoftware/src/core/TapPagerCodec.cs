@@ -68,12 +68,12 @@ internal class TapPagerCodec : UdpSocket
     private int indexValue = 0;
     internal IPagerListener listener = null;
 
-    public TapPagerCodec(object A_0, object A_1) : base(A_0, A_1)
+    public TapPagerCodec(object owner, object context) : base(owner, context)
     {
         // Events go to the owner only when it implements IPagerListener. Otherwise the virtual On*
         // methods do nothing unless overridden.
-        if (A_0 is IPagerListener) {
-            listener = (IPagerListener)A_0;
+        if (owner is IPagerListener) {
+            listener = (IPagerListener)owner;
         }
 
         // A failure to bind the default local port is ignored, so construction still succeeds.
@@ -140,17 +140,17 @@ internal class TapPagerCodec : UdpSocket
         return ret;
     }
 
-    public void SetPriority(int A_0)
+    public void SetPriority(int value)
     {
         // The value is clamped to 1..2 before storing. For example, SetPriority(5) stores 1, and
         // ProtocolLevel() then returns 2.
-        if (A_0 > 2) {
-            A_0 = 2;
+        if (value > 2) {
+            value = 2;
         }
-        if (A_0 < 1) {
-            A_0 = 1;
+        if (value < 1) {
+            value = 1;
         }
-        protocolLevel = A_0 - 1;
+        protocolLevel = value - 1;
     }
 
     public int GetPriority()
@@ -159,10 +159,10 @@ internal class TapPagerCodec : UdpSocket
         return ret;
     }
 
-    public void SetAckFlags(int A_0)
+    public void SetAckFlags(int value)
     {
         // Negative values are stored as 0.
-        indexValue = A_0 > 0 ? A_0 : 0;
+        indexValue = value > 0 ? value : 0;
     }
 
     public int AckFlags()
@@ -171,9 +171,9 @@ internal class TapPagerCodec : UdpSocket
         return ret;
     }
 
-    public void SetErrorFlags(int A_0)
+    public void SetErrorFlags(int value)
     {
-        statusValue = A_0;
+        statusValue = value;
     }
 
     public int CurrentOperation()
@@ -182,12 +182,12 @@ internal class TapPagerCodec : UdpSocket
         return ret;
     }
 
-    public void Execute(int A_0)
+    public void Execute(int operation)
     {
-        RunOperation(A_0);
+        RunOperation(operation);
     }
 
-    private void RunOperation(int A_0)
+    private void RunOperation(int operation)
     {
         // The lock guards only the busy check and claiming the operation. Encoding and sending run
         // unlocked, so a second call while one is running fails with 307 instead of waiting.
@@ -201,11 +201,11 @@ internal class TapPagerCodec : UdpSocket
                 throw new CoreException(307);
             }
 
-            currentOperation = A_0;
+            currentOperation = operation;
 
             // A reset clears the message state and returns while currentOperation is still 0, so
             // it never leaves the object busy.
-            if (A_0 == 0) {
+            if (operation == 0) {
                 SetLineCount(0);
                 sequenceNumber = 0;
                 messageNumber = 0;
@@ -228,7 +228,7 @@ internal class TapPagerCodec : UdpSocket
 
         try {
             bool standardHeader = false;
-            switch (A_0) {
+            switch (operation) {
                 case 1:
                     for (lv_i = 0; lv_i < lineCount; lv_i++) {
                         // Every listed field is sent as type 5, which BuildFieldList writes as an
@@ -304,7 +304,7 @@ internal class TapPagerCodec : UdpSocket
 
             // The outgoing tag follows the operation code: 1→160, 2→161, 4→162, 3→163, 6→165 and
             // 7→166. Notifications use 164 at level 0 and 167 otherwise.
-            switch (A_0) {
+            switch (operation) {
                 case 1:
                     pduType = CodeOneSixty;
                     break;
@@ -362,11 +362,11 @@ internal class TapPagerCodec : UdpSocket
         return ret;
     }
 
-    public void SetScope(StringValue A_0)
+    public void SetScope(StringValue value)
     {
         // Null is stored as the empty string, and the same holds for the other StringValue
         // setters.
-        scope = A_0 != null ? A_0 : ComponentBase.EmptyBuffer;
+        scope = value != null ? value : ComponentBase.EmptyBuffer;
     }
 
     public int MessageNumber()
@@ -375,9 +375,9 @@ internal class TapPagerCodec : UdpSocket
         return ret;
     }
 
-    public void SetMessageNumber(int A_0)
+    public void SetMessageNumber(int value)
     {
-        messageNumber = A_0;
+        messageNumber = value;
     }
 
     public int SequenceNumber()
@@ -386,9 +386,9 @@ internal class TapPagerCodec : UdpSocket
         return ret;
     }
 
-    public void SetSequenceNumber(int A_0)
+    public void SetSequenceNumber(int value)
     {
-        sequenceNumber = A_0;
+        sequenceNumber = value;
     }
 
     public int LineCount()
@@ -397,103 +397,103 @@ internal class TapPagerCodec : UdpSocket
         return ret;
     }
 
-    public void SetLineCount(int A_0)
+    public void SetLineCount(int value)
     {
         // Only the upper bound is checked here.
-        if (A_0 > 64) {
+        if (value > 64) {
             throw new CoreException(6302);
         }
 
-        lineCount = A_0;
+        lineCount = value;
 
         // Slots from the new count to 64 are cleared. Shrinking and then growing therefore brings
         // back empty slots of type 4, not the old contents.
-        for (int lv_i = A_0; lv_i < 64; lv_i++) {
+        for (int lv_i = value; lv_i < 64; lv_i++) {
             fieldValues[lv_i] = StringValue.FromText("");
             fieldTypes[lv_i] = 4;
             fieldBytes[lv_i] = new byte[0];
         }
     }
 
-    private bool IsValidIndex(int A_0)
+    private bool IsValidIndex(int index)
     {
         // Valid indexes are 1..lineCount, and each one maps to array slot index−1.
-        bool ret = A_0 > 0 && !(A_0 > lineCount);
+        bool ret = index > 0 && !(index > lineCount);
         return ret;
     }
 
-    private void CheckIndex(int A_0)
+    private void CheckIndex(int index)
     {
-        if (A_0 > lineCount || A_0 < 1) {
+        if (index > lineCount || index < 1) {
             throw new CoreException(6301);
         }
     }
 
-    public StringValue FieldValue(int A_0)
+    public StringValue FieldValue(int index)
     {
         // Out-of-range reads return empty or zero values instead of throwing. Setters reject the
         // same indexes with 6301.
-        StringValue ret = IsValidIndex(A_0) ?
-            fieldValues[A_0 - 1] :
+        StringValue ret = IsValidIndex(index) ?
+            fieldValues[index - 1] :
             ComponentBase.EmptyBuffer;
         return ret;
     }
 
-    public void SetFieldValue(int A_0, StringValue A_1)
+    public void SetFieldValue(int index, StringValue value)
     {
-        CheckIndex(A_0);
-        fieldValues[A_0 - 1] = A_1 != null ? A_1 : ComponentBase.EmptyBuffer;
+        CheckIndex(index);
+        fieldValues[index - 1] = value != null ? value : ComponentBase.EmptyBuffer;
     }
 
-    public int FieldType(int A_0)
+    public int FieldType(int index)
     {
-        int ret = IsValidIndex(A_0) ?
-            fieldTypes[A_0 - 1] :
+        int ret = IsValidIndex(index) ?
+            fieldTypes[index - 1] :
             0;
         return ret;
     }
 
-    public void SetFieldType(int A_0, int A_1)
+    public void SetFieldType(int index, int value)
     {
-        CheckIndex(A_0);
-        fieldTypes[A_0 - 1] = A_1;
+        CheckIndex(index);
+        fieldTypes[index - 1] = value;
     }
 
-    public byte[] FieldBytes(int A_0)
+    public byte[] FieldBytes(int index)
     {
-        byte[] ret = IsValidIndex(A_0) ?
-            fieldBytes[A_0 - 1] :
+        byte[] ret = IsValidIndex(index) ?
+            fieldBytes[index - 1] :
             ComponentBase.EmptyBytes;
         return ret;
     }
 
-    public void SetFieldBytes(int A_0, byte[] A_1)
+    public void SetFieldBytes(int index, byte[] value)
     {
-        CheckIndex(A_0);
+        CheckIndex(index);
 
-        if (A_1 == null) {
-            fieldBytes[A_0 - 1] = ComponentBase.EmptyBytes;
+        if (value == null) {
+            fieldBytes[index - 1] = ComponentBase.EmptyBytes;
         }
         else {
             // The bytes are copied, so the caller can reuse its array afterwards.
-            fieldBytes[A_0 - 1] = new byte[A_1.Length];
-            SystemHelper.CopyArray(A_1, 0,
-                fieldBytes[A_0 - 1], 0, A_1.Length);
+            fieldBytes[index - 1] = new byte[value.Length];
+            SystemHelper.CopyArray(value, 0,
+                fieldBytes[index - 1], 0, value.Length);
         }
     }
 
-    public void SetFieldBytesRange(int A_0, byte[] A_1, int A_2, int A_3)
+    public void SetFieldBytesRange(int index, byte[] data, int offset, int count)
     {
-        CheckIndex(A_0);
+        CheckIndex(index);
 
-        if (A_1 == null) {
-            fieldBytes[A_0 - 1] = ComponentBase.EmptyBytes;
+        if (data == null) {
+            fieldBytes[index - 1] = ComponentBase.EmptyBytes;
         }
         else {
-            // Copies A_3 bytes starting at offset A_2 of the source.
-            fieldBytes[A_0 - 1] = new byte[A_3];
-            SystemHelper.CopyArray(A_1, A_2,
-                fieldBytes[A_0 - 1], 0, A_3);
+            // Copies count bytes starting at offset offset of the source.
+            fieldBytes[index - 1] = new byte[count];
+            SystemHelper.CopyArray(data, offset,
+                fieldBytes[index - 1], 0, count);
         }
     }
 
@@ -503,9 +503,9 @@ internal class TapPagerCodec : UdpSocket
         return ret;
     }
 
-    public void SetCounter(int A_0)
+    public void SetCounter(int value)
     {
-        counter = A_0;
+        counter = value;
     }
 
     public StringValue SenderName()
@@ -514,9 +514,9 @@ internal class TapPagerCodec : UdpSocket
         return ret;
     }
 
-    public void SetSenderName(StringValue A_0)
+    public void SetSenderName(StringValue value)
     {
-        senderName = A_0 != null ? A_0 : ComponentBase.EmptyBuffer;
+        senderName = value != null ? value : ComponentBase.EmptyBuffer;
     }
 
     public StringValue RecipientName()
@@ -525,9 +525,9 @@ internal class TapPagerCodec : UdpSocket
         return ret;
     }
 
-    public void SetRecipientName(StringValue A_0)
+    public void SetRecipientName(StringValue value)
     {
-        recipientName = A_0 != null ? A_0 : ComponentBase.EmptyBuffer;
+        recipientName = value != null ? value : ComponentBase.EmptyBuffer;
     }
 
     public int ReservedA()
@@ -536,9 +536,9 @@ internal class TapPagerCodec : UdpSocket
         return ret;
     }
 
-    public void SetReservedA(int A_0)
+    public void SetReservedA(int value)
     {
-        reservedA = A_0;
+        reservedA = value;
     }
 
     public int ReservedB()
@@ -547,9 +547,9 @@ internal class TapPagerCodec : UdpSocket
         return ret;
     }
 
-    public void SetReservedB(int A_0)
+    public void SetReservedB(int value)
     {
-        reservedB = A_0;
+        reservedB = value;
     }
 
     public int ReservedC()
@@ -558,18 +558,18 @@ internal class TapPagerCodec : UdpSocket
         return ret;
     }
 
-    public void SetReservedC(int A_0)
+    public void SetReservedC(int value)
     {
-        reservedC = A_0;
+        reservedC = value;
     }
 
     /// <summary>
     /// Parses one received datagram and raises the event matching its tag. Any CoreException during
     /// parsing is reported through OnError, not thrown.
     /// </summary>
-    public override void OnReceive(byte[] A_0, StringValue A_1, int A_2)
+    public override void OnReceive(byte[] data, StringValue address, int port)
     {
-        BerBuffer lv_i = new BerBuffer(A_0);
+        BerBuffer lv_i = new BerBuffer(data);
         BerBuffer lv_c, lv_d;
         int lv_aw;
         int lv_e = 0;
@@ -586,7 +586,7 @@ internal class TapPagerCodec : UdpSocket
 
         // The raw bytes are reported before parsing, so they arrive even when the datagram turns
         // out to be malformed.
-        OnData(A_0, A_1);
+        OnData(data, address);
 
         try {
             lv_i.TrimToContent();
@@ -671,34 +671,34 @@ internal class TapPagerCodec : UdpSocket
 
             switch (lv_aw) {
                 case 160:
-                    OnRecordD(lv_e, lv_r, A_1, A_2);
+                    OnRecordD(lv_e, lv_r, address, port);
                     break;
                 case 161:
-                    OnRecordC(lv_e, lv_r, A_1, A_2);
+                    OnRecordC(lv_e, lv_r, address, port);
                     break;
                 case 162:
-                    OnRecordE(lv_e, lv_r, lv_av, lv_w, A_1, A_2);
+                    OnRecordE(lv_e, lv_r, lv_av, lv_w, address, port);
                     break;
                 case 166:
-                    OnRecordB(lv_e, lv_r, lv_av, lv_w, A_1, A_2);
+                    OnRecordB(lv_e, lv_r, lv_av, lv_w, address, port);
                     break;
                 case 163:
-                    OnRecordF(lv_e, lv_r, A_1, A_2);
+                    OnRecordF(lv_e, lv_r, address, port);
                     break;
                 case 165:
-                    OnRecordA(lv_e, lv_r, lv_x, lv_y, A_1, A_2);
+                    OnRecordA(lv_e, lv_r, lv_x, lv_y, address, port);
                     break;
                 case 164:
                 case 167:
                     if (lv_bz == 0) {
-                        OnPageRecord(lv_r, lv_s, lv_t, lv_u, lv_v, lv_by, A_1, A_2);
+                        OnPageRecord(lv_r, lv_s, lv_t, lv_u, lv_v, lv_by, address, port);
                     }
                     else {
                         // Fields that only the version-0 layout carries are passed as empty
                         // strings and 0.
                         OnPageRecord(lv_r, StringValue.FromText(""),
                             StringValue.FromText(""), lv_av,
-                            lv_w, 0, A_1, A_2);
+                            lv_w, 0, address, port);
                     }
                     break;
             }
@@ -708,26 +708,26 @@ internal class TapPagerCodec : UdpSocket
         }
     }
 
-    private static byte[] FormatNumber(ulong A_0)
+    private static byte[] FormatNumber(ulong value)
     {
         // The unsigned overload keeps values above the int range as positive text.
-        byte[] ret = MimeHeaderCodec.ToDefaultBytes(StringValue.FromText(A_0.ToString()));
+        byte[] ret = MimeHeaderCodec.ToDefaultBytes(StringValue.FromText(value.ToString()));
         return ret;
     }
 
-    private static byte[] FormatNumber(long A_0)
+    private static byte[] FormatNumber(long value)
     {
-        byte[] ret = MimeHeaderCodec.ToDefaultBytes(StringValue.FromText(A_0.ToString()));
+        byte[] ret = MimeHeaderCodec.ToDefaultBytes(StringValue.FromText(value.ToString()));
         return ret;
     }
 
     /// <summary>
     /// Parses decimal text back into a number. A FormatException is rethrown as a CoreException.
     /// </summary>
-    private static long ParseNumber(byte[] A_0)
+    private static long ParseNumber(byte[] text)
     {
         try {
-            return long.Parse(StringValue.ToNativeString(MimeHeaderCodec.ToUtf8String(A_0)));
+            return long.Parse(StringValue.ToNativeString(MimeHeaderCodec.ToUtf8String(text)));
         }
         catch (System.FormatException nfe) {
             throw new CoreException(nfe);
@@ -792,15 +792,15 @@ internal class TapPagerCodec : UdpSocket
         return ret;
     }
 
-    internal void ReadPacket(BerBuffer A_0)
+    internal void ReadPacket(BerBuffer fieldList)
     {
         // Reads at most 64 fields and leaves lineCount at the number read. Slots past that count
         // keep older contents, but the getters hide them.
         for (lineCount = 0; lineCount < 64; lineCount++) {
             BerBuffer lv_i;
             try {
-                A_0.ReadTagged(lineCount);
-                lv_i = A_0.contentBuffer;
+                fieldList.ReadTagged(lineCount);
+                lv_i = fieldList.contentBuffer;
             }
             catch (CoreException nse) {
                 // Code 447 ends the list, and any other error aborts the whole parse.
@@ -857,48 +857,48 @@ internal class TapPagerCodec : UdpSocket
         }
     }
 
-    public virtual void OnData(byte[] A_0, StringValue A_1)
+    public virtual void OnData(byte[] data, StringValue source)
     {
         if (this.listener != null) {
-            listener.OnData(A_0, A_1);
+            listener.OnData(data, source);
         }
     }
 
-    public virtual void OnRecordB(int A_0, StringValue A_1, int A_2, int A_3,
-        StringValue A_4, int A_5)
+    public virtual void OnRecordB(int receivedCounter, StringValue receivedScope, int receivedSequence, int receivedMessageNumber,
+        StringValue address, int port)
     {
         if (this.listener != null) {
-            listener.OnRecordB(A_0, A_1, A_2, A_3, A_4, A_5);
+            listener.OnRecordB(receivedCounter, receivedScope, receivedSequence, receivedMessageNumber, address, port);
         }
     }
 
-    public virtual void OnRecordA(int A_0, StringValue A_1, int A_2, int A_3,
-        StringValue A_4, int A_5)
+    public virtual void OnRecordA(int receivedCounter, StringValue receivedScope, int receivedStatus, int receivedIndex,
+        StringValue address, int port)
     {
         if (this.listener != null) {
-            listener.OnRecordA(A_0, A_1, A_2, A_3, A_4, A_5);
+            listener.OnRecordA(receivedCounter, receivedScope, receivedStatus, receivedIndex, address, port);
         }
     }
 
-    public virtual void OnRecordC(int A_0, StringValue A_1, StringValue A_2, int A_3)
+    public virtual void OnRecordC(int receivedCounter, StringValue receivedScope, StringValue address, int port)
     {
         if (this.listener != null) {
-            listener.OnRecordC(A_0, A_1, A_2, A_3);
+            listener.OnRecordC(receivedCounter, receivedScope, address, port);
         }
     }
 
-    public virtual void OnRecordD(int A_0, StringValue A_1, StringValue A_2, int A_3)
+    public virtual void OnRecordD(int receivedCounter, StringValue receivedScope, StringValue address, int port)
     {
         if (this.listener != null) {
-            listener.OnRecordD(A_0, A_1, A_2, A_3);
+            listener.OnRecordD(receivedCounter, receivedScope, address, port);
         }
     }
 
-    public virtual void OnRecordE(int A_0, StringValue A_1, int A_2, int A_3,
-        StringValue A_4, int A_5)
+    public virtual void OnRecordE(int receivedCounter, StringValue receivedScope, int receivedSequence, int receivedMessageNumber,
+        StringValue address, int port)
     {
         if (this.listener != null) {
-            listener.OnRecordE(A_0, A_1, A_2, A_3, A_4, A_5);
+            listener.OnRecordE(receivedCounter, receivedScope, receivedSequence, receivedMessageNumber, address, port);
         }
     }
 
@@ -909,24 +909,24 @@ internal class TapPagerCodec : UdpSocket
         }
     }
 
-    public virtual void OnRecordF(int A_0, StringValue A_1, StringValue A_2, int A_3)
+    public virtual void OnRecordF(int receivedCounter, StringValue receivedScope, StringValue address, int port)
     {
         if (this.listener != null) {
-            listener.OnRecordF(A_0, A_1, A_2, A_3);
+            listener.OnRecordF(receivedCounter, receivedScope, address, port);
         }
     }
 
-    public virtual void OnPageRecord(StringValue A_0, StringValue A_1, StringValue A_2, int A_3, int A_4, int A_5, StringValue A_6, int A_7)
+    public virtual void OnPageRecord(StringValue receivedScope, StringValue receivedRecipient, StringValue receivedSender, int receivedReservedA, int receivedReservedB, int receivedReservedC, StringValue address, int port)
     {
         if (this.listener != null) {
-            listener.OnPageRecord(A_0, A_1, A_2, A_3, A_4, A_5, A_6, A_7);
+            listener.OnPageRecord(receivedScope, receivedRecipient, receivedSender, receivedReservedA, receivedReservedB, receivedReservedC, address, port);
         }
     }
 
-    public override void OnError(CoreException A_0)
+    public override void OnError(CoreException error)
     {
         if (this.listener != null) {
-            listener.OnError(A_0.GetCode(), A_0.GetMessage());
+            listener.OnError(error.GetCode(), error.GetMessage());
         }
     }
 }
@@ -956,10 +956,10 @@ internal class SnppClient : ConnectionBase
     private int currentAction = 0;
     private ISnppListener listener = null;
 
-    public SnppClient(object A_0, object A_1) : base(A_0, A_1)
+    public SnppClient(object owner, object context) : base(owner, context)
     {
-        if (A_0 is ISnppListener) {
-            listener = (ISnppListener)A_0;
+        if (owner is ISnppListener) {
+            listener = (ISnppListener)owner;
         }
 
         this.SetLineTerminator(ComponentBase.CrLfPattern);
@@ -997,12 +997,12 @@ internal class SnppClient : ConnectionBase
     /// A null command skips the outgoing status event. EnsureConnected uses null to read the first
     /// reply after connecting.
     /// </summary>
-    internal void SendCommand(StringValue A_0)
+    internal void SendCommand(StringValue command)
     {
-        if (A_0 != null) {
-            this.OnStatus(0, A_0);
+        if (command != null) {
+            this.OnStatus(0, command);
         }
-        this.SendPrefixed(A_0, ComponentBase.NewLine);
+        this.SendPrefixed(command, ComponentBase.NewLine);
 
         bool failed = false;
         for (;;) {
@@ -1097,16 +1097,16 @@ internal class SnppClient : ConnectionBase
         }
     }
 
-    public void Run(int A_0)
+    public void Run(int action)
     {
-        this.PerformAction(A_0);
+        this.PerformAction(action);
     }
 
-    private void PerformAction(int A_0)
+    private void PerformAction(int action)
     {
         // Action 0 cancels without taking the lock or the busy check, so it can interrupt an
         // action that is running.
-        if (A_0 == 0) {
+        if (action == 0) {
             this.CancelOperation();
         }
         else {
@@ -1117,7 +1117,7 @@ internal class SnppClient : ConnectionBase
                     throw new CoreException(323);
                 }
                 this.ResetTicks();
-                currentAction = A_0;
+                currentAction = action;
             }
             finally {
                 ThreadLockHelper.ReleaseLock(LockObject);
@@ -1125,7 +1125,7 @@ internal class SnppClient : ConnectionBase
 
             try {
                 try {
-                    switch (A_0) {
+                    switch (action) {
                         case 3:
                             this.EnsureConnected();
                             this.SendPageCommands();
@@ -1190,9 +1190,9 @@ internal class SnppClient : ConnectionBase
         return ret;
     }
 
-    public void WriteRaw(StringValue A_0)
+    public void WriteRaw(StringValue value)
     {
-        this.SetDestinationHost(A_0);
+        this.SetDestinationHost(value);
     }
 
     public int ReplyCode()
@@ -1201,9 +1201,9 @@ internal class SnppClient : ConnectionBase
         return ret;
     }
 
-    public void Timeout(int A_0)
+    public void Timeout(int value)
     {
-        SetDestinationPort(A_0);
+        SetDestinationPort(value);
     }
 
     public StringValue PagerNumber()
@@ -1212,9 +1212,9 @@ internal class SnppClient : ConnectionBase
         return ret;
     }
 
-    public void SetPagerNumber(StringValue A_0)
+    public void SetPagerNumber(StringValue value)
     {
-        this.pagerNumber = A_0 != null ? A_0 : ComponentBase.EmptyBuffer;
+        this.pagerNumber = value != null ? value : ComponentBase.EmptyBuffer;
     }
 
     public StringValue MessageText()
@@ -1223,9 +1223,9 @@ internal class SnppClient : ConnectionBase
         return ret;
     }
 
-    public void SetMessageText(StringValue A_0)
+    public void SetMessageText(StringValue value)
     {
-        this.messageText = A_0 != null ? A_0 : ComponentBase.EmptyBuffer;
+        this.messageText = value != null ? value : ComponentBase.EmptyBuffer;
     }
 
     public StringValue CallbackNumber()
@@ -1234,23 +1234,23 @@ internal class SnppClient : ConnectionBase
         return ret;
     }
 
-    public void ExtractBody(StringValue A_0)
+    public void ExtractBody(StringValue value)
     {
-        callbackNumber = A_0 != null ? A_0 : ComponentBase.EmptyBuffer;
+        callbackNumber = value != null ? value : ComponentBase.EmptyBuffer;
     }
 
-    public void SetPendingData(StringValue A_0)
+    public void SetPendingData(StringValue value)
     {
-        pendingData = A_0 != null ? A_0 : ComponentBase.EmptyBuffer;
+        pendingData = value != null ? value : ComponentBase.EmptyBuffer;
         // Storing the data sends it at once as a command when it is non-empty. This fails with 323
         // while another action is running.
         this.PerformAction(5);
     }
 
-    public override void NotifyConnectResult(CoreException A_0)
+    public override void NotifyConnectResult(CoreException error)
     {
-        base.NotifyConnectResult(A_0);
-        if ((object)A_0 == null) {
+        base.NotifyConnectResult(error);
+        if ((object)error == null) {
             this.OnStatus(2, StringValue.FromText("Connected."));
         }
         else {
@@ -1260,10 +1260,10 @@ internal class SnppClient : ConnectionBase
         }
     }
 
-    public override void NotifyDisconnect(CoreException A_0)
+    public override void NotifyDisconnect(CoreException error)
     {
-        base.NotifyDisconnect(A_0);
-        if ((object)A_0 == null) {
+        base.NotifyDisconnect(error);
+        if ((object)error == null) {
             this.OnStatus(2, StringValue.FromText("Disconnected."));
         }
         else {
@@ -1271,17 +1271,17 @@ internal class SnppClient : ConnectionBase
         }
     }
 
-    public virtual void OnStatus(int A_0, StringValue A_1)
+    public virtual void OnStatus(int direction, StringValue message)
     {
         if (this.listener != null) {
-            listener.OnStatus(A_0, A_1);
+            listener.OnStatus(direction, message);
         }
     }
 
-    public override void NotifyError(CoreException A_0)
+    public override void NotifyError(CoreException error)
     {
         if (this.listener != null) {
-            listener.OnError(A_0.GetCode(), A_0.GetMessage());
+            listener.OnError(error.GetCode(), error.GetMessage());
         }
     }
 }

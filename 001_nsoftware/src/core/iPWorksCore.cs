@@ -69,11 +69,11 @@ namespace nsoftware.core
 
 		private StringValue lastHeaderName = StringValue.FromText("");
 
-		public Pop3Client(object A_0, object A_1) : base(A_0, A_1)
+		public Pop3Client(object owner, object context) : base(owner, context)
 		{
-			if (A_0 is ac)
+			if (owner is ac)
 			{
-				this.pop3Events = (ac)A_0;
+				this.pop3Events = (ac)owner;
 			}
 
 			this.SetInitialData(ComponentBase.CrLfPattern);
@@ -82,7 +82,7 @@ namespace nsoftware.core
 			{
 				this.SetSendTimeout(20000);
 				this.SetBufferSize(20000);
-				SetDestinationPort(A_0 is MessageSource ? 995 : 110);
+				SetDestinationPort(owner is MessageSource ? 995 : 110);
 			}
 			catch (CoreException)
 			{
@@ -119,13 +119,13 @@ namespace nsoftware.core
 			this.ExecuteAction(3);
 		}
 
-		private void SendCommand(StringValue A_0)
+		private void SendCommand(StringValue command)
 		{
-			if (A_0 != null)
+			if (command != null)
 			{
-				RaiseStatus(0, A_0.StartsWithText("PASS ") ? StringValue.FromText("PASS ********") : A_0);
+				RaiseStatus(0, command.StartsWithText("PASS ") ? StringValue.FromText("PASS ********") : command);
 			}
-			SendPrefixed(A_0, ComponentBase.NewLine);
+			SendPrefixed(command, ComponentBase.NewLine);
 			RaiseStatus(1, receivedData);
 			if (!receivedData.StartsWithText("+"))
 			{
@@ -270,14 +270,14 @@ namespace nsoftware.core
 			Timeouts.ResetMode();
 		}
 
-		public void ExecuteAction(int A_0)
+		public void ExecuteAction(int action)
 		{
-			Run(A_0);
+			Run(action);
 		}
 
-		private void Run(int A_0)
+		private void Run(int action)
 		{
-			if (A_0 == 0)
+			if (action == 0)
 			{
 				CancelOperation();
 				return;
@@ -287,7 +287,7 @@ namespace nsoftware.core
 			{
 				if (currentAction != 0) throw new CoreException(174);
 				ResetTicks();
-				currentAction = A_0;
+				currentAction = action;
 			}
 			finally
 			{
@@ -298,7 +298,7 @@ namespace nsoftware.core
 			{
 				try
 				{
-					int keyCondition = A_0;
+					int keyCondition = action;
 					switch (keyCondition)
 					{
 						case 1:
@@ -402,9 +402,9 @@ namespace nsoftware.core
 			return retVal;
 		}
 
-		public void WriteText(StringValue A_0)
+		public void WriteText(StringValue value)
 		{
-			SetDestinationHost(A_0);
+			SetDestinationHost(value);
 		}
 
 		public int GetStatusCode()
@@ -414,9 +414,9 @@ namespace nsoftware.core
 			return retVal;
 		}
 
-		public void SetTimeout2(int A_0)
+		public void SetTimeout2(int value)
 		{
-			SetDestinationPort(A_0);
+			SetDestinationPort(value);
 		}
 
 		public StringValue GetUserName5()
@@ -426,9 +426,9 @@ namespace nsoftware.core
 			return retVal;
 		}
 
-		public void SetUserName5(StringValue A_0)
+		public void SetUserName5(StringValue value)
 		{
-			userName = (A_0 != null) ? A_0 : ComponentBase.EmptyBuffer;
+			userName = (value != null) ? value : ComponentBase.EmptyBuffer;
 		}
 
 		public StringValue GetPassword5()
@@ -438,9 +438,9 @@ namespace nsoftware.core
 			return retVal;
 		}
 
-		public void SetPassword5(StringValue A_0)
+		public void SetPassword5(StringValue value)
 		{
-			password = (A_0 != null) ? A_0 : ComponentBase.EmptyBuffer;
+			password = (value != null) ? value : ComponentBase.EmptyBuffer;
 		}
 
 		public StringValue GetUniqueId()
@@ -498,12 +498,12 @@ namespace nsoftware.core
 			return retVal;
 		}
 
-		public void SetMessageNumber(int A_0)
+		public void SetMessageNumber(int value)
 		{
 			ThreadLockHelper.AcquireLock(LockObject);
 			try
 			{
-				messageNumber = (A_0 < 1) ? 1 : A_0;
+				messageNumber = (value < 1) ? 1 : value;
 				messageBuffer = null;
 				bodyBuffer = null;
 			}
@@ -542,14 +542,14 @@ namespace nsoftware.core
 			return retVal;
 		}
 
-		public void SetTopLines(int A_0)
+		public void SetTopLines(int value)
 		{
-			topLines = (A_0 > 0) ? A_0 : 0;
+			topLines = (value > 0) ? value : 0;
 		}
 
-		public void SendCustomCommand(StringValue A_0)
+		public void SendCustomCommand(StringValue command)
 		{
-			customCommand = (A_0 != null) ? A_0 : ComponentBase.EmptyBuffer;
+			customCommand = (command != null) ? command : ComponentBase.EmptyBuffer;
 			Run(6);
 		}
 
@@ -599,9 +599,9 @@ namespace nsoftware.core
 			return retVal;
 		}
 
-		internal void SetMessageText(StringValue A_0)
+		internal void SetMessageText(StringValue text)
 		{
-			messageBuffer = new ByteBuilder(StringValue.ToNativeString(A_0));
+			messageBuffer = new ByteBuilder(StringValue.ToNativeString(text));
 		}
 
 		internal StringValue GetBodyText()
@@ -610,9 +610,9 @@ namespace nsoftware.core
 			return retVal;
 		}
 
-		internal void SetMessageBytes(byte[] A_0)
+		internal void SetMessageBytes(byte[] data)
 		{
-			bodyBuffer = new ByteBuffer().SetBuffer(A_0);
+			bodyBuffer = new ByteBuffer().SetBuffer(data);
 		}
 
 		internal byte[] GetMessageBytes()
@@ -621,10 +621,10 @@ namespace nsoftware.core
 			return retVal;
 		}
 
-		public override void NotifyConnectResult(CoreException A_0)
+		public override void NotifyConnectResult(CoreException error)
 		{
-			base.NotifyConnectResult(A_0);
-			if (A_0 == null)
+			base.NotifyConnectResult(error);
+			if (error == null)
 			{
 				RaiseStatus(2, StringValue.FromText("Connected."));
 			}
@@ -634,10 +634,10 @@ namespace nsoftware.core
 			}
 		}
 
-		public override void NotifyDisconnect(CoreException A_0)
+		public override void NotifyDisconnect(CoreException error)
 		{
-			base.NotifyDisconnect(A_0);
-			if (A_0 == null)
+			base.NotifyDisconnect(error);
+			if (error == null)
 			{
 				RaiseStatus(2, StringValue.FromText("Disonnected."));
 			}
@@ -647,20 +647,20 @@ namespace nsoftware.core
 			}
 		}
 
-		public override void NotifyData(byte[] A_0, bool A_1)
+		public override void NotifyData(byte[] data, bool lineComplete)
 		{
 			switch (receiveState)
 			{
 				case 0:
 				{
-					base.NotifyData(A_0, A_1);
+					base.NotifyData(data, lineComplete);
 				}
 				break;
 				case 1:
 				{
-					if (A_1)
+					if (lineComplete)
 					{
-						if (A_0.Length == 0)
+						if (data.Length == 0)
 						{
 							if (filePath.Length() > 0)
 							{
@@ -680,7 +680,7 @@ namespace nsoftware.core
 						}
 						else
 						{
-							StringValue line = MimeHeaderCodec.ToAsciiString(A_0);
+							StringValue line = MimeHeaderCodec.ToAsciiString(data);
 							StringValue name = HeaderParser.ExtractHeaderName(line);
 							StringValue value = HeaderParser.ExtractHeaderValue(line);
 							if (name.Length() > 0)
@@ -716,8 +716,8 @@ namespace nsoftware.core
 				break;
 				case 2:
 				{
-					int length = A_0.Length;
-					if (atLineStart && length > 0 && A_0[0] == 46)
+					int length = data.Length;
+					if (atLineStart && length > 0 && data[0] == 46)
 					{
 						length--;
 						if (length == 0)
@@ -730,21 +730,21 @@ namespace nsoftware.core
 
 							break;
 						}
-						byte[] original = A_0;
-						A_0 = new byte[length];
-						SystemHelper.CopyArray(original, 1, A_0, 0, length);
+						byte[] original = data;
+						data = new byte[length];
+						SystemHelper.CopyArray(original, 1, data, 0, length);
 					}
-					atLineStart = A_1;
+					atLineStart = lineComplete;
 
 					bytesRead += length;
-					if (A_1)
+					if (lineComplete)
 					{
 						bytesRead += 2;
 					}
 
 					try
 					{
-						base.WriteToFile(A_0, A_1 ? ComponentBase.CrLfPattern : ComponentBase.EmptyBytes);
+						base.WriteToFile(data, lineComplete ? ComponentBase.CrLfPattern : ComponentBase.EmptyBytes);
 					}
 					catch (CoreException e)
 					{
@@ -753,27 +753,27 @@ namespace nsoftware.core
 
 					if (bodyBuffer != null)
 					{
-						bodyBuffer.Append(A_0).Append(A_1 ? ComponentBase.CrLfPattern : ComponentBase.EmptyBytes);
+						bodyBuffer.Append(data).Append(lineComplete ? ComponentBase.CrLfPattern : ComponentBase.EmptyBytes);
 					}
 
 					if (Timeouts.GetEncodingCharset().Length() > 0)
 					{
-						A_0 = MimeHeaderCodec.ToDefaultBytes(Timeouts.DecodeBytes(A_0));
+						data = MimeHeaderCodec.ToDefaultBytes(Timeouts.DecodeBytes(data));
 					}
-					this.RaiseDataBlock(bytesRead, A_0, A_1);
+					this.RaiseDataBlock(bytesRead, data, lineComplete);
 				}
 				break;
 			}
 		}
 
-		public virtual void RaiseStatus(int A_0, StringValue A_1)
+		public virtual void RaiseStatus(int direction, StringValue message)
 		{
 			ThreadLockHelper.AcquireLock(LockObject);
 			try
 			{
 				if (PendingError == null && pop3Events != null)
 				{
-					pop3Events.b(A_0, A_1);
+					pop3Events.b(direction, message);
 				}
 			}
 			finally
@@ -782,14 +782,14 @@ namespace nsoftware.core
 			}
 		}
 
-		public virtual void RaiseHeaderField(StringValue A_0, StringValue A_1)
+		public virtual void RaiseHeaderField(StringValue field, StringValue value)
 		{
 			ThreadLockHelper.AcquireLock(LockObject);
 			try
 			{
 				if (PendingError == null && pop3Events != null)
 				{
-					pop3Events.a(A_0, A_1);
+					pop3Events.a(field, value);
 				}
 			}
 			finally
@@ -814,11 +814,11 @@ namespace nsoftware.core
 			}
 		}
 
-		public virtual void RaiseDataBlock(int A_0, byte[] A_1, bool A_2)
+		public virtual void RaiseDataBlock(int bytesTransferred, byte[] data, bool lineComplete)
 		{
 			if (PendingError == null && pop3Events != null)
 			{
-				pop3Events.a(A_0, A_1, A_2);
+				pop3Events.a(bytesTransferred, data, lineComplete);
 			}
 		}
 
@@ -838,11 +838,11 @@ namespace nsoftware.core
 			}
 		}
 
-		public override void NotifyError(CoreException A_0)
+		public override void NotifyError(CoreException error)
 		{
 			if (PendingError == null && pop3Events != null)
 			{
-				pop3Events.a(A_0.b(), A_0.c());
+				pop3Events.a(error.b(), error.c());
 			}
 		}
 	}
@@ -877,11 +877,11 @@ namespace nsoftware.core
 
 		private int activeAction = 0;
 
-		public RemoteFileUploader(object A_0, object A_1) : base(A_1)
+		public RemoteFileUploader(object owner, object context) : base(context)
 		{
-			if (A_0 is a)
+			if (owner is a)
 			{
-				transferSink = (a)A_0;
+				transferSink = (a)owner;
 			}
 		}
 
@@ -912,9 +912,9 @@ namespace nsoftware.core
 			return retVal;
 		}
 
-		public void SetPermissions(StringValue A_0)
+		public void SetPermissions(StringValue value)
 		{
-			permissions = (A_0 != null) ? A_0 : ComponentBase.EmptyBuffer;
+			permissions = (value != null) ? value : ComponentBase.EmptyBuffer;
 		}
 
 		public StringValue GetRemotePath()
@@ -923,9 +923,9 @@ namespace nsoftware.core
 			return retVal;
 		}
 
-		public void ExtractBody(StringValue A_0)
+		public void ExtractBody(StringValue value)
 		{
-			remotePath = (A_0 != null) ? A_0 : ComponentBase.EmptyBuffer;
+			remotePath = (value != null) ? value : ComponentBase.EmptyBuffer;
 		}
 
 		public StringValue GetRemoteStatus()
@@ -934,9 +934,9 @@ namespace nsoftware.core
 			return retVal;
 		}
 
-		public void SetRemoteStatus(StringValue A_0)
+		public void SetRemoteStatus(StringValue value)
 		{
-			SetHostname(A_0);
+			SetHostname(value);
 		}
 
 		public StringValue GetLocalStatus()
@@ -945,9 +945,9 @@ namespace nsoftware.core
 			return retVal;
 		}
 
-		public void SetLocalStatus(StringValue A_0)
+		public void SetLocalStatus(StringValue value)
 		{
-			SetDomain(A_0);
+			SetDomain(value);
 		}
 
 		public int GetMode()
@@ -956,9 +956,9 @@ namespace nsoftware.core
 			return retVal;
 		}
 
-		public void SetMode(int A_0)
+		public void SetMode(int value)
 		{
-			switch (A_0)
+			switch (value)
 			{
 				case 0:
 				{
@@ -975,17 +975,17 @@ namespace nsoftware.core
 					throw new CoreException(345);
 				}
 			}
-			mode = A_0;
+			mode = value;
 		}
 
-		public void ExecuteAction(int A_0)
+		public void ExecuteAction(int action)
 		{
-			Run(A_0);
+			Run(action);
 		}
 
-		private void Run(int A_0)
+		private void Run(int action)
 		{
-			if (A_0 == 0)
+			if (action == 0)
 			{
 				CancelOperation();
 				return;
@@ -995,7 +995,7 @@ namespace nsoftware.core
 			{
 				if (activeAction != 0) throw new CoreException(9305);
 				ResetTicks();
-				activeAction = A_0;
+				activeAction = action;
 			}
 			finally
 			{
@@ -1019,7 +1019,7 @@ namespace nsoftware.core
 					SetInitialData(ComponentBase.LfByte);
 					remaining = -1;
 
-					switch (A_0)
+					switch (action)
 					{
 						case 1:
 						{
@@ -1129,23 +1129,23 @@ namespace nsoftware.core
 			}
 		}
 
-		public override void NotifyData(byte[] A_0, bool A_1)
+		public override void NotifyData(byte[] data, bool lineComplete)
 		{
 			if (remaining == -1)
 			{
-				base.NotifyData(A_0, A_1);
+				base.NotifyData(data, lineComplete);
 				return;
 			}
 
-			if (A_0.Length > remaining)
+			if (data.Length > remaining)
 			{
 				byte[] part = new byte[remaining];
-				SystemHelper.CopyArray(A_0, 0, part, 0, remaining);
-				A_0 = part;
+				SystemHelper.CopyArray(data, 0, part, 0, remaining);
+				data = part;
 			}
 			try
 			{
-				outputFile.Write(A_0);
+				outputFile.Write(data);
 			}
 			catch (IOException)
 			{
@@ -1163,7 +1163,7 @@ namespace nsoftware.core
 				return;
 			}
 
-			remaining -= A_0.Length;
+			remaining -= data.Length;
 			if (transferSink != null && size > 0)
 			{
 				transferSink.a((int)((long)(size - remaining) * 100 / size));
@@ -1187,9 +1187,9 @@ namespace nsoftware.core
 			}
 		}
 
-		public override void OnPayload(byte[] A_0, bool A_1)
+		public override void OnPayload(byte[] data, bool lineComplete)
 		{
-			errorBuffer.Append(A_0);
+			errorBuffer.Append(data);
 		}
 
 		internal override bool UsesReservedPorts()
@@ -1197,22 +1197,22 @@ namespace nsoftware.core
 			return mode == 1;
 		}
 
-		public override void OnPacket(int A_0, byte[] A_1)
+		public override void OnPacket(int count, byte[] data)
 		{
 			if (transferSink != null && size > 0)
 			{
-				transferSink.a((int)((long)A_0 * 100 / size));
+				transferSink.a((int)((long)count * 100 / size));
 			}
 		}
 
-		public override void NotifyConnectResult(CoreException A_0)
+		public override void NotifyConnectResult(CoreException error)
 		{
-			base.NotifyConnectResult(A_0);
+			base.NotifyConnectResult(error);
 			if (transferSink != null)
 			{
-				if (A_0 != null)
+				if (error != null)
 				{
-					transferSink.a(A_0.b(), A_0.c());
+					transferSink.a(error.b(), error.c());
 				}
 				else
 				{
@@ -1221,14 +1221,14 @@ namespace nsoftware.core
 			}
 		}
 
-		public override void NotifyDisconnect(CoreException A_0)
+		public override void NotifyDisconnect(CoreException error)
 		{
-			base.NotifyDisconnect(A_0);
+			base.NotifyDisconnect(error);
 			if (transferSink != null)
 			{
-				if (A_0 != null)
+				if (error != null)
 				{
-					transferSink.b(A_0.b(), A_0.c());
+					transferSink.b(error.b(), error.c());
 				}
 				else
 				{
@@ -1237,11 +1237,11 @@ namespace nsoftware.core
 			}
 		}
 
-		public override void NotifyError(CoreException A_0)
+		public override void NotifyError(CoreException error)
 		{
 			if (transferSink != null)
 			{
-				transferSink.c(A_0.b(), A_0.c());
+				transferSink.c(error.b(), error.c());
 			}
 		}
 	}
@@ -1260,18 +1260,18 @@ namespace nsoftware.core
 
 		private static byte LineFeed = 10;
 
-		internal DotUnstuffingStream(string A_0) : base(StringValue.FromText(A_0), StringValue.FromText("r"))
+		internal DotUnstuffingStream(string path) : base(StringValue.FromText(path), StringValue.FromText("r"))
 		{
 		}
 
-		public override int Read2(byte[] A_0, int A_1, int A_2)
+		public override int Read2(byte[] destination, int offset, int length)
 		{
-			if (A_2 > count)
+			if (length > count)
 			{
 				byte[] previous = buffer;
-				buffer = new byte[A_2];
+				buffer = new byte[length];
 				SystemHelper.CopyArray(previous, position, buffer, 0, count);
-				int read = base.Read2(buffer, count, A_2 - count);
+				int read = base.Read2(buffer, count, length - count);
 				if (read == -1)
 				{
 					if (count == 0)
@@ -1288,17 +1288,17 @@ namespace nsoftware.core
 
 			int written = 0;
 			int end = position + count;
-			while (written < A_2 && position < end)
+			while (written < length && position < end)
 			{
 				if (buffer[position] == Dot && atLineStart)
 				{
-					A_0[written++] = Dot;
+					destination[written++] = Dot;
 					atLineStart = false;
 				}
 				else
 				{
 					atLineStart = buffer[position] == LineFeed;
-					A_0[written++] = buffer[position++];
+					destination[written++] = buffer[position++];
 				}
 			}
 			count = end - position;
@@ -1312,11 +1312,11 @@ namespace nsoftware.core
 
 		private IRexecEvents rexecEvents = null;
 
-		public ClientEventRelay(object A_0, object A_1) : base(A_1)
+		public ClientEventRelay(object owner, object context) : base(context)
 		{
-			if (A_0 is IRexecEvents)
+			if (owner is IRexecEvents)
 			{
-				rexecEvents = (IRexecEvents)A_0;
+				rexecEvents = (IRexecEvents)owner;
 			}
 
 			try
@@ -1335,9 +1335,9 @@ namespace nsoftware.core
 			return retVal;
 		}
 
-		public void ExtractBody(StringValue A_0)
+		public void ExtractBody(StringValue value)
 		{
-			SetHostname(A_0);
+			SetHostname(value);
 		}
 
 		public StringValue GetDataLine()
@@ -1347,19 +1347,19 @@ namespace nsoftware.core
 			return retVal;
 		}
 
-		public void SetDataLine(StringValue A_0)
+		public void SetDataLine(StringValue value)
 		{
-			SetDomain(A_0);
+			SetDomain(value);
 		}
 
-		public override void NotifyConnectResult(CoreException A_0)
+		public override void NotifyConnectResult(CoreException error)
 		{
-			base.NotifyConnectResult(A_0);
+			base.NotifyConnectResult(error);
 			if (rexecEvents != null)
 			{
-				if (A_0 != null)
+				if (error != null)
 				{
-					rexecEvents.a(A_0.b(), A_0.c());
+					rexecEvents.a(error.b(), error.c());
 				}
 				else
 				{
@@ -1368,14 +1368,14 @@ namespace nsoftware.core
 			}
 		}
 
-		public override void NotifyDisconnect(CoreException A_0)
+		public override void NotifyDisconnect(CoreException error)
 		{
-			base.NotifyDisconnect(A_0);
+			base.NotifyDisconnect(error);
 			if (rexecEvents != null)
 			{
-				if (A_0 != null)
+				if (error != null)
 				{
-					rexecEvents.b(A_0.b(), A_0.c());
+					rexecEvents.b(error.b(), error.c());
 				}
 				else
 				{
@@ -1384,27 +1384,27 @@ namespace nsoftware.core
 			}
 		}
 
-		public override void OnReply(byte[] A_0, bool A_1)
+		public override void OnReply(byte[] data, bool lineComplete)
 		{
 			if (rexecEvents != null)
 			{
-				rexecEvents.b(A_0, A_1);
+				rexecEvents.b(data, lineComplete);
 			}
 		}
 
-		public override void OnPayload(byte[] A_0, bool A_1)
+		public override void OnPayload(byte[] data, bool lineComplete)
 		{
 			if (rexecEvents != null)
 			{
-				rexecEvents.a(A_0, A_1);
+				rexecEvents.a(data, lineComplete);
 			}
 		}
 
-		public override void NotifyError(CoreException A_0)
+		public override void NotifyError(CoreException error)
 		{
 			if (rexecEvents != null)
 			{
-				rexecEvents.c(A_0.b(), A_0.c());
+				rexecEvents.c(error.b(), error.c());
 			}
 		}
 	}
@@ -1423,15 +1423,15 @@ namespace nsoftware.core
 
 		private int headerCount;
 
-		private static bool IsWhitespace(char A_0)
+		private static bool IsWhitespace(char c)
 		{
-			bool retVal = A_0 == ' ' || A_0 == '\t';
+			bool retVal = c == ' ' || c == '\t';
 			return retVal;
 		}
 
-		public void SetHeaderText(StringValue A_0)
+		public void SetHeaderText(StringValue value)
 		{
-			headerText = A_0;
+			headerText = value;
 		}
 
 		public int GetHeaderCount()
@@ -1440,15 +1440,15 @@ namespace nsoftware.core
 			return retVal;
 		}
 
-		public StringValue GetHeaderName(int A_0)
+		public StringValue GetHeaderName(int index)
 		{
-			StringValue retVal = headerNames[A_0];
+			StringValue retVal = headerNames[index];
 			return retVal;
 		}
 
-		public StringValue GetHeaderValue(int A_0)
+		public StringValue GetHeaderValue(int index)
 		{
-			StringValue retVal = headerValues[A_0];
+			StringValue retVal = headerValues[index];
 			return retVal;
 		}
 
@@ -1489,22 +1489,22 @@ namespace nsoftware.core
 			}
 		}
 
-		internal static StringValue ReadFoldedLineAt(StringValue A_0, int A_1)
+		internal static StringValue ReadFoldedLineAt(StringValue text, int offset)
 		{
 			StringValue line = StringValue.FromText("");
-			while (A_1 < A_0.Length())
+			while (offset < text.Length())
 			{
-				int end = A_0.IndexOfTextFrom("\r\n", A_1);
+				int end = text.IndexOfTextFrom("\r\n", offset);
 				if (end == -1)
 				{
-					line = StringValue.Concat(line, StringValue.FromText(A_0.SubstringFrom(A_1)));
+					line = StringValue.Concat(line, StringValue.FromText(text.SubstringFrom(offset)));
 				}
 				else
 				{
-					line = StringValue.Concat(line, StringValue.FromText(A_0.SubstringRange(A_1, end)));
+					line = StringValue.Concat(line, StringValue.FromText(text.SubstringRange(offset, end)));
 				}
-				A_1 = (end == -1) ? A_0.Length() : end + 2;
-				if (A_1 == A_0.Length() || !IsWhitespace(A_0.CharAt(A_1)))
+				offset = (end == -1) ? text.Length() : end + 2;
+				if (offset == text.Length() || !IsWhitespace(text.CharAt(offset)))
 				{
 					return line;
 				}
@@ -1512,36 +1512,36 @@ namespace nsoftware.core
 			return line;
 		}
 
-		internal static StringValue ExtractHeaderName(StringValue A_0)
+		internal static StringValue ExtractHeaderName(StringValue line)
 		{
 			StringValue retVal;
-			if (A_0.Length() == 0 || A_0.StartsWithText(" ") || A_0.StartsWithText("\t"))
+			if (line.Length() == 0 || line.StartsWithText(" ") || line.StartsWithText("\t"))
 			{
 				retVal = StringValue.FromText("");
 			}
 			else
 			{
-				int colon = A_0.IndexOfChar(':');
+				int colon = line.IndexOfChar(':');
 				if (colon == -1)
 				{
-					colon = A_0.Length();
+					colon = line.Length();
 				}
-				retVal = StringValue.FromText(A_0.SubstringRange(0, colon));
+				retVal = StringValue.FromText(line.SubstringRange(0, colon));
 			}
 			return retVal;
 		}
 
-		internal static StringValue ExtractHeaderValue(StringValue A_0)
+		internal static StringValue ExtractHeaderValue(StringValue line)
 		{
 			StringValue retVal;
-			if (A_0.StartsWithText(" ") || A_0.StartsWithText("\t"))
+			if (line.StartsWithText(" ") || line.StartsWithText("\t"))
 			{
-				retVal = StringValue.FromText(A_0.SubstringFrom(1));
+				retVal = StringValue.FromText(line.SubstringFrom(1));
 			}
 			else
 			{
-				int colon = A_0.IndexOfChar(':');
-				retVal = StringValue.FromText((colon == -1 || colon + 2 > A_0.Length()) ? "" : A_0.SubstringFrom(colon + 2));
+				int colon = line.IndexOfChar(':');
+				retVal = StringValue.FromText((colon == -1 || colon + 2 > line.Length()) ? "" : line.SubstringFrom(colon + 2));
 			}
 			return retVal;
 		}
@@ -1553,11 +1553,11 @@ namespace nsoftware.core
 
 		private IRshellEvents rshellEvents = null;
 
-		public ServerEventRelay(object A_0, object A_1) : base(A_1)
+		public ServerEventRelay(object owner, object context) : base(context)
 		{
-			if (A_0 is IRshellEvents)
+			if (owner is IRshellEvents)
 			{
-				rshellEvents = (IRshellEvents)A_0;
+				rshellEvents = (IRshellEvents)owner;
 			}
 
 			try
@@ -1576,13 +1576,13 @@ namespace nsoftware.core
 			return retVal;
 		}
 
-		public void SetResponseLine(StringValue A_0)
+		public void SetResponseLine(StringValue value)
 		{
 			if (GetResponseLine().Length() == 0)
 			{
-				ExtractBody(A_0);
+				ExtractBody(value);
 			}
-			SetDomain(A_0);
+			SetDomain(value);
 		}
 
 		public StringValue GetResponseLine()
@@ -1592,9 +1592,9 @@ namespace nsoftware.core
 			return retVal;
 		}
 
-		public void ExtractBody(StringValue A_0)
+		public void ExtractBody(StringValue value)
 		{
-			SetHostname(A_0);
+			SetHostname(value);
 		}
 
 		internal override bool UsesReservedPorts()
@@ -1602,14 +1602,14 @@ namespace nsoftware.core
 			return true;
 		}
 
-		public override void NotifyConnectResult(CoreException A_0)
+		public override void NotifyConnectResult(CoreException error)
 		{
-			base.NotifyConnectResult(A_0);
+			base.NotifyConnectResult(error);
 			if (rshellEvents != null)
 			{
-				if (A_0 != null)
+				if (error != null)
 				{
-					rshellEvents.a(A_0.b(), A_0.c());
+					rshellEvents.a(error.b(), error.c());
 				}
 				else
 				{
@@ -1618,14 +1618,14 @@ namespace nsoftware.core
 			}
 		}
 
-		public override void NotifyDisconnect(CoreException A_0)
+		public override void NotifyDisconnect(CoreException error)
 		{
-			base.NotifyDisconnect(A_0);
+			base.NotifyDisconnect(error);
 			if (rshellEvents != null)
 			{
-				if (A_0 != null)
+				if (error != null)
 				{
-					rshellEvents.b(A_0.b(), A_0.c());
+					rshellEvents.b(error.b(), error.c());
 				}
 				else
 				{
@@ -1634,27 +1634,27 @@ namespace nsoftware.core
 			}
 		}
 
-		public override void OnReply(byte[] A_0, bool A_1)
+		public override void OnReply(byte[] data, bool lineComplete)
 		{
 			if (rshellEvents != null)
 			{
-				rshellEvents.b(A_0, A_1);
+				rshellEvents.b(data, lineComplete);
 			}
 		}
 
-		public override void OnPayload(byte[] A_0, bool A_1)
+		public override void OnPayload(byte[] data, bool lineComplete)
 		{
 			if (rshellEvents != null)
 			{
-				rshellEvents.a(A_0, A_1);
+				rshellEvents.a(data, lineComplete);
 			}
 		}
 
-		public override void NotifyError(CoreException A_0)
+		public override void NotifyError(CoreException error)
 		{
 			if (rshellEvents != null)
 			{
-				rshellEvents.c(A_0.b(), A_0.c());
+				rshellEvents.c(error.b(), error.c());
 			}
 		}
 	}
