@@ -136,9 +136,9 @@ namespace nsoftware
 				try {
 					// Progress is forwarded to an open data connection as well as to this one.
 					if( dataConnection != null ) {
-						dataConnection.SetPercent(value);
+						dataConnection.SetTimeout(value);
 					}
-					base.SetPercent(value);
+					base.SetTimeout(value);
 				}
 				finally {
 					nsoftware.core.Interop.ThreadLockHelper.ReleaseLock( LockObject );
@@ -974,7 +974,7 @@ namespace nsoftware {
 				// Nothing is read until BeginReading turns receiving on.
 				SetKeepAlive( false );
 
-				SetPercent( ((OperationContext)client).Percent );
+				SetTimeout( ((OperationContext)client).Timeout );
 			}
 
 			internal DataConnection( FtpClient client, Socket acceptedSocket, Object context ) : base( null, acceptedSocket, context ) {
@@ -982,7 +982,7 @@ namespace nsoftware {
 				// Nothing is read until BeginReading turns receiving on.
 				SetKeepAlive( false );
 
-				SetPercent( ((OperationContext)client).Percent );
+				SetTimeout( ((OperationContext)client).Timeout );
 			}
 
 			private void BeginReading() {

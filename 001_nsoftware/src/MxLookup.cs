@@ -259,7 +259,7 @@ class MxLookup : UdpSocket {
                 throw new CoreException(530);
             }
 
-            if (Percent > 0)
+            if (Timeout > 0)
                 pendingId = this.transactionId;
         } } finally { Interop.ThreadLockHelper.ReleaseLock(LockObject);}
         this.mailHost = Interop.StringValue.FromText("");
@@ -324,7 +324,7 @@ class MxLookup : UdpSocket {
             {
             					while (IsOpen() && pendingId != 0)
             					{
-            					    int remaining = (int) ((startTime + Percent * 1000) - Interop.SystemHelper.CurrentTimeMillis());
+            					    int remaining = (int) ((startTime + Timeout * 1000) - Interop.SystemHelper.CurrentTimeMillis());
             					    if (remaining <= 0)
             						throw new CoreException(301, Interop.StringValue.FromText("Timed out."));
             					    ReportProgress(remaining);

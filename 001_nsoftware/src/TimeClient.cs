@@ -57,7 +57,7 @@ class TimeClient : UdpSocket {
         // A new request starts with no error left over from an earlier one (such as the lookup
         // of the default server in the constructor).
         PendingError = null;
-        startTime = Percent == 0 ? 0 : Interop.SystemHelper.CurrentTimeMillis();
+        startTime = Timeout == 0 ? 0 : Interop.SystemHelper.CurrentTimeMillis();
     }
     
     private void Stop()

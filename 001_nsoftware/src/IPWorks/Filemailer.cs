@@ -127,11 +127,11 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
 
     public int CharsetMode {
       get {
-        int value = obj.GetTimeout();
+        int value = obj.GetCharsetMode();
         return value;
       }
       set {
-        obj.SetTimeout(value);
+        obj.SetCharsetMode(value);
       }
     }
 
@@ -630,12 +630,12 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     [DefaultValue(0)]
     public int Timeout {
       get {
-        int value = obj.GetPercent();
+        int value = obj.GetTimeout();
         return value;
       }
       set {
         try {
-          obj.SetPercent(value);
+          obj.SetTimeout(value);
         }
         catch (nsoftware.core.CoreException e) {
           throw new IPWorksException(e);

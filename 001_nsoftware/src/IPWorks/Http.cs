@@ -240,11 +240,11 @@ namespace nsoftware.IPWorks {
 
   public int CharsetMode {
       get {
-        int result = obj.GetTimeout();
+        int result = obj.GetCharsetMode();
         return result;
       }
       set {
-        obj.SetTimeout(value);
+        obj.SetCharsetMode(value);
       }
     }
     
@@ -825,12 +825,12 @@ namespace nsoftware.IPWorks {
   [DefaultValue(0)]
   public int Timeout {
       get {
-        int result = obj.GetPercent();
+        int result = obj.GetTimeout();
         return result;
       }
       set {
         try {
-          obj.SetPercent(value);
+          obj.SetTimeout(value);
         }catch (nsoftware.core.CoreException ex) {
           throw new IPWorksException(ex);
         }

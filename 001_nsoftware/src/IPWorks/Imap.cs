@@ -481,11 +481,11 @@ namespace nsoftware.IPWorks {
 
         public int CharsetMode {
             get {
-                int retVal = obj.GetTimeout();
+                int retVal = obj.GetCharsetMode();
                 return retVal;
             }
             set {
-                obj.SetTimeout(value);
+                obj.SetCharsetMode(value);
             }
         }
 
@@ -1100,12 +1100,12 @@ namespace nsoftware.IPWorks {
         [DefaultValue(0)]
         public int Timeout {
             get {
-                int retVal = obj.GetPercent();
+                int retVal = obj.GetTimeout();
                 return retVal;
             }
             set {
                 try {
-                    obj.SetPercent(value);
+                    obj.SetTimeout(value);
                 } catch (CoreException ex) {
                     throw new IPWorksException(ex);
                 }

@@ -99,10 +99,10 @@ namespace nsoftware.IPWorks {
 		/// </summary>
 		public int CharsetMode {
 			get {
-				int value = obj.GetTimeout();
+				int value = obj.GetCharsetMode();
 				return value;
 			}
-			set { obj.SetTimeout(value); }
+			set { obj.SetCharsetMode(value); }
 		}
 
 		[System.ComponentModel.DefaultValueAttribute("")]

@@ -162,10 +162,10 @@ namespace nsoftware.IPWorks {
 		/// </summary>
 		public int CharsetMode {
 			get {
-				int value = obj.GetTimeout();
+				int value = obj.GetCharsetMode();
 				return value;
 			}
-			set { obj.SetTimeout(value); }
+			set { obj.SetCharsetMode(value); }
 		}
 
 		[System.ComponentModel.DefaultValueAttribute(true)]
@@ -535,12 +535,12 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute(0)]
 		public int Timeout {
 			get {
-				int value = obj.GetPercent();
+				int value = obj.GetTimeout();
 				return value;
 			}
 			set {
 				try {
-					obj.SetPercent(value);
+					obj.SetTimeout(value);
 				}
 				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
 			}

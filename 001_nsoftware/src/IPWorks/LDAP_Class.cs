@@ -151,11 +151,11 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 #region Indexers
 	public int CharsetMode {
 		get {
-			int value = obj.GetTimeout();
+			int value = obj.GetCharsetMode();
 			return value;
 		}
 		set {
-			obj.SetTimeout(value);
+			obj.SetCharsetMode(value);
 		}
 	}
 
@@ -767,12 +767,12 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue(0)]
 	public int Timeout {
 		get {
-			int value = obj.GetPercent();
+			int value = obj.GetTimeout();
 			return value;
 		}
 		set {
 			try {
-				obj.SetPercent(value);
+				obj.SetTimeout(value);
 			} catch(nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
 			}

@@ -172,11 +172,11 @@ public sealed partial class Mcast : System.ComponentModel.Component, nsoftware.c
 #region Indexers
 	public int CharsetMode {
 		get {
-			int value = obj.GetTimeout();
+			int value = obj.GetCharsetMode();
 			return value;
 		}
 		set {
-			obj.SetTimeout(value);
+			obj.SetCharsetMode(value);
 		}
 	}
 

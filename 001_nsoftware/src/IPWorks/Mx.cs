@@ -94,8 +94,8 @@ namespace nsoftware.IPWorks {
 		/// The setter has no try block, so a CoreException from it reaches the caller unwrapped.
 		/// </summary>
 		public int CharsetMode {
-			get { return obj.GetTimeout(); }
-			set { obj.SetTimeout(value); }
+			get { return obj.GetCharsetMode(); }
+			set { obj.SetCharsetMode(value); }
 		}
 
 		/// <summary>
@@ -188,10 +188,10 @@ namespace nsoftware.IPWorks {
 
 		[DefaultValue(0)]
 		public int Timeout {
-			get { return obj.GetPercent(); }
+			get { return obj.GetTimeout(); }
 			set {
 				try {
-					obj.SetPercent(value);
+					obj.SetTimeout(value);
 				} catch (nsoftware.core.CoreException ex) {
 					throw new IPWorksException(ex);
 				}

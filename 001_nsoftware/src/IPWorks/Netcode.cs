@@ -64,8 +64,8 @@ namespace nsoftware.IPWorks {
 		/// The setter has no try block, so a CoreException from it reaches the caller unwrapped.
 		/// </summary>
 		public int CharsetMode {
-			get { return obj.GetTimeout(); }
-			set { obj.SetTimeout(value); }
+			get { return obj.GetCharsetMode(); }
+			set { obj.SetCharsetMode(value); }
 		}
 
 		/// <summary>

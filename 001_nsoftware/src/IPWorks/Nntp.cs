@@ -511,11 +511,11 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   // This property can be used to control how character set translations are performed.
   public int CharsetMode {
     get {
-      int value = obj.GetTimeout();
+      int value = obj.GetCharsetMode();
       return value;
     }
     set {
-      obj.SetTimeout(value);
+      obj.SetCharsetMode(value);
     }
   }
   
@@ -1110,12 +1110,12 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute(0)] 
   public int Timeout {
     get {
-      int value = obj.GetPercent();
+      int value = obj.GetTimeout();
       return value;
     }
     set {
       try {
-        obj.SetPercent(value);
+        obj.SetTimeout(value);
       }catch(nsoftware.core.CoreException ex){
         throw new IPWorksException(ex);
       }
@@ -1361,11 +1361,11 @@ public sealed partial class Ping : System.ComponentModel.Component, nsoftware.co
   // This property can be used to control how character set translations are performed.
   public int CharsetMode {
     get {
-      int value = obj.GetTimeout();
+      int value = obj.GetCharsetMode();
       return value;
     }
     set {
-      obj.SetTimeout(value);
+      obj.SetCharsetMode(value);
     }
   }
   
@@ -1470,12 +1470,12 @@ public sealed partial class Ping : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute(10)] 
   public int Timeout {
     get {
-      int value = obj.GetPercent();
+      int value = obj.GetTimeout();
       return value;
     }
     set {
       try {
-        obj.SetPercent(value);
+        obj.SetTimeout(value);
       }catch(nsoftware.core.CoreException ex){
         throw new IPWorksException(ex);
       }

@@ -147,11 +147,11 @@ namespace nsoftware.IPWorks {
 		/// </summary>
 		public int CharsetMode {
 			get {
-				int retVal = obj.GetTimeout();
+				int retVal = obj.GetCharsetMode();
 				return retVal;
 			}
 			set {
-				obj.SetTimeout(value);
+				obj.SetCharsetMode(value);
 			}
 		}
 
@@ -535,12 +535,12 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValue(0)]
 		public int Timeout {
 			get {
-				int retVal = obj.GetPercent();
+				int retVal = obj.GetTimeout();
 				return retVal;
 			}
 			set {
 				try {
-					obj.SetPercent(value);
+					obj.SetTimeout(value);
 				}
 				catch (core.CoreException ex) {
 					throw new IPWorksException(ex);

@@ -321,11 +321,11 @@ public sealed partial class Rshell : Component
   /// </summary>
   public int CharsetMode {
     get {
-      int returnValue = obj.GetTimeout();
+      int returnValue = obj.GetCharsetMode();
       return returnValue;
     }
     set {
-      obj.SetTimeout(value);
+      obj.SetCharsetMode(value);
     }
   }
 
@@ -951,12 +951,12 @@ public sealed partial class Rshell : Component
     get {
       // This is backed by the relay's percent accessors. -1 means no timeout, 0 means per-action
       // periods, and a value above 0 is seconds.
-      int returnValue = obj.GetPercent();
+      int returnValue = obj.GetTimeout();
       return returnValue;
     }
     set {
       try {
-        obj.SetPercent(value);
+        obj.SetTimeout(value);
       }
       catch (nsoftware.core.CoreException e) {
         throw new IPWorksException(e);

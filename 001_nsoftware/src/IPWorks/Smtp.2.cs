@@ -194,11 +194,11 @@ namespace nsoftware.IPWorks {
         /// <include file='DocTags.xml' path='DocTags/property[@name="P:Smtp.CharsetMode"]/section[@name="doc"]/*' />
         public int CharsetMode {
             get {
-                int val = obj.GetTimeout();
+                int val = obj.GetCharsetMode();
                 return val;
             }
             set {
-                obj.SetTimeout(value);
+                obj.SetCharsetMode(value);
             }
         }
 
@@ -706,12 +706,12 @@ namespace nsoftware.IPWorks {
         [System.ComponentModel.DefaultValue(0)]
         public int Timeout {
             get {
-                int val = obj.GetPercent();
+                int val = obj.GetTimeout();
                 return val;
             }
             set {
                 try {
-                    obj.SetPercent(value);
+                    obj.SetTimeout(value);
                 } catch (CoreException e) {
                     throw new IPWorksException(e);
                 }

@@ -187,9 +187,9 @@ public sealed partial class Telnet : Component, IDecoderListener {
 
  public int CharsetMode {
    get {
-     return obj.GetTimeout();}
+     return obj.GetCharsetMode();}
    set {
-     obj.SetTimeout(value);}
+     obj.SetCharsetMode(value);}
  }
 
  /**
@@ -627,10 +627,10 @@ public sealed partial class Telnet : Component, IDecoderListener {
  [DefaultValue(0)]
  public int Timeout {
    get {
-     return obj.GetPercent();}
+     return obj.GetTimeout();}
    set {
      try {
-       obj.SetPercent(value);
+       obj.SetTimeout(value);
      }
      catch(CoreException obje) {
        throw new IPWorksException(obje);

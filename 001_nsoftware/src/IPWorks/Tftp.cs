@@ -94,9 +94,9 @@ public sealed partial class Tftp : Component, ITftpEventSink {
 
  public int CharsetMode {
    get {
-     return obj.GetTimeout();}
+     return obj.GetCharsetMode();}
    set {
-     obj.SetTimeout(value);}
+     obj.SetCharsetMode(value);}
  }
 
  /**
@@ -251,10 +251,10 @@ public sealed partial class Tftp : Component, ITftpEventSink {
  [DefaultValue(0)]
  public int Timeout {
    get {
-     return obj.GetPercent();}
+     return obj.GetTimeout();}
    set {
      try {
-       obj.SetPercent(value);
+       obj.SetTimeout(value);
      }
      catch(CoreException obje) {
        throw new IPWorksException(obje);

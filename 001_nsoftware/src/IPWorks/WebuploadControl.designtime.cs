@@ -212,10 +212,10 @@ namespace nsoftware.IPWorks
    /// </summary>
    public int CharsetMode {
      get { 
-       return this.obj.GetTimeout(); 
+       return this.obj.GetCharsetMode(); 
      }
      set {
-       this.obj.SetTimeout(value);
+       this.obj.SetCharsetMode(value);
      }
    }
 
@@ -803,11 +803,11 @@ namespace nsoftware.IPWorks
    [DefaultValue(0)]
    public int Timeout {
      get { 
-       return this.obj.GetPercent(); 
+       return this.obj.GetTimeout(); 
      }
      set {
        try {
-         this.obj.SetPercent(value);
+         this.obj.SetTimeout(value);
        }
        catch(nsoftware.core.CoreException ex){ throw new IPWorksException(ex); }
      }

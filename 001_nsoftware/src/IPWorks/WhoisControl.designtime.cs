@@ -78,10 +78,10 @@ namespace nsoftware.IPWorks
    /// </summary>
    public int CharsetMode {
      get { 
-       return this.obj.GetTimeout(); 
+       return this.obj.GetCharsetMode(); 
      }
      set {
-       this.obj.SetTimeout(value);
+       this.obj.SetCharsetMode(value);
      }
    }
 
@@ -340,11 +340,11 @@ namespace nsoftware.IPWorks
    [DefaultValue(30)]
    public int Timeout {
      get { 
-       return this.obj.GetPercent(); 
+       return this.obj.GetTimeout(); 
      }
      set {
        try {
-         this.obj.SetPercent(value);
+         this.obj.SetTimeout(value);
        }
        catch(nsoftware.core.CoreException ex){ throw new IPWorksException(ex); }
      }

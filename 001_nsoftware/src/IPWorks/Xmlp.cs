@@ -573,11 +573,11 @@ namespace nsoftware.IPWorks
     /// </summary>
     public int CharsetMode {
       get {
-        int retval = obj.GetTimeout();
+        int retval = obj.GetCharsetMode();
         return retval;
       }
       set {
-        obj.SetTimeout(value);
+        obj.SetCharsetMode(value);
       }
     }
 

@@ -147,11 +147,11 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 	/// </summary>
 	public int CharsetMode {
 		get {
-			int retVal = obj.GetTimeout();
+			int retVal = obj.GetCharsetMode();
 			return retVal;
 		}
 		set {
-			obj.SetTimeout( value );
+			obj.SetCharsetMode( value );
 		}
 	}
 
@@ -678,7 +678,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 	[System.ComponentModel.DefaultValueAttribute( 0 )]
 	public int Timeout {
 		get {
-			int retVal = obj.GetPercent();
+			int retVal = obj.GetTimeout();
 			return retVal;
 		}
 		set {

@@ -189,11 +189,11 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	/// <include file="IPWorksCF.xml" path="docs/doc[@for='Htmlmailer.CharsetMode']/*" />
 	public int CharsetMode {
 		get {
-			int retVal = obj.GetTimeout();
+			int retVal = obj.GetCharsetMode();
 			return retVal;
 		}
 		set {
-			obj.SetTimeout(value);
+			obj.SetCharsetMode(value);
 		}
 	}
 	/// <include file="IPWorksCF.xml" path="docs/doc[@for='Htmlmailer.Action']/*" />
@@ -728,12 +728,12 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	[System.ComponentModel.DefaultValueAttribute(0)]
 	public int Timeout {
 		get {
-			int retVal = obj.GetPercent();
+			int retVal = obj.GetTimeout();
 			return retVal;
 		}
 		set {
 			try {
-				obj.SetPercent(value);
+				obj.SetTimeout(value);
 			}
 			catch (nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);

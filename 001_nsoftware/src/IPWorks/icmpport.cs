@@ -143,12 +143,12 @@ public sealed partial class Icmpport : Component, DatagramCallbacks {
 
 		public int CharsetMode {
 		get {  
-					int value = obj.GetTimeout();
+					int value = obj.GetCharsetMode();
 					return value;
 		}
 		
 		set {   
-					obj.SetTimeout(value);
+					obj.SetCharsetMode(value);
 		}
 		}
 		/// <summary>

@@ -239,8 +239,8 @@ namespace nsoftware.IPWorks {
 		/// the caller unwrapped.
 		/// </summary>
 		public int CharsetMode {
-			get { return obj.GetTimeout(); }
-			set { obj.SetTimeout(value); }
+			get { return obj.GetCharsetMode(); }
+			set { obj.SetCharsetMode(value); }
 		}
 
 		private static readonly object licenseManagerLock = new object();
@@ -556,10 +556,10 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute(0)]
 		public int Timeout {
-			get { int n=obj.GetPercent(); ; return n;}
+			get { int n=obj.GetTimeout(); ; return n;}
 			set {
 				try {
-					obj.SetPercent(value);
+					obj.SetTimeout(value);
 				}
 				catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 			}
@@ -842,8 +842,8 @@ namespace nsoftware.IPWorks {
 		/// from obj reaches the caller unwrapped.
 		/// </summary>
 		public int CharsetMode {
-			get { return obj.GetTimeout(); }
-			set { obj.SetTimeout(value); }
+			get { return obj.GetCharsetMode(); }
+			set { obj.SetCharsetMode(value); }
 		}
 
 		private static readonly object licenseManagerLock = new object();
@@ -1127,10 +1127,10 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute(0)]
 		public int Timeout {
-			get { int n=obj.GetPercent(); ; return n;}
+			get { int n=obj.GetTimeout(); ; return n;}
 			set {
 				try {
-					obj.SetPercent(value);
+					obj.SetTimeout(value);
 				}
 				catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 			}

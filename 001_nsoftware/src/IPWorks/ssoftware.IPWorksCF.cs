@@ -37,11 +37,11 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		
 		public int CharsetMode {
 			get  {
-					int retVal = obj.GetTimeout();
+					int retVal = obj.GetCharsetMode();
 					return retVal;
 				}
 			set {
-				obj.SetTimeout (value);
+				obj.SetCharsetMode (value);
 
 			}
 		}
@@ -632,11 +632,11 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue(0)]
 		public int Timeout {
 			get  {
-					int retVal = obj.GetPercent();
+					int retVal = obj.GetTimeout();
 					return retVal;
 				}
 			set {	try{
-					obj.SetPercent(value);
+					obj.SetTimeout(value);
 				}
 				catch (nsoftware.core.CoreException e) {
 					throw new IPWorksException (e);

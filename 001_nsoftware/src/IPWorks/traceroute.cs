@@ -131,11 +131,11 @@ public sealed partial class Traceroute : System.ComponentModel.Component, nsoftw
 	/// </summary>
 	public int CharsetMode { 
 		get {
-			int tmpI = obj.GetTimeout();
+			int tmpI = obj.GetCharsetMode();
 			return tmpI;
 		}
 		set {
-			obj.SetTimeout(value);
+			obj.SetCharsetMode(value);
 
 		}
 	}
@@ -381,12 +381,12 @@ public sealed partial class Traceroute : System.ComponentModel.Component, nsoftw
 	[System.ComponentModel.DefaultValue(60)]
 	public int Timeout { 
 		get {
-			int tmpI = obj.GetPercent();
+			int tmpI = obj.GetTimeout();
 			return tmpI;
 		}
 		set {
 			try {
-				obj.SetPercent(value);
+				obj.SetTimeout(value);
 				return;
 			} catch (nsoftware.core.CoreException e) {
 				throw new IPWorksException(e);

@@ -119,11 +119,11 @@ public sealed partial class Udpport : System.ComponentModel.Component, nsoftware
 	/// </summary>
 	public int CharsetMode { 
 		get {
-			int tmpI = obj.GetTimeout();
+			int tmpI = obj.GetCharsetMode();
 			return tmpI;
 		}
 		set {
-			obj.SetTimeout(value);
+			obj.SetCharsetMode(value);
 
 		}
 	}

@@ -207,7 +207,7 @@ namespace nsoftware.core
 
 					// The wait ends only on an address, an error, or an exception thrown from the
 					// reporting call.
-					if (Percent > 0)
+					if (Timeout > 0)
 					{
 						long start = DateTime.Now.Ticks / 10000;
 
@@ -389,7 +389,7 @@ namespace nsoftware.core
 					// OK really look it up.
 					Dns.BeginResolve( localHost, localResolveCallback, localResolveState );
 
-					if (Percent > 0) 
+					if (Timeout > 0) 
 					{
 						long start = DateTime.Now.Ticks / 10000;
 
@@ -803,8 +803,8 @@ namespace nsoftware.core
 					throw new CoreException (socket.Connected() ? 104 : 1105);
 				}
 
-				// A Percent of zero yields a start of 0, which Activate takes as non-blocking.
-				long start = Percent == 0 ? 0 : System.DateTime.Now.Ticks / 10000;
+				// A Timeout of zero yields a start of 0, which Activate takes as non-blocking.
+				long start = Timeout == 0 ? 0 : System.DateTime.Now.Ticks / 10000;
 
 				Activate( open, start );
 			} 

@@ -30,11 +30,11 @@ namespace nsoftware.core {
 		public static StringValue KeyStoreAlgorithm;
 
 		public bool IsDisposed;
-		protected internal MimeHeaderCodec Timeouts = new MimeHeaderCodec();
+		protected internal MimeHeaderCodec HeaderCodec = new MimeHeaderCodec();
 		
 		public ComponentBase()
 		{
-			Timeouts.SetMode(0);
+			HeaderCodec.SetMode(0);
 		}
 
 		/// <summary>
@@ -93,17 +93,17 @@ namespace nsoftware.core {
 
 
 		/// <summary>
-		/// Timeouts must be assigned first; if it is null, both accessors throw
+		/// HeaderCodec must be assigned first; if it is null, both accessors throw
 		/// NullReferenceException.
 		/// </summary>
-		public virtual void SetTimeout(int value)
+		public virtual void SetCharsetMode(int value)
 		{
-			this.Timeouts.SetMode(value);
+			this.HeaderCodec.SetMode(value);
 		}
 
-		public virtual int GetTimeout()
+		public virtual int GetCharsetMode()
 		{
-			int _ret = this.Timeouts.GetMode();
+			int _ret = this.HeaderCodec.GetMode();
 			return _ret;
 		}
 

@@ -40,7 +40,7 @@ namespace nsoftware.core
 
 		public ConnectionBase(object owner, Socket socket, object context) : base(owner, socket, context)
 		{
-			SetPercent(60);
+			SetTimeout(60);
 		}
 
 		/// <summary>Progress of a transfer: the bytes counted so far and the last block.</summary>

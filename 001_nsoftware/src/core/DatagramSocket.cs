@@ -55,7 +55,7 @@ namespace nsoftware.core
 			}
 			resolveCallback = new System.AsyncCallback(this.OnResolved);
 			receiveCallback = new System.AsyncCallback(this.OnReceived);
-			SetPercent(1000);
+			SetTimeout(1000);
 		}
 
 		internal void SetSocket(Object value)
@@ -186,9 +186,9 @@ namespace nsoftware.core
 				PendingError = null;
 					
 				System.Net.Dns.BeginResolve(remoteHost, resolveCallback, (Object) (resolveId));
-				// With Percent above zero the call waits until the lookup succeeds or fails.
+				// With Timeout above zero the call waits until the lookup succeeds or fails.
 				// Otherwise it returns while remoteAddress is still null.
-				if (Percent > 0)
+				if (Timeout > 0)
 				{
 					long startTick = ((DateTime.Now.Ticks) / TimeSpan.TicksPerMillisecond);
 					while (remoteAddress == null && PendingError == null)

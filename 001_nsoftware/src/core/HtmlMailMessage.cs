@@ -64,18 +64,18 @@ internal class HtmlMailMessage : SmtpMailer {
     finally { Interop.ThreadLockHelper.ReleaseLock(LockObject); }
     try{
     m_tree_html.SetPartCount(2);
-    m_tree_html.SetTimeout(GetTimeout());
+    m_tree_html.SetCharsetMode(GetCharsetMode());
     m_tree_html.SetContentType(nsoftware.core.Interop.StringValue.FromText("multipart/alternative"));
     
-    m_tree_html.SetPartBytes(0, Timeouts.GetBytes2(m_textbuf.ToByteString()));
+    m_tree_html.SetPartBytes(0, HeaderCodec.GetBytes2(m_textbuf.ToByteString()));
     m_tree_html.SetPartContentType(0, nsoftware.core.Interop.StringValue.FromText("text/plain"));
     m_tree_html.SetPartEncodingIndex(0, 1);
     
-    m_tree_html.SetPartBytes(1, Timeouts.GetBytes2(m_htmlbuf.ToByteString()));
+    m_tree_html.SetPartBytes(1, HeaderCodec.GetBytes2(m_htmlbuf.ToByteString()));
     m_tree_html.SetPartContentType(1, nsoftware.core.Interop.StringValue.FromText("text/html"));
     m_tree_html.SetPartEncodingIndex(1, 1);
     
-    nsoftware.core.Interop.StringValue charset = Timeouts.GetDecodingCharset();
+    nsoftware.core.Interop.StringValue charset = HeaderCodec.GetDecodingCharset();
     // The charset parameter is added only when a decoding charset is set, and then to both parts
     // alike.
     if (charset.Length() > 0) {

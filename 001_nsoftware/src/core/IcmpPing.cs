@@ -21,7 +21,7 @@ namespace nsoftware.core
 			this.SetTimeout4(8);
 			this.SetUseConnect(true);
 			// Ping's documented default Timeout is 10 s; DatagramSocket starts at 1000.
-			this.SetPercent(10);
+			this.SetTimeout(10);
 		}
 		private long sendTime;
 		private int packetSize;

@@ -61,13 +61,13 @@ namespace nsoftware.core {
       }
     }
     #region codec ...
-    public override void SetTimeout(int value) {
-      base.SetTimeout(value);
+    public override void SetCharsetMode(int value) {
+      base.SetCharsetMode(value);
       if (value == 0) {
-        base.Timeouts.SetEncodingCharset(null);
+        base.HeaderCodec.SetEncodingCharset(null);
       }
       else if (value == 1) {
-        base.Timeouts.SetEncodingCharset(MimeHeaderCodec.Iso2022JpCharset);
+        base.HeaderCodec.SetEncodingCharset(MimeHeaderCodec.Iso2022JpCharset);
       }
     }
     #endregion codec ...
@@ -694,7 +694,7 @@ namespace nsoftware.core {
       ByteBuilder builder = new ByteBuilder();
       StringValue name = reader.ReadToken();
       if (!name.EqualsIgnoreCase("NIL")) {
-        builder.Append(StringValue.ToNativeString(StringValue.Concat(base.Timeouts.DecodeHeader(name), StringValue.FromText(" "))));
+        builder.Append(StringValue.ToNativeString(StringValue.Concat(base.HeaderCodec.DecodeHeader(name), StringValue.FromText(" "))));
       }
       reader.ReadToken();
       builder.Append(StringValue.ToNativeString(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.FromText("<"), reader.ReadToken()), StringValue.FromText("@")), reader.ReadToken()), StringValue.FromText(">"))));
@@ -735,7 +735,7 @@ namespace nsoftware.core {
       if (messageDate.Equals("NIL")) {
         messageDate = StringValue.FromText("");
       }
-      messageSubject = base.Timeouts.DecodeHeader(reader.ReadToken());
+      messageSubject = base.HeaderCodec.DecodeHeader(reader.ReadToken());
       if (messageSubject.Equals("NIL")) {
         messageSubject = StringValue.FromText("");
       }

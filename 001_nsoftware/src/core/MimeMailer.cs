@@ -206,7 +206,7 @@ namespace nsoftware.core
 		{
 			try
 			{
-				return MimeHeaderCodec.DecodeWithCharsetName(message.GetPartBytes(0), ((ComponentBase) this).Timeouts.GetDecodingCharset());
+				return MimeHeaderCodec.DecodeWithCharsetName(message.GetPartBytes(0), ((ComponentBase) this).HeaderCodec.GetDecodingCharset());
 			}
 			catch (CoreException)
 			{
@@ -219,17 +219,17 @@ namespace nsoftware.core
 		/// </summary>
 		public void SetText(StringValue text)
 		{
-			if (((ComponentBase) this).Timeouts.GetDecodingCharset().Length() != 0)
+			if (((ComponentBase) this).HeaderCodec.GetDecodingCharset().Length() != 0)
 			{
 				message.SetPartEncodingIndex(0, 0);
-				message.SetPartContentTypeParams(0, StringValue.Concat(StringValue.Concat(StringValue.FromText("charset=\""), ((ComponentBase) this).Timeouts.GetDecodingCharset()), StringValue.FromText("\"")));
+				message.SetPartContentTypeParams(0, StringValue.Concat(StringValue.Concat(StringValue.FromText("charset=\""), ((ComponentBase) this).HeaderCodec.GetDecodingCharset()), StringValue.FromText("\"")));
 			}
 			else
 			{
 				message.SetPartEncodingIndex(0, 1);
 			}
 			message.SetPartContentType(0, StringValue.FromText("text/plain"));
-			message.SetPartBytes(0, text == null ? ComponentBase.EmptyBytes : ((ComponentBase) this).Timeouts.GetBytes2(text));
+			message.SetPartBytes(0, text == null ? ComponentBase.EmptyBytes : ((ComponentBase) this).HeaderCodec.GetBytes2(text));
 		}
 		/// <summary>
 		/// These handlers report only to IMailerEvents, without the lock or the pending-error check

@@ -881,7 +881,7 @@ namespace nsoftware.core {
 			}
 			StringValue value = partFields[index][3];
 			if (value.Length() > 0) {
-				res.Append(StringValue.ToNativeString(base.Timeouts.EncodeHeaderWithSettings(StringValue.Concat(StringValue.FromText("Content-Id: "), value), 70))).Append(StringValue.ToNativeString(ComponentBase.NewLine));
+				res.Append(StringValue.ToNativeString(base.HeaderCodec.EncodeHeaderWithSettings(StringValue.Concat(StringValue.FromText("Content-Id: "), value), 70))).Append(StringValue.ToNativeString(ComponentBase.NewLine));
 			}
 			StringValue valueStr = partFields[index][1];
 			// With no content type the message defaults to multipart/mixed when it has parts and
@@ -901,7 +901,7 @@ namespace nsoftware.core {
 				}
 			}
 			// The parameters go on a folded continuation line (CRLF plus tab) after the type.
-			res.Append(StringValue.ToNativeString(base.Timeouts.EncodeHeaderWithSettings(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.FromText("Content-Type: "), valueStr), StringValue.FromText(";\r\n\t")), cattr), 70)));
+			res.Append(StringValue.ToNativeString(base.HeaderCodec.EncodeHeaderWithSettings(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.FromText("Content-Type: "), valueStr), StringValue.FromText(";\r\n\t")), cattr), 70)));
 			res.Append(StringValue.ToNativeString(ComponentBase.NewLine));
 			StringValue disp = partFields[index][4];
 			StringValue dispAttr;
@@ -910,7 +910,7 @@ namespace nsoftware.core {
 				if (dispAttr.Length() > 0) {
 					disp = StringValue.Concat(StringValue.Concat(disp, StringValue.FromText("; ")), dispAttr);
 				}
-				res.Append(StringValue.ToNativeString(base.Timeouts.EncodeHeaderWithSettings(StringValue.Concat(StringValue.FromText("Content-Disposition: "), disp), 70)));
+				res.Append(StringValue.ToNativeString(base.HeaderCodec.EncodeHeaderWithSettings(StringValue.Concat(StringValue.FromText("Content-Disposition: "), disp), 70)));
 				res.Append(StringValue.ToNativeString(ComponentBase.NewLine));
 			}
 			StringValue encoding = partFields[index][6];

@@ -386,11 +386,11 @@ class NntpClient : ConnectionBase {
 
         ByteBuilder mls = new ByteBuilder();
 
-        mls.Append(StringValue.ToNativeString(StringValue.Concat(Timeouts.EncodeHeaderWithSettings(StringValue.Concat(StringValue.FromText("From: "), fromAddress), lineLength), ComponentBase.NewLine)));
-        mls.Append(StringValue.ToNativeString(StringValue.Concat(Timeouts.EncodeHeaderWithSettings(StringValue.Concat(StringValue.FromText("Subject: "), subject), lineLength), ComponentBase.NewLine)));
-        mls.Append(StringValue.ToNativeString(StringValue.Concat(Timeouts.EncodeHeaderStandard(StringValue.Concat(StringValue.FromText("Newsgroups: "), lsTemp), lineLength), ComponentBase.NewLine)));
+        mls.Append(StringValue.ToNativeString(StringValue.Concat(HeaderCodec.EncodeHeaderWithSettings(StringValue.Concat(StringValue.FromText("From: "), fromAddress), lineLength), ComponentBase.NewLine)));
+        mls.Append(StringValue.ToNativeString(StringValue.Concat(HeaderCodec.EncodeHeaderWithSettings(StringValue.Concat(StringValue.FromText("Subject: "), subject), lineLength), ComponentBase.NewLine)));
+        mls.Append(StringValue.ToNativeString(StringValue.Concat(HeaderCodec.EncodeHeaderStandard(StringValue.Concat(StringValue.FromText("Newsgroups: "), lsTemp), lineLength), ComponentBase.NewLine)));
 
-        if (Timeouts.GetDecodingCharset().Length() > 0)
+        if (HeaderCodec.GetDecodingCharset().Length() > 0)
         {
             // Content-Type is added only when a decoding charset is set and the custom headers do
             // not start a line with Content-Type. With "X-A: 1\r\nContent-Type: x", the match is
@@ -399,23 +399,23 @@ class NntpClient : ConnectionBase {
             int lxs = headers.ToLowerCase().IndexOf("content-type:");
             if (lxs == -1 || (lxs > 0 && (headers.LastIndexOfTextFrom(StringValue.ToNativeString(ComponentBase.NewLine), lxs) + 2) != lxs))
             {
-                mls.Append(StringValue.ToNativeString(StringValue.Concat(Timeouts.EncodeHeaderStandard(StringValue.Concat(StringValue.FromText("Content-Type: text/plain; charset="), Timeouts.GetDecodingCharset()), lineLength), ComponentBase.NewLine)));
+                mls.Append(StringValue.ToNativeString(StringValue.Concat(HeaderCodec.EncodeHeaderStandard(StringValue.Concat(StringValue.FromText("Content-Type: text/plain; charset="), HeaderCodec.GetDecodingCharset()), lineLength), ComponentBase.NewLine)));
             }
         }
 
         if (replyTo.Length() > 0)
         {
-            mls.Append(StringValue.ToNativeString(StringValue.Concat(Timeouts.EncodeHeaderWithSettings(StringValue.Concat(StringValue.FromText("Reply-To: "), replyTo), lineLength), ComponentBase.NewLine)));
+            mls.Append(StringValue.ToNativeString(StringValue.Concat(HeaderCodec.EncodeHeaderWithSettings(StringValue.Concat(StringValue.FromText("Reply-To: "), replyTo), lineLength), ComponentBase.NewLine)));
         }
 
         if (references.Length() > 0)
         {
-            mls.Append(StringValue.ToNativeString(StringValue.Concat(Timeouts.EncodeHeaderStandard(StringValue.Concat(StringValue.FromText("References: "), references), lineLength), ComponentBase.NewLine)));
+            mls.Append(StringValue.ToNativeString(StringValue.Concat(HeaderCodec.EncodeHeaderStandard(StringValue.Concat(StringValue.FromText("References: "), references), lineLength), ComponentBase.NewLine)));
         }
 
         if (organization.Length() > 0)
         {
-            mls.Append(StringValue.ToNativeString(StringValue.Concat(Timeouts.EncodeHeaderWithSettings(StringValue.Concat(StringValue.FromText("Organization: "), organization), lineLength), ComponentBase.NewLine)));
+            mls.Append(StringValue.ToNativeString(StringValue.Concat(HeaderCodec.EncodeHeaderWithSettings(StringValue.Concat(StringValue.FromText("Organization: "), organization), lineLength), ComponentBase.NewLine)));
         }
 
         if (headers.Length() > 0)
@@ -540,8 +540,8 @@ class NntpClient : ConnectionBase {
         int liLines = 0;
 
         StringValue lnArticleNumber = osp.NextToken();
-        StringValue laSubject = Timeouts.DecodeHeader(osp.NextToken());
-        StringValue lbAuthor = Timeouts.DecodeHeader(osp.NextToken());
+        StringValue laSubject = HeaderCodec.DecodeHeader(osp.NextToken());
+        StringValue lbAuthor = HeaderCodec.DecodeHeader(osp.NextToken());
         StringValue lfDate = osp.NextToken();
         StringValue lgMessageId = osp.NextToken();
         StringValue lhReferences = osp.NextToken();
@@ -582,7 +582,7 @@ class NntpClient : ConnectionBase {
     internal void ResetTicks()
     {
         base.ResetTicks();
-        Timeouts.ResetMode();
+        HeaderCodec.ResetMode();
     }
 
     public void Perform(int aIndex)
@@ -652,9 +652,9 @@ class NntpClient : ConnectionBase {
                     case 5:
                         // In mode 1, the encoding charset is set to ISO-2022-JP before the reply
                         // arrives, so the data that follows is decoded with it.
-                        if (Timeouts.GetMode() == 1)
+                        if (HeaderCodec.GetMode() == 1)
                         {
-                            Timeouts.SetEncodingCharset(MimeHeaderCodec.Iso2022JpCharset);
+                            HeaderCodec.SetEncodingCharset(MimeHeaderCodec.Iso2022JpCharset);
                         }
 
                         ReadLines(StringValue.Concat(StringValue.FromText("XOVER "), overviewRange));
@@ -674,9 +674,9 @@ class NntpClient : ConnectionBase {
                         break;
                     case 8:
                         PrepareArticle();
-                        if (Timeouts.GetMode() == 1)
+                        if (HeaderCodec.GetMode() == 1)
                         {
-                            Timeouts.SetEncodingCharset(MimeHeaderCodec.Iso2022JpCharset);
+                            HeaderCodec.SetEncodingCharset(MimeHeaderCodec.Iso2022JpCharset);
                         }
 
                         ReadLines(StringValue.Concat(StringValue.FromText("BODY "), articleId));
@@ -955,7 +955,7 @@ class NntpClient : ConnectionBase {
         {
             // The text is stored together with the decoding charset used for posting.
             articleText = new ByteBuffer().Append(value.GetBytes());
-            articleText.SetEncoding(Timeouts.GetDecodingCharset());
+            articleText.SetEncoding(HeaderCodec.GetDecodingCharset());
         }
     }
 
@@ -1172,18 +1172,18 @@ class NntpClient : ConnectionBase {
 
                         if (lastHeader.EqualsIgnoreCase("Content-Type"))
                         {
-                            Timeouts.ExtractCharset(lsTemp3);
+                            HeaderCodec.ExtractCharset(lsTemp3);
                             if (articleText != null)
                             {
                                 // Content-Type sets the charset later used to decode body bytes
                                 // and ReadArticle text.
-                                articleText.SetEncoding(Timeouts.GetEncodingCharset());
+                                articleText.SetEncoding(HeaderCodec.GetEncodingCharset());
                             }
                         }
                         else if (lastHeader.EqualsIgnoreCase("Subject") || lastHeader.EqualsIgnoreCase("From") ||
                                  lastHeader.EqualsIgnoreCase("Reply-To"))
                         {
-                            lsTemp3 = Timeouts.DecodeHeader(lsTemp3);
+                            lsTemp3 = HeaderCodec.DecodeHeader(lsTemp3);
                         }
 
                         if (articleHeaders != null)
@@ -1248,9 +1248,9 @@ class NntpClient : ConnectionBase {
                     articleText.Append(aBytes).Append(aEol ? ComponentBase.CrLfPattern : ComponentBase.EmptyBytes);
                 }
 
-                if (Timeouts.GetEncodingCharset().Length() > 0)
+                if (HeaderCodec.GetEncodingCharset().Length() > 0)
                 {
-                    aBytes = MimeHeaderCodec.ToDefaultBytes(Timeouts.DecodeBytes(aBytes));
+                    aBytes = MimeHeaderCodec.ToDefaultBytes(HeaderCodec.DecodeBytes(aBytes));
                 }
 
                 OnArticleData(transferredBytes, aBytes, aEol);

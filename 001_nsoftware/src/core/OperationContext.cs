@@ -10,7 +10,7 @@ namespace nsoftware.core {
 		protected internal object LockObject;
 		protected internal CoreException PendingError;
 		private bp progressHandler;
-		protected internal int Percent;
+		protected internal int Timeout;
 		protected internal System.Threading.Thread Worker;
 		
 		internal OperationContext(Object value)
@@ -28,12 +28,12 @@ namespace nsoftware.core {
 			this.progressHandler = value;
 		}
 		
-		public virtual void SetPercent(int value)
+		public virtual void SetTimeout(int value)
 		{
 			nsoftware.core.Interop.ThreadLockHelper.AcquireLock(LockObject);
 			try
 			{
-				this.Percent = value;
+				this.Timeout = value;
 				nsoftware.core.Interop.ThreadLockHelper.Pause(LockObject);
 			}
 			finally
@@ -45,9 +45,9 @@ namespace nsoftware.core {
 
 
 		
-		public virtual int GetPercent()
+		public virtual int GetTimeout()
 		{
-			int value = this.Percent;
+			int value = this.Timeout;
 			return value;
 		}
 
@@ -77,12 +77,12 @@ namespace nsoftware.core {
 		}
 		
 		/// <summary>
-		/// Percent is counted as seconds here. Start 10000 ms, Percent 5, now 12000 gives 3000. A
+		/// Timeout is counted as seconds here. Start 10000 ms, Timeout 5, now 12000 gives 3000. A
 		/// negative result throws from ReportProgress.
 		/// </summary>
 		internal void ReportElapsedTime(long value)
 		{
-			int delay = (int)((value) +this.Percent*1000 - nsoftware.core.Interop.SystemHelper.CurrentTimeMillis());
+			int delay = (int)((value) +this.Timeout*1000 - nsoftware.core.Interop.SystemHelper.CurrentTimeMillis());
 			this.ReportProgress(delay);
 		}
 		

@@ -11,14 +11,14 @@ namespace nsoftware.core
 		private int index;
 		
 		/// <summary>
-		/// The connection shares the listener's lock and Percent, so its waits behave like the
+		/// The connection shares the listener's lock and Timeout, so its waits behave like the
 		/// listener's.
 		/// </summary>
 		internal ServerConnection( int connectionIndex, Socket acceptedSocket, ConnectionListener owner ):base( acceptedSocket, owner.LockObject )
 		{
 			listener = owner;
 			index = connectionIndex;
-			SetPercent( owner.Percent );
+			SetTimeout( owner.Timeout );
 		}
 
 		public override void OnConnected () 

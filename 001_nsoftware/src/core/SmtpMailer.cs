@@ -231,10 +231,10 @@ namespace nsoftware.core
 			// Headers go in a fixed order: To, From, optional Content-Type, Subject, Reply-To,
 			// Date, Cc, then custom headers. Bcc addresses never appear in the header block.
 			ByteBuilder message = new ByteBuilder();
-			message.Append(StringValue.ToNativeString(StringValue.Concat(base.Timeouts.EncodeHeaderWithSettings(StringValue.Concat(StringValue.FromText("To: "), toAddresses), lineLength), ComponentBase.NewLine)));
-			message.Append(StringValue.ToNativeString(StringValue.Concat(base.Timeouts.EncodeHeaderWithSettings(StringValue.Concat(StringValue.FromText("From: "), from), lineLength), ComponentBase.NewLine)));
+			message.Append(StringValue.ToNativeString(StringValue.Concat(base.HeaderCodec.EncodeHeaderWithSettings(StringValue.Concat(StringValue.FromText("To: "), toAddresses), lineLength), ComponentBase.NewLine)));
+			message.Append(StringValue.ToNativeString(StringValue.Concat(base.HeaderCodec.EncodeHeaderWithSettings(StringValue.Concat(StringValue.FromText("From: "), from), lineLength), ComponentBase.NewLine)));
 			int position;
-			if (base.Timeouts.GetDecodingCharset().Length() > 0)
+			if (base.HeaderCodec.GetDecodingCharset().Length() > 0)
 			{
 				// Content-Type is added only when a charset is set and the custom headers don't
 				// already hold it at a line start. A match at position 0 or right after a CRLF
@@ -242,24 +242,24 @@ namespace nsoftware.core
 				position = customHeaders.ToLowerCase().IndexOf("content-type:");
 				if (position == -1 || position > 0 && customHeaders.LastIndexOfTextFrom(StringValue.ToNativeString(ComponentBase.NewLine), position) + 2 != position)
 				{ // check for It's not a body with the first charater Content-Type:
-					message.Append(StringValue.ToNativeString(StringValue.Concat(base.Timeouts.EncodeHeaderStandard(StringValue.Concat(StringValue.FromText("Content-Type: text/plain; charset="), base.Timeouts.GetDecodingCharset()), lineLength), ComponentBase.NewLine)));
+					message.Append(StringValue.ToNativeString(StringValue.Concat(base.HeaderCodec.EncodeHeaderStandard(StringValue.Concat(StringValue.FromText("Content-Type: text/plain; charset="), base.HeaderCodec.GetDecodingCharset()), lineLength), ComponentBase.NewLine)));
 				}
 			}
 			if (subject.Length() > 0)
 			{
-				message.Append(StringValue.ToNativeString(StringValue.Concat(base.Timeouts.EncodeHeaderWithSettings(StringValue.Concat(StringValue.FromText("Subject: "), subject), lineLength), ComponentBase.NewLine)));
+				message.Append(StringValue.ToNativeString(StringValue.Concat(base.HeaderCodec.EncodeHeaderWithSettings(StringValue.Concat(StringValue.FromText("Subject: "), subject), lineLength), ComponentBase.NewLine)));
 			}
 			if (replyTo.Length() > 0)
 			{
-				message.Append(StringValue.ToNativeString(StringValue.Concat(base.Timeouts.EncodeHeaderWithSettings(StringValue.Concat(StringValue.FromText("Reply-To: "), replyTo), lineLength), ComponentBase.NewLine)));
+				message.Append(StringValue.ToNativeString(StringValue.Concat(base.HeaderCodec.EncodeHeaderWithSettings(StringValue.Concat(StringValue.FromText("Reply-To: "), replyTo), lineLength), ComponentBase.NewLine)));
 			}
 			if (date.Length() > 0)
 			{
-				message.Append(StringValue.ToNativeString(StringValue.Concat(base.Timeouts.EncodeHeaderStandard(StringValue.Concat(StringValue.FromText("Date: "), date), lineLength), ComponentBase.NewLine)));
+				message.Append(StringValue.ToNativeString(StringValue.Concat(base.HeaderCodec.EncodeHeaderStandard(StringValue.Concat(StringValue.FromText("Date: "), date), lineLength), ComponentBase.NewLine)));
 			}
 			if (ccAddresses.Length() > 0)
 			{
-				message.Append(StringValue.ToNativeString(StringValue.Concat(base.Timeouts.EncodeHeaderWithSettings(StringValue.Concat(StringValue.FromText("Cc: "), ccAddresses), lineLength), ComponentBase.NewLine)));
+				message.Append(StringValue.ToNativeString(StringValue.Concat(base.HeaderCodec.EncodeHeaderWithSettings(StringValue.Concat(StringValue.FromText("Cc: "), ccAddresses), lineLength), ComponentBase.NewLine)));
 			}
 			if (customHeaders.Length() > 0)
 			{
@@ -324,7 +324,7 @@ namespace nsoftware.core
 		}
 		private void SendExpand()
 		{
-			ReadReply(base.Timeouts.EncodeHeaderWithSettings(StringValue.Concat(StringValue.FromText("EXPN "), toAddresses), lineLength));
+			ReadReply(base.HeaderCodec.EncodeHeaderWithSettings(StringValue.Concat(StringValue.FromText("EXPN "), toAddresses), lineLength));
 		}
 		/// <summary>
 		/// After VRFY, ToAddresses holds the server's final reply line, code included, in place of
@@ -332,7 +332,7 @@ namespace nsoftware.core
 		/// </summary>
 		private void SendVerify()
 		{
-			ReadReply(base.Timeouts.EncodeHeaderWithSettings(StringValue.Concat(StringValue.FromText("VRFY "), toAddresses), lineLength));
+			ReadReply(base.HeaderCodec.EncodeHeaderWithSettings(StringValue.Concat(StringValue.FromText("VRFY "), toAddresses), lineLength));
 			toAddresses = receivedData;
 		}
 		/// <summary>
@@ -439,7 +439,7 @@ namespace nsoftware.core
 		internal void ResetTicks()
 		{
 			base.ResetTicks();
-			base.Timeouts.ResetMode();
+			base.HeaderCodec.ResetMode();
 		}
 		public void ExecuteCommand(int command)
 		{
@@ -684,7 +684,7 @@ namespace nsoftware.core
 		/// </summary>
 		public StringValue Subject()
 		{
-			StringValue value = base.Timeouts.EncodeHeaderWithSettings(subject, lineLength);
+			StringValue value = base.HeaderCodec.EncodeHeaderWithSettings(subject, lineLength);
 			return value;
 		}
 		public void Subject(StringValue value)
@@ -710,7 +710,7 @@ namespace nsoftware.core
 			{
 				try
 				{
-					bodyBytes = base.Timeouts.GetBytes2(bodyText);
+					bodyBytes = base.HeaderCodec.GetBytes2(bodyText);
 				}
 				catch (CoreException)
 				{

@@ -484,7 +484,7 @@ namespace nsoftware.core
                         throw new CoreException(0x68);
                     }
                 }
-                long startTime = (base.Percent == 0) ? ((long) 0) : SystemHelper.CurrentTimeMillis();
+                long startTime = (base.Timeout == 0) ? ((long) 0) : SystemHelper.CurrentTimeMillis();
                 this.StartConnection(open, startTime);
             }
             finally
@@ -523,12 +523,12 @@ namespace nsoftware.core
                 }
                 this.state = 3;
             }
-            // A Percent of 0 gives a start time of 0, so the call returns at once. Otherwise it
+            // A Timeout of 0 gives a start time of 0, so the call returns at once. Otherwise it
             // blocks until a handler moves the state off the value just set: Connected or Idle for
             // an open, Idle for a close.
             this.waitMode = (startTime == 0) ? 2 : 1;
             int previousState = this.state;
-            this.socket.SetPercent(base.Percent);
+            this.socket.SetTimeout(base.Timeout);
             this.socket.SetReceiveEnabled(true);
             try
             {
@@ -781,17 +781,17 @@ namespace nsoftware.core
         public int GetReceiveTimeout() => 
             this.socket.GetSendBufferSize();
 
-        public override void SetPercent(int value)
+        public override void SetTimeout(int value)
         {
             ThreadLockHelper.AcquireLock(LockObject);
             try
             {
-                base.Percent = value;
+                base.Timeout = value;
                 // A zero value is not pushed to the socket unless Connected. StartConnection
                 // copies the current value anyway.
                 if ((value > 0) || (this.state == 2))
                 {
-                    this.socket.SetPercent(value);
+                    this.socket.SetTimeout(value);
                 }
                 ThreadLockHelper.Pause(LockObject);
             }
@@ -801,8 +801,8 @@ namespace nsoftware.core
             }
         }
 
-        public override int GetPercent() => 
-            base.Percent;
+        public override int GetTimeout() => 
+            base.Timeout;
 
         /// <summary>
         /// Sends "CONNECT host:port HTTP/1.0", an optional Proxy-authorization line, the extra
@@ -1138,7 +1138,7 @@ namespace nsoftware.core
         private void ApplySocketSettings()
         {
             this.socket.SetReceiveEnabled(false);
-            this.socket.SetPercent(base.Percent);
+            this.socket.SetTimeout(base.Timeout);
             this.socket.SetTerminator(this.initialData);
             this.socket.SetBufferSize(this.bufferSize);
             this.socket.SetReceiveEnabled(this.keepAlive);

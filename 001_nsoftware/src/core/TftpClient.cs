@@ -44,7 +44,7 @@ namespace nsoftware.core {
                     this.eventSink = (ITftpEventSink) owner;
                 }
 
-                this.SetPercent(60);
+                this.SetTimeout(60);
             }
 
         public void Get() {
@@ -158,7 +158,7 @@ namespace nsoftware.core {
         internal void ArmDeadline() {
                 ThreadLockHelper.AcquireLock(this.LockObject);
                 try {
-                    this.startTime = (this.Percent == 0) ? 0 : SystemHelper.CurrentTimeMillis();
+                    this.startTime = (this.Timeout == 0) ? 0 : SystemHelper.CurrentTimeMillis();
                     this.PendingError = null;
                 }
                 finally {
@@ -238,9 +238,9 @@ namespace nsoftware.core {
                         // begin data receive loop
                         for (;
                          ; ) {
-                            // Overall limit: Percent is read as whole seconds counted from
+                            // Overall limit: Timeout is read as whole seconds counted from
                             // startTime (0: no limit). Once it is exceeded the transfer fails with 201.
-                            if (this.startTime != 0 && this.startTime + this.Percent * 1000 - SystemHelper.CurrentTimeMillis() <= (int) 0) {
+                            if (this.startTime != 0 && this.startTime + this.Timeout * 1000 - SystemHelper.CurrentTimeMillis() <= (int) 0) {
                                 throw new CoreException((int) 201);
                             }
 
@@ -319,7 +319,7 @@ namespace nsoftware.core {
                         this.blockNumber = (int) 1;
                         // begin data send loop
                         while (read == -1 || read == (int) 512) {
-                            if (this.startTime != 0 && this.startTime + this.Percent * 1000 - SystemHelper.CurrentTimeMillis() <= (int) 0) {
+                            if (this.startTime != 0 && this.startTime + this.Timeout * 1000 - SystemHelper.CurrentTimeMillis() <= (int) 0) {
                                 throw new CoreException((int) 201);
                             }
 

@@ -18,7 +18,7 @@ namespace nsoftware.core
 				events = (ITracerouteEvents) owner;
 			}
 			this.SetMessageType(8);
-			this.SetPercent(60);
+			this.SetTimeout(60);
 		}
 		private ITracerouteEvents events;
 		private int maxTtl = 64;
@@ -107,7 +107,7 @@ namespace nsoftware.core
 						while (pendingId == id)
 						{
 							// A hop that does not answer within timeoutSeconds is reported and the
-							// trace goes on with the next TTL; Percent bounds the whole trace.
+							// trace goes on with the next TTL; Timeout bounds the whole trace.
 							if (SystemHelper.CurrentTimeMillis() - sendTime >= timeoutSeconds * 1000L)
 							{
 								break;

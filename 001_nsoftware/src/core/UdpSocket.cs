@@ -41,7 +41,7 @@ namespace nsoftware.core
             //delegates initializations
             beginReceiveCB = new System.AsyncCallback(OnBeginReceive);
             resolveCB = new System.AsyncCallback(OnResolved);
-            SetPercent(10);
+            SetTimeout(10);
         }
         /// <summary>
         /// Closes any socket already held before adopting the new one.

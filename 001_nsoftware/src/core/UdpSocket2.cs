@@ -34,7 +34,7 @@ namespace nsoftware.core
 			}
 			this.resolveCallback = new System.AsyncCallback(this.OnResolved);
 			this.receiveCallback = new System.AsyncCallback(this.OnReceive);
-			this.SetPercent(10);
+			this.SetTimeout(10);
 		}
 		private IMcastEvents events;
 		private System.Net.Sockets.Socket socket;
@@ -693,9 +693,9 @@ namespace nsoftware.core
 				PendingError = null;
 				// Try to resolve asynchronously
 				System.Net.Dns.BeginResolve(remoteHost, resolveCallback, resolveId);
-				// The wait only happens when Percent is positive. Otherwise the call returns at
+				// The wait only happens when Timeout is positive. Otherwise the call returns at
 				// once, and remoteAddress stays null until OnResolved fills it in.
-				if (base.Percent > 0)
+				if (base.Timeout > 0)
 				{
 					long start = (System.DateTime.Now.Ticks / 10000);
 					while (remoteAddress == null && PendingError == null)

@@ -267,7 +267,7 @@ namespace nsoftware.core
 		internal void ResetTicks()
 		{
 			base.ResetTicks();
-			Timeouts.ResetMode();
+			HeaderCodec.ResetMode();
 		}
 
 		public void ExecuteAction(int action)
@@ -689,16 +689,16 @@ namespace nsoftware.core
 							}
 							if (lastHeaderName.EqualsIgnoreCase("Content-Type"))
 							{
-								Timeouts.ExtractCharset(value);
+								HeaderCodec.ExtractCharset(value);
 
 								if (bodyBuffer != null)
 								{
-									bodyBuffer.SetEncoding(Timeouts.GetEncodingCharset());
+									bodyBuffer.SetEncoding(HeaderCodec.GetEncodingCharset());
 								}
 							}
 							else if (lastHeaderName.EqualsIgnoreCase("Subject") || lastHeaderName.EqualsIgnoreCase("From") || lastHeaderName.EqualsIgnoreCase("Reply-To"))
 							{
-								value = Timeouts.DecodeHeader(value);
+								value = HeaderCodec.DecodeHeader(value);
 							}
 
 							if (messageBuffer != null)
@@ -756,9 +756,9 @@ namespace nsoftware.core
 						bodyBuffer.Append(data).Append(lineComplete ? ComponentBase.CrLfPattern : ComponentBase.EmptyBytes);
 					}
 
-					if (Timeouts.GetEncodingCharset().Length() > 0)
+					if (HeaderCodec.GetEncodingCharset().Length() > 0)
 					{
-						data = MimeHeaderCodec.ToDefaultBytes(Timeouts.DecodeBytes(data));
+						data = MimeHeaderCodec.ToDefaultBytes(HeaderCodec.DecodeBytes(data));
 					}
 					this.RaiseDataBlock(bytesRead, data, lineComplete);
 				}
