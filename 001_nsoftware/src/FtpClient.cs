@@ -131,10 +131,10 @@ namespace nsoftware
 			/****************************************************************
 			* Universal messages
 			***************************************************************/
-			public void SetPercent( int value ) {
+			public void SetTimeout( int value ) {
 				nsoftware.core.Interop.ThreadLockHelper.AcquireLock( LockObject );
 				try {
-					// Progress is forwarded to an open data connection as well as to this one.
+					// The timeout is forwarded to an open data connection as well as to this one.
 					if( dataConnection != null ) {
 						dataConnection.SetTimeout(value);
 					}

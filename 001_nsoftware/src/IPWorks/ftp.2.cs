@@ -683,7 +683,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 		}
 		set {
 			try {
-				obj.SetPercent( value );
+				obj.SetTimeout( value );
 			}
 			catch ( nsoftware.core.CoreException e ) {
 				throw new IPWorksException( e );
