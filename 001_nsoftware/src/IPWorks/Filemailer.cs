@@ -46,8 +46,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
 
     public string About {
       get {
-        string value = "";
-        return value;
+        return "";
       }
       set {}
     }
@@ -127,8 +126,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
 
     public int CharsetMode {
       get {
-        int value = obj.GetCharsetMode();
-        return value;
+        return obj.GetCharsetMode();
       }
       set {
         obj.SetCharsetMode(value);
@@ -143,8 +141,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
       get {
         // A C# enum cast does no range check, so a state number with no named member comes back as
         // an unnamed FilemailerActions value.
-        FilemailerActions value = (FilemailerActions)(obj.CurrentState());
-        return value;
+        return (FilemailerActions)(obj.CurrentState());
       }
       set {
         // Setting the property runs the command at once rather than storing it.
@@ -163,8 +160,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     [DefaultValue(0)]
     public int AttachmentCount {
       get {
-        int value = obj.GetPartCount();
-        return value;
+        return obj.GetPartCount();
       }
       set {
         try {
@@ -197,8 +193,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
       get {
         // Addresses cross the interop boundary as StringValue: ToNativeString on the way out,
         // FromText on the way in.
-        string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.BccAddresses());
-        return value;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.BccAddresses());
       }
       set {
         try {
@@ -216,8 +211,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     [DefaultValue("")]
     public string Cc {
       get {
-        string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.CcAddresses());
-        return value;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.CcAddresses());
       }
       set {
         try {
@@ -232,8 +226,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     [DefaultValue("")]
     public string Date {
       get {
-        string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.DateValue());
-        return value;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.DateValue());
       }
       set {
         try {
@@ -252,8 +245,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
       // This and FirewallData read and write the same stored bytes, so setting one changes what
       // the other returns.
       get {
-        byte[] value = obj.GetExtraHeaders();
-        return value;
+        return obj.GetExtraHeaders();
       }
       set {
         try {
@@ -271,8 +263,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
       get {
         // The string form is the same bytes run through TextCodec, so text that the codec cannot
         // represent does not come back unchanged.
-        string value = nsoftware.core.Interop.TextCodec.DecodeText(obj.GetExtraHeaders());
-        return value;
+        return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetExtraHeaders());
       }
       set {
         try {
@@ -304,8 +295,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     [DefaultValue("")]
     public string FirewallHost {
       get {
-        string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyHost());
-        return value;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyHost());
       }
       set {
         try {
@@ -323,8 +313,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     [DefaultValue("")]
     public string FirewallPassword {
       get {
-        string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword());
-        return value;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword());
       }
       set {
         try {
@@ -342,8 +331,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     [DefaultValue(0)]
     public int FirewallPort {
       get {
-        int value = obj.GetProxyPort();
-        return value;
+        return obj.GetProxyPort();
       }
       set {
         try {
@@ -362,8 +350,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     public FilemailerFirewallTypes FirewallType {
       get {
         // As with Action, an out-of-range number from the mailer is cast without any check.
-        FilemailerFirewallTypes value = (FilemailerFirewallTypes)(obj.GetProxyType());
-        return value;
+        return (FilemailerFirewallTypes)(obj.GetProxyType());
       }
       set {
         try {
@@ -381,8 +368,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     [DefaultValue("")]
     public string FirewallUser {
       get {
-        string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName());
-        return value;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName());
       }
       set {
         try {
@@ -400,8 +386,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     [DefaultValue("")]
     public string From {
       get {
-        string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.From());
-        return value;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.From());
       }
       set {
         try {
@@ -420,8 +405,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     public string LastReply {
       // Read-only, because the value comes from the server side of the conversation.
       get {
-        string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetReceivedData());
-        return value;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetReceivedData());
       }
     }
 
@@ -431,8 +415,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     [DefaultValue("")]
     public string LocalHost {
       get {
-        string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadString());
-        return value;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadString());
       }
       set {
         try {
@@ -447,8 +430,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     [DefaultValue(25)]
     public int MailPort {
       get {
-        int value = obj.GetResponseCode();
-        return value;
+        return obj.GetResponseCode();
       }
       set {
         try {
@@ -466,8 +448,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     [DefaultValue("")]
     public string MailServer {
       get {
-        string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetMessageText());
-        return value;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetMessageText());
       }
       set {
         try {
@@ -485,8 +466,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     [DefaultValue(72)]
     public int MaxHeaderLength {
       get {
-        int value = obj.LineLength();
-        return value;
+        return obj.LineLength();
       }
       set {
         try {
@@ -506,8 +486,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     [DefaultValue("")]
     public string MessageDate {
       get {
-        string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.Date());
-        return value;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.Date());
       }
       set {
         try {
@@ -525,8 +504,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     [DefaultValue("")]
     public string MessageText {
       get {
-        string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.BodyText());
-        return value;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.BodyText());
       }
       set {
         try {
@@ -545,8 +523,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     [DefaultValue("")]
     public string OtherHeaders {
       get {
-        string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.CustomHeaders());
-        return value;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.CustomHeaders());
       }
       set {
         try {
@@ -564,8 +541,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     [DefaultValue("")]
     public string ReplyTo {
       get {
-        string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.ReplyTo());
-        return value;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.ReplyTo());
       }
       set {
         try {
@@ -583,8 +559,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     [DefaultValue("")]
     public string SendTo {
       get {
-        string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.ToAddresses());
-        return value;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.ToAddresses());
       }
       set {
         try {
@@ -603,8 +578,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     public object SocketHandle {
       // Read-only and typed as object, so callers must cast to whatever handle type they expect.
       get {
-        object value = obj.Read();
-        return value;
+        return obj.Read();
       }
     }
 
@@ -614,8 +588,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     [DefaultValue("")]
     public string Subject {
       get {
-        string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.Subject());
-        return value;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.Subject());
       }
       set {
         try {
@@ -630,8 +603,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     [DefaultValue(0)]
     public int Timeout {
       get {
-        int value = obj.GetTimeout();
-        return value;
+        return obj.GetTimeout();
       }
       set {
         try {

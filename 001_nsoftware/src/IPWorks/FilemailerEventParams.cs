@@ -8,15 +8,13 @@ namespace nsoftware.IPWorks {
 	public class FilemailerErrorEventArgs:EventArgs {
 		public int ErrorCode { 
 			get { 
-				int j = _ErrorCode;
-				return j; 
+				return _ErrorCode; 
 			} 
 		}
 
 		public string Description { 
 			get { 
-				string j = _Description;
-				return j; 
+				return _Description; 
 			} 
 		}
 
@@ -34,15 +32,13 @@ namespace nsoftware.IPWorks {
 	public class FilemailerPITrailEventArgs:EventArgs {
 		public int Direction { 
 			get { 
-				int j = _Direction;
-				return j; 
+				return _Direction; 
 			} 
 		}
 
 		public string Message { 
 			get { 
-				string j = _Message;
-				return j; 
+				return _Message; 
 			} 
 		}
 
@@ -59,8 +55,7 @@ namespace nsoftware.IPWorks {
 	public class FilemailerTransferEventArgs:EventArgs {
 		public int BytesTransferred { 
 			get { 
-				int j = _BytesTransferred;
-				return j;
+				return _BytesTransferred;
 			} 
 		}
 

@@ -42,8 +42,7 @@ namespace nsoftware.IPWorks {
   /// </summary>
   public string About {
     get {
-      String result = "";
-      return result;
+      return "";
     }
     set {
     }
@@ -240,8 +239,7 @@ namespace nsoftware.IPWorks {
 
   public int CharsetMode {
       get {
-        int result = obj.GetCharsetMode();
-        return result;
+        return obj.GetCharsetMode();
       }
       set {
         obj.SetCharsetMode(value);
@@ -255,8 +253,7 @@ namespace nsoftware.IPWorks {
   [DefaultValue("")]
   public string Accept {
       get {
-        String result = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetAccept());
-        return result;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetAccept());
       }
       set {
         // Core failures reach callers as IPWorksException wrapping the original. Other exception
@@ -274,8 +271,7 @@ namespace nsoftware.IPWorks {
       get {
         // The cast does not validate. Whatever integer the core reports is returned, even one with
         // no named HttpActions member.
-        HttpActions result = (HttpActions)obj.GetActiveMethod();
-        return result;
+        return (HttpActions)obj.GetActiveMethod();
       }
       // Writes go through BeginMethod and reads through GetActiveMethod. The value read back is
       // whatever the core reports, not a stored copy.
@@ -291,8 +287,7 @@ namespace nsoftware.IPWorks {
   [DefaultValue("")]
   public string AttachedFile {
       get {
-        String result = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetSecondaryFilePath());
-        return result;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetSecondaryFilePath());
       }
       set {
         try {
@@ -306,8 +301,7 @@ namespace nsoftware.IPWorks {
   [DefaultValue("")]
   public string Authorization {
       get {
-        String result = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetAuthHeader());
-        return result;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetAuthHeader());
       }
       set {
         try {
@@ -321,16 +315,14 @@ namespace nsoftware.IPWorks {
   [DefaultValue(false)]
   public bool Connected {
       get {
-        bool result = obj.IsConnected();
-        return result;
+        return obj.IsConnected();
       }
     }
     
   [DefaultValue("")]
   public string ContentType {
       get {
-        String result = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetContentType());
-        return result;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetContentType());
       }
       set {
         try {
@@ -347,8 +339,7 @@ namespace nsoftware.IPWorks {
   [DefaultValue(0)]
   public int CookieCount {
       get {
-        int result = obj.GetCookieCount();
-        return result;
+        return obj.GetCookieCount();
       }
       // Assigning resizes the cookie list through ResizeCookies rather than storing a number.
       set {
@@ -379,8 +370,7 @@ namespace nsoftware.IPWorks {
   /// </summary>
   public byte[] FirewallDataB {
       get {
-        byte[] result = obj.GetExtraHeaders();
-        return result;
+        return obj.GetExtraHeaders();
       }
       // The setter requires obj to be a SocksClient. A failed cast throws InvalidCastException,
       // which the catch below does not convert.
@@ -395,8 +385,7 @@ namespace nsoftware.IPWorks {
     
   public string FirewallData {
       get {
-        String result = nsoftware.core.Interop.TextCodec.DecodeText(obj.GetExtraHeaders());
-        return result;
+        return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetExtraHeaders());
       }
       set {
         try {
@@ -421,8 +410,7 @@ namespace nsoftware.IPWorks {
   [DefaultValue("")]
   public string FirewallHost {
       get {
-        String result = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyHost());
-        return result;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyHost());
       }
       set {
         try {
@@ -436,8 +424,7 @@ namespace nsoftware.IPWorks {
   [DefaultValue("")]
   public string FirewallPassword {
       get {
-        String result = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword());
-        return result;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword());
       }
       set {
         try {
@@ -451,8 +438,7 @@ namespace nsoftware.IPWorks {
   [DefaultValue(0)]
   public int FirewallPort {
       get {
-        int result = obj.GetProxyPort();
-        return result;
+        return obj.GetProxyPort();
       }
       set {
         try {
@@ -469,8 +455,7 @@ namespace nsoftware.IPWorks {
   [DefaultValue(0)]
   public HttpFirewallTypes FirewallType {
       get {
-        HttpFirewallTypes result = (HttpFirewallTypes)obj.GetProxyType();
-        return result;
+        return (HttpFirewallTypes)obj.GetProxyType();
       }
       set {
         try {
@@ -484,8 +469,7 @@ namespace nsoftware.IPWorks {
   [DefaultValue("")]
   public string FirewallUser {
       get {
-        String result = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName());
-        return result;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName());
       }
       set {
         try {
@@ -499,8 +483,7 @@ namespace nsoftware.IPWorks {
   [DefaultValue(0)]
   public HttpFollowRedirects FollowRedirects {
       get {
-        HttpFollowRedirects result = (HttpFollowRedirects)obj.GetRedirectMode();
-        return result;
+        return (HttpFollowRedirects)obj.GetRedirectMode();
       }
       set {
         try {
@@ -514,8 +497,7 @@ namespace nsoftware.IPWorks {
   [DefaultValue("")]
   public string From {
       get {
-        String result = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFrom());
-        return result;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFrom());
       }
       set {
         try {
@@ -529,8 +511,7 @@ namespace nsoftware.IPWorks {
   [DefaultValue("")]
   public string HTTPMethod {
       get {
-        String result = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetMethodName());
-        return result;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetMethodName());
       }
       set {
         try {
@@ -544,8 +525,7 @@ namespace nsoftware.IPWorks {
   [DefaultValue("HTTP/1.0")]
   public string HTTPVersion {
       get {
-        String result = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetHttpVersion());
-        return result;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetHttpVersion());
       }
       set {
         try {
@@ -559,8 +539,7 @@ namespace nsoftware.IPWorks {
   [DefaultValue("")]
   public string IfModifiedSince {
       get {
-        String result = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetIfModifiedSince());
-        return result;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetIfModifiedSince());
       }
       set {
         try {
@@ -574,8 +553,7 @@ namespace nsoftware.IPWorks {
   [DefaultValue("")]
   public string LocalFile {
       get {
-        String result = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFilePath());
-        return result;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFilePath());
       }
       set {
         try {
@@ -589,8 +567,7 @@ namespace nsoftware.IPWorks {
   [DefaultValue("")]
   public string LocalHost {
       get {
-        String result = nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadString());
-        return result;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadString());
       }
       set {
         try {
@@ -607,8 +584,7 @@ namespace nsoftware.IPWorks {
   [DefaultValue(4096)]
   public int MaxTransferredData {
       get {
-        int result = obj.GetBufferLimit();
-        return result;
+        return obj.GetBufferLimit();
       }
       set {
         try {
@@ -622,8 +598,7 @@ namespace nsoftware.IPWorks {
   [DefaultValue("")]
   public string OtherHeaders {
       get {
-        String result = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetExtraHeaders2());
-        return result;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetExtraHeaders2());
       }
       set {
         try {
@@ -637,8 +612,7 @@ namespace nsoftware.IPWorks {
   [DefaultValue("")]
   public string Password {
       get {
-        String result = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword3());
-        return result;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword3());
       }
       set {
         try {
@@ -654,8 +628,7 @@ namespace nsoftware.IPWorks {
   /// </summary>
   public byte[] PostDataB {
       get {
-        byte[] result = obj.GetBody();
-        return result;
+        return obj.GetBody();
       }
       set {
         try {
@@ -672,8 +645,7 @@ namespace nsoftware.IPWorks {
   /// </summary>
   public string PostData {
       get {
-        String result = nsoftware.core.Interop.TextCodec.DecodeText(obj.GetBody());
-        return result;
+        return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetBody());
       }
       set {
         try {
@@ -698,8 +670,7 @@ namespace nsoftware.IPWorks {
   [DefaultValue("")]
   public string Pragma {
       get {
-        String result = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPragma());
-        return result;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPragma());
       }
       set {
         try {
@@ -713,8 +684,7 @@ namespace nsoftware.IPWorks {
   [DefaultValue("")]
   public string ProxyAuthorization {
       get {
-        String result = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyAuth());
-        return result;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyAuth());
       }
       set {
         try {
@@ -728,8 +698,7 @@ namespace nsoftware.IPWorks {
   [DefaultValue("")]
   public string ProxyPassword {
       get {
-        String result = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyPassword());
-        return result;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyPassword());
       }
       set {
         try {
@@ -743,8 +712,7 @@ namespace nsoftware.IPWorks {
   [DefaultValue(80)]
   public int ProxyPort {
       get {
-        int result = obj.GetFullUrlPort();
-        return result;
+        return obj.GetFullUrlPort();
       }
       set {
         try {
@@ -758,8 +726,7 @@ namespace nsoftware.IPWorks {
   [DefaultValue("")]
   public string ProxyServer {
       get {
-        String result = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFullUrl());
-        return result;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFullUrl());
       }
       set {
         try {
@@ -773,8 +740,7 @@ namespace nsoftware.IPWorks {
   [DefaultValue("")]
   public string ProxyUser {
       get {
-        String result = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyUser());
-        return result;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyUser());
       }
       set {
         try {
@@ -788,8 +754,7 @@ namespace nsoftware.IPWorks {
   [DefaultValue("")]
   public string Referer {
       get {
-        String result = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetReferer());
-        return result;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetReferer());
       }
       set {
         try {
@@ -808,8 +773,7 @@ namespace nsoftware.IPWorks {
   public object SocketHandle
   {
     get {
-      object result = obj.Read();
-      return result;
+      return obj.Read();
     }
   }
   
@@ -817,16 +781,14 @@ namespace nsoftware.IPWorks {
   public string StatusLine
   {
     get {
-      String result = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetStatusLine());
-      return result;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetStatusLine());
     }
   }
   
   [DefaultValue(0)]
   public int Timeout {
       get {
-        int result = obj.GetTimeout();
-        return result;
+        return obj.GetTimeout();
       }
       set {
         try {
@@ -844,8 +806,7 @@ namespace nsoftware.IPWorks {
   public byte[] TransferredDataB
   {
     get {
-      byte[] result = obj.GetResponseBody();
-      return result;
+      return obj.GetResponseBody();
     }
   }
   
@@ -855,8 +816,7 @@ namespace nsoftware.IPWorks {
   public string TransferredData
   {
     get {
-      String result = nsoftware.core.Interop.TextCodec.DecodeText(obj.GetResponseBody());
-      return result;
+      return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetResponseBody());
     }
   }
     
@@ -867,16 +827,14 @@ namespace nsoftware.IPWorks {
   public string TransferredHeaders
   {
     get {
-      String result = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetRequestText());
-      return result;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetRequestText());
     }
   }
     
   [DefaultValue("")]
   public string URL {
       get {
-        String result = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetRawUrl());
-        return result;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetRawUrl());
       }
       set {
         try {
@@ -890,8 +848,7 @@ namespace nsoftware.IPWorks {
   [DefaultValue("")]
   public string URLPath {
       get {
-        String result = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPath());
-        return result;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPath());
       }
       set {
         try {
@@ -905,8 +862,7 @@ namespace nsoftware.IPWorks {
   [DefaultValue(80)]
   public int URLPort {
       get {
-        int result = obj.GetPort();
-        return result;
+        return obj.GetPort();
       }
       set {
         try {
@@ -920,8 +876,7 @@ namespace nsoftware.IPWorks {
   [DefaultValue("http")]
   public string URLScheme {
       get {
-        String result = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetScheme());
-        return result;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetScheme());
       }
       set {
         try {
@@ -935,8 +890,7 @@ namespace nsoftware.IPWorks {
   [DefaultValue("")]
   public string URLServer {
       get {
-        String result = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetHost());
-        return result;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetHost());
       }
       set {
         try {
@@ -950,8 +904,7 @@ namespace nsoftware.IPWorks {
   [DefaultValue("")]
   public string User {
       get {
-        String result = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName3());
-        return result;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName3());
       }
       set {
         try {
@@ -968,8 +921,7 @@ namespace nsoftware.IPWorks {
   [DefaultValue("IP*Works! V5 HTTP/S Component - by Example Vendor - www.vendor.example")]
   public string UserAgent {
       get {
-        String result = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserAgent());
-        return result;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserAgent());
       }
       set {
         try {

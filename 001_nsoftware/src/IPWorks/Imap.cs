@@ -295,8 +295,7 @@ namespace nsoftware.IPWorks {
 
         public string About {
             get {
-                string retVal = "";
-                return retVal;
+                return "";
             }
             set {
             }
@@ -481,8 +480,7 @@ namespace nsoftware.IPWorks {
 
         public int CharsetMode {
             get {
-                int retVal = obj.GetCharsetMode();
-                return retVal;
+                return obj.GetCharsetMode();
             }
             set {
                 obj.SetCharsetMode(value);
@@ -497,8 +495,7 @@ namespace nsoftware.IPWorks {
         [DefaultValue(0)]
         public ImapActions Action {
             get {
-                ImapActions retVal = (ImapActions)obj.GetCurrentAction();
-                return retVal;
+                return (ImapActions)obj.GetCurrentAction();
             }
             set {
                 // Setters and methods translate CoreException into IPWorksException, so callers of
@@ -514,8 +511,7 @@ namespace nsoftware.IPWorks {
         [DefaultValue("")]
         public string Command {
             get {
-                string retVal = "";
-                return retVal;
+                return "";
             }
             set {
                 try {
@@ -533,16 +529,14 @@ namespace nsoftware.IPWorks {
         [DefaultValue(false)]
         public bool Connected {
             get {
-                bool retVal = obj.IsConnected();
-                return retVal;
+                return obj.IsConnected();
             }
         }
 
         [DefaultValue(0)]
         public int EndByte {
             get {
-                int retVal = obj.GetRangeEnd();
-                return retVal;
+                return obj.GetRangeEnd();
             }
             set {
                 try {
@@ -560,8 +554,7 @@ namespace nsoftware.IPWorks {
         /// </summary>
         public byte[] FirewallDataB {
             get {
-                byte[] retVal = obj.GetExtraHeaders();
-                return retVal;
+                return obj.GetExtraHeaders();
             }
             set {
                 try {
@@ -574,8 +567,7 @@ namespace nsoftware.IPWorks {
 
         public string FirewallData {
             get {
-                string retVal = TextCodec.DecodeText(obj.GetExtraHeaders());
-                return retVal;
+                return TextCodec.DecodeText(obj.GetExtraHeaders());
             }
             set {
                 try {
@@ -606,8 +598,7 @@ namespace nsoftware.IPWorks {
         [DefaultValue("")]
         public string FirewallHost {
             get {
-                string retVal = StringValue.ToNativeString(obj.GetProxyHost());
-                return retVal;
+                return StringValue.ToNativeString(obj.GetProxyHost());
             }
             set {
                 try {
@@ -621,8 +612,7 @@ namespace nsoftware.IPWorks {
         [DefaultValue("")]
         public string FirewallPassword {
             get {
-                string retVal = StringValue.ToNativeString(obj.GetPassword());
-                return retVal;
+                return StringValue.ToNativeString(obj.GetPassword());
             }
             set {
                 try {
@@ -636,8 +626,7 @@ namespace nsoftware.IPWorks {
         [DefaultValue(0)]
         public int FirewallPort {
             get {
-                int retVal = obj.GetProxyPort();
-                return retVal;
+                return obj.GetProxyPort();
             }
             set {
                 try {
@@ -655,8 +644,7 @@ namespace nsoftware.IPWorks {
         [DefaultValue(0)]
         public ImapFirewallTypes FirewallType {
             get {
-                ImapFirewallTypes retVal = (ImapFirewallTypes)obj.GetProxyType();
-                return retVal;
+                return (ImapFirewallTypes)obj.GetProxyType();
             }
             set {
                 try {
@@ -670,8 +658,7 @@ namespace nsoftware.IPWorks {
         [DefaultValue("")]
         public string FirewallUser {
             get {
-                string retVal = StringValue.ToNativeString(obj.GetUserName());
-                return retVal;
+                return StringValue.ToNativeString(obj.GetUserName());
             }
             set {
                 try {
@@ -688,16 +675,14 @@ namespace nsoftware.IPWorks {
         [DefaultValue("")]
         public string LastReply {
             get {
-                string retVal = StringValue.ToNativeString(obj.GetReceivedData());
-                return retVal;
+                return StringValue.ToNativeString(obj.GetReceivedData());
             }
         }
 
         [DefaultValue("")]
         public string LocalFile {
             get {
-                string retVal = StringValue.ToNativeString(obj.GetFilePath());
-                return retVal;
+                return StringValue.ToNativeString(obj.GetFilePath());
             }
             set {
                 try {
@@ -711,8 +696,7 @@ namespace nsoftware.IPWorks {
         [DefaultValue("")]
         public string LocalHost {
             get {
-                string retVal = StringValue.ToNativeString(obj.ReadString());
-                return retVal;
+                return StringValue.ToNativeString(obj.ReadString());
             }
             set {
                 try {
@@ -730,8 +714,7 @@ namespace nsoftware.IPWorks {
         [DefaultValue("Inbox")]
         public string Mailbox {
             get {
-                string retVal = StringValue.ToNativeString(obj.GetMailbox());
-                return retVal;
+                return StringValue.ToNativeString(obj.GetMailbox());
             }
             set {
                 try {
@@ -745,8 +728,7 @@ namespace nsoftware.IPWorks {
         [DefaultValue("")]
         public string MailboxFlags {
             get {
-                string retVal = StringValue.ToNativeString(obj.GetMailboxFlags());
-                return retVal;
+                return StringValue.ToNativeString(obj.GetMailboxFlags());
             }
         }
 
@@ -756,8 +738,7 @@ namespace nsoftware.IPWorks {
         [DefaultValue(143)]
         public int MailPort {
             get {
-                int retVal = obj.GetMailPort();
-                return retVal;
+                return obj.GetMailPort();
             }
             set {
                 try {
@@ -771,8 +752,7 @@ namespace nsoftware.IPWorks {
         [DefaultValue("")]
         public string MailServer {
             get {
-                string retVal = StringValue.ToNativeString(obj.GetMailServer());
-                return retVal;
+                return StringValue.ToNativeString(obj.GetMailServer());
             }
             set {
                 try {
@@ -789,8 +769,7 @@ namespace nsoftware.IPWorks {
         /// </summary>
         public MessageBCcIndexer MessageBCc {
             get {
-                MessageBCcIndexer retVal = _MessageBCc;
-                return retVal;
+                return _MessageBCc;
             }
             set {
                 _MessageBCc = value;
@@ -802,8 +781,7 @@ namespace nsoftware.IPWorks {
         /// </summary>
         public MessageCcIndexer MessageCc {
             get {
-                MessageCcIndexer retVal = _MessageCc;
-                return retVal;
+                return _MessageCc;
             }
             set {
                 _MessageCc = value;
@@ -813,48 +791,42 @@ namespace nsoftware.IPWorks {
         [DefaultValue("")]
         public string MessageContentEncoding {
             get {
-                string retVal = StringValue.ToNativeString(obj.GetMessageContentEncoding());
-                return retVal;
+                return StringValue.ToNativeString(obj.GetMessageContentEncoding());
             }
         }
 
         [DefaultValue("")]
         public string MessageContentType {
             get {
-                string retVal = StringValue.ToNativeString(obj.GetMessageContentType());
-                return retVal;
+                return StringValue.ToNativeString(obj.GetMessageContentType());
             }
         }
 
         [DefaultValue(0)]
         public int MessageCount {
             get {
-                int retVal = obj.GetMessageCount();
-                return retVal;
+                return obj.GetMessageCount();
             }
         }
 
         [DefaultValue("")]
         public string MessageDate {
             get {
-                string retVal = StringValue.ToNativeString(obj.GetMessageDate());
-                return retVal;
+                return StringValue.ToNativeString(obj.GetMessageDate());
             }
         }
 
         [DefaultValue("")]
         public string MessageDeliveryTime {
             get {
-                string retVal = StringValue.ToNativeString(obj.GetMessageInternalDate());
-                return retVal;
+                return StringValue.ToNativeString(obj.GetMessageInternalDate());
             }
         }
 
         [DefaultValue("")]
         public string MessageFlags {
             get {
-                string retVal = StringValue.ToNativeString(obj.GetMessageFlags());
-                return retVal;
+                return StringValue.ToNativeString(obj.GetMessageFlags());
             }
             set {
                 try {
@@ -868,16 +840,14 @@ namespace nsoftware.IPWorks {
         [DefaultValue("")]
         public string MessageFrom {
             get {
-                string retVal = StringValue.ToNativeString(obj.DefaultValues());
-                return retVal;
+                return StringValue.ToNativeString(obj.DefaultValues());
             }
         }
 
         [DefaultValue("")]
         public string MessageHeaders {
             get {
-                string retVal = StringValue.ToNativeString(obj.GetMessageHeaders());
-                return retVal;
+                return StringValue.ToNativeString(obj.GetMessageHeaders());
             }
             set {
                 try {
@@ -891,40 +861,35 @@ namespace nsoftware.IPWorks {
         [DefaultValue("")]
         public string MessageId {
             get {
-                string retVal = StringValue.ToNativeString(obj.GetMessageId());
-                return retVal;
+                return StringValue.ToNativeString(obj.GetMessageId());
             }
         }
 
         [DefaultValue("")]
         public string MessageInReplyTo {
             get {
-                string retVal = StringValue.ToNativeString(obj.GetMessageInReplyTo());
-                return retVal;
+                return StringValue.ToNativeString(obj.GetMessageInReplyTo());
             }
         }
 
         [DefaultValue("")]
         public string MessageNetId {
             get {
-                string retVal = StringValue.ToNativeString(obj.GetMessageNetId());
-                return retVal;
+                return StringValue.ToNativeString(obj.GetMessageNetId());
             }
         }
 
         [DefaultValue("")]
         public string MessageReplyTo {
             get {
-                string retVal = StringValue.ToNativeString(obj.GetMessageReplyTo());
-                return retVal;
+                return StringValue.ToNativeString(obj.GetMessageReplyTo());
             }
         }
 
         [DefaultValue("")]
         public string MessageSender {
             get {
-                string retVal = StringValue.ToNativeString(obj.GetMessageSender());
-                return retVal;
+                return StringValue.ToNativeString(obj.GetMessageSender());
             }
         }
 
@@ -935,8 +900,7 @@ namespace nsoftware.IPWorks {
         [DefaultValue("")]
         public string MessageSet {
             get {
-                string retVal = StringValue.ToNativeString(obj.GetMessageSet());
-                return retVal;
+                return StringValue.ToNativeString(obj.GetMessageSet());
             }
             set {
                 try {
@@ -950,24 +914,21 @@ namespace nsoftware.IPWorks {
         [DefaultValue(0)]
         public int MessageSize {
             get {
-                int retVal = obj.GetMessageSize();
-                return retVal;
+                return obj.GetMessageSize();
             }
         }
 
         [DefaultValue("")]
         public string MessageSubject {
             get {
-                string retVal = StringValue.ToNativeString(obj.GetMessageSubject());
-                return retVal;
+                return StringValue.ToNativeString(obj.GetMessageSubject());
             }
         }
 
         [DefaultValue("")]
         public string MessageText {
             get {
-                string retVal = StringValue.ToNativeString(obj.GetMessageText());
-                return retVal;
+                return StringValue.ToNativeString(obj.GetMessageText());
             }
             set {
                 try {
@@ -983,8 +944,7 @@ namespace nsoftware.IPWorks {
         /// </summary>
         public MessageToIndexer MessageTo {
             get {
-                MessageToIndexer retVal = _MessageTo;
-                return retVal;
+                return _MessageTo;
             }
             set {
                 _MessageTo = value;
@@ -994,8 +954,7 @@ namespace nsoftware.IPWorks {
         [DefaultValue("")]
         public string NewMailbox {
             get {
-                string retVal = StringValue.ToNativeString(obj.GetNewName());
-                return retVal;
+                return StringValue.ToNativeString(obj.GetNewName());
             }
             set {
                 try {
@@ -1009,8 +968,7 @@ namespace nsoftware.IPWorks {
         [DefaultValue("")]
         public string PartId {
             get {
-                string retVal = StringValue.ToNativeString(obj.GetPartId());
-                return retVal;
+                return StringValue.ToNativeString(obj.GetPartId());
             }
             set {
                 try {
@@ -1024,8 +982,7 @@ namespace nsoftware.IPWorks {
         [DefaultValue("")]
         public string Password {
             get {
-                string retVal = StringValue.ToNativeString(obj.GetLoginPassword());
-                return retVal;
+                return StringValue.ToNativeString(obj.GetLoginPassword());
             }
             set {
                 try {
@@ -1039,8 +996,7 @@ namespace nsoftware.IPWorks {
         [DefaultValue(false)]
         public bool PeekMode {
             get {
-                bool retVal = obj.GetPeekMode();
-                return retVal;
+                return obj.GetPeekMode();
             }
             set {
                 try {
@@ -1054,16 +1010,14 @@ namespace nsoftware.IPWorks {
         [DefaultValue(0)]
         public int RecentMessageCount {
             get {
-                int retVal = obj.TextCodec();
-                return retVal;
+                return obj.TextCodec();
             }
         }
 
         [DefaultValue("")]
         public string SearchCriteria {
             get {
-                string retVal = StringValue.ToNativeString(obj.GetSearchCriteria());
-                return retVal;
+                return StringValue.ToNativeString(obj.GetSearchCriteria());
             }
             set {
                 try {
@@ -1077,16 +1031,14 @@ namespace nsoftware.IPWorks {
         [DefaultValue((string)null)]
         public object SocketHandle {
             get {
-                object retVal = obj.Read();
-                return retVal;
+                return obj.Read();
             }
         }
 
         [DefaultValue(0)]
         public int StartByte {
             get {
-                int retVal = obj.GetRangeStart();
-                return retVal;
+                return obj.GetRangeStart();
             }
             set {
                 try {
@@ -1100,8 +1052,7 @@ namespace nsoftware.IPWorks {
         [DefaultValue(0)]
         public int Timeout {
             get {
-                int retVal = obj.GetTimeout();
-                return retVal;
+                return obj.GetTimeout();
             }
             set {
                 try {
@@ -1115,8 +1066,7 @@ namespace nsoftware.IPWorks {
         [DefaultValue(false)]
         public bool UIDMode {
             get {
-                bool retVal = obj.IsUidMode();
-                return retVal;
+                return obj.IsUidMode();
             }
             set {
                 try {
@@ -1130,8 +1080,7 @@ namespace nsoftware.IPWorks {
         [DefaultValue("")]
         public string User {
             get {
-                string retVal = StringValue.ToNativeString(obj.GetUser());
-                return retVal;
+                return StringValue.ToNativeString(obj.GetUser());
             }
             set {
                 try {
@@ -1432,16 +1381,14 @@ namespace nsoftware.IPWorks {
     public class IpinfoErrorEventArgs : EventArgs {
         public int ErrorCode {
             get {
-                int retVal = _ErrorCode;
-                return retVal;
+                return _ErrorCode;
             }   
         }
         internal int _ErrorCode;
 
         public string Description {
             get {
-                string retVal = _Description;
-                return retVal;
+                return _Description;
             }   
         }
         internal string _Description;
@@ -1451,24 +1398,21 @@ namespace nsoftware.IPWorks {
     public class IpinfoRequestCompleteEventArgs : EventArgs {
         public int RequestId {
             get {
-                int retVal = _RequestId;
-                return retVal;
+                return _RequestId;
             }   
         }
         internal int _RequestId;
 
         public int StatusCode {
             get {
-                int retVal = _StatusCode;
-                return retVal;
+                return _StatusCode;
             }   
         }
         internal int _StatusCode;
 
         public string Description {
             get {
-                string retVal = _Description;
-                return retVal;
+                return _Description;
             }   
         }
         internal string _Description;

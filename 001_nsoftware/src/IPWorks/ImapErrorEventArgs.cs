@@ -11,8 +11,7 @@ public class ImapErrorEventArgs : EventArgs {
 
   public int ErrorCode {
     get {
-      int retval = _ErrorCode;
-      return retval;
+      return _ErrorCode;
     }
   }
 
@@ -20,8 +19,7 @@ public class ImapErrorEventArgs : EventArgs {
 
   public string Description {
     get {
-      string retval = _Description;
-      return retval;
+      return _Description;
     }
   }
 

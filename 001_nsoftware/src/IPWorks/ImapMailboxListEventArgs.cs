@@ -12,8 +12,7 @@ public class ImapMailboxListEventArgs : EventArgs {
 
   public string Mailbox {
     get {
-      string retval = _Mailbox;
-      return retval;
+      return _Mailbox;
     }
   }
 
@@ -21,8 +20,7 @@ public class ImapMailboxListEventArgs : EventArgs {
 
   public string Separator {
     get {
-      string retval = _Separator;
-      return retval;
+      return _Separator;
     }
   }
 
@@ -30,8 +28,7 @@ public class ImapMailboxListEventArgs : EventArgs {
 
   public string Flags {
     get {
-      string retval = _Flags;
-      return retval;
+      return _Flags;
     }
   }
 

@@ -12,8 +12,7 @@ public class ImapMessageInfoEventArgs : EventArgs {
 
   public string MessageId {
     get {
-      string retval = _MessageId;
-      return retval;
+      return _MessageId;
     }
   }
 
@@ -21,8 +20,7 @@ public class ImapMessageInfoEventArgs : EventArgs {
 
   public string Subject {
     get {
-      string retval = _Subject;
-      return retval;
+      return _Subject;
     }
   }
 
@@ -30,8 +28,7 @@ public class ImapMessageInfoEventArgs : EventArgs {
 
   public string MessageDate {
     get {
-      string retval = _MessageDate;
-      return retval;
+      return _MessageDate;
     }
   }
 
@@ -39,8 +36,7 @@ public class ImapMessageInfoEventArgs : EventArgs {
 
   public string From {
     get {
-      string retval = _From;
-      return retval;
+      return _From;
     }
   }
 
@@ -48,8 +44,7 @@ public class ImapMessageInfoEventArgs : EventArgs {
 
   public string Flags {
     get {
-      string retval = _Flags;
-      return retval;
+      return _Flags;
     }
   }
 
@@ -57,8 +52,7 @@ public class ImapMessageInfoEventArgs : EventArgs {
 
   public int Size {
     get {
-      int retval = _Size;
-      return retval;
+      return _Size;
     }
   }
 

@@ -12,8 +12,7 @@ public class ImapMessagePartEventArgs : EventArgs {
 
   public string PartId {
     get {
-      string retval = _PartId;
-      return retval;
+      return _PartId;
     }
   }
 
@@ -21,8 +20,7 @@ public class ImapMessagePartEventArgs : EventArgs {
 
   public int Size {
     get {
-      int retval = _Size;
-      return retval;
+      return _Size;
     }
   }
 
@@ -30,8 +28,7 @@ public class ImapMessagePartEventArgs : EventArgs {
 
   public string ContentType {
     get {
-      string retval = _ContentType;
-      return retval;
+      return _ContentType;
     }
   }
 
@@ -39,8 +36,7 @@ public class ImapMessagePartEventArgs : EventArgs {
 
   public string Filename {
     get {
-      string retval = _Filename;
-      return retval;
+      return _Filename;
     }
   }
 
@@ -48,8 +44,7 @@ public class ImapMessagePartEventArgs : EventArgs {
 
   public string ContentEncoding {
     get {
-      string retval = _ContentEncoding;
-      return retval;
+      return _ContentEncoding;
     }
   }
 
@@ -57,8 +52,7 @@ public class ImapMessagePartEventArgs : EventArgs {
 
   public string Parameters {
     get {
-      string retval = _Parameters;
-      return retval;
+      return _Parameters;
     }
   }
 
@@ -66,8 +60,7 @@ public class ImapMessagePartEventArgs : EventArgs {
 
   public string MultipartMode {
     get {
-      string retval = _MultipartMode;
-      return retval;
+      return _MultipartMode;
     }
   }
 

@@ -11,8 +11,7 @@ public class ImapPITrailEventArgs : EventArgs {
 
   public int Direction {
     get {
-      int retval = _Direction;
-      return retval;
+      return _Direction;
     }
   }
 
@@ -20,8 +19,7 @@ public class ImapPITrailEventArgs : EventArgs {
 
   public string Message {
     get {
-      string retval = _Message;
-      return retval;
+      return _Message;
     }
   }
 

@@ -11,8 +11,7 @@ public class ImapTransferEventArgs : EventArgs {
 
   public int BytesTransferred {
     get {
-      int retval = _BytesTransferred;
-      return retval;
+      return _BytesTransferred;
     }
   }
 
@@ -20,8 +19,7 @@ public class ImapTransferEventArgs : EventArgs {
 
   public string Text {
     get {
-      string retval = _Text;
-      return retval;
+      return _Text;
     }
   }
 

@@ -34,7 +34,7 @@ namespace nsoftware.IPWorks {
 		/// </summary>
 		public string About {
 			get {
-				string value = ""; return value;
+				return "";
 			}
 			set { }
 		}
@@ -99,8 +99,7 @@ namespace nsoftware.IPWorks {
 		/// </summary>
 		public int CharsetMode {
 			get {
-				int value = obj.GetCharsetMode();
-				return value;
+				return obj.GetCharsetMode();
 			}
 			set { obj.SetCharsetMode(value); }
 		}
@@ -108,8 +107,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string HostAddress {
 			get {
-				string value = obj.GetFirstAddress();
-				return value;
+				return obj.GetFirstAddress();
 			}
 			// Setting does not store the value. It starts obj.LookupHostName, and the getter
 			// returns obj.GetFirstAddress instead.
@@ -124,16 +122,14 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string HostAliases {
 			get {
-				string value = obj.GetEmptyValue();
-				return value;
+				return obj.GetEmptyValue();
 			}
 		}
 
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string HostName {
 			get {
-				string value = obj.GetHostName();
-				return value;
+				return obj.GetHostName();
 			}
 			// Setting runs obj.LookupAddresses. The getter reads obj.GetHostName, not the value
 			// last set.
@@ -148,24 +144,21 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string LocalHost {
 			get {
-				string value = obj.GetLocalMachineName();
-				return value;
+				return obj.GetLocalMachineName();
 			}
 		}
 
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string OtherAddresses {
 			get {
-				string value = obj.GetAllAddresses();
-				return value;
+				return obj.GetAllAddresses();
 			}
 		}
 
 		[System.ComponentModel.DefaultValueAttribute(0)]
 		public int PendingRequests {
 			get {
-				int value = obj.GetPendingCount();
-				return value;
+				return obj.GetPendingCount();
 			}
 			// Setting passes the count to obj.TrimPending rather than storing it.
 			set {
@@ -179,24 +172,21 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute(0)]
 		public int RequestId {
 			get {
-				int value = obj.GetNextSlot();
-				return value;
+				return obj.GetNextSlot();
 			}
 		}
 
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string ServiceAliases {
 			get {
-				string value = obj.GetAlias();
-				return value;
+				return obj.GetAlias();
 			}
 		}
 
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string ServiceName {
 			get {
-				string value = obj.GetScope();
-				return value;
+				return obj.GetScope();
 			}
 			set {
 				try {
@@ -209,8 +199,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute(0)]
 		public int ServicePort {
 			get {
-				int value = obj.GetDefaultPort();
-				return value;
+				return obj.GetDefaultPort();
 			}
 			set {
 				try {
@@ -223,8 +212,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string ServiceProtocol {
 			get {
-				string value = obj.GetDefaultName();
-				return value;
+				return obj.GetDefaultName();
 			}
 			set {
 				try {

@@ -39,7 +39,7 @@ namespace nsoftware.IPWorks {
 		/// </summary>
 		public string About {
 			get {
-				string value = ""; return value;
+				return "";
 			}
 			set { }
 		}
@@ -162,8 +162,7 @@ namespace nsoftware.IPWorks {
 		/// </summary>
 		public int CharsetMode {
 			get {
-				int value = obj.GetCharsetMode();
-				return value;
+				return obj.GetCharsetMode();
 			}
 			set { obj.SetCharsetMode(value); }
 		}
@@ -171,8 +170,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute(true)]
 		public bool AcceptData {
 			get {
-				bool value = obj.GetKeepAlive();
-				return value;
+				return obj.GetKeepAlive();
 			}
 			set {
 				try {
@@ -185,16 +183,14 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute(0)]
 		public int BytesSent {
 			get {
-				int value = obj.GetAvailable();
-				return value;
+				return obj.GetAvailable();
 			}
 		}
 
 		[System.ComponentModel.DefaultValueAttribute(false)]
 		public bool Connected {
 			get {
-				bool value = obj.IsConnected();
-				return value;
+				return obj.IsConnected();
 			}
 			set {
 				try {
@@ -208,7 +204,7 @@ namespace nsoftware.IPWorks {
 		/// the bytes at once through obj.WriteBytes.
 		/// </summary>
 		public byte[] DataToSendB {
-			get { byte[] value = new byte[0]; return value; }
+			get { return new byte[0]; }
 			set {
 				try {
 					obj.WriteBytes(value);
@@ -221,7 +217,7 @@ namespace nsoftware.IPWorks {
 		/// always returns an empty string.
 		/// </summary>
 		public string DataToSend {
-			get { string value = ""; return value; }
+			get { return ""; }
 			set {
 				try {
 					obj.WriteBytes(nsoftware.core.Interop.TextCodec.EncodeText(value));
@@ -247,8 +243,7 @@ namespace nsoftware.IPWorks {
 		/// </summary>
 		public byte[] EOLB {
 			get {
-				byte[] value = obj.GetInitialData();
-				return value;
+				return obj.GetInitialData();
 			}
 			set {
 				try {
@@ -259,8 +254,7 @@ namespace nsoftware.IPWorks {
 		}
 		public string EOL {
 			get {
-				string value = nsoftware.core.Interop.TextCodec.DecodeText(obj.GetInitialData());
-				return value;
+				return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetInitialData());
 			}
 			set {
 				try {
@@ -287,8 +281,7 @@ namespace nsoftware.IPWorks {
 		/// </summary>
 		public byte[] FirewallDataB {
 			get {
-				byte[] value = obj.GetExtraHeaders();
-				return value;
+				return obj.GetExtraHeaders();
 			}
 			set {
 				try {
@@ -299,8 +292,7 @@ namespace nsoftware.IPWorks {
 		}
 		public string FirewallData {
 			get {
-				string value = nsoftware.core.Interop.TextCodec.DecodeText(obj.GetExtraHeaders());
-				return value;
+				return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetExtraHeaders());
 			}
 			set {
 				try {
@@ -327,8 +319,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string FirewallHost {
 			get {
-				string value = StringValue.ToNativeString(obj.GetProxyHost());
-				return value;
+				return StringValue.ToNativeString(obj.GetProxyHost());
 			}
 			set {
 				try {
@@ -341,8 +332,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string FirewallPassword {
 			get {
-				string value = StringValue.ToNativeString(obj.GetPassword());
-				return value;
+				return StringValue.ToNativeString(obj.GetPassword());
 			}
 			set {
 				try {
@@ -355,8 +345,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute(0)]
 		public int FirewallPort {
 			get {
-				int value = obj.GetProxyPort();
-				return value;
+				return obj.GetProxyPort();
 			}
 			set {
 				try {
@@ -373,8 +362,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute(0)]
 		public IpportFirewallTypes FirewallType {
 			get {
-				IpportFirewallTypes value = (IpportFirewallTypes)obj.GetProxyType();
-				return value;
+				return (IpportFirewallTypes)obj.GetProxyType();
 			}
 			set {
 				try {
@@ -387,8 +375,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string FirewallUser {
 			get {
-				string value = StringValue.ToNativeString(obj.GetUserName());
-				return value;
+				return StringValue.ToNativeString(obj.GetUserName());
 			}
 			set {
 				try {
@@ -401,8 +388,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute(2048)]
 		public int InBufferSize {
 			get {
-				int value = obj.GetSendTimeout();
-				return value;
+				return obj.GetSendTimeout();
 			}
 			set {
 				try {
@@ -415,8 +401,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute(false)]
 		public bool KeepAlive {
 			get {
-				bool value = obj.GetNoDelay();
-				return value;
+				return obj.GetNoDelay();
 			}
 			set {
 				try {
@@ -429,8 +414,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute(true)]
 		public bool Linger {
 			get {
-				bool value = obj.CanRead();
-				return value;
+				return obj.CanRead();
 			}
 			set {
 				try {
@@ -443,8 +427,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string LocalHost {
 			get {
-				string value = StringValue.ToNativeString(obj.ReadString());
-				return value;
+				return StringValue.ToNativeString(obj.ReadString());
 			}
 			set {
 				try {
@@ -457,8 +440,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute(0)]
 		public int LocalPort {
 			get {
-				int value = obj.GetPendingCount();
-				return value;
+				return obj.GetPendingCount();
 			}
 			set {
 				try {
@@ -471,8 +453,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute(2048)]
 		public int MaxLineLength {
 			get {
-				int value = obj.GetBufferSize();
-				return value;
+				return obj.GetBufferSize();
 			}
 			set {
 				try {
@@ -485,8 +466,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute(2048)]
 		public int OutBufferSize {
 			get {
-				int value = obj.GetReceiveTimeout();
-				return value;
+				return obj.GetReceiveTimeout();
 			}
 			set {
 				try {
@@ -499,8 +479,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string RemoteHost {
 			get {
-				string value = StringValue.ToNativeString(obj.GetDestinationHost());
-				return value;
+				return StringValue.ToNativeString(obj.GetDestinationHost());
 			}
 			set {
 				try {
@@ -513,8 +492,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute(0)]
 		public int RemotePort {
 			get {
-				int value = obj.GetDestinationPort();
-				return value;
+				return obj.GetDestinationPort();
 			}
 			set {
 				try {
@@ -527,16 +505,14 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute((string)null)]
 		public Object SocketHandle {
 			get {
-				Object value = obj.Read();
-				return value;
+				return obj.Read();
 			}
 		}
 
 		[System.ComponentModel.DefaultValueAttribute(0)]
 		public int Timeout {
 			get {
-				int value = obj.GetTimeout();
-				return value;
+				return obj.GetTimeout();
 			}
 			set {
 				try {

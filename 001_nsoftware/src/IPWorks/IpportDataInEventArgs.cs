@@ -8,22 +8,19 @@ namespace nsoftware.IPWorks {
 	public class IpportDataInEventArgs : EventArgs {
 		public byte[] TextB {
 			get {
-				byte[] value = _TextB;
-				return value;
+				return _TextB;
 			}
 		}
 		internal byte[] _TextB;
 		public string Text {
 			get {
-				string value = TextCodec.DecodeText(TextB);
-				return value;
+				return TextCodec.DecodeText(TextB);
 			}
 		}
 
 		public bool EOL {
 			get {
-				bool value = _EOL;
-				return value;
+				return _EOL;
 			}
 		}
 		internal bool _EOL;

@@ -8,16 +8,14 @@ namespace nsoftware.IPWorks {
 	public class IpportDisconnectedEventArgs : EventArgs {
 		public int StatusCode {
 			get {
-				int value = _StatusCode;
-				return value;
+				return _StatusCode;
 			}
 		}
 		internal int _StatusCode;
 
 		public string Description {
 			get {
-				string value = _Description;
-				return value;
+				return _Description;
 			}
 		}
 		internal string _Description;

@@ -8,16 +8,14 @@ namespace nsoftware.IPWorks {
 	public class IpportErrorEventArgs : EventArgs {
 		public int ErrorCode {
 			get {
-				int value = _ErrorCode;
-				return value;
+				return _ErrorCode;
 			}
 		}
 		internal int _ErrorCode;
 
 		public string Description {
 			get {
-				string value = _Description;
-				return value;
+				return _Description;
 			}
 		}
 		internal string _Description;

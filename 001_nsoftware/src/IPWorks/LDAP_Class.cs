@@ -46,8 +46,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	/// </summary>
 	public string About {
 		get {
-			string value = "";
-			return value;
+			return "";
 		}
 		set { } 
 	}
@@ -151,8 +150,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 #region Indexers
 	public int CharsetMode {
 		get {
-			int value = obj.GetCharsetMode();
-			return value;
+			return obj.GetCharsetMode();
 		}
 		set {
 			obj.SetCharsetMode(value);
@@ -162,8 +160,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue(0)]
 	public int AbandonMessageId {
 		get {
-			int value = obj.GetMessageId();
-			return value;
+			return obj.GetMessageId();
 		}
 		set {
 			try {
@@ -177,8 +174,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue(true)]
 	public bool AcceptData {
 		get {
-			bool value = obj.GetKeepAlive();
-			return value;
+			return obj.GetKeepAlive();
 		}
 		set {
 			try {
@@ -197,8 +193,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue(0)]
 	public LdapActions Action {
 		get {
-			LdapActions value = (LdapActions) obj.GetActiveOperation();
-			return value;
+			return (LdapActions) obj.GetActiveOperation();
 		}
 		set {
 			try {
@@ -212,8 +207,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue(0)]
 	public int AttrCount {
 		get {
-			int value = obj.GetAttributeCount();
-			return value;
+			return obj.GetAttributeCount();
 		}
 		set {
 			try {
@@ -230,8 +224,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	private AttrModOpIndexer _AttrModOp;
 	public AttrModOpIndexer AttrModOp {
 		get {
-			AttrModOpIndexer value = _AttrModOp;
-			return value;
+			return _AttrModOp;
 		}
 		set {
 			_AttrModOp = value;
@@ -265,8 +258,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	private AttrTypeIndexer _AttrType;
 	public AttrTypeIndexer AttrType {
 		get {
-			AttrTypeIndexer value = _AttrType;
-			return value;
+			return _AttrType;
 		}
 		set {
 			_AttrType = value;
@@ -296,8 +288,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	private AttrValueBIndexer _AttrValueB;
 	public AttrValueBIndexer AttrValueB {
 		get {
-			AttrValueBIndexer value = _AttrValueB;
-			return value;
+			return _AttrValueB;
 		}
 		set {
 			_AttrValueB = value;
@@ -330,8 +321,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	private AttrValueIndexer _AttrValue;
 	public AttrValueIndexer AttrValue {
 		get {
-			AttrValueIndexer value = _AttrValue;
-			return value;
+			return _AttrValue;
 		}
 		set {
 			_AttrValue = value;
@@ -368,16 +358,14 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue(false)]
 	public bool Connected {
 		get {
-			bool value = obj.IsConnected();
-			return value;
+			return obj.IsConnected();
 		}
 	}
 
 	[DefaultValue(true)]
 	public bool DeleteOldRDN {
 		get {
-			bool value = obj.GetDeleteOldRdn();
-			return value;
+			return obj.GetDeleteOldRdn();
 		}
 		set {
 			try {
@@ -391,8 +379,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue("")]
 	public string DN {
 		get {
-			string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetBaseDn());
-			return value;
+			return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetBaseDn());
 		}
 		set {
 			try {
@@ -408,8 +395,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	/// </summary>
 	public byte[] FirewallDataB {
 		get {
-			byte[] value = obj.GetExtraHeaders();
-			return value;
+			return obj.GetExtraHeaders();
 		}
 		// The setter casts the connection to SocksClient. If that cast fails, the
 		// InvalidCastException is not caught below and reaches the caller unchanged.
@@ -427,8 +413,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	/// </summary>
 	public string FirewallData {
 		get {
-			string value = nsoftware.core.Interop.TextCodec.DecodeText(obj.GetExtraHeaders());
-			return value;
+			return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetExtraHeaders());
 		}
 		set {
 			try {
@@ -454,8 +439,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue("")]
 	public string FirewallHost {
 		get {
-			string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyHost());
-			return value;
+			return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyHost());
 		}
 		set {
 			try {
@@ -472,8 +456,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue("")]
 	public string FirewallPassword {
 		get {
-			string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword());
-			return value;
+			return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword());
 		}
 		set {
 			try {
@@ -487,8 +470,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue(0)]
 	public int FirewallPort {
 		get {
-			int value = obj.GetProxyPort();
-			return value;
+			return obj.GetProxyPort();
 		}
 		set {
 			try {
@@ -502,8 +484,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue(0)]
 	public LdapFirewallTypes FirewallType {
 		get {
-			LdapFirewallTypes value = (LdapFirewallTypes) obj.GetProxyType();
-			return value;
+			return (LdapFirewallTypes) obj.GetProxyType();
 		}
 		set {
 			try {
@@ -517,8 +498,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue("")]
 	public string FirewallUser {
 		get {
-			string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName());
-			return value;
+			return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName());
 		}
 		set {
 			try {
@@ -532,8 +512,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue(2)]
 	public int LDAPVersion {
 		get {
-			int value = obj.GetProtocolVersion();
-			return value;
+			return obj.GetProtocolVersion();
 		}
 		set {
 			try {
@@ -547,8 +526,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue("")]
 	public string LocalHost {
 		get {
-			string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadString());
-			return value;
+			return nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadString());
 		}
 		set {
 			try {
@@ -566,8 +544,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue(1)]
 	public int MessageId {
 		get {
-			int value = obj.GetNextMessageId();
-			return value;
+			return obj.GetNextMessageId();
 		}
 		set {
 			try {
@@ -581,8 +558,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue("")]
 	public string NewRDN {
 		get {
-			string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetNewRdn());
-			return value;
+			return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetNewRdn());
 		}
 		set {
 			try {
@@ -596,8 +572,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue("")]
 	public string Password {
 		get {
-			string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword6());
-			return value;
+			return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword6());
 		}
 		set {
 			try {
@@ -611,24 +586,21 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue(0)]
 	public int ResultCode {
 		get {
-			int value = obj.GetResultCode();
-			return value;
+			return obj.GetResultCode();
 		}
 	}
 
 	[DefaultValue("")]
 	public string ResultDescription {
 		get {
-			string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetDiagnosticMessage());
-			return value;
+			return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetDiagnosticMessage());
 		}
 	}
 
 	[DefaultValue("")]
 	public string ResultDN {
 		get {
-			string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetMatchedDn());
-			return value;
+			return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetMatchedDn());
 		}
 	}
 
@@ -639,8 +611,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue(0)]
 	public LdapSearchDerefAliases SearchDerefAliases {
 		get {
-			LdapSearchDerefAliases value = (LdapSearchDerefAliases) obj.GetDerefAliases();
-			return value;
+			return (LdapSearchDerefAliases) obj.GetDerefAliases();
 		}
 		set {
 			try {
@@ -654,8 +625,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue("")]
 	public string SearchFilter {
 		get {
-			string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetSearchFilter());
-			return value;
+			return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetSearchFilter());
 		}
 		set {
 			try {
@@ -669,8 +639,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue(true)]
 	public bool SearchReturnValues {
 		get {
-			bool value = obj.GetReturnValues();
-			return value;
+			return obj.GetReturnValues();
 		}
 		set {
 			try {
@@ -684,8 +653,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue(2)]
 	public LdapSearchScopes SearchScope {
 		get {
-			LdapSearchScopes value = (LdapSearchScopes) obj.GetSearchScope();
-			return value;
+			return (LdapSearchScopes) obj.GetSearchScope();
 		}
 		set {
 			try {
@@ -699,8 +667,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue(0)]
 	public int SearchSizeLimit {
 		get {
-			int value = obj.GetSizeLimit();
-			return value;
+			return obj.GetSizeLimit();
 		}
 		set {
 			try {
@@ -714,8 +681,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue(0)]
 	public int SearchTimeLimit {
 		get {
-			int value = obj.GetTimeLimit();
-			return value;
+			return obj.GetTimeLimit();
 		}
 		set {
 			try {
@@ -729,8 +695,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue("")]
 	public string ServerName {
 		get {
-			string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetParsedFilter());
-			return value;
+			return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetParsedFilter());
 		}
 		set {
 			try {
@@ -744,8 +709,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue(389)]
 	public int ServerPort {
 		get {
-			int value = obj.GetQueueLength();
-			return value;
+			return obj.GetQueueLength();
 		}
 		set {
 			try {
@@ -759,16 +723,14 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue(null)]
 	public object SocketHandle {
 		get {
-			object value = obj.Read();
-			return value;
+			return obj.Read();
 		}
 	}
 
 	[DefaultValue(0)]
 	public int Timeout {
 		get {
-			int value = obj.GetTimeout();
-			return value;
+			return obj.GetTimeout();
 		}
 		set {
 			try {

@@ -9,32 +9,28 @@ namespace nsoftware.IPWorks {
 	public class LdapResultEventArgs : EventArgs {
 		public int MessageId {
 			get {
-				int value = _MessageId;
-				return value;
+				return _MessageId;
 			}
 		}
 		internal int _MessageId;
 
 		public string DN {
 			get {
-				string value = _DN;
-				return value;
+				return _DN;
 			}
 		}
 		internal string _DN;
 
 		public int ResultCode {
 			get {
-				int value = _ResultCode;
-				return value;
+				return _ResultCode;
 			}
 		}
 		internal int _ResultCode;
 
 		public string Description {
 			get {
-				string value = _Description;
-				return value;
+				return _Description;
 			}
 		}
 		internal string _Description;

@@ -8,16 +8,14 @@ namespace nsoftware.IPWorks {
 	public class LdapSearchResultEventArgs : EventArgs {
 		public int MessageId {
 			get {
-				int value = _MessageId;
-				return value;
+				return _MessageId;
 			}
 		}
 		internal int _MessageId;
 
 		public string DN {
 			get {
-				string value = _DN;
-				return value;
+				return _DN;
 			}
 		}
 		internal string _DN;

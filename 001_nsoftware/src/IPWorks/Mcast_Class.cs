@@ -12,8 +12,7 @@ public class McastDataInEventArgs : System.EventArgs {
 	internal byte[] _DatagramB;
 	public byte[] DatagramB {
 		get {
-			byte[] value = _DatagramB;
-			return value;
+			return _DatagramB;
 			}
 	}
 	/// <summary>
@@ -21,24 +20,21 @@ public class McastDataInEventArgs : System.EventArgs {
 	/// </summary>
 	public string Datagram {
 		get {
-			string value = nsoftware.core.Interop.TextCodec.DecodeText(DatagramB);
-			return value;
+			return nsoftware.core.Interop.TextCodec.DecodeText(DatagramB);
 		}
 	}
 
 	internal string _SourceAddress;
 	public string SourceAddress {
 		get {
-			string value = _SourceAddress;
-			return value;
+			return _SourceAddress;
 			}
 	}
 
 	internal int _SourcePort;
 	public int SourcePort {
 		get {
-			int value = _SourcePort;
-			return value;
+			return _SourcePort;
 			}
 	}
 }
@@ -47,16 +43,14 @@ public class McastErrorEventArgs : System.EventArgs {
 	internal int _ErrorCode;
 	public int ErrorCode {
 		get {
-			int value = _ErrorCode;
-			return value;
+			return _ErrorCode;
 			}
 	}
 
 	internal string _Description;
 	public string Description {
 		get {
-			string value = _Description;
-			return value;
+			return _Description;
 			}
 	}
 }
@@ -97,8 +91,7 @@ public sealed partial class Mcast : System.ComponentModel.Component, nsoftware.c
 	/// </summary>
 	public string About {
 		get {
-			string value = "";
-			return value;
+			return "";
 		}
 		set { } 
 	}
@@ -172,8 +165,7 @@ public sealed partial class Mcast : System.ComponentModel.Component, nsoftware.c
 #region Indexers
 	public int CharsetMode {
 		get {
-			int value = obj.GetCharsetMode();
-			return value;
+			return obj.GetCharsetMode();
 		}
 		set {
 			obj.SetCharsetMode(value);
@@ -183,8 +175,7 @@ public sealed partial class Mcast : System.ComponentModel.Component, nsoftware.c
 	[DefaultValue(true)]
 	public bool AcceptData {
 		get {
-			bool value = obj.GetReceiveEnabled();
-			return value;
+			return obj.GetReceiveEnabled();
 		}
 		set {
 			try {
@@ -202,8 +193,7 @@ public sealed partial class Mcast : System.ComponentModel.Component, nsoftware.c
 	[DefaultValue(false)]
 	public bool Active {
 		get {
-			bool value = obj.IsOpen();
-			return value;
+			return obj.IsOpen();
 		}
 		set {
 			try {
@@ -220,8 +210,7 @@ public sealed partial class Mcast : System.ComponentModel.Component, nsoftware.c
 	/// </summary>
 	public byte[] DataToSendB {
 		get {
-			byte[] value = new byte[0];
-			return value;
+			return new byte[0];
 		}
 		set {
 			try {
@@ -238,8 +227,7 @@ public sealed partial class Mcast : System.ComponentModel.Component, nsoftware.c
 	/// </summary>
 	public string DataToSend {
 		get {
-			string value = "";
-			return value;
+			return "";
 		}
 		set {
 			try {
@@ -265,8 +253,7 @@ public sealed partial class Mcast : System.ComponentModel.Component, nsoftware.c
 	[DefaultValue(2048)]
 	public int InBufferSize {
 		get {
-			int value = obj.GetReceiveBufferSize();
-			return value;
+			return obj.GetReceiveBufferSize();
 		}
 		set {
 			try {
@@ -280,8 +267,7 @@ public sealed partial class Mcast : System.ComponentModel.Component, nsoftware.c
 	[DefaultValue("")]
 	public string LocalHost {
 		get {
-			string value = obj.GetLocalHost();
-			return value;
+			return obj.GetLocalHost();
 		}
 		set {
 			try {
@@ -295,8 +281,7 @@ public sealed partial class Mcast : System.ComponentModel.Component, nsoftware.c
 	[DefaultValue(0)]
 	public int LocalPort {
 		get {
-			int value = obj.GetLocalPort();
-			return value;
+			return obj.GetLocalPort();
 		}
 		set {
 			try {
@@ -310,8 +295,7 @@ public sealed partial class Mcast : System.ComponentModel.Component, nsoftware.c
 	[DefaultValue(true)]
 	public bool Loopback {
 		get {
-			bool value = obj.GetBroadcast();
-			return value;
+			return obj.GetBroadcast();
 		}
 		set {
 			try {
@@ -325,8 +309,7 @@ public sealed partial class Mcast : System.ComponentModel.Component, nsoftware.c
 	[DefaultValue(2048)]
 	public int MaxPacketSize {
 		get {
-			int value = obj.GetReceiveBufferLength();
-			return value;
+			return obj.GetReceiveBufferLength();
 		}
 		set {
 			try {
@@ -343,8 +326,7 @@ public sealed partial class Mcast : System.ComponentModel.Component, nsoftware.c
 	[DefaultValue("")]
 	public string MulticastGroup {
 		get {
-			string value = obj.GetMulticastAddress();
-			return value;
+			return obj.GetMulticastAddress();
 		}
 		set {
 			try {
@@ -358,8 +340,7 @@ public sealed partial class Mcast : System.ComponentModel.Component, nsoftware.c
 	[DefaultValue(2048)]
 	public int OutBufferSize {
 		get {
-			int value = obj.GetSendBufferSize();
-			return value;
+			return obj.GetSendBufferSize();
 		}
 		set {
 			try {
@@ -373,8 +354,7 @@ public sealed partial class Mcast : System.ComponentModel.Component, nsoftware.c
 	[DefaultValue(0)]
 	public int QOSFlags {
 		get {
-			int value = obj.GetTimeout2();
-			return value;
+			return obj.GetTimeout2();
 		}
 		set {
 			try {
@@ -388,8 +368,7 @@ public sealed partial class Mcast : System.ComponentModel.Component, nsoftware.c
 	[DefaultValue("")]
 	public string ReceiveInterface {
 		get {
-			string value = obj.GetMulticastGroup();
-			return value;
+			return obj.GetMulticastGroup();
 		}
 		set {
 			try {
@@ -403,8 +382,7 @@ public sealed partial class Mcast : System.ComponentModel.Component, nsoftware.c
 	[DefaultValue("")]
 	public string RemoteHost {
 		get {
-			string value = obj.GetRemoteHost();
-			return value;
+			return obj.GetRemoteHost();
 		}
 		set {
 			try {
@@ -418,8 +396,7 @@ public sealed partial class Mcast : System.ComponentModel.Component, nsoftware.c
 	[DefaultValue(0)]
 	public int RemotePort {
 		get {
-			int value = obj.GetRemotePort();
-			return value;
+			return obj.GetRemotePort();
 		}
 		set {
 			try {
@@ -433,8 +410,7 @@ public sealed partial class Mcast : System.ComponentModel.Component, nsoftware.c
 	[DefaultValue("")]
 	public string SendInterface {
 		get {
-			string value = obj.GetMulticastInterface();
-			return value;
+			return obj.GetMulticastInterface();
 		}
 		set {
 			try {
@@ -448,8 +424,7 @@ public sealed partial class Mcast : System.ComponentModel.Component, nsoftware.c
 	[DefaultValue(false)]
 	public bool ShareLocalPort {
 		get {
-			bool value = obj.GetReuseAddress();
-			return value;
+			return obj.GetReuseAddress();
 		}
 		set {
 			try {
@@ -466,16 +441,14 @@ public sealed partial class Mcast : System.ComponentModel.Component, nsoftware.c
 	[DefaultValue(null)]
 	public object SocketHandle {
 		get {
-			object value = obj.GetSocket();
-			return value;
+			return obj.GetSocket();
 		}
 	}
 
 	[DefaultValue(7)]
 	public int TimeToLive {
 		get {
-			int value = obj.GetTimeToLive();
-			return value;
+			return obj.GetTimeToLive();
 		}
 		set {
 			try {

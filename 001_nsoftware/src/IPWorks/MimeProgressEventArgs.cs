@@ -9,8 +9,7 @@ public class MimeProgressEventArgs : System.EventArgs {
 	internal int _PercentDone;
 	public int PercentDone {
 		get {
-			int value = _PercentDone;
-			return value;
+			return _PercentDone;
 			}
 	}
 }

@@ -9,29 +9,25 @@ namespace nsoftware.IPWorks {
 public class NntpGroupListEventArgs : System.EventArgs {
   public string Group {
     get {
-      string value = _Group;
-      return value;
+      return _Group;
     }
   }
 
   public int FirstArticle {
     get {
-      int value = _FirstArticle;
-      return value;
+      return _FirstArticle;
     }
   }
 
   public int LastArticle {
     get {
-      int value = _LastArticle;
-      return value;
+      return _LastArticle;
     }
   }
 
   public bool CanPost {
     get {
-      bool value = _CanPost;
-      return value;
+      return _CanPost;
     }
   }
 
@@ -48,64 +44,55 @@ public class NntpGroupListEventArgs : System.EventArgs {
 public class NntpGroupOverviewEventArgs : System.EventArgs {
   public int ArticleNumber {
     get {
-      int value = _ArticleNumber;
-      return value;
+      return _ArticleNumber;
     }
   }
 
   public string Subject {
     get {
-      string value = _Subject;
-      return value;
+      return _Subject;
     }
   }
 
   public string From {
     get {
-      string value = _From;
-      return value;
+      return _From;
     }
   }
 
   public string ArticleDate {
     get {
-      string value = _ArticleDate;
-      return value;
+      return _ArticleDate;
     }
   }
 
   public string MessageId {
     get {
-      string value = _MessageId;
-      return value;
+      return _MessageId;
     }
   }
 
   public string References {
     get {
-      string value = _References;
-      return value;
+      return _References;
     }
   }
 
   public int ArticleSize {
     get {
-      int value = _ArticleSize;
-      return value;
+      return _ArticleSize;
     }
   }
 
   public int ArticleLines {
     get {
-      int value = _ArticleLines;
-      return value;
+      return _ArticleLines;
     }
   }
 
   public string OtherHeaders {
     get {
-      string value = _OtherHeaders;
-      return value;
+      return _OtherHeaders;
     }
   }
 
@@ -127,15 +114,13 @@ public class NntpGroupOverviewEventArgs : System.EventArgs {
 public class NntpGroupSearchEventArgs : System.EventArgs {
   public int ArticleNumber {
     get {
-      int value = _ArticleNumber;
-      return value;
+      return _ArticleNumber;
     }
   }
 
   public string Header {
     get {
-      string value = _Header;
-      return value;
+      return _Header;
     }
   }
 
@@ -150,15 +135,13 @@ public class NntpGroupSearchEventArgs : System.EventArgs {
 public class NntpHeaderEventArgs : System.EventArgs {
   public string Field {
     get {
-      string value = _Field;
-      return value;
+      return _Field;
     }
   }
 
   public string Value {
     get {
-      string value = _Value;
-      return value;
+      return _Value;
     }
   }
 
@@ -172,15 +155,13 @@ public class NntpHeaderEventArgs : System.EventArgs {
 public class NntpPITrailEventArgs : System.EventArgs {
   public int Direction {
     get {
-      int value = _Direction;
-      return value;
+      return _Direction;
     }
   }
 
   public string Message {
     get {
-      string value = _Message;
-      return value;
+      return _Message;
     }
   }
 
@@ -195,8 +176,7 @@ public class NntpPITrailEventArgs : System.EventArgs {
 public class NntpTransferEventArgs : System.EventArgs {
   public int BytesTransferred {
     get {
-      int value = _BytesTransferred;
-      return value;
+      return _BytesTransferred;
     }
   }
 
@@ -206,8 +186,7 @@ public class NntpTransferEventArgs : System.EventArgs {
   /// </summary>
   public byte[] TextB {
     get {
-      byte[] value = _TextB;
-      return value;
+      return _TextB;
     }
   }
   /// <summary>
@@ -216,16 +195,14 @@ public class NntpTransferEventArgs : System.EventArgs {
   /// </summary>
   public string Text {
     get {
-      string value = nsoftware.core.Interop.TextCodec.DecodeText(TextB);
-      return value;
+      return nsoftware.core.Interop.TextCodec.DecodeText(TextB);
     }
   }
 
 
   public bool EOL {
     get {
-      bool value = _EOL;
-      return value;
+      return _EOL;
     }
   }
 
@@ -285,8 +262,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   public string About {
     // About carries no data. Reads return a constant and the setter discards whatever is assigned.
     get {
-      string value_ = "";
-      return value_;
+      return "";
     }
     set {}
   }
@@ -511,8 +487,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   // This property can be used to control how character set translations are performed.
   public int CharsetMode {
     get {
-      int value = obj.GetCharsetMode();
-      return value;
+      return obj.GetCharsetMode();
     }
     set {
       obj.SetCharsetMode(value);
@@ -525,8 +500,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
     get {
       // The core's integer is cast straight to NntpActions. A code with no matching enum member
       // comes back as an unnamed enum value rather than raising an error.
-      NntpActions value = (NntpActions)obj.GetCurrentOperation();
-      return value;
+      return (NntpActions)obj.GetCurrentOperation();
     }
     // The value is handed to the core's Perform call as its integer code. Any CoreException raised
     // there is rethrown as IPWorksException.
@@ -543,8 +517,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute(0)] 
   public int ArticleCount {
     get {
-      int value = obj.GetArticleCount();
-      return value;
+      return obj.GetArticleCount();
     }
   }
   
@@ -552,8 +525,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute("")] 
   public string ArticleHeaders {
     get {
-      string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPostContent());
-      return value;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPostContent());
     }
   }
   
@@ -562,8 +534,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
     get {
       // Each read calls the core's ReadArticle, so the value reflects the core at that moment
       // rather than a copy kept by this class.
-      string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadArticle());
-      return value;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadArticle());
     }
     set {
       try {
@@ -578,8 +549,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute("")] 
   public string AttachedFile {
     get {
-      string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetSecondaryFilePath());
-      return value;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetSecondaryFilePath());
     }
     set {
       try {
@@ -594,8 +564,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute("000101 000000")] 
   public string CheckDate {
     get {
-      string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetNewGroupsSince());
-      return value;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetNewGroupsSince());
     }
     set {
       try {
@@ -610,8 +579,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute("")] 
   public string Command {
     get {
-      string value = "";
-      return value;
+      return "";
     }
     // Setting sends the text through the core immediately. The getter returns a fixed empty
     // string, so reading back cannot confirm what was sent.
@@ -628,8 +596,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute(false)] 
   public bool Connected {
     get {
-      bool value = obj.IsConnected();
-      return value;
+      return obj.IsConnected();
     }
   }
   
@@ -637,8 +604,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute("")] 
   public string CurrentArticle {
     get {
-      string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetArticleId());
-      return value;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetArticleId());
     }
     // The text goes to the core as given. A message id has to carry its angle brackets already,
     // since nothing here adds them.
@@ -655,8 +621,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute("")] 
   public string CurrentGroup {
     get {
-      string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetGroupName());
-      return value;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetGroupName());
     }
     set {
       try {
@@ -672,8 +637,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
     // FirewallDataB, FirewallData and SetFirewallData all read or write the same core buffer. The
     // string form is this buffer passed through TextCodec.
     get {
-      byte[] value = obj.GetExtraHeaders();
-      return value;
+      return obj.GetExtraHeaders();
     }
     set {
       try {
@@ -687,8 +651,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
     get {
       // Decoding happens on every read, so each access produces a new string from the current
       // bytes.
-      string value = nsoftware.core.Interop.TextCodec.DecodeText(obj.GetExtraHeaders());
-      return value;
+      return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetExtraHeaders());
     }
     set {
       try {
@@ -715,8 +678,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute("")] 
   public string FirewallHost {
     get {
-      string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyHost());
-      return value;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyHost());
     }
     set {
       try {
@@ -733,8 +695,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
     // This goes through GetPassword/SetPassword, while Password below uses
     // GetPassword4/SetPassword4. The two properties reach the core through different accessors.
     get {
-      string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword());
-      return value;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword());
     }
     set {
       try {
@@ -749,8 +710,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute(0)] 
   public int FirewallPort {
     get {
-      int value = obj.GetProxyPort();
-      return value;
+      return obj.GetProxyPort();
     }
     set {
       try {
@@ -766,8 +726,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   public NntpFirewallTypes FirewallType {
     get {
       // As with Action, the raw core integer is cast without validation.
-      NntpFirewallTypes value = (NntpFirewallTypes) obj.GetProxyType();
-      return value;
+      return (NntpFirewallTypes) obj.GetProxyType();
     }
     set {
       try {
@@ -786,8 +745,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
     // This goes through GetUserName/SetUserName, while User below uses GetUserName4/SetUserName4.
     // The two properties reach the core through different accessors.
     get {
-      string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName());
-      return value;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName());
     }
     set {
       try {
@@ -802,8 +760,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute(0)] 
   public int FirstArticle {
     get {
-      int value = obj.GetFirstArticle();
-      return value;
+      return obj.GetFirstArticle();
     }
   }
   
@@ -811,8 +768,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute("")] 
   public string From {
     get {
-      string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFromAddress());
-      return value;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFromAddress());
     }
     set {
       try {
@@ -827,8 +783,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute(0)] 
   public int LastArticle {
     get {
-      int value = obj.GetLastArticle();
-      return value;
+      return obj.GetLastArticle();
     }
   }
   
@@ -836,8 +791,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute("")] 
   public string LastReply {
     get {
-      string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetReceivedData());
-      return value;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetReceivedData());
     }
   }
   
@@ -845,8 +799,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute("")] 
   public string LocalHost {
     get {
-      string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadString());
-      return value;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadString());
     }
     set {
       try {
@@ -861,8 +814,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute(80)] 
   public int MaxHeaderLength {
     get {
-      int value = obj.GetLineLength();
-      return value;
+      return obj.GetLineLength();
     }
     set {
       try {
@@ -877,8 +829,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute(0)] 
   public int MaxLines {
     get {
-      int value = obj.GetOffset();
-      return value;
+      return obj.GetOffset();
     }
     set {
       try {
@@ -893,8 +844,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute("")] 
   public string Newsgroups {
     get {
-      string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetNewsgroups());
-      return value;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetNewsgroups());
     }
     set {
       try {
@@ -909,8 +859,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute(119)] 
   public int NewsPort {
     get {
-      int value = obj.GetResultCode();
-      return value;
+      return obj.GetResultCode();
     }
     set {
       try {
@@ -925,8 +874,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute("")] 
   public string NewsServer {
     get {
-      string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetLastResponse());
-      return value;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetLastResponse());
     }
     set {
       try {
@@ -941,8 +889,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute("")] 
   public string Organization {
     get {
-      string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetOrganization());
-      return value;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetOrganization());
     }
     set {
       try {
@@ -957,8 +904,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute("")] 
   public string OtherHeaders {
     get {
-      string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetHeaders());
-      return value;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetHeaders());
     }
     set {
       try {
@@ -973,8 +919,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute("-")] 
   public string OverviewRange {
     get {
-      string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetOverviewRange());
-      return value;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetOverviewRange());
     }
     set {
       try {
@@ -989,8 +934,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute("")] 
   public string Password {
     get {
-      string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword4());
-      return value;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword4());
     }
     set {
       try {
@@ -1005,8 +949,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute("")] 
   public string References {
     get {
-      string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetReferences());
-      return value;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetReferences());
     }
     set {
       try {
@@ -1021,8 +964,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute("")] 
   public string ReplyTo {
     get {
-      string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetReplyTo());
-      return value;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetReplyTo());
     }
     set {
       try {
@@ -1037,8 +979,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute("")] 
   public string SearchHeader {
     get {
-      string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetXPatHeader());
-      return value;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetXPatHeader());
     }
     set {
       try {
@@ -1053,8 +994,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute("")] 
   public string SearchPattern {
     get {
-      string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetXPatPattern());
-      return value;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetXPatPattern());
     }
     set {
       try {
@@ -1069,8 +1009,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute("-")] 
   public string SearchRange {
     get {
-      string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetXPatRange());
-      return value;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetXPatRange());
     }
     set {
       try {
@@ -1085,8 +1024,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute(null)] 
   public object SocketHandle {
     get {
-      object value = obj.Read();
-      return value;
+      return obj.Read();
     }
   }
   
@@ -1094,8 +1032,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute("")] 
   public string Subject {
     get {
-      string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetSubject());
-      return value;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetSubject());
     }
     set {
       try {
@@ -1110,8 +1047,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute(0)] 
   public int Timeout {
     get {
-      int value = obj.GetTimeout();
-      return value;
+      return obj.GetTimeout();
     }
     set {
       try {
@@ -1126,8 +1062,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute("")] 
   public string User {
     get {
-      string value = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName4());
-      return value;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName4());
     }
     set {
       try {
@@ -1276,15 +1211,13 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
 public class PingErrorEventArgs : System.EventArgs {
   public int ErrorCode {
     get {
-      int value = _ErrorCode;
-      return value;
+      return _ErrorCode;
     }
   }
 
   public string Description {
     get {
-      string value = _Description;
-      return value;
+      return _Description;
     }
   }
 
@@ -1325,8 +1258,7 @@ public sealed partial class Ping : System.ComponentModel.Component, nsoftware.co
 
   public string About {
     get {
-      string value_ = "";
-      return value_;
+      return "";
     }
     set {}
   }
@@ -1361,8 +1293,7 @@ public sealed partial class Ping : System.ComponentModel.Component, nsoftware.co
   // This property can be used to control how character set translations are performed.
   public int CharsetMode {
     get {
-      int value = obj.GetCharsetMode();
-      return value;
+      return obj.GetCharsetMode();
     }
     set {
       obj.SetCharsetMode(value);
@@ -1375,8 +1306,7 @@ public sealed partial class Ping : System.ComponentModel.Component, nsoftware.co
     get {
       // Unlike the Nntp properties, Ping's host strings go to and from the core as plain .NET
       // strings, with no StringValue conversion in either direction.
-      string value = obj.GetLocalHost();
-      return value;
+      return obj.GetLocalHost();
     }
     set {
       try {
@@ -1391,8 +1321,7 @@ public sealed partial class Ping : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute(64)] 
   public int PacketSize {
     get {
-      int value = obj.GetPacketSize();
-      return value;
+      return obj.GetPacketSize();
     }
     set {
       try {
@@ -1407,8 +1336,7 @@ public sealed partial class Ping : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute(0)] 
   public int QOSFlags {
     get {
-      int value = obj.GetTypeOfService();
-      return value;
+      return obj.GetTypeOfService();
     }
     set {
       try {
@@ -1423,8 +1351,7 @@ public sealed partial class Ping : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute("")] 
   public string RemoteHost {
     get {
-      string value = obj.GetRemoteHost();
-      return value;
+      return obj.GetRemoteHost();
     }
     set {
       try {
@@ -1440,8 +1367,7 @@ public sealed partial class Ping : System.ComponentModel.Component, nsoftware.co
   public string ResponseSource {
     // Read-only here. With no setter, the value can only come from the core.
     get {
-      string value = obj.GetResponder();
-      return value;
+      return obj.GetResponder();
     }
   }
   
@@ -1450,8 +1376,7 @@ public sealed partial class Ping : System.ComponentModel.Component, nsoftware.co
   public int ResponseTime {
     // Read-only here, in milliseconds. With no setter, the value can only come from the core.
     get {
-      int value = obj.GetElapsedTime();
-      return value;
+      return obj.GetElapsedTime();
     }
   }
   
@@ -1461,8 +1386,7 @@ public sealed partial class Ping : System.ComponentModel.Component, nsoftware.co
     // Returns whatever object the core supplies. The type is not narrowed here, so callers must
     // cast it themselves.
     get {
-      object value = obj.GetSocket();
-      return value;
+      return obj.GetSocket();
     }
   }
   
@@ -1470,8 +1394,7 @@ public sealed partial class Ping : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute(10)] 
   public int Timeout {
     get {
-      int value = obj.GetTimeout();
-      return value;
+      return obj.GetTimeout();
     }
     set {
       try {
@@ -1486,8 +1409,7 @@ public sealed partial class Ping : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute(0)] 
   public int TimeToLive {
     get {
-      int value = obj.GetTimeToLive();
-      return value;
+      return obj.GetTimeToLive();
     }
     set {
       try {
@@ -1502,8 +1424,7 @@ public sealed partial class Ping : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute(8)] 
   public int TypeOfService {
     get {
-      int value = obj.GetQueueSize();
-      return value;
+      return obj.GetQueueSize();
     }
     set {
       try {
@@ -1550,15 +1471,13 @@ public sealed partial class Ping : System.ComponentModel.Component, nsoftware.co
 public class PopErrorEventArgs : System.EventArgs {
   public int ErrorCode {
     get {
-      int value = _ErrorCode;
-      return value;
+      return _ErrorCode;
     }
   }
 
   public string Description {
     get {
-      string value = _Description;
-      return value;
+      return _Description;
     }
   }
 
@@ -1572,15 +1491,13 @@ public class PopErrorEventArgs : System.EventArgs {
 public class PopHeaderEventArgs : System.EventArgs {
   public string Field {
     get {
-      string value = _Field;
-      return value;
+      return _Field;
     }
   }
 
   public string Value {
     get {
-      string value = _Value;
-      return value;
+      return _Value;
     }
   }
 

@@ -68,8 +68,7 @@ namespace nsoftware.IPWorks {
 		/// </summary>
 		public string About {
 			get {
-				string retVal = "";
-				return retVal;
+				return "";
 			}
 			set {}
 		}
@@ -147,8 +146,7 @@ namespace nsoftware.IPWorks {
 		/// </summary>
 		public int CharsetMode {
 			get {
-				int retVal = obj.GetCharsetMode();
-				return retVal;
+				return obj.GetCharsetMode();
 			}
 			set {
 				obj.SetCharsetMode(value);
@@ -164,8 +162,7 @@ namespace nsoftware.IPWorks {
 			get {
 				// Reports the engine's current operation state cast to SnppActions. An int with no
 				// matching member still casts without error.
-				SnppActions retVal = (SnppActions) obj.OperationState();
-				return retVal;
+				return (SnppActions) obj.OperationState();
 			}
 			// Setting Action starts the operation at once rather than storing a value. Any failure
 			// of that operation comes out of this setter.
@@ -190,8 +187,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValue("")]
 		public string CallerId {
 			get {
-				string retVal = core.Interop.StringValue.ToNativeString(obj.CallbackNumber());
-				return retVal;
+				return core.Interop.StringValue.ToNativeString(obj.CallbackNumber());
 			}
 			set {
 				try {
@@ -212,8 +208,7 @@ namespace nsoftware.IPWorks {
 		public string Command {
 			// Reads always give an empty string, so a command cannot be read back after it is set.
 			get {
-				string retVal = "";
-				return retVal;
+				return "";
 			}
 			// The text is handed to the engine and not kept here.
 			set {
@@ -235,8 +230,7 @@ namespace nsoftware.IPWorks {
 			get {
 				// Queried from the engine on every read and never cached, so the value can change
 				// between two reads.
-				bool retVal = obj.IsConnected();
-				return retVal;
+				return obj.IsConnected();
 			}
 		}
 
@@ -245,8 +239,7 @@ namespace nsoftware.IPWorks {
 		/// </summary>
 		public byte[] FirewallDataB {
 			get {
-				byte[] retVal = obj.GetExtraHeaders();
-				return retVal;
+				return obj.GetExtraHeaders();
 			}
 			set {
 				try {
@@ -265,8 +258,7 @@ namespace nsoftware.IPWorks {
 		/// </summary>
 		public string FirewallData {
 			get {
-				string retVal = core.Interop.TextCodec.DecodeText(obj.GetExtraHeaders());
-				return retVal;
+				return core.Interop.TextCodec.DecodeText(obj.GetExtraHeaders());
 			}
 			set {
 				try {
@@ -305,8 +297,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValue("")]
 		public string FirewallHost {
 			get {
-				string retVal = core.Interop.StringValue.ToNativeString(obj.GetProxyHost());
-				return retVal;
+				return core.Interop.StringValue.ToNativeString(obj.GetProxyHost());
 			}
 			set {
 				try {
@@ -326,8 +317,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValue("")]
 		public string FirewallPassword {
 			get {
-				string retVal = core.Interop.StringValue.ToNativeString(obj.GetPassword());
-				return retVal;
+				return core.Interop.StringValue.ToNativeString(obj.GetPassword());
 			}
 			set {
 				try {
@@ -347,8 +337,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValue(0)]
 		public int FirewallPort {
 			get {
-				int retVal = obj.GetProxyPort();
-				return retVal;
+				return obj.GetProxyPort();
 			}
 			set {
 				try {
@@ -370,8 +359,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValue(0)]
 		public SnppFirewallTypes FirewallType {
 			get {
-				SnppFirewallTypes retVal = (SnppFirewallTypes) obj.GetProxyType();
-				return retVal;
+				return (SnppFirewallTypes) obj.GetProxyType();
 			}
 			set {
 				try {
@@ -391,8 +379,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValue("")]
 		public string FirewallUser {
 			get {
-				string retVal = core.Interop.StringValue.ToNativeString(obj.GetUserName());
-				return retVal;
+				return core.Interop.StringValue.ToNativeString(obj.GetUserName());
 			}
 			set {
 				try {
@@ -411,8 +398,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValue("")]
 		public string LastReply {
 			get {
-				string retVal = core.Interop.StringValue.ToNativeString(obj.GetReceivedData());
-				return retVal;
+				return core.Interop.StringValue.ToNativeString(obj.GetReceivedData());
 			}
 		}
 
@@ -422,8 +408,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValue("")]
 		public string LocalHost {
 			get {
-				string retVal = core.Interop.StringValue.ToNativeString(obj.ReadString());
-				return retVal;
+				return core.Interop.StringValue.ToNativeString(obj.ReadString());
 			}
 			set {
 				try {
@@ -443,8 +428,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValue("")]
 		public string Message {
 			get {
-				string retVal = core.Interop.StringValue.ToNativeString(obj.MessageText());
-				return retVal;
+				return core.Interop.StringValue.ToNativeString(obj.MessageText());
 			}
 			set {
 				try {
@@ -463,8 +447,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValue("")]
 		public string PagerId {
 			get {
-				string retVal = core.Interop.StringValue.ToNativeString(obj.PagerNumber());
-				return retVal;
+				return core.Interop.StringValue.ToNativeString(obj.PagerNumber());
 			}
 			set {
 				try {
@@ -484,8 +467,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValue("")]
 		public string ServerName {
 			get {
-				string retVal = core.Interop.StringValue.ToNativeString(obj.ServerHost());
-				return retVal;
+				return core.Interop.StringValue.ToNativeString(obj.ServerHost());
 			}
 			set {
 				try {
@@ -504,8 +486,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValue(444)]
 		public int ServerPort {
 			get {
-				int retVal = obj.ReplyCode();
-				return retVal;
+				return obj.ReplyCode();
 			}
 			set {
 				try {
@@ -523,8 +504,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValue(null)]
 		public object SocketHandle {
 			get {
-				object retVal = obj.Read();
-				return retVal;
+				return obj.Read();
 			}
 		}
 
@@ -535,8 +515,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValue(0)]
 		public int Timeout {
 			get {
-				int retVal = obj.GetTimeout();
-				return retVal;
+				return obj.GetTimeout();
 			}
 			set {
 				try {
@@ -617,15 +596,13 @@ namespace nsoftware.IPWorks {
 	public class SoapConnectedEventArgs : System.EventArgs {
 		public int StatusCode {
 			get {
-				int retVal = _StatusCode;
-				return retVal;
+				return _StatusCode;
 			}
 		}
 		internal int _StatusCode;
 		public string Description {
 			get {
-				string retVal = _Description;
-				return retVal;
+				return _Description;
 			}
 		}
 		internal string _Description;
@@ -636,15 +613,13 @@ namespace nsoftware.IPWorks {
 	public class SoapDisconnectedEventArgs : System.EventArgs {
 		public int StatusCode {
 			get {
-				int retVal = _StatusCode;
-				return retVal;
+				return _StatusCode;
 			}
 		}
 		internal int _StatusCode;
 		public string Description {
 			get {
-				string retVal = _Description;
-				return retVal;
+				return _Description;
 			}
 		}
 		internal string _Description;
@@ -657,15 +632,13 @@ namespace nsoftware.IPWorks {
 	public class SoapErrorEventArgs : System.EventArgs {
 		public int ErrorCode {
 			get {
-				int retVal = _ErrorCode;
-				return retVal;
+				return _ErrorCode;
 			}
 		}
 		internal int _ErrorCode;
 		public string Description {
 			get {
-				string retVal = _Description;
-				return retVal;
+				return _Description;
 			}
 		}
 		internal string _Description;
@@ -677,15 +650,13 @@ namespace nsoftware.IPWorks {
 	public class SoapHeaderEventArgs : System.EventArgs {
 		public string Field {
 			get {
-				string retVal = _Field;
-				return retVal;
+				return _Field;
 			}
 		}
 		internal string _Field;
 		public string Value {
 			get {
-				string retVal = _Value;
-				return retVal;
+				return _Value;
 			}
 		}
 		internal string _Value;
@@ -698,43 +669,37 @@ namespace nsoftware.IPWorks {
 	public class SoapSetCookieEventArgs : System.EventArgs {
 		public string Name {
 			get {
-				string retVal = _Name;
-				return retVal;
+				return _Name;
 			}
 		}
 		internal string _Name;
 		public string Value {
 			get {
-				string retVal = _Value;
-				return retVal;
+				return _Value;
 			}
 		}
 		internal string _Value;
 		public string Expires {
 			get {
-				string retVal = _Expires;
-				return retVal;
+				return _Expires;
 			}
 		}
 		internal string _Expires;
 		public string Domain {
 			get {
-				string retVal = _Domain;
-				return retVal;
+				return _Domain;
 			}
 		}
 		internal string _Domain;
 		public string Path {
 			get {
-				string retVal = _Path;
-				return retVal;
+				return _Path;
 			}
 		}
 		internal string _Path;
 		public bool Secure {
 			get {
-				bool retVal = _Secure;
-				return retVal;
+				return _Secure;
 			}
 		}
 		internal bool _Secure;
@@ -746,8 +711,7 @@ namespace nsoftware.IPWorks {
 	public class SoapTransferEventArgs : System.EventArgs {
 		public int BytesTransferred {
 			get {
-				int retVal = _BytesTransferred;
-				return retVal;
+				return _BytesTransferred;
 			}
 		}
 		internal int _BytesTransferred;

@@ -16,15 +16,13 @@ namespace nsoftware.IPWorks {
 public class RexecConnectedEventArgs : System.EventArgs {
   public int StatusCode { 
     get {
-      int returnValue = _StatusCode;
-      return returnValue;
+      return _StatusCode;
     }
   }
   
   public string Description { 
     get {
-      string returnValue = _Description;
-      return returnValue;
+      return _Description;
     }
   }
   
@@ -41,15 +39,13 @@ public class RexecConnectedEventArgs : System.EventArgs {
 public class RexecDisconnectedEventArgs : System.EventArgs {
   public int StatusCode { 
     get {
-      int returnValue = _StatusCode;
-      return returnValue;
+      return _StatusCode;
     }
   }
   
   public string Description { 
     get {
-      string returnValue = _Description;
-      return returnValue;
+      return _Description;
     }
   }
   
@@ -66,15 +62,13 @@ public class RexecDisconnectedEventArgs : System.EventArgs {
 public class RexecErrorEventArgs : System.EventArgs {
   public int ErrorCode { 
     get {
-      int returnValue = _ErrorCode;
-      return returnValue;
+      return _ErrorCode;
     }
   }
   
   public string Description { 
     get {
-      string returnValue = _Description;
-      return returnValue;
+      return _Description;
     }
   }
   
@@ -91,8 +85,7 @@ public class RexecErrorEventArgs : System.EventArgs {
 public class RexecStderrEventArgs : System.EventArgs {
   public byte[] TextB { 
     get {
-      byte[] returnValue = _TextB;
-      return returnValue;
+      return _TextB;
     }
   }
   
@@ -100,15 +93,13 @@ public class RexecStderrEventArgs : System.EventArgs {
     get {
       // TextCodec runs again on every read and the result is not kept, so a handler that reads
       // Text in a loop decodes each time.
-      string returnValue = nsoftware.core.Interop.TextCodec.DecodeText(TextB);
-      return returnValue;
+      return nsoftware.core.Interop.TextCodec.DecodeText(TextB);
     }
   }
   
   public bool EOL { 
     get {
-      bool returnValue = _EOL;
-      return returnValue;
+      return _EOL;
     }
   }
   
@@ -129,8 +120,7 @@ public class RexecStderrEventArgs : System.EventArgs {
 public class RexecStdoutEventArgs : System.EventArgs {
   public byte[] TextB { 
     get {
-      byte[] returnValue = _TextB;
-      return returnValue;
+      return _TextB;
     }
   }
   
@@ -138,15 +128,13 @@ public class RexecStdoutEventArgs : System.EventArgs {
     get {
       // The bytes are decoded on each read with no caching. Reading TextB avoids the decode when
       // the raw bytes are enough.
-      string returnValue = nsoftware.core.Interop.TextCodec.DecodeText(TextB);
-      return returnValue;
+      return nsoftware.core.Interop.TextCodec.DecodeText(TextB);
     }
   }
   
   public bool EOL { 
     get {
-      bool returnValue = _EOL;
-      return returnValue;
+      return _EOL;
     }
   }
   
@@ -196,8 +184,7 @@ public sealed partial class Rexec : Component
   /// </summary>
   public string About {
     get {
-      string returnValue = "";
-      return returnValue;
+      return "";
     }
     set {}
   }
@@ -321,8 +308,7 @@ public sealed partial class Rexec : Component
   /// </summary>
   public int CharsetMode {
     get {
-      int returnValue = obj.GetCharsetMode();
-      return returnValue;
+      return obj.GetCharsetMode();
     }
     set {
       obj.SetCharsetMode(value);
@@ -337,8 +323,7 @@ public sealed partial class Rexec : Component
   public int BytesSent {
     get {
       // This property is read-only, and each access queries GetAvailable on the relay anew.
-      int returnValue = obj.GetAvailable();
-      return returnValue;
+      return obj.GetAvailable();
     }
   }
 
@@ -352,8 +337,7 @@ public sealed partial class Rexec : Component
     get {
       // The getter reads the relay's result text, while the setter goes through StartScan, so the
       // value read back comes from a different relay call than the one written.
-      string returnValue = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetResultText());
-      return returnValue;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetResultText());
     }
     set {
       try {
@@ -376,8 +360,7 @@ public sealed partial class Rexec : Component
     get {
       // This property is read-only. IsConnected is queried on each access, so the value can change
       // between two reads.
-      bool returnValue = obj.IsConnected();
-      return returnValue;
+      return obj.IsConnected();
     }
   }
 
@@ -390,8 +373,7 @@ public sealed partial class Rexec : Component
     get {
       // This is backed by the relay's auto-port flag. DefaultValue(true) only informs designers
       // and sets nothing itself.
-      bool returnValue = obj.IsAutoPort();
-      return returnValue;
+      return obj.IsAutoPort();
     }
     set {
       try {
@@ -414,8 +396,7 @@ public sealed partial class Rexec : Component
     get {
       // EOLB and EOL share the relay's InitialData storage, so assigning either one replaces the
       // value seen through the other.
-      byte[] returnValue = obj.GetInitialData();
-      return returnValue;
+      return obj.GetInitialData();
     }
     set {
       try {
@@ -432,8 +413,7 @@ public sealed partial class Rexec : Component
     get {
       // This is the string view of EOLB, with bytes decoded by TextCodec on every read and encoded
       // on every write.
-      string returnValue = nsoftware.core.Interop.TextCodec.DecodeText(obj.GetInitialData());
-      return returnValue;
+      return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetInitialData());
     }
     set {
       try {
@@ -467,8 +447,7 @@ public sealed partial class Rexec : Component
     get {
       // ErrEOLB and ErrEOL share the relay's payload storage, so setting one changes what the
       // other returns.
-      byte[] returnValue = obj.GetPayload();
-      return returnValue;
+      return obj.GetPayload();
     }
     // The setter casts obj to DatagramClient but the getter does not. If the cast fails,
     // InvalidCastException is thrown, and it is not wrapped in IPWorksException.
@@ -485,8 +464,7 @@ public sealed partial class Rexec : Component
 	/// <summary><see cref="nsoftware.IPWorks.Rexec.ErrEOLB">ErrEOLB</see> property.</summary>
   public string ErrEOL {
     get {
-      string returnValue = nsoftware.core.Interop.TextCodec.DecodeText(obj.GetPayload());
-      return returnValue;
+      return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetPayload());
     }
     set {
       try {
@@ -523,8 +501,7 @@ public sealed partial class Rexec : Component
   public string ErrorMessage {
     get {
       // This property is read-only and reflects the relay's reply at the moment of reading.
-      string returnValue = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetReply());
-      return returnValue;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetReply());
     }
   }
 	
@@ -537,8 +514,7 @@ public sealed partial class Rexec : Component
     get {
       // FirewallDataB, FirewallData and SetFirewallData all write the same ExtraHeaders storage,
       // and the last write wins.
-      byte[] returnValue = obj.GetExtraHeaders();
-      return returnValue;
+      return obj.GetExtraHeaders();
     }
     set {
       try {
@@ -553,8 +529,7 @@ public sealed partial class Rexec : Component
 	/// <summary><see cref="nsoftware.IPWorks.Rexec.FirewallDataB">FirewallDataB</see> property.</summary>
   public string FirewallData {
     get {
-      string returnValue = nsoftware.core.Interop.TextCodec.DecodeText(obj.GetExtraHeaders());
-      return returnValue;
+      return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetExtraHeaders());
     }
     set {
       try {
@@ -590,8 +565,7 @@ public sealed partial class Rexec : Component
     get {
       // The string is converted through StringValue in both directions, and an empty string is
       // stored as given.
-      string returnValue = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyHost());
-      return returnValue;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyHost());
     }
     set {
       try {
@@ -611,8 +585,7 @@ public sealed partial class Rexec : Component
   [DefaultValue("")]
   public string FirewallPassword {
     get {
-      string returnValue = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword());
-      return returnValue;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword());
     }
     set {
       try {
@@ -635,8 +608,7 @@ public sealed partial class Rexec : Component
     get {
       // The value goes to SetProxyPort unchecked here, so any range error can only come from the
       // relay.
-      int returnValue = obj.GetProxyPort();
-      return returnValue;
+      return obj.GetProxyPort();
     }
     set {
       try {
@@ -664,8 +636,7 @@ public sealed partial class Rexec : Component
     get {
       // The int from GetProxyType is cast without a range check. A value outside
       // RexecFirewallTypes comes back as an undeclared enum value rather than an error.
-      RexecFirewallTypes returnValue = (RexecFirewallTypes) obj.GetProxyType();
-      return returnValue;
+      return (RexecFirewallTypes) obj.GetProxyType();
     }
     set {
       try {
@@ -688,8 +659,7 @@ public sealed partial class Rexec : Component
     get {
       // The setter does no length check here, so the documented 128-byte SOCKS limit is enforced
       // only by the relay, if at all.
-      string returnValue = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName());
-      return returnValue;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName());
     }
     set {
       try {
@@ -711,8 +681,7 @@ public sealed partial class Rexec : Component
   public string LocalHost {
     get {
       // The value is read through ReadString and written through SendString on the relay.
-      string returnValue = nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadString());
-      return returnValue;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadString());
     }
     set {
       try {
@@ -732,8 +701,7 @@ public sealed partial class Rexec : Component
   public int LocalPort {
     get {
       // The getter and setter use different relay calls, GetPendingCount and SetLinger.
-      int returnValue = obj.GetPendingCount();
-      return returnValue;
+      return obj.GetPendingCount();
     }
     set {
       try {
@@ -755,8 +723,7 @@ public sealed partial class Rexec : Component
     get {
       // This is backed by the relay's buffer size. The 2048 in DefaultValue only informs
       // designers.
-      int returnValue = obj.GetBufferSize();
-      return returnValue;
+      return obj.GetBufferSize();
     }
     set {
       try {
@@ -778,8 +745,7 @@ public sealed partial class Rexec : Component
     get {
       // The host is passed through StringValue unchanged, with no name resolution or validation
       // here.
-      string returnValue = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetDestinationHost());
-      return returnValue;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetDestinationHost());
     }
     set {
       try {
@@ -799,8 +765,7 @@ public sealed partial class Rexec : Component
   public string RemotePassword {
     get {
       // The password is kept in the relay's data line and returned as plain text by the getter.
-      string returnValue = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetDataLine());
-      return returnValue;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetDataLine());
     }
     set {
       try {
@@ -821,8 +786,7 @@ public sealed partial class Rexec : Component
     get {
       // The 512 in DefaultValue is only a designer hint; the actual value is whatever the relay
       // returns.
-      int returnValue = obj.GetDestinationPort();
-      return returnValue;
+      return obj.GetDestinationPort();
     }
     set {
       try {
@@ -842,8 +806,7 @@ public sealed partial class Rexec : Component
   public string RemoteUser {
     get {
       // The getter reads GetCommandLine and the setter calls ExtractBody.
-      string returnValue = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetCommandLine());
-      return returnValue;
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetCommandLine());
     }
     set {
       try {
@@ -861,8 +824,7 @@ public sealed partial class Rexec : Component
   [DefaultValue(null)]
   public object SocketHandle {
     get {
-      object returnValue = obj.Read();
-      return returnValue;
+      return obj.Read();
     }
   }
 
@@ -875,8 +837,7 @@ public sealed partial class Rexec : Component
     // The documented range is 0 to 65,535, and nothing here checks it. The port must be set before
     // Execute for Standard Error data to be received.
     get {
-      int returnValue = obj.GetPort();
-      return returnValue;
+      return obj.GetPort();
     }
     set {
       try {
@@ -892,8 +853,7 @@ public sealed partial class Rexec : Component
   public byte[] StdinB {
     // Reading always returns a new empty array, never the data last assigned.
     get {
-      byte[] returnValue = new byte[0];
-      return returnValue;
+      return new byte[0];
     }
     // Each assignment is a separate SendPayload call through a DatagramClient cast, so assigning
     // the same array twice sends it twice. A failed cast is not wrapped in IPWorksException.
@@ -912,8 +872,7 @@ public sealed partial class Rexec : Component
     get {
       // The getter always returns an empty string; the setter encodes with TextCodec and sends at
       // once.
-      string returnValue = "";
-      return returnValue;
+      return "";
     }
     set {
       try {
@@ -949,8 +908,7 @@ public sealed partial class Rexec : Component
     get {
       // This is backed by the relay's percent accessors. -1 means no timeout, 0 means per-action
       // periods, and a value above 0 is seconds.
-      int returnValue = obj.GetTimeout();
-      return returnValue;
+      return obj.GetTimeout();
     }
     set {
       try {

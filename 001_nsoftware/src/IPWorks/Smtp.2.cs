@@ -43,8 +43,7 @@ namespace nsoftware.IPWorks {
         /// <include file='DocTags.xml' path='DocTags/property[@name="P:Smtp.About"]/section[@name="doc"]/*' />
         public string About {
             get {
-                string val = "";
-                return val;
+                return "";
             }
             set { }
         }
@@ -194,8 +193,7 @@ namespace nsoftware.IPWorks {
         /// <include file='DocTags.xml' path='DocTags/property[@name="P:Smtp.CharsetMode"]/section[@name="doc"]/*' />
         public int CharsetMode {
             get {
-                int val = obj.GetCharsetMode();
-                return val;
+                return obj.GetCharsetMode();
             }
             set {
                 obj.SetCharsetMode(value);
@@ -211,8 +209,7 @@ namespace nsoftware.IPWorks {
             get {
                 // A C# enum cast does not check range, so a state number with no SmtpActions
                 // member comes back as an unnamed enum value.
-                SmtpActions val = (SmtpActions)obj.CurrentState();
-                return val;
+                return (SmtpActions)obj.CurrentState();
             }
             set {
                 // This pattern repeats in every setter and method. A CoreException from obj is
@@ -234,8 +231,7 @@ namespace nsoftware.IPWorks {
         public bool AllowExtensions {
             get {
                 // The getter and setter use the two overloads of UseEhlo on obj.
-                bool val = obj.UseEhlo();
-                return val;
+                return obj.UseEhlo();
             }
             set {
                 try {
@@ -253,8 +249,7 @@ namespace nsoftware.IPWorks {
                 // Strings enter obj as StringValue through FromText and come back through
                 // ToNativeString. Every string property in this class converts the same way in
                 // both directions.
-                string val = StringValue.ToNativeString(obj.GetSecondaryFilePath());
-                return val;
+                return StringValue.ToNativeString(obj.GetSecondaryFilePath());
             }
             set {
                 try {
@@ -269,8 +264,7 @@ namespace nsoftware.IPWorks {
         [System.ComponentModel.DefaultValue("")]
         public string BCc {
             get {
-                string val = StringValue.ToNativeString(obj.BccAddresses());
-                return val;
+                return StringValue.ToNativeString(obj.BccAddresses());
             }
             set {
                 try {
@@ -285,8 +279,7 @@ namespace nsoftware.IPWorks {
         [System.ComponentModel.DefaultValue("")]
         public string Cc {
             get {
-                string val = StringValue.ToNativeString(obj.CcAddresses());
-                return val;
+                return StringValue.ToNativeString(obj.CcAddresses());
             }
             set {
                 try {
@@ -303,8 +296,7 @@ namespace nsoftware.IPWorks {
             get {
                 // The getter returns an empty string whatever was set. An assigned value is only
                 // handed on to SetCustomCommand.
-                string val = "";
-                return val;
+                return "";
             }
             set {
                 try {
@@ -321,8 +313,7 @@ namespace nsoftware.IPWorks {
             get {
                 // This property is read-only; the connection state changes through Connect and
                 // Disconnect.
-                bool val = obj.IsConnected();
-                return val;
+                return obj.IsConnected();
             }
         }
 
@@ -330,8 +321,7 @@ namespace nsoftware.IPWorks {
         [System.ComponentModel.DefaultValue("")]
         public string Date {
             get {
-                string val = StringValue.ToNativeString(obj.DateValue());
-                return val;
+                return StringValue.ToNativeString(obj.DateValue());
             }
             set {
                 try {
@@ -348,8 +338,7 @@ namespace nsoftware.IPWorks {
             // and the string form goes through TextCodec, so setting either one changes what the
             // other returns.
             get {
-                byte[] val = obj.GetExtraHeaders();
-                return val;
+                return obj.GetExtraHeaders();
             }
             set {
                 try {
@@ -364,8 +353,7 @@ namespace nsoftware.IPWorks {
         public string FirewallData {
             get {
                 // The bytes are decoded on every read, so each call builds a new string.
-                string val = TextCodec.DecodeText(obj.GetExtraHeaders());
-                return val;
+                return TextCodec.DecodeText(obj.GetExtraHeaders());
             }
             set {
                 try {
@@ -391,8 +379,7 @@ namespace nsoftware.IPWorks {
         [System.ComponentModel.DefaultValue("")]
         public string FirewallHost {
             get {
-                string val = StringValue.ToNativeString(obj.GetProxyHost());
-                return val;
+                return StringValue.ToNativeString(obj.GetProxyHost());
             }
             set {
                 try {
@@ -410,8 +397,7 @@ namespace nsoftware.IPWorks {
                 // The proxy credentials are backed by GetPassword and GetUserName. User and
                 // Password use obj.Username and obj.Password, so the two pairs are separate
                 // values.
-                string val = StringValue.ToNativeString(obj.GetPassword());
-                return val;
+                return StringValue.ToNativeString(obj.GetPassword());
             }
             set {
                 try {
@@ -426,8 +412,7 @@ namespace nsoftware.IPWorks {
         [System.ComponentModel.DefaultValue(0)]
         public int FirewallPort {
             get {
-                int val = obj.GetProxyPort();
-                return val;
+                return obj.GetProxyPort();
             }
             set {
                 try {
@@ -443,8 +428,7 @@ namespace nsoftware.IPWorks {
         public SmtpFirewallTypes FirewallType {
             get {
                 // The cast is unchecked in both directions, as with Action.
-                SmtpFirewallTypes val = (SmtpFirewallTypes)obj.GetProxyType();
-                return val;
+                return (SmtpFirewallTypes)obj.GetProxyType();
             }
             set {
                 try {
@@ -459,8 +443,7 @@ namespace nsoftware.IPWorks {
         [System.ComponentModel.DefaultValue("")]
         public string FirewallUser {
             get {
-                string val = StringValue.ToNativeString(obj.GetUserName());
-                return val;
+                return StringValue.ToNativeString(obj.GetUserName());
             }
             set {
                 try {
@@ -475,8 +458,7 @@ namespace nsoftware.IPWorks {
         [System.ComponentModel.DefaultValue("")]
         public string From {
             get {
-                string val = StringValue.ToNativeString(obj.From());
-                return val;
+                return StringValue.ToNativeString(obj.From());
             }
             set {
                 try {
@@ -492,8 +474,7 @@ namespace nsoftware.IPWorks {
         public string Hello {
             get {
                 // Hello is backed by obj.LocalHost, not by the LocalHost property further down.
-                string val = StringValue.ToNativeString(obj.LocalHost());
-                return val;
+                return StringValue.ToNativeString(obj.LocalHost());
             }
             set {
                 try {
@@ -509,8 +490,7 @@ namespace nsoftware.IPWorks {
         public string LastReply {
             get {
                 // This property is read-only and returns whatever obj last received.
-                string val = StringValue.ToNativeString(obj.GetReceivedData());
-                return val;
+                return StringValue.ToNativeString(obj.GetReceivedData());
             }
         }
 
@@ -518,8 +498,7 @@ namespace nsoftware.IPWorks {
         [System.ComponentModel.DefaultValue("")]
         public string LocalHost {
             get {
-                string val = StringValue.ToNativeString(obj.ReadString());
-                return val;
+                return StringValue.ToNativeString(obj.ReadString());
             }
             set {
                 try {
@@ -534,8 +513,7 @@ namespace nsoftware.IPWorks {
         [System.ComponentModel.DefaultValue(25)]
         public int MailPort {
             get {
-                int val = obj.GetResponseCode();
-                return val;
+                return obj.GetResponseCode();
             }
             set {
                 try {
@@ -550,8 +528,7 @@ namespace nsoftware.IPWorks {
         [System.ComponentModel.DefaultValue("")]
         public string MailServer {
             get {
-                string val = StringValue.ToNativeString(obj.GetMessageText());
-                return val;
+                return StringValue.ToNativeString(obj.GetMessageText());
             }
             set {
                 try {
@@ -566,8 +543,7 @@ namespace nsoftware.IPWorks {
         [System.ComponentModel.DefaultValue(72)]
         public int MaxHeaderLength {
             get {
-                int val = obj.LineLength();
-                return val;
+                return obj.LineLength();
             }
             set {
                 try {
@@ -584,8 +560,7 @@ namespace nsoftware.IPWorks {
             get {
                 // MessageDate is backed by obj.Date, while Date is backed by obj.DateValue, so
                 // they hold two separate values.
-                string val = StringValue.ToNativeString(obj.Date());
-                return val;
+                return StringValue.ToNativeString(obj.Date());
             }
             set {
                 try {
@@ -601,8 +576,7 @@ namespace nsoftware.IPWorks {
         public string MessageText {
             get {
                 // The getter reads BodyText, while the setter goes through SetText.
-                string val = StringValue.ToNativeString(obj.BodyText());
-                return val;
+                return StringValue.ToNativeString(obj.BodyText());
             }
             set {
                 try {
@@ -617,8 +591,7 @@ namespace nsoftware.IPWorks {
         [System.ComponentModel.DefaultValue("")]
         public string OtherHeaders {
             get {
-                string val = StringValue.ToNativeString(obj.CustomHeaders());
-                return val;
+                return StringValue.ToNativeString(obj.CustomHeaders());
             }
             set {
                 try {
@@ -633,8 +606,7 @@ namespace nsoftware.IPWorks {
         [System.ComponentModel.DefaultValue("")]
         public string Password {
             get {
-                string val = StringValue.ToNativeString(obj.Password());
-                return val;
+                return StringValue.ToNativeString(obj.Password());
             }
             set {
                 try {
@@ -649,8 +621,7 @@ namespace nsoftware.IPWorks {
         [System.ComponentModel.DefaultValue("")]
         public string ReplyTo {
             get {
-                string val = StringValue.ToNativeString(obj.ReplyTo());
-                return val;
+                return StringValue.ToNativeString(obj.ReplyTo());
             }
             set {
                 try {
@@ -665,8 +636,7 @@ namespace nsoftware.IPWorks {
         [System.ComponentModel.DefaultValue("")]
         public string SendTo {
             get {
-                string val = StringValue.ToNativeString(obj.ToAddresses());
-                return val;
+                return StringValue.ToNativeString(obj.ToAddresses());
             }
             set {
                 try {
@@ -681,8 +651,7 @@ namespace nsoftware.IPWorks {
         [System.ComponentModel.DefaultValue(null)]
         public object SocketHandle {
             get {
-                object val = obj.Read();
-                return val;
+                return obj.Read();
             }
         }
 
@@ -690,8 +659,7 @@ namespace nsoftware.IPWorks {
         [System.ComponentModel.DefaultValue("")]
         public string Subject {
             get {
-                string val = StringValue.ToNativeString(obj.Subject());
-                return val;
+                return StringValue.ToNativeString(obj.Subject());
             }
             set {
                 try {
@@ -706,8 +674,7 @@ namespace nsoftware.IPWorks {
         [System.ComponentModel.DefaultValue(0)]
         public int Timeout {
             get {
-                int val = obj.GetTimeout();
-                return val;
+                return obj.GetTimeout();
             }
             set {
                 try {
@@ -722,8 +689,7 @@ namespace nsoftware.IPWorks {
         [System.ComponentModel.DefaultValue("")]
         public string User {
             get {
-                string val = StringValue.ToNativeString(obj.Username());
-                return val;
+                return StringValue.ToNativeString(obj.Username());
             }
             set {
                 try {

@@ -14,15 +14,13 @@ namespace nsoftware.IPWorks {
 public class SmtpErrorEventArgs : System.EventArgs {
   public int ErrorCode { 
     get {
-      int returnValue = _ErrorCode;
-      return returnValue;
+      return _ErrorCode;
     }
   }
   
   public string Description { 
     get {
-      string returnValue = _Description;
-      return returnValue;
+      return _Description;
     }
   }
   
@@ -35,8 +33,7 @@ public class SmtpErrorEventArgs : System.EventArgs {
 public class SmtpExpandEventArgs : System.EventArgs {
   public string Address { 
     get {
-      string returnValue = _Address;
-      return returnValue;
+      return _Address;
     }
   }
   
@@ -53,15 +50,13 @@ public class SmtpExpandEventArgs : System.EventArgs {
 public class SmtpPITrailEventArgs : System.EventArgs {
   public int Direction { 
     get {
-      int returnValue = _Direction;
-      return returnValue;
+      return _Direction;
     }
   }
   
   public string Message { 
     get {
-      string returnValue = _Message;
-      return returnValue;
+      return _Message;
     }
   }
   
@@ -77,8 +72,7 @@ public class SmtpPITrailEventArgs : System.EventArgs {
 public class SmtpTransferEventArgs : System.EventArgs {
   public int BytesTransferred { 
     get {
-      int returnValue = _BytesTransferred;
-      return returnValue;
+      return _BytesTransferred;
     }
   }
   

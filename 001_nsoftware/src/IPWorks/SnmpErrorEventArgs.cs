@@ -7,7 +7,7 @@ public class SnmpErrorEventArgs : System.EventArgs {
 	/// <summary>
 	///	ErrorCode contains the error code reported through the Snmp.OnError event.	
 	/// </summary>
-	public int ErrorCode { get { int retval = this._ErrorCode; return retval; } }
+	public int ErrorCode { get { return this._ErrorCode; } }
 	/// <summary>
 	/// Set by the raising code inside the assembly. The public property is read-only, so handlers
 	/// cannot alter it. Stays 0 until assigned.
@@ -17,7 +17,7 @@ public class SnmpErrorEventArgs : System.EventArgs {
 	/// <summary>
 	///	Description contains the error description reported through the Snmp.OnError event.	
 	/// </summary>
-	public string Description { get { string retval = this._Description; return retval; } }
+	public string Description { get { return this._Description; } }
 	/// <summary>
 	/// Null, not an empty string, until the raiser assigns it.
 	/// </summary>

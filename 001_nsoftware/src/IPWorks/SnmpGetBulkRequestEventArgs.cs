@@ -7,7 +7,7 @@ public class SnmpGetBulkRequestEventArgs : System.EventArgs {
 	/// <summary>
 	///	RequestId is the ID of the request (as given by the remote entity).	
 	/// </summary>
-	public int RequestId { get { int retval = this._RequestId; return retval; } }
+	public int RequestId { get { return this._RequestId; } }
 	/// <summary>
 	/// The internal fields are filled in before handlers run, and the getters give handlers
 	/// read-only access. Numbers stay 0 and strings null until assigned.
@@ -17,13 +17,13 @@ public class SnmpGetBulkRequestEventArgs : System.EventArgs {
 	/// <summary>
 	///	Community is the community name supplied in the SNMP PDU.	
 	/// </summary>
-	public string Community { get { string retval = this._Community; return retval; } }
+	public string Community { get { return this._Community; } }
 	internal string _Community = null;
 
 	/// <summary>
 	///	NonRepeaters is the first part of the request.	
 	/// </summary>
-	public int NonRepeaters { get { int retval = this._NonRepeaters; return retval; } }
+	public int NonRepeaters { get { return this._NonRepeaters; } }
 	/// <summary>
 	/// NonRepeaters and MaxRepetitions are kept as received; nothing here checks that either value
 	/// is non-negative.
@@ -33,19 +33,19 @@ public class SnmpGetBulkRequestEventArgs : System.EventArgs {
 	/// <summary>
 	///	MaxRepetitions is the second part of the request.	
 	/// </summary>
-	public int MaxRepetitions { get { int retval = this._MaxRepetitions; return retval; } }
+	public int MaxRepetitions { get { return this._MaxRepetitions; } }
 	internal int _MaxRepetitions = 0;
 
 	/// <summary>
 	///	SourceAddress is the address of the remote entity.	
 	/// </summary>
-	public string SourceAddress { get { string retval = this._SourceAddress; return retval; } }
+	public string SourceAddress { get { return this._SourceAddress; } }
 	internal string _SourceAddress = null;
 
 	/// <summary>
 	///	The remote port for a connection.	
 	/// </summary>
-	public int SourcePort { get { int retval = this._SourcePort; return retval; } }
+	public int SourcePort { get { return this._SourcePort; } }
 	/// <summary>
 	/// 0 if the raiser never sets a port.
 	/// </summary>

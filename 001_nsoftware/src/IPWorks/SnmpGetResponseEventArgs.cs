@@ -7,7 +7,7 @@ public class SnmpGetResponseEventArgs : System.EventArgs {
 	/// <summary>
 	///	RequestId is the ID of the request (as given by the remote entity).	
 	/// </summary>
-	public int RequestId { get { int retval = this._RequestId; return retval; } }
+	public int RequestId { get { return this._RequestId; } }
 	/// <summary>
 	/// Filled in before handlers run and exposed read-only. Numbers default to 0 and strings to
 	/// null.
@@ -17,13 +17,13 @@ public class SnmpGetResponseEventArgs : System.EventArgs {
 	/// <summary>
 	///	Community is the community name supplied in the SNMP PDU.	
 	/// </summary>
-	public string Community { get { string retval = this._Community; return retval; } }
+	public string Community { get { return this._Community; } }
 	internal string _Community = null;
 
 	/// <summary>
 	///	ErrorStatus is the status of the response.	
 	/// </summary>
-	public int ErrorStatus { get { int retval = this._ErrorStatus; return retval; } }
+	public int ErrorStatus { get { return this._ErrorStatus; } }
 	/// <summary>
 	/// ErrorStatus and ErrorIndex are stored as plain integers. Nothing here checks that ErrorIndex
 	/// falls within the request.
@@ -33,19 +33,19 @@ public class SnmpGetResponseEventArgs : System.EventArgs {
 	/// <summary>
 	///	ErrorIndex is the index of the object in the request causing the error.	
 	/// </summary>
-	public int ErrorIndex { get { int retval = this._ErrorIndex; return retval; } }
+	public int ErrorIndex { get { return this._ErrorIndex; } }
 	internal int _ErrorIndex = 0;
 
 	/// <summary>
 	///	SourceAddress is the address of the remote entity.	
 	/// </summary>
-	public string SourceAddress { get { string retval = this._SourceAddress; return retval; } }
+	public string SourceAddress { get { return this._SourceAddress; } }
 	internal string _SourceAddress = null;
 
 	/// <summary>
 	///	The remote port for a connection.	
 	/// </summary>
-	public int SourcePort { get { int retval = this._SourcePort; return retval; } }
+	public int SourcePort { get { return this._SourcePort; } }
 	/// <summary>
 	/// 0 if the raiser never sets a port.
 	/// </summary>

@@ -7,7 +7,7 @@ public class SnmpPDUTraceEventArgs : System.EventArgs {
 	/// <summary>
 	///	PDUB contains the PDU (protocol data unit) as received.	
 	/// </summary>
-	public byte[] PDUB { get { byte[] retval = this._PDUB; return retval; } }
+	public byte[] PDUB { get { return this._PDUB; } }
 	/// <summary>
 	/// Holds the raw bytes. The PDU property decodes them through TextCodec on every read, so the
 	/// string form is rebuilt each time and never cached.
@@ -17,12 +17,12 @@ public class SnmpPDUTraceEventArgs : System.EventArgs {
 	/// <summary>
 	///	PDU contains the PDU (protocol data unit) as received.	
 	/// </summary>
-	public string PDU { get { string retval = nsoftware.core.Interop.TextCodec.DecodeText(this.PDUB); return retval; } }
+	public string PDU { get { return nsoftware.core.Interop.TextCodec.DecodeText(this.PDUB); } }
 
 	/// <summary>
 	///	SourceAddress is the address of the remote entity.	
 	/// </summary>
-	public string SourceAddress { get { string retval = this._SourceAddress; return retval; } }
+	public string SourceAddress { get { return this._SourceAddress; } }
 	/// <summary>
 	/// Null until the raiser assigns it.
 	/// </summary>

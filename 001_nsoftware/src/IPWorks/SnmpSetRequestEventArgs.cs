@@ -7,7 +7,7 @@ public class SnmpSetRequestEventArgs : System.EventArgs {
 	/// <summary>
 	///	RequestId is the ID of the request (as given by the remote entity).	
 	/// </summary>
-	public int RequestId { get { int retval = this._RequestId; return retval; } }
+	public int RequestId { get { return this._RequestId; } }
 	/// <summary>
 	/// Filled in before handlers run and exposed read-only. Numbers default to 0 and strings to
 	/// null.
@@ -17,7 +17,7 @@ public class SnmpSetRequestEventArgs : System.EventArgs {
 	/// <summary>
 	///	Community is the community name supplied in the SNMP PDU.	
 	/// </summary>
-	public string Community { get { string retval = this._Community; return retval; } }
+	public string Community { get { return this._Community; } }
 	/// <summary>
 	/// Null, not empty, when no community was assigned.
 	/// </summary>
@@ -26,13 +26,13 @@ public class SnmpSetRequestEventArgs : System.EventArgs {
 	/// <summary>
 	///	SourceAddress is the address of the remote entity.	
 	/// </summary>
-	public string SourceAddress { get { string retval = this._SourceAddress; return retval; } }
+	public string SourceAddress { get { return this._SourceAddress; } }
 	internal string _SourceAddress = null;
 
 	/// <summary>
 	///	The remote port for a connection.	
 	/// </summary>
-	public int SourcePort { get { int retval = this._SourcePort; return retval; } }
+	public int SourcePort { get { return this._SourcePort; } }
 	internal int _SourcePort = 0;
 }
 }

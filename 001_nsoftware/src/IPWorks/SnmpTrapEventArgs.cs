@@ -7,7 +7,7 @@ public class SnmpTrapEventArgs : System.EventArgs {
 	/// <summary>
 	///	Community is the community name supplied in the SNMP PDU.	
 	/// </summary>
-	public string Community { get { string retval = this._Community; return retval; } }
+	public string Community { get { return this._Community; } }
 	/// <summary>
 	/// This type has no RequestId field. Every field is set by the raiser before handlers run, and
 	/// each getter is read-only.
@@ -17,13 +17,13 @@ public class SnmpTrapEventArgs : System.EventArgs {
 	/// <summary>
 	///	Enterprise is the object identifier that identifies the type of object generating the trap.	
 	/// </summary>
-	public string Enterprise { get { string retval = this._Enterprise; return retval; } }
+	public string Enterprise { get { return this._Enterprise; } }
 	internal string _Enterprise = null;
 
 	/// <summary>
 	///	AgentAddress is the IP address of the agent generating the SNMP trap.	
 	/// </summary>
-	public string AgentAddress { get { string retval = this._AgentAddress; return retval; } }
+	public string AgentAddress { get { return this._AgentAddress; } }
 	/// <summary>
 	/// Stored in its own field, separate from SourceAddress, so each keeps whatever value the
 	/// raiser assigns.
@@ -33,7 +33,7 @@ public class SnmpTrapEventArgs : System.EventArgs {
 	/// <summary>
 	///	GenericType is the generic type identifier that specifies why the trap was generated.	
 	/// </summary>
-	public int GenericType { get { int retval = this._GenericType; return retval; } }
+	public int GenericType { get { return this._GenericType; } }
 	/// <summary>
 	/// GenericType and SpecificType are plain integers with no mapping or range check here.
 	/// </summary>
@@ -42,13 +42,13 @@ public class SnmpTrapEventArgs : System.EventArgs {
 	/// <summary>
 	///	SpecificType is the specific trap type identifier that specifies why the trap was generated.	
 	/// </summary>
-	public int SpecificType { get { int retval = this._SpecificType; return retval; } }
+	public int SpecificType { get { return this._SpecificType; } }
 	internal int _SpecificType = 0;
 
 	/// <summary>
 	///	The timestamp from the device generating the trap.	
 	/// </summary>
-	public int TimeStamp { get { int retval = this._TimeStamp; return retval; } }
+	public int TimeStamp { get { return this._TimeStamp; } }
 	/// <summary>
 	/// Stored as an int as given, with no unit conversion in this class.
 	/// </summary>
@@ -57,13 +57,13 @@ public class SnmpTrapEventArgs : System.EventArgs {
 	/// <summary>
 	///	SourceAddress is the IP address of the remote entity sending the PDU (may differ from AgentAddress).	
 	/// </summary>
-	public string SourceAddress { get { string retval = this._SourceAddress; return retval; } }
+	public string SourceAddress { get { return this._SourceAddress; } }
 	internal string _SourceAddress = null;
 
 	/// <summary>
 	///	The remote port for a connection.	
 	/// </summary>
-	public int SourcePort { get { int retval = this._SourcePort; return retval; } }
+	public int SourcePort { get { return this._SourcePort; } }
 	internal int _SourcePort = 0;
 }
 }

@@ -67,8 +67,7 @@ namespace nsoftware.IPWorks
 
     public string About {
       get {
-        string retval = "";
-        return retval;
+        return "";
       }
       set { }
     }
@@ -437,40 +436,35 @@ namespace nsoftware.IPWorks
     private AttrNameIndexer _AttrName;
     public AttrNameIndexer AttrName {
       get {
-        AttrNameIndexer retval = _AttrName;
-        return retval;
+        return _AttrName;
       }
       set {_AttrName = value;}
     }
     private AttrNamespaceIndexer _AttrNamespace;
     public AttrNamespaceIndexer AttrNamespace {
       get {
-        AttrNamespaceIndexer retval = _AttrNamespace;
-        return retval;
+        return _AttrNamespace;
       }
       set {_AttrNamespace = value;}
     }
     private AttrPrefixIndexer _AttrPrefix;
     public AttrPrefixIndexer AttrPrefix {
       get {
-        AttrPrefixIndexer retval = _AttrPrefix;
-        return retval;
+        return _AttrPrefix;
       }
       set {_AttrPrefix = value;}
     }
     private AttrValueIndexer _AttrValue;
     public AttrValueIndexer AttrValue {
       get {
-        AttrValueIndexer retval = _AttrValue;
-        return retval;
+        return _AttrValue;
       }
       set {_AttrValue = value;}
     }
     private ElementsIndexer _Elements;
     public ElementsIndexer Elements {
       get {
-        ElementsIndexer retval = _Elements;
-        return retval;
+        return _Elements;
       }
       set {_Elements = value;}
     }
@@ -478,16 +472,14 @@ namespace nsoftware.IPWorks
     private NamespacesIndexer _Namespaces;
     public NamespacesIndexer Namespaces {
       get {
-        NamespacesIndexer retval = _Namespaces;
-        return retval;
+        return _Namespaces;
       }
       set {_Namespaces = value;}
     }
     private PrefixesIndexer _Prefixes;
     public PrefixesIndexer Prefixes {
       get {
-        PrefixesIndexer retval = _Prefixes;
-        return retval;
+        return _Prefixes;
       }
       set {_Prefixes = value;}
     }
@@ -573,8 +565,7 @@ namespace nsoftware.IPWorks
     /// </summary>
     public int CharsetMode {
       get {
-        int retval = obj.GetCharsetMode();
-        return retval;
+        return obj.GetCharsetMode();
       }
       set {
         obj.SetCharsetMode(value);
@@ -588,8 +579,7 @@ namespace nsoftware.IPWorks
     public int AttrCount {
       get {
         // Unlike the setters, the read-only count getters here have no CoreException translation.
-        int retval = obj.GetAttributeCount();
-        return retval;
+        return obj.GetAttributeCount();
       }
     }
 
@@ -599,8 +589,7 @@ namespace nsoftware.IPWorks
     [DefaultValue(true)]
     public bool BuildDOM {
       get {
-        bool retval = obj.IsBuildingTree();
-        return retval;
+        return obj.IsBuildingTree();
       }
       set {
         try {
@@ -620,8 +609,7 @@ namespace nsoftware.IPWorks
     [DefaultValue(0)]
     public int ElementCount {
       get {
-        int retval = obj.GetOpenElementCount();
-        return retval;
+        return obj.GetOpenElementCount();
       }
     }
 
@@ -631,8 +619,7 @@ namespace nsoftware.IPWorks
     [DefaultValue("")]
     public string ExtraNameChars {
       get {
-        string retval = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetExtraNameChars());
-        return retval;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetExtraNameChars());
       }
       set {
         try {
@@ -650,8 +637,7 @@ namespace nsoftware.IPWorks
     [DefaultValue("")]
     public string ExtraSpaceChars {
       get {
-        string retval = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetExtraWhitespaceChars());
-        return retval;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetExtraWhitespaceChars());
       }
       set {
         try {
@@ -669,8 +655,7 @@ namespace nsoftware.IPWorks
     [DefaultValue(0)]
     public int Flags {
       get {
-        int retval = obj.GetErrorFlags();
-        return retval;
+        return obj.GetErrorFlags();
       }
       set {
         try {
@@ -690,8 +675,7 @@ namespace nsoftware.IPWorks
     [DefaultValue(true)]
     public bool FlushOnEOL {
       get {
-        bool retval = obj.GetEmitNewlines();
-        return retval;
+        return obj.GetEmitNewlines();
       }
       set {
         try {
@@ -710,8 +694,7 @@ namespace nsoftware.IPWorks
     [DefaultValue(false)]
     public bool FlushText {
       get {
-        bool retval = false;
-        return retval;
+        return false;
       }
       set {
         try {
@@ -729,8 +712,7 @@ namespace nsoftware.IPWorks
     [DefaultValue("")]
     public string InputText {
       get {
-        string retval = "";
-        return retval;
+        return "";
       }
       set {
         try {
@@ -749,8 +731,7 @@ namespace nsoftware.IPWorks
     [DefaultValue(0)]
     public int NamespaceCount {
       get {
-        int retval = obj.GetNamespaceCount();
-        return retval;
+        return obj.GetNamespaceCount();
       }
     }
 
@@ -760,8 +741,7 @@ namespace nsoftware.IPWorks
     [DefaultValue(0)]
     public int Offset {
       get {
-        int retval = obj.GetCharacterCount();
-        return retval;
+        return obj.GetCharacterCount();
       }
     }
 
@@ -771,8 +751,7 @@ namespace nsoftware.IPWorks
     [DefaultValue(false)]
     public bool ResetText {
       get {
-        bool retval = false;
-        return retval;
+        return false;
       }
       set {
         try {
@@ -790,8 +769,7 @@ namespace nsoftware.IPWorks
     [DefaultValue(true)]
     public bool Validate {
       get {
-        bool retval = obj.IsXmlMode();
-        return retval;
+        return obj.IsXmlMode();
       }
       set {
         try {
@@ -809,8 +787,7 @@ namespace nsoftware.IPWorks
     [DefaultValue(0)]
     public int XChildren {
       get {
-        int retval = obj.GetCurrentChildCount();
-        return retval;
+        return obj.GetCurrentChildCount();
       }
     }
 
@@ -820,8 +797,7 @@ namespace nsoftware.IPWorks
     [DefaultValue("")]
     public string XElement {
       get {
-        string retval = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetCurrentName());
-        return retval;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetCurrentName());
       }
     }
 
@@ -831,8 +807,7 @@ namespace nsoftware.IPWorks
     [DefaultValue("")]
     public string XNamespace {
       get {
-        string retval = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetCurrentValue());
-        return retval;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetCurrentValue());
       }
     }
 
@@ -842,8 +817,7 @@ namespace nsoftware.IPWorks
     [DefaultValue("")]
     public string XParent {
       get {
-        string retval = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetParentName());
-        return retval;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetParentName());
       }
     }
 
@@ -853,8 +827,7 @@ namespace nsoftware.IPWorks
     [DefaultValue("")]
     public string XPath {
       get {
-        string retval = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetCurrentFullPath());
-        return retval;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetCurrentFullPath());
       }
       set {
         try {
@@ -876,8 +849,7 @@ namespace nsoftware.IPWorks
     public string XPrefix {
       get {
         string qname = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetCurrentName());
-        string retval = qname.IndexOf(':') < 0 ? "" : qname.Substring(0, qname.IndexOf(':'));
-        return retval;
+        return qname.IndexOf(':') < 0 ? "" : qname.Substring(0, qname.IndexOf(':'));
       }
     }
 
@@ -887,8 +859,7 @@ namespace nsoftware.IPWorks
     [DefaultValue("")]
     public string XText {
       get {
-        string retval = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetCurrentContent());
-        return retval;
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetCurrentContent());
       }
     }
 
@@ -904,14 +875,14 @@ namespace nsoftware.IPWorks
     public int Code {
       // Returns -1 when no CoreException is attached. The setter discards the value, so Code
       // cannot be overridden.
-      get { int ret = ce == null ? -1 : ce.b(); return ret; }
+      get { return ce == null ? -1 : ce.b(); }
       set { }
     }
     /// <summary>The message paired with the error.</summary>
     public override string Message {
       // Returns an empty string when no CoreException is attached. Otherwise the text comes from
       // that exception.
-      get { string ret = nsoftware.core.Interop.StringValue.ToNativeString(ce == null ? new nsoftware.core.Interop.StringValue("") : ce.c()); return ret; }
+      get { return nsoftware.core.Interop.StringValue.ToNativeString(ce == null ? new nsoftware.core.Interop.StringValue("") : ce.c()); }
     }
   }
 

@@ -5,7 +5,7 @@ namespace nsoftware.IPWorks {
   public class XmlpCommentEventArgs : EventArgs {
     /// <summary>Returns a comment in the XML parsed by the component.</summary>
     public string Text {
-      get { string ret = _Text; return ret; }
+      get { return _Text; }
     }
 
     /// <summary>

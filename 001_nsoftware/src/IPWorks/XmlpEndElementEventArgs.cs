@@ -5,23 +5,23 @@ namespace nsoftware.IPWorks {
   public class XmlpEndElementEventArgs : EventArgs {
     /// <summary>Returns the namespace URI of the element.</summary>
     public string Namespace {
-      get { string ret = _Namespace; return ret; }
+      get { return _Namespace; }
     }
 
     /// <summary>Returns the local name of the element.</summary>
     public string Element {
-      get { string ret = _Element; return ret; }
+      get { return _Element; }
     }
 
     /// <summary>Returns the qualified name of the element.</summary>
     public string QName {
-      get { string ret = _QName; return ret; }
+      get { return _QName; }
     }
 
     /// <summary>Returns true if the element is empty.</summary>
     public bool IsEmpty {
       // Copied from the flag the parser passes with the end-element callback.
-      get { bool ret = _IsEmpty; return ret; }
+      get { return _IsEmpty; }
     }
 
     /// <summary>

@@ -5,7 +5,7 @@ namespace nsoftware.IPWorks {
   public class XmlpEndPrefixMappingEventArgs : EventArgs {
     /// <summary>Returns the namespace prefix used in the XML parsed by the component.</summary>
     public string Prefix {
-      get { string ret = _Prefix; return ret; }
+      get { return _Prefix; }
     }
 
     /// <summary>

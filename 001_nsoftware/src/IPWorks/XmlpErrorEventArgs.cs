@@ -5,12 +5,12 @@ namespace nsoftware.IPWorks {
   public class XmlpErrorEventArgs : EventArgs {
     /// <summary>Returns the error code.</summary>
     public int ErrorCode {
-      get { int ret = _ErrorCode; return ret; }
+      get { return _ErrorCode; }
     }
 
     /// <summary>Returns a description of the reported error.</summary>
     public string Description {
-      get { string ret = _Description; return ret; }
+      get { return _Description; }
     }
 
     /// <summary>

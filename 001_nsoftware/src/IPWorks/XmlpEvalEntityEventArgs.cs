@@ -5,13 +5,13 @@ namespace nsoftware.IPWorks {
   public class XmlpEvalEntityEventArgs : EventArgs {
     /// <summary>Returns the entity expression present in the XML data.</summary>
     public string Entity {
-      get { string ret = _Entity; return ret; }
+      get { return _Entity; }
     }
 
     /// <summary>The value to substitute in place of the specified expression.</summary>
     public string Value {
       // Holds the parser's proposed value when the handler starts.
-      get { string ret = _Value; return ret; }
+      get { return _Value; }
       // This is the only writable event field. Whatever a handler leaves here goes back to the
       // parser as the substitution.
       set { _Value = value; }

@@ -5,7 +5,7 @@ namespace nsoftware.IPWorks {
   public class XmlpIgnorableWhitespaceEventArgs : EventArgs {
     /// <summary>Returns the whitespace content that will be ignored.</summary>
     public string Text {
-      get { string ret = _Text; return ret; }
+      get { return _Text; }
     }
 
     /// <summary>

@@ -5,7 +5,7 @@ namespace nsoftware.IPWorks {
   public class XmlpMetaEventArgs : EventArgs {
     /// <summary>Returns the text reported with the OnMeta event.</summary>
     public string Text {
-      get { string ret = _Text; return ret; }
+      get { return _Text; }
     }
 
     /// <summary>

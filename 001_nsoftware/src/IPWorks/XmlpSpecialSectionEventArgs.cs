@@ -5,12 +5,12 @@ namespace nsoftware.IPWorks {
   public class XmlpSpecialSectionEventArgs : EventArgs {
     /// <summary>Returns the name of the special section element.</summary>
     public string SectionId {
-      get { string ret = _SectionId; return ret; }
+      get { return _SectionId; }
     }
 
     /// <summary>Returns the text block within the special section.</summary>
     public string Text {
-      get { string ret = _Text; return ret; }
+      get { return _Text; }
     }
 
     /// <summary>

@@ -5,12 +5,12 @@ namespace nsoftware.IPWorks {
   public class XmlpStartPrefixMappingEventArgs : EventArgs {
     /// <summary>Returns the namespace prefix used in the XML data.</summary>
     public string Prefix {
-      get { string ret = _Prefix; return ret; }
+      get { return _Prefix; }
     }
 
     /// <summary>Returns the URI of the namespace.</summary>
     public string URI {
-      get { string ret = _URI; return ret; }
+      get { return _URI; }
     }
 
     /// <summary>

@@ -35,8 +35,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 	/// </summary>
 	public string About {
 		get {
-			string retVal = "";
-			return retVal;
+			return "";
 		}
 		set {
 		}
@@ -147,8 +146,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 	/// </summary>
 	public int CharsetMode {
 		get {
-			int retVal = obj.GetCharsetMode();
-			return retVal;
+			return obj.GetCharsetMode();
 		}
 		set {
 			obj.SetCharsetMode( value );
@@ -167,8 +165,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 		get {
 			// Reading Action returns the core state cast to FtpActions. Setting it runs the
 			// operation at once, so assigning the same value twice runs it twice.
-			FtpActions retVal = (FtpActions) (obj.GetState());
-			return retVal;
+			return (FtpActions) (obj.GetState());
 		}
 		set {
 			try {
@@ -195,8 +192,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 		get {
 			// AltFile is kept in the core's rename-to value, so reading and writing AltFile
 			// touches that same value.
-			string retVal = nsoftware.core.Interop.StringValue.ToNativeString( obj.GetRenameTo() );
-			return retVal;
+			return nsoftware.core.Interop.StringValue.ToNativeString( obj.GetRenameTo() );
 		}
 		set {
 			try {
@@ -220,8 +216,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 		get {
 			// Reading Command always returns an empty string. Assigning it sends the text to the
 			// server at once through SendRawCommand and keeps no copy.
-			string retVal = "";
-			return retVal;
+			return "";
 		}
 		set {
 			try {
@@ -243,8 +238,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 	public bool Connected {
 		get {
 			// Queried from the core on every read; nothing is cached in this class.
-			bool retVal = obj.IsConnected();
-			return retVal;
+			return obj.IsConnected();
 		}
 	}
 
@@ -253,8 +247,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 		get {
 			// This returns the core bytes without decoding. FirewallData decodes the same bytes
 			// through TextCodec, so the two properties are two views of one stored value.
-			byte[] retVal = obj.GetExtraHeaders();
-			return retVal;
+			return obj.GetExtraHeaders();
 		}
 		set {
 			// The setter casts obj to SocksClient. If that cast fails, InvalidCastException
@@ -273,8 +266,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 		get {
 			// Text is converted to and from bytes through TextCodec, so a string round-trips only
 			// as far as that codec preserves it.
-			string retVal = nsoftware.core.Interop.TextCodec.DecodeText( obj.GetExtraHeaders() );
-			return retVal;
+			return nsoftware.core.Interop.TextCodec.DecodeText( obj.GetExtraHeaders() );
 		}
 		set {
 			try {
@@ -306,8 +298,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 	[System.ComponentModel.DefaultValueAttribute( "" )]
 	public string FirewallHost {
 		get {
-			string retVal = nsoftware.core.Interop.StringValue.ToNativeString( obj.GetProxyHost() );
-			return retVal;
+			return nsoftware.core.Interop.StringValue.ToNativeString( obj.GetProxyHost() );
 		}
 		set {
 			try {
@@ -333,8 +324,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 			// Firewall credentials use GetPassword and GetUserName, while server logon uses the
 			// "2" accessors. Swapping them would send the server credentials to the firewall, or
 			// the reverse.
-			string retVal = nsoftware.core.Interop.StringValue.ToNativeString( obj.GetPassword() );
-			return retVal;
+			return nsoftware.core.Interop.StringValue.ToNativeString( obj.GetPassword() );
 		}
 		set {
 			try {
@@ -356,8 +346,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 	[System.ComponentModel.DefaultValueAttribute( 0 )]
 	public int FirewallPort {
 		get {
-			int retVal = obj.GetProxyPort();
-			return retVal;
+			return obj.GetProxyPort();
 		}
 		set {
 			try {
@@ -383,8 +372,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 		get {
 			// The enum cast does not check the range. A core value with no matching
 			// FtpFirewallTypes member comes back as an unnamed enum value instead of an error.
-			FtpFirewallTypes retVal = (FtpFirewallTypes) (obj.GetProxyType());
-			return retVal;
+			return (FtpFirewallTypes) (obj.GetProxyType());
 		}
 		set {
 			try {
@@ -409,8 +397,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 		get {
 			// FirewallUser shares no storage with User. Leaving both firewall fields empty gives
 			// anonymous firewall authentication.
-			string retVal = nsoftware.core.Interop.StringValue.ToNativeString( obj.GetUserName() );
-			return retVal;
+			return nsoftware.core.Interop.StringValue.ToNativeString( obj.GetUserName() );
 		}
 		set {
 			try {
@@ -433,8 +420,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 		get {
 			// This is read-only and holds whatever the core last received; nothing here clears it
 			// between commands.
-			string retVal = nsoftware.core.Interop.StringValue.ToNativeString( obj.GetReceivedData() );
-			return retVal;
+			return nsoftware.core.Interop.StringValue.ToNativeString( obj.GetReceivedData() );
 		}
 	}
 
@@ -448,8 +434,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 	[System.ComponentModel.DefaultValueAttribute( "" )]
 	public string LocalFile {
 		get {
-			string retVal = nsoftware.core.Interop.StringValue.ToNativeString( obj.GetFilePath() );
-			return retVal;
+			return nsoftware.core.Interop.StringValue.ToNativeString( obj.GetFilePath() );
 		}
 		set {
 			try {
@@ -472,8 +457,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 	[System.ComponentModel.DefaultValueAttribute( "" )]
 	public string LocalHost {
 		get {
-			string retVal = nsoftware.core.Interop.StringValue.ToNativeString( obj.ReadString() );
-			return retVal;
+			return nsoftware.core.Interop.StringValue.ToNativeString( obj.ReadString() );
 		}
 		set {
 			try {
@@ -496,8 +480,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 	[System.ComponentModel.DefaultValueAttribute( false )]
 	public bool Passive {
 		get {
-			bool retVal = obj.IsPassiveMode();
-			return retVal;
+			return obj.IsPassiveMode();
 		}
 		set {
 			try {
@@ -521,8 +504,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 		get {
 			// This is the server logon password, stored apart from FirewallPassword and read by
 			// the core at logon.
-			string retVal = nsoftware.core.Interop.StringValue.ToNativeString( obj.GetPassword2() );
-			return retVal;
+			return nsoftware.core.Interop.StringValue.ToNativeString( obj.GetPassword2() );
 		}
 		set {
 			try {
@@ -547,8 +529,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 	[System.ComponentModel.DefaultValueAttribute( "" )]
 	public string RemoteFile {
 		get {
-			string retVal = nsoftware.core.Interop.StringValue.ToNativeString( obj.GetRemoteFile() );
-			return retVal;
+			return nsoftware.core.Interop.StringValue.ToNativeString( obj.GetRemoteFile() );
 		}
 		set {
 			try {
@@ -571,8 +552,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 	[System.ComponentModel.DefaultValueAttribute( "" )]
 	public string RemoteHost {
 		get {
-			string retVal = nsoftware.core.Interop.StringValue.ToNativeString( obj.GetDestinationHost() );
-			return retVal;
+			return nsoftware.core.Interop.StringValue.ToNativeString( obj.GetDestinationHost() );
 		}
 		set {
 			try {
@@ -597,8 +577,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 		get {
 			// RemotePath is stored as the core's current directory. An empty value leaves the
 			// server on its working directory.
-			string retVal = nsoftware.core.Interop.StringValue.ToNativeString( obj.GetCurrentDirectory() );
-			return retVal;
+			return nsoftware.core.Interop.StringValue.ToNativeString( obj.GetCurrentDirectory() );
 		}
 		set {
 			try {
@@ -619,8 +598,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 	[System.ComponentModel.DefaultValueAttribute( 21 )]
 	public int RemotePort {
 		get {
-			int retVal = obj.GetDestinationPort();
-			return retVal;
+			return obj.GetDestinationPort();
 		}
 		set {
 			try {
@@ -639,8 +617,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 	[System.ComponentModel.DefaultValueAttribute( null )]
 	public object SocketHandle {
 		get {
-			object retVal = obj.Read();
-			return retVal;
+			return obj.Read();
 		}
 	}
 
@@ -658,8 +635,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 			// StartByte is passed as text, so an offset beyond the int range goes through this
 			// class without overflow. "0" starts at the beginning; "1024" resumes the transfer at
 			// byte 1024.
-			string retVal = nsoftware.core.Interop.StringValue.ToNativeString( obj.GetRestartOffset() );
-			return retVal;
+			return nsoftware.core.Interop.StringValue.ToNativeString( obj.GetRestartOffset() );
 		}
 		set {
 			try {
@@ -678,8 +654,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 	[System.ComponentModel.DefaultValueAttribute( 0 )]
 	public int Timeout {
 		get {
-			int retVal = obj.GetTimeout();
-			return retVal;
+			return obj.GetTimeout();
 		}
 		set {
 			try {
@@ -704,8 +679,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 		get {
 			// The cast does not validate the value, so an unknown core value becomes an undefined
 			// FtpTransferModes value.
-			FtpTransferModes retVal = (FtpTransferModes) (obj.GetTransferMode());
-			return retVal;
+			return (FtpTransferModes) (obj.GetTransferMode());
 		}
 		set {
 			try {
@@ -731,8 +705,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 		get {
 			// User is sent together with Password through the "2" accessors, separately from the
 			// firewall credentials.
-			string retVal = nsoftware.core.Interop.StringValue.ToNativeString( obj.GetUserName2() );
-			return retVal;
+			return nsoftware.core.Interop.StringValue.ToNativeString( obj.GetUserName2() );
 		}
 		set {
 			try {

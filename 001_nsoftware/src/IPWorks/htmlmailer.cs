@@ -56,8 +56,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	public string About {
 		// The getter always returns an empty string.
 		get {
-			String retVal = "";
-			return retVal;
+			return "";
 		}
 		// The setter accepts any value and discards it.
 		set {
@@ -189,8 +188,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	/// <include file="IPWorksCF.xml" path="docs/doc[@for='Htmlmailer.CharsetMode']/*" />
 	public int CharsetMode {
 		get {
-			int retVal = obj.GetCharsetMode();
-			return retVal;
+			return obj.GetCharsetMode();
 		}
 		set {
 			obj.SetCharsetMode(value);
@@ -202,8 +200,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 		get {
 			// The int returned by the core is cast straight to the enum. A value with no named
 			// member still comes back as that number rather than throwing.
-			HtmlmailerActions retVal = (HtmlmailerActions)obj.CurrentState();
-			return retVal;
+			return (HtmlmailerActions)obj.CurrentState();
 		}
 		// Assigning Action runs the command at once. It does not just record it, so setting the
 		// same value twice runs the command twice.
@@ -220,8 +217,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	[System.ComponentModel.DefaultValueAttribute("")]
 	public string BCc {
 		get {
-			String retVal = StringValue.ToNativeString(obj.BccAddresses());
-			return retVal;
+			return StringValue.ToNativeString(obj.BccAddresses());
 		}
 		set {
 			try {
@@ -238,8 +234,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	[System.ComponentModel.DefaultValueAttribute("")]
 	public string Cc {
 		get {
-			String retVal = StringValue.ToNativeString(obj.CcAddresses());
-			return retVal;
+			return StringValue.ToNativeString(obj.CcAddresses());
 		}
 		set {
 			try {
@@ -254,8 +249,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	[System.ComponentModel.DefaultValueAttribute("")]
 	public string Date {
 		get {
-			String retVal = StringValue.ToNativeString(obj.DateValue());
-			return retVal;
+			return StringValue.ToNativeString(obj.DateValue());
 		}
 		set {
 			try {
@@ -271,8 +265,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 		// FirewallDataB and FirewallData read and write the same stored header bytes. Whichever is
 		// assigned last wins, and SetFirewallData writes that same storage too.
 		get {
-			byte[] retVal = obj.GetExtraHeaders();
-			return retVal;
+			return obj.GetExtraHeaders();
 		}
 		set {
 			try {
@@ -290,8 +283,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 			// The string view decodes the stored bytes with TextCodec on every read. Bytes set
 			// through FirewallDataB that do not decode cleanly come back as whatever TextCodec
 			// produces.
-			String retVal = TextCodec.DecodeText(obj.GetExtraHeaders());
-			return retVal;
+			return TextCodec.DecodeText(obj.GetExtraHeaders());
 		}
 		set {
 			try {
@@ -318,8 +310,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	[System.ComponentModel.DefaultValueAttribute("")]
 	public string FirewallHost {
 		get {
-			String retVal = StringValue.ToNativeString(obj.GetProxyHost());
-			return retVal;
+			return StringValue.ToNativeString(obj.GetProxyHost());
 		}
 		set {
 			try {
@@ -334,8 +325,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	[System.ComponentModel.DefaultValueAttribute("")]
 	public string FirewallPassword {
 		get {
-			String retVal = StringValue.ToNativeString(obj.GetPassword());
-			return retVal;
+			return StringValue.ToNativeString(obj.GetPassword());
 		}
 		set {
 			try {
@@ -352,8 +342,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 		get {
 			// The default of 0 comes from the DefaultValue attribute above and is used by the
 			// designer.
-			int retVal = obj.GetProxyPort();
-			return retVal;
+			return obj.GetProxyPort();
 		}
 		set {
 			try {
@@ -369,8 +358,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	public HtmlmailerFirewallTypes FirewallType {
 		get {
 			// This is an unchecked int-to-enum cast, the same as Action.
-			HtmlmailerFirewallTypes retVal = (HtmlmailerFirewallTypes)obj.GetProxyType();
-			return retVal;
+			return (HtmlmailerFirewallTypes)obj.GetProxyType();
 		}
 		set {
 			try {
@@ -385,8 +373,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	[System.ComponentModel.DefaultValueAttribute("")]
 	public string FirewallUser {
 		get {
-			String retVal = StringValue.ToNativeString(obj.GetUserName());
-			return retVal;
+			return StringValue.ToNativeString(obj.GetUserName());
 		}
 		set {
 			try {
@@ -401,8 +388,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	[System.ComponentModel.DefaultValueAttribute("")]
 	public string From {
 		get {
-			String retVal = StringValue.ToNativeString(obj.From());
-			return retVal;
+			return StringValue.ToNativeString(obj.From());
 		}
 		set {
 			try {
@@ -417,8 +403,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	[System.ComponentModel.DefaultValueAttribute(0)]
 	public int ImageCount {
 		get {
-			int retVal = obj.GetAttachmentCount();
-			return retVal;
+			return obj.GetAttachmentCount();
 		}
 		set {
 			try {
@@ -514,16 +499,14 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	public string LastReply {
 		// This property is read-only and is refreshed from the core on every read.
 		get {
-			String retVal = StringValue.ToNativeString(obj.GetReceivedData());
-			return retVal;
+			return StringValue.ToNativeString(obj.GetReceivedData());
 		}
 	}
 	/// <include file="IPWorksCF.xml" path="docs/doc[@for='Htmlmailer.LocalHost']/*" />
 	[System.ComponentModel.DefaultValueAttribute("")]
 	public string LocalHost {
 		get {
-			String retVal = StringValue.ToNativeString(obj.ReadString());
-			return retVal;
+			return StringValue.ToNativeString(obj.ReadString());
 		}
 		set {
 			try {
@@ -539,8 +522,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	public int MailPort {
 		// The default of 25 is the standard SMTP port.
 		get {
-			int retVal = obj.GetResponseCode();
-			return retVal;
+			return obj.GetResponseCode();
 		}
 		set {
 			try {
@@ -555,8 +537,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	[System.ComponentModel.DefaultValueAttribute("")]
 	public string MailServer {
 		get {
-			String retVal = StringValue.ToNativeString(obj.GetMessageText());
-			return retVal;
+			return StringValue.ToNativeString(obj.GetMessageText());
 		}
 		set {
 			try {
@@ -573,8 +554,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 		// The default of 72 characters keeps header lines within the usual mail line limit before
 		// folding.
 		get {
-			int retVal = obj.LineLength();
-			return retVal;
+			return obj.LineLength();
 		}
 		set {
 			try {
@@ -589,8 +569,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	[System.ComponentModel.DefaultValueAttribute("")]
 	public string MessageDate {
 		get {
-			String retVal = StringValue.ToNativeString(obj.Date());
-			return retVal;
+			return StringValue.ToNativeString(obj.Date());
 		}
 		set {
 			try {
@@ -605,8 +584,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	[System.ComponentModel.DefaultValueAttribute("")]
 	public string MessageHTML {
 		get {
-			String retVal = StringValue.ToNativeString(obj.GetHtml());
-			return retVal;
+			return StringValue.ToNativeString(obj.GetHtml());
 		}
 		set {
 			try {
@@ -621,8 +599,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	[System.ComponentModel.DefaultValueAttribute("")]
 	public string MessageText {
 		get {
-			String retVal = StringValue.ToNativeString(obj.BodyText());
-			return retVal;
+			return StringValue.ToNativeString(obj.BodyText());
 		}
 		set {
 			try {
@@ -637,8 +614,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	[System.ComponentModel.DefaultValueAttribute("")]
 	public string OtherHeaders {
 		get {
-			String retVal = StringValue.ToNativeString(obj.CustomHeaders());
-			return retVal;
+			return StringValue.ToNativeString(obj.CustomHeaders());
 		}
 		set {
 			try {
@@ -654,8 +630,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	public bool ParseHTML {
 		// The default is true.
 		get {
-			bool retVal = obj.IsTagWriterEnabled();
-			return retVal;
+			return obj.IsTagWriterEnabled();
 		}
 		set {
 			try {
@@ -670,8 +645,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	[System.ComponentModel.DefaultValueAttribute("")]
 	public string ReplyTo {
 		get {
-			String retVal = StringValue.ToNativeString(obj.ReplyTo());
-			return retVal;
+			return StringValue.ToNativeString(obj.ReplyTo());
 		}
 		set {
 			try {
@@ -686,8 +660,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	[System.ComponentModel.DefaultValueAttribute("")]
 	public string SendTo {
 		get {
-			String retVal = StringValue.ToNativeString(obj.ToAddresses());
-			return retVal;
+			return StringValue.ToNativeString(obj.ToAddresses());
 		}
 		set {
 			try {
@@ -704,16 +677,14 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 		get {
 			// This property is read-only and returns an untyped object, so callers must cast it to
 			// the expected handle type.
-			object retVal = obj.Read();
-			return retVal;
+			return obj.Read();
 		}
 	}
 	/// <include file="IPWorksCF.xml" path="docs/doc[@for='Htmlmailer.Subject']/*" />
 	[System.ComponentModel.DefaultValueAttribute("")]
 	public string Subject {
 		get {
-			String retVal = StringValue.ToNativeString(obj.Subject());
-			return retVal;
+			return StringValue.ToNativeString(obj.Subject());
 		}
 		set {
 			try {
@@ -728,8 +699,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	[System.ComponentModel.DefaultValueAttribute(0)]
 	public int Timeout {
 		get {
-			int retVal = obj.GetTimeout();
-			return retVal;
+			return obj.GetTimeout();
 		}
 		set {
 			try {

@@ -15,8 +15,7 @@ public class HttpConnectedEventArgs : System.EventArgs {
 	public int StatusCode
 		{
 			get {
-				int retVal = _StatusCode;
-				return retVal;
+				return _StatusCode;
 			}
 		}
 
@@ -29,8 +28,7 @@ public class HttpConnectedEventArgs : System.EventArgs {
 	public string Description
 		{
 			get {
-				String retVal = _Description;
-				return retVal;
+				return _Description;
 			}
 		}
 
@@ -45,8 +43,7 @@ public class HttpDisconnectedEventArgs : System.EventArgs {
 	public int StatusCode
 		{
 			get {
-				int retVal = _StatusCode;
-				return retVal;
+				return _StatusCode;
 			}
 		}
 
@@ -55,8 +52,7 @@ public class HttpDisconnectedEventArgs : System.EventArgs {
 	public string Description
 		{
 			get {
-				String retVal = _Description;
-				return retVal;
+				return _Description;
 			}
 		}
 
@@ -74,8 +70,7 @@ public class HttpEndTransferEventArgs : System.EventArgs {
 	public int Direction
 		{
 			get {
-				int retVal = _Direction;
-				return retVal;
+				return _Direction;
 			}
 		}
 
@@ -90,8 +85,7 @@ public class HttpErrorEventArgs : System.EventArgs {
 	public int ErrorCode
 		{
 			get {
-				int retVal = _ErrorCode;
-				return retVal;
+				return _ErrorCode;
 			}
 		}
 
@@ -100,8 +94,7 @@ public class HttpErrorEventArgs : System.EventArgs {
 	public string Description
 		{
 			get {
-				String retVal = _Description;
-				return retVal;
+				return _Description;
 			}
 		}
 
@@ -116,8 +109,7 @@ public class HttpHeaderEventArgs : System.EventArgs {
 	public string Field
 		{
 			get {
-				String retVal = _Field;
-				return retVal;
+				return _Field;
 			}
 		}
 
@@ -126,8 +118,7 @@ public class HttpHeaderEventArgs : System.EventArgs {
 	public string Value
 		{
 			get {
-				String retVal = _Value;
-				return retVal;
+				return _Value;
 			}
 		}
 
@@ -142,8 +133,7 @@ public class HttpSetCookieEventArgs : System.EventArgs {
 	public string Name
 		{
 			get {
-				String retVal = _Name;
-				return retVal;
+				return _Name;
 			}
 		}
 
@@ -152,8 +142,7 @@ public class HttpSetCookieEventArgs : System.EventArgs {
 	public string Value
 		{
 			get {
-				String retVal = _Value;
-				return retVal;
+				return _Value;
 			}
 		}
 
@@ -166,8 +155,7 @@ public class HttpSetCookieEventArgs : System.EventArgs {
 	public string Expires
 		{
 			get {
-				String retVal = _Expires;
-				return retVal;
+				return _Expires;
 			}
 		}
 
@@ -176,8 +164,7 @@ public class HttpSetCookieEventArgs : System.EventArgs {
 	public string Domain
 		{
 			get {
-				String retVal = _Domain;
-				return retVal;
+				return _Domain;
 			}
 		}
 
@@ -186,8 +173,7 @@ public class HttpSetCookieEventArgs : System.EventArgs {
 	public string Path
 		{
 			get {
-				String retVal = _Path;
-				return retVal;
+				return _Path;
 			}
 		}
 
@@ -199,8 +185,7 @@ public class HttpSetCookieEventArgs : System.EventArgs {
 	public bool Secure
 		{
 			get {
-				bool retVal = _Secure;
-				return retVal;
+				return _Secure;
 			}
 		}
 
@@ -215,8 +200,7 @@ public class HttpStartTransferEventArgs : System.EventArgs {
 	public int Direction
 		{
 			get {
-				int retVal = _Direction;
-				return retVal;
+				return _Direction;
 			}
 		}
 
@@ -231,8 +215,7 @@ public class HttpTransferEventArgs : System.EventArgs {
 	public int Direction
 		{
 			get {
-				int retVal = _Direction;
-				return retVal;
+				return _Direction;
 			}
 		}
 
@@ -244,8 +227,7 @@ public class HttpTransferEventArgs : System.EventArgs {
 	public int BytesTransferred
 		{
 			get {
-				int retVal = _BytesTransferred;
-				return retVal;
+				return _BytesTransferred;
 			}
 		}
 
@@ -258,8 +240,7 @@ public class HttpTransferEventArgs : System.EventArgs {
 	public byte[] TextB
 		{
 			get {
-				byte[] retVal = _TextB;
-				return retVal;
+				return _TextB;
 			}
 		}
 
@@ -269,8 +250,7 @@ public class HttpTransferEventArgs : System.EventArgs {
 			// Each read decodes TextB again with TextCodec and returns a new string. A handler
 			// that reads it more than once should cache the result.
 			get {
-				String retVal = TextCodec.DecodeText(TextB);
-				return retVal;
+				return TextCodec.DecodeText(TextB);
 			}
 		}
 

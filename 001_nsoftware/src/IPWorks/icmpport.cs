@@ -48,9 +48,7 @@ public sealed partial class Icmpport : Component, DatagramCallbacks {
 
 		public string About {
 			get {
-				string value = "";
-
-				return value;
+				return "";
 			}
 			
 			set {
@@ -143,8 +141,7 @@ public sealed partial class Icmpport : Component, DatagramCallbacks {
 
 		public int CharsetMode {
 		get {  
-					int value = obj.GetCharsetMode();
-					return value;
+					return obj.GetCharsetMode();
 		}
 		
 		set {   
@@ -158,8 +155,7 @@ public sealed partial class Icmpport : Component, DatagramCallbacks {
 		[System.ComponentModel.DefaultValueAttribute(true)]
 		public bool AcceptData {
 		get {  
-					bool value = obj.GetReceiveEnabled();
-					return value;
+					return obj.GetReceiveEnabled();
 		}
 		
 		set {   
@@ -174,8 +170,7 @@ public sealed partial class Icmpport : Component, DatagramCallbacks {
 		[System.ComponentModel.DefaultValueAttribute(false)]
 		public bool Active {
 		get {  
-					bool value = obj.IsOpen();
-					return value;
+					return obj.IsOpen();
 		}
 		
 		set {   
@@ -195,9 +190,7 @@ public sealed partial class Icmpport : Component, DatagramCallbacks {
 		/// </summary>
 		public byte[] DataToSendB {
 		get {  
-					byte[] value = new byte[0];
-
-					return value;
+					return new byte[0];
 		}
 		
 		set {   
@@ -216,9 +209,7 @@ public sealed partial class Icmpport : Component, DatagramCallbacks {
 		/// </summary>
 		public string DataToSend {
 		get {  
-					string value = "";
-
-					return value;
+					return "";
 		}
 		
 		set {   
@@ -248,8 +239,7 @@ public sealed partial class Icmpport : Component, DatagramCallbacks {
 		[System.ComponentModel.DefaultValueAttribute(false)]
 		public bool DontRoute {
 		get {  
-					bool value = obj.GetDontRoute();
-					return value;
+					return obj.GetDontRoute();
 		}
 		
 		set {   
@@ -264,8 +254,7 @@ public sealed partial class Icmpport : Component, DatagramCallbacks {
 		[System.ComponentModel.DefaultValueAttribute(2048)]
 		public int InBufferSize {
 		get {  
-					int value = obj.GetReceiveBufferSize();
-					return value;
+					return obj.GetReceiveBufferSize();
 		}
 		
 		set {   
@@ -280,8 +269,7 @@ public sealed partial class Icmpport : Component, DatagramCallbacks {
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string LocalHost {
 		get {  
-					string value = obj.GetLocalHost();
-					return value;
+					return obj.GetLocalHost();
 		}
 		
 		set {   
@@ -296,8 +284,7 @@ public sealed partial class Icmpport : Component, DatagramCallbacks {
 		[System.ComponentModel.DefaultValueAttribute(2048)]
 		public int MaxMessageSize {
 		get {  
-					int value = obj.GetMaxDataLength();
-					return value;
+					return obj.GetMaxDataLength();
 		}
 		
 		set {   
@@ -312,8 +299,7 @@ public sealed partial class Icmpport : Component, DatagramCallbacks {
 		[System.ComponentModel.DefaultValueAttribute(0)]
 		public int MessageSubType {
 		get {  
-					int value = obj.GetMessageCode();
-					return value;
+					return obj.GetMessageCode();
 		}
 		
 		set {   
@@ -328,8 +314,7 @@ public sealed partial class Icmpport : Component, DatagramCallbacks {
 		[System.ComponentModel.DefaultValueAttribute(0)]
 		public int MessageType {
 		get {  
-					int value = obj.GetMessageType();
-					return value;
+					return obj.GetMessageType();
 		}
 		
 		set {   
@@ -344,8 +329,7 @@ public sealed partial class Icmpport : Component, DatagramCallbacks {
 		[System.ComponentModel.DefaultValueAttribute(2048)]
 		public int OutBufferSize {
 		get {  
-					int value = obj.GetSendBufferSize();
-					return value;
+					return obj.GetSendBufferSize();
 		}
 		
 		set {   
@@ -360,8 +344,7 @@ public sealed partial class Icmpport : Component, DatagramCallbacks {
 		[System.ComponentModel.DefaultValueAttribute(0)]
 		public int QOSFlags {
 		get {  
-					int value = obj.GetTypeOfService();
-					return value;
+					return obj.GetTypeOfService();
 		}
 		
 		set {   
@@ -376,8 +359,7 @@ public sealed partial class Icmpport : Component, DatagramCallbacks {
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string RemoteHost {
 		get {  
-					string value = obj.GetRemoteHost();
-					return value;
+					return obj.GetRemoteHost();
 		}
 		
 		set {   
@@ -392,16 +374,14 @@ public sealed partial class Icmpport : Component, DatagramCallbacks {
 		[System.ComponentModel.DefaultValueAttribute(null)]
 		public object SocketHandle {
 		get {  
-					object value = obj.GetSocket();
-					return value;
+					return obj.GetSocket();
 		}
 		
 		}
 		[System.ComponentModel.DefaultValueAttribute(0)]
 		public int TimeToLive {
 		get {  
-					int value = obj.GetTimeToLive();
-					return value;
+					return obj.GetTimeToLive();
 		}
 		
 		set {   
@@ -416,8 +396,7 @@ public sealed partial class Icmpport : Component, DatagramCallbacks {
 		[System.ComponentModel.DefaultValueAttribute(false)]
 		public bool UseConnection {
 		get {  
-					bool value = obj.GetUseConnect();
-					return value;
+					return obj.GetUseConnect();
 		}
 		
 		set {   

@@ -331,7 +331,7 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string FirewallHost {
-			get { String s=nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyHost()); return s; }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyHost()); }
 			set {
 				try {
 					obj.SetProxyHost(nsoftware.core.Interop.StringValue.FromText(value));
@@ -346,7 +346,7 @@ namespace nsoftware.IPWorks {
 		public string FirewallPassword {
 			// The firewall credentials use GetPassword and GetUserName, while Password and User
 			// below use the accessors ending in 5, so the two pairs are set on their own.
-			get { String s=nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword()); return s; }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword()); }
 			set {
 				try {
 					obj.SetPassword(nsoftware.core.Interop.StringValue.FromText(value));
@@ -385,7 +385,7 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string FirewallUser {
-			get { String s=nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName()); return s; }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName()); }
 			set {
 				try {
 					obj.SetUserName(nsoftware.core.Interop.StringValue.FromText(value));
@@ -399,14 +399,14 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string LastReply {
 			// Read-only. It is filled by obj from the server's replies and has no setter here.
-			get { String s=nsoftware.core.Interop.StringValue.ToNativeString(obj.GetReceivedData()); return s; }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetReceivedData()); }
 		}
 
 		/// <summary>The file to be read from when transferring messages.</summary>
 		
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string LocalFile {
-			get { String s=nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFilePath()); return s; }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFilePath()); }
 			set {
 				try {
 					obj.SetFilePath(nsoftware.core.Interop.StringValue.FromText(value));
@@ -419,7 +419,7 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string LocalHost {
-			get { String s=nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadString()); return s; }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadString()); }
 			set {
 				try {
 					obj.SendString(nsoftware.core.Interop.StringValue.FromText(value));
@@ -445,7 +445,7 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string MailServer {
-			get { String s=nsoftware.core.Interop.StringValue.ToNativeString(obj.GetResponseText()); return s; }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetResponseText()); }
 			set {
 				try {
 					obj.WriteText(nsoftware.core.Interop.StringValue.FromText(value));
@@ -493,7 +493,7 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string MessageHeaders {
-			get { String s=nsoftware.core.Interop.StringValue.ToNativeString(obj.GetMessageText()); return s; }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetMessageText()); }
 		}
 
 		/// <summary><para>The number of the message to be retrieved.</para></summary>
@@ -520,21 +520,21 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string MessageText {
-			get { String s=nsoftware.core.Interop.StringValue.ToNativeString(obj.GetMessageAsText()); return s; }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetMessageAsText()); }
 		}
 
 		/// <summary><para>The UID of the message.</para></summary>
 		
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string MessageUID {
-			get { String s=nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUniqueId()); return s; }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUniqueId()); }
 		}
 
 		/// <summary>Password associated with the above user.</summary>
 		
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string Password {
-			get { String s=nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword5()); return s; }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword5()); }
 			set {
 				try {
 					obj.SetPassword5(nsoftware.core.Interop.StringValue.FromText(value));
@@ -576,7 +576,7 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string User {
-			get { String s=nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName5()); return s; }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName5()); }
 			set {
 				try {
 					obj.SetUserName5(nsoftware.core.Interop.StringValue.FromText(value));
@@ -887,7 +887,7 @@ namespace nsoftware.IPWorks {
 		public string FileMode {
 			// Kept as a string, so leading zeros such as those in the default "0600" survive,
 			// which an int would drop.
-			get { String s=nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPermissions()); return s; }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPermissions()); }
 			set {
 				try {
 					obj.SetPermissions(nsoftware.core.Interop.StringValue.FromText(value));
@@ -934,7 +934,7 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string FirewallHost {
-			get { String s=nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyHost()); return s; }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyHost()); }
 			set {
 				try {
 					obj.SetProxyHost(nsoftware.core.Interop.StringValue.FromText(value));
@@ -949,7 +949,7 @@ namespace nsoftware.IPWorks {
 		public string FirewallPassword {
 			// The firewall credentials use GetPassword and GetUserName, while Password and User
 			// use separate accessors, so the two pairs are set on their own.
-			get { String s=nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword()); return s; }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword()); }
 			set {
 				try {
 					obj.SetPassword(nsoftware.core.Interop.StringValue.FromText(value));
@@ -988,7 +988,7 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string FirewallUser {
-			get { String s=nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName()); return s; }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName()); }
 			set {
 				try {
 					obj.SetUserName(nsoftware.core.Interop.StringValue.FromText(value));
@@ -1001,7 +1001,7 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string LocalFile {
-			get { String s=nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFilePath()); return s; }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFilePath()); }
 			set {
 				try {
 					obj.SetFilePath(nsoftware.core.Interop.StringValue.FromText(value));
@@ -1014,7 +1014,7 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string LocalHost {
-			get { String s=nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadString()); return s; }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadString()); }
 			set {
 				try {
 					obj.SendString(nsoftware.core.Interop.StringValue.FromText(value));
@@ -1040,7 +1040,7 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string Password {
-			get { String s=nsoftware.core.Interop.StringValue.ToNativeString(obj.GetLocalStatus()); return s; }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetLocalStatus()); }
 			set {
 				try {
 					obj.SetLocalStatus(nsoftware.core.Interop.StringValue.FromText(value));
@@ -1066,7 +1066,7 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string RemoteFile {
-			get { String s=nsoftware.core.Interop.StringValue.ToNativeString(obj.GetRemotePath()); return s; }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetRemotePath()); }
 			set {
 				try {
 					obj.ExtractBody(nsoftware.core.Interop.StringValue.FromText(value));
@@ -1079,7 +1079,7 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string RemoteHost {
-			get { String s=nsoftware.core.Interop.StringValue.ToNativeString(obj.GetDestinationHost()); return s; }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetDestinationHost()); }
 			set {
 				try {
 					obj.SetDestinationHost(nsoftware.core.Interop.StringValue.FromText(value));
@@ -1140,7 +1140,7 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string User {
-			get { String s=nsoftware.core.Interop.StringValue.ToNativeString(obj.GetRemoteStatus()); return s; }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetRemoteStatus()); }
 			set {
 				try {
 					obj.SetRemoteStatus(nsoftware.core.Interop.StringValue.FromText(value));

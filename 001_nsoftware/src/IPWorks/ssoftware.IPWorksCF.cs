@@ -28,8 +28,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 
 		public string About {
 			get {
-						string retVal = "";
-						return retVal;
+						return "";
 					}
 			set {
 			}
@@ -37,8 +36,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		
 		public int CharsetMode {
 			get  {
-					int retVal = obj.GetCharsetMode();
-					return retVal;
+					return obj.GetCharsetMode();
 				}
 			set {
 				obj.SetCharsetMode (value);
@@ -54,8 +52,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue(0)]
 		public SoapActions Action {
 			get  {
-					SoapActions retVal = (SoapActions) (obj.GetActiveMethod());
-					return retVal;
+					return (SoapActions) (obj.GetActiveMethod());
 				}
 			// Only CoreException is translated into IPWorksException, so callers can catch one
 			// exception type for core failures. Any other exception thrown inside the try passes
@@ -76,8 +73,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 					// Strings cross the core boundary through StringValue in both directions:
 					// FromText on the way in and ToNativeString on the way out. Each read
 					// therefore builds a new .NET string.
-					string retVal = nsoftware.core.Interop.StringValue.ToNativeString(obj.SoapAction());
-					return retVal;
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.SoapAction());
 				}
 			set {	try{
 					obj.SoapAction(nsoftware.core.Interop.StringValue.FromText(value));
@@ -92,8 +88,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string Authorization {
 			get  {
-					string retVal = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetAuthHeader());
-					return retVal;
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetAuthHeader());
 				}
 			set {	try{
 					obj.SetAuthHeader(nsoftware.core.Interop.StringValue.FromText(value));
@@ -110,8 +105,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 			get  {
 					// Property getters have no try/catch, so a CoreException raised while reading
 					// surfaces unwrapped. Only setters, methods and indexer accessors convert it.
-					bool retVal = obj.IsConnected();
-					return retVal;
+					return obj.IsConnected();
 				}
 
 		}
@@ -121,8 +115,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("text/xml")]
 		public string ContentType {
 			get  {
-					string retVal = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetContentType());
-					return retVal;
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetContentType());
 				}
 			set {	try{
 					obj.SetContentType(nsoftware.core.Interop.StringValue.FromText(value));
@@ -137,8 +130,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue(0)]
 		public int CookieCount {
 			get  {
-					int retVal = obj.GetCookieCount();
-					return retVal;
+					return obj.GetCookieCount();
 				}
 			set {	try{
 					// Assigning the count resizes the cookie list held by the core instead of just
@@ -175,8 +167,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string FaultActor {
 			get  {
-					string retVal = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFaultActor());
-					return retVal;
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFaultActor());
 				}
 
 		}
@@ -185,8 +176,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string FaultCode {
 			get  {
-					string retVal = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFaultCode());
-					return retVal;
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFaultCode());
 				}
 
 		}
@@ -195,8 +185,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string FaultString {
 			get  {
-					string retVal = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFaultString());
-					return retVal;
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFaultString());
 				}
 
 		}
@@ -208,8 +197,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		/// </summary>
 		public byte[] FirewallDataB {
 			get  {
-					byte[] retVal = obj.GetExtraHeaders();
-					return retVal;
+					return obj.GetExtraHeaders();
 				}
 			// The cast to SocksClient must succeed for the assignment to happen. An
 			// InvalidCastException is not a CoreException and would not be wrapped.
@@ -227,8 +215,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 			get  {
 					// The bytes are decoded with TextCodec on every read, so text that does not
 					// round-trip through that codec may differ from what FirewallDataB holds.
-					string retVal = nsoftware.core.Interop.TextCodec.DecodeText((obj.GetExtraHeaders()));
-					return retVal;
+					return nsoftware.core.Interop.TextCodec.DecodeText((obj.GetExtraHeaders()));
 				}
 			set {	try{
 					((nsoftware.core.SocksClient) obj).SetExtraHeadersBytes(nsoftware.core.Interop.TextCodec.EncodeText(value));
@@ -256,8 +243,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string FirewallHost {
 			get  {
-					string retVal = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyHost());
-					return retVal;
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyHost());
 				}
 			set {	try{
 					obj.SetProxyHost(nsoftware.core.Interop.StringValue.FromText(value));
@@ -272,8 +258,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string FirewallPassword {
 			get  {
-					string retVal = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword());
-					return retVal;
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword());
 				}
 			set {	try{
 					obj.SetPassword(nsoftware.core.Interop.StringValue.FromText(value));
@@ -288,8 +273,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue(0)]
 		public int FirewallPort {
 			get  {
-					int retVal = obj.GetProxyPort();
-					return retVal;
+					return obj.GetProxyPort();
 				}
 			set {	try{
 					obj.SetProxyPort(value);
@@ -304,8 +288,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue(0)]
 		public SoapFirewallTypes FirewallType {
 			get  {
-					SoapFirewallTypes retVal = (SoapFirewallTypes)(obj.GetProxyType());
-					return retVal;
+					return (SoapFirewallTypes)(obj.GetProxyType());
 				}
 			set {	try{
 					// The enum is cast straight to int with no range check here. Any undefined
@@ -322,8 +305,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string FirewallUser {
 			get  {
-					string retVal = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName());
-					return retVal;
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName());
 				}
 			set {	try{
 					obj.SetUserName(nsoftware.core.Interop.StringValue.FromText(value));
@@ -338,8 +320,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue(0)]
 		public int Flags {
 			get  {
-					int retVal = obj.ReadNodeCount();
-					return retVal;
+					return obj.ReadNodeCount();
 				}
 			set {	try{
 					obj.MoveToNode(value);
@@ -354,8 +335,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string OtherHeaders {
 			get  {
-					string retVal = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetExtraHeaders2());
-					return retVal;
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetExtraHeaders2());
 				}
 			set {	try{
 					obj.SetExtraHeaders(nsoftware.core.Interop.StringValue.FromText(value));
@@ -370,8 +350,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string LocalHost {
 			get  {
-					string retVal = nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadString());
-					return retVal;
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadString());
 				}
 			set {	try{
 					obj.SendString(nsoftware.core.Interop.StringValue.FromText(value));
@@ -386,8 +365,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string Method {
 			get  {
-					string retVal = nsoftware.core.Interop.StringValue.ToNativeString(obj.MethodName());
-					return retVal;
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.MethodName());
 				}
 			set {	try{
 					obj.MethodName(nsoftware.core.Interop.StringValue.FromText(value));
@@ -402,8 +380,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string MethodURI {
 			get  {
-					string retVal = nsoftware.core.Interop.StringValue.ToNativeString(obj.MethodNamespace());
-					return retVal;
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.MethodNamespace());
 				}
 			set {	try{
 					obj.MethodNamespace(nsoftware.core.Interop.StringValue.FromText(value));
@@ -418,8 +395,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue(1)]
 		public int NamespaceCount {
 			get  {
-					int retVal = obj.AttributeCount();
-					return retVal;
+					return obj.AttributeCount();
 				}
 			set {	try{
 					obj.RemoveAttribute(value);
@@ -449,8 +425,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue(0)]
 		public int ParamCount {
 			get  {
-					int retVal = obj.ParamCount();
-					return retVal;
+					return obj.ParamCount();
 				}
 			set {	try{
 					// Assigning the count resizes the core's parameter list, which is what the
@@ -482,8 +457,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string Password {
 			get  {
-					string retVal = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword3());
-					return retVal;
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword3());
 				}
 			set {	try{
 					obj.SetPassword3(nsoftware.core.Interop.StringValue.FromText(value));
@@ -505,8 +479,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string ProxyAuthorization {
 			get  {
-					string retVal = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyAuth());
-					return retVal;
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyAuth());
 				}
 			set {	try{
 					obj.SetProxyAuth(nsoftware.core.Interop.StringValue.FromText(value));
@@ -521,8 +494,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue(80)]
 		public int ProxyPort {
 			get  {
-					int retVal = obj.GetFullUrlPort();
-					return retVal;
+					return obj.GetFullUrlPort();
 				}
 			set {	try{
 					obj.SetFullUrlPort(value);
@@ -537,8 +509,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string ProxyServer {
 			get  {
-					string retVal = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFullUrl());
-					return retVal;
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFullUrl());
 				}
 			set {	try{
 					obj.SetFullUrl(nsoftware.core.Interop.StringValue.FromText(value));
@@ -553,8 +524,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string ReturnValue {
 			get  {
-					string retVal = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetReturnValue());
-					return retVal;
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetReturnValue());
 				}
 
 		}
@@ -563,8 +533,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("http://schemas.xmlsoap.org/soap/encoding/")]
 		public string SOAPEncoding {
 			get  {
-					string retVal = nsoftware.core.Interop.StringValue.ToNativeString(obj.EncodingStyle());
-					return retVal;
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.EncodingStyle());
 				}
 			set {	try{
 					obj.EncodingStyle(nsoftware.core.Interop.StringValue.FromText(value));
@@ -579,8 +548,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string SOAPHeader {
 			get  {
-					string retVal = nsoftware.core.Interop.StringValue.ToNativeString(obj.Header());
-					return retVal;
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.Header());
 				}
 			set {	try{
 					obj.ExtractBody(nsoftware.core.Interop.StringValue.FromText(value));
@@ -595,8 +563,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string SOAPPacket {
 			get  {
-					string retVal = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetRequestText2());
-					return retVal;
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetRequestText2());
 				}
 			set {	try{
 					obj.SetRequestText(nsoftware.core.Interop.StringValue.FromText(value));
@@ -612,8 +579,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue(null)]
 		public object SocketHandle {
 			get  {
-					object retVal = obj.Read();
-					return retVal;
+					return obj.Read();
 				}
 
 		}
@@ -622,8 +588,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string StatusLine {
 			get  {
-					string retVal = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetStatusLine());
-					return retVal;
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetStatusLine());
 				}
 
 		}
@@ -632,8 +597,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue(0)]
 		public int Timeout {
 			get  {
-					int retVal = obj.GetTimeout();
-					return retVal;
+					return obj.GetTimeout();
 				}
 			set {	try{
 					obj.SetTimeout(value);
@@ -648,8 +612,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string URL {
 			get  {
-					string retVal = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetRawUrl());
-					return retVal;
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetRawUrl());
 				}
 			set {	try{
 					obj.SetRawUrl(nsoftware.core.Interop.StringValue.FromText(value));
@@ -664,8 +627,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string User {
 			get  {
-					string retVal = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName3());
-					return retVal;
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName3());
 				}
 			set {	try{
 					obj.SetUserName3(nsoftware.core.Interop.StringValue.FromText(value));
@@ -680,8 +642,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("IP*Works! SOAP Component - www.vendor.example")]
 		public string UserAgent {
 			get  {
-					string retVal = nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserAgent());
-					return retVal;
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserAgent());
 				}
 			set {	try{
 					obj.SetUserAgent(nsoftware.core.Interop.StringValue.FromText(value));
@@ -696,8 +657,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue(0)]
 		public SoapValueFormats ValueFormat {
 			get  {
-					SoapValueFormats retVal = (SoapValueFormats)(obj.SequenceNumber());
-					return retVal;
+					return (SoapValueFormats)(obj.SequenceNumber());
 				}
 			set {	try{
 					obj.SequenceNumber((int) value);
@@ -712,8 +672,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue(0)]
 		public int XAttrCount {
 			get  {
-					int retVal = obj.NodeDepth();
-					return retVal;
+					return obj.NodeDepth();
 				}
 
 		}
@@ -753,8 +712,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue(0)]
 		public int XChildren {
 			get  {
-					int retVal = obj.ChildNodeCount();
-					return retVal;
+					return obj.ChildNodeCount();
 				}
 
 		}
@@ -763,8 +721,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string XElement {
 			get  {
-					string retVal = nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadNodeText());
-					return retVal;
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadNodeText());
 				}
 
 		}
@@ -773,8 +730,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string XNamespace {
 			get  {
-					string retVal = nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadNodeTail());
-					return retVal;
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadNodeTail());
 				}
 
 		}
@@ -783,8 +739,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string XParent {
 			get  {
-					string retVal = nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadNodeData());
-					return retVal;
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadNodeData());
 				}
 
 		}
@@ -793,8 +748,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string XPath {
 			get  {
-					string retVal = nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadSelectedPath());
-					return retVal;
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadSelectedPath());
 				}
 			set {	try{
 					obj.SelectNode(nsoftware.core.Interop.StringValue.FromText(value));
@@ -809,8 +763,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string XPrefix {
 			get  {
-					string retVal = nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadNodeKind());
-					return retVal;
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadNodeKind());
 				}
 
 		}
@@ -819,8 +772,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string XText {
 			get  {
-					string retVal = nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadCurrentValue());
-					return retVal;
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadCurrentValue());
 				}
 
 		}

@@ -32,8 +32,7 @@ public sealed partial class Traceroute : System.ComponentModel.Component, nsoftw
 	/// </summary>
 	public string About { 
 		get {
-			string tmpS = "";
-			return tmpS; 
+			return ""; 
 		}
 		set { } 
 	}
@@ -131,8 +130,7 @@ public sealed partial class Traceroute : System.ComponentModel.Component, nsoftw
 	/// </summary>
 	public int CharsetMode { 
 		get {
-			int tmpI = obj.GetCharsetMode();
-			return tmpI;
+			return obj.GetCharsetMode();
 		}
 		set {
 			obj.SetCharsetMode(value);
@@ -147,8 +145,7 @@ public sealed partial class Traceroute : System.ComponentModel.Component, nsoftw
 	public int HopCount { 
 		// Read-only; the value comes straight from the client on each read.
 		get {
-			int tmpI = obj.GetCurrentHop();
-			return tmpI;
+			return obj.GetCurrentHop();
 		}
 	}
 
@@ -179,8 +176,7 @@ public sealed partial class Traceroute : System.ComponentModel.Component, nsoftw
 	/// </summary>
 	public HopHostAddressIndexer HopHostAddress { 
 		get {
-			HopHostAddressIndexer tmpAuto = _HopHostAddress;
-			return tmpAuto;
+			return _HopHostAddress;
 		}
 		set {
 			_HopHostAddress = value;
@@ -207,8 +203,7 @@ public sealed partial class Traceroute : System.ComponentModel.Component, nsoftw
 	/// </summary>
 	public HopHostNameIndexer HopHostName { 
 		get {
-			HopHostNameIndexer tmpAuto = _HopHostName;
-			return tmpAuto;
+			return _HopHostName;
 		}
 		set {
 			_HopHostName = value;
@@ -223,8 +218,7 @@ public sealed partial class Traceroute : System.ComponentModel.Component, nsoftw
 		// DefaultValue only tells the designer when to serialize or reset; it does not set the
 		// value, so it must match the client's own default.
 		get {
-			int tmpI = obj.GetMaxTtl();
-			return tmpI;
+			return obj.GetMaxTtl();
 		}
 		set {
 			// CoreException is wrapped in IPWorksException so callers catch one exception type
@@ -258,8 +252,7 @@ public sealed partial class Traceroute : System.ComponentModel.Component, nsoftw
 	/// </summary>
 	public HopTimeIndexer HopTime { 
 		get {
-			HopTimeIndexer tmpAuto = _HopTime;
-			return tmpAuto;
+			return _HopTime;
 		}
 		set {
 			_HopTime = value;
@@ -272,8 +265,7 @@ public sealed partial class Traceroute : System.ComponentModel.Component, nsoftw
 	[System.ComponentModel.DefaultValue(10)]
 	public int HopTimeout { 
 		get {
-			int tmpI = obj.GetTimeoutSeconds();
-			return tmpI;
+			return obj.GetTimeoutSeconds();
 		}
 		// The value is in seconds, since it goes through the client's seconds accessors.
 		set {
@@ -292,8 +284,7 @@ public sealed partial class Traceroute : System.ComponentModel.Component, nsoftw
 	[System.ComponentModel.DefaultValue("")]
 	public string LocalHost { 
 		get {
-			string tmpS = obj.GetLocalHost();
-			return tmpS;
+			return obj.GetLocalHost();
 		}
 		set {
 			try {
@@ -311,8 +302,7 @@ public sealed partial class Traceroute : System.ComponentModel.Component, nsoftw
 	[System.ComponentModel.DefaultValue(0)]
 	public int QOSFlags { 
 		get {
-			int tmpI = obj.GetTypeOfService();
-			return tmpI;
+			return obj.GetTypeOfService();
 		}
 		set {
 			try {
@@ -330,8 +320,7 @@ public sealed partial class Traceroute : System.ComponentModel.Component, nsoftw
 	[System.ComponentModel.DefaultValue("")]
 	public string RemoteHost { 
 		get {
-			string tmpS = obj.GetRemoteHost();
-			return tmpS;
+			return obj.GetRemoteHost();
 		}
 		set {
 			try {
@@ -349,8 +338,7 @@ public sealed partial class Traceroute : System.ComponentModel.Component, nsoftw
 	[System.ComponentModel.DefaultValue(false)]
 	public bool ResolveNames { 
 		get {
-			bool tmpZ = obj.IsResolveNames();
-			return tmpZ;
+			return obj.IsResolveNames();
 		}
 		set {
 			try {
@@ -370,8 +358,7 @@ public sealed partial class Traceroute : System.ComponentModel.Component, nsoftw
 		get {
 			// Returned as object and has no setter, so the handle cannot be replaced through this
 			// component.
-			object tmpO = obj.GetSocket();
-			return tmpO;
+			return obj.GetSocket();
 		}
 	}
 
@@ -381,8 +368,7 @@ public sealed partial class Traceroute : System.ComponentModel.Component, nsoftw
 	[System.ComponentModel.DefaultValue(60)]
 	public int Timeout { 
 		get {
-			int tmpI = obj.GetTimeout();
-			return tmpI;
+			return obj.GetTimeout();
 		}
 		set {
 			try {

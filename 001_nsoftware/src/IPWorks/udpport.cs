@@ -26,8 +26,7 @@ public sealed partial class Udpport : System.ComponentModel.Component, nsoftware
 	/// </summary>
 	public string About { 
 		get {
-			string tmpS = "";
-			return tmpS; 
+			return ""; 
 		}
 		set { } 
 	}
@@ -119,8 +118,7 @@ public sealed partial class Udpport : System.ComponentModel.Component, nsoftware
 	/// </summary>
 	public int CharsetMode { 
 		get {
-			int tmpI = obj.GetCharsetMode();
-			return tmpI;
+			return obj.GetCharsetMode();
 		}
 		set {
 			obj.SetCharsetMode(value);
@@ -134,8 +132,7 @@ public sealed partial class Udpport : System.ComponentModel.Component, nsoftware
 	[System.ComponentModel.DefaultValue(true)]
 	public bool AcceptData { 
 		get {
-			bool tmpZ = obj.IsReceiveReady();
-			return tmpZ;
+			return obj.IsReceiveReady();
 		}
 		set {
 			try {
@@ -153,8 +150,7 @@ public sealed partial class Udpport : System.ComponentModel.Component, nsoftware
 	[System.ComponentModel.DefaultValue(false)]
 	public bool Active { 
 		get {
-			bool tmpZ = obj.IsOpen();
-			return tmpZ;
+			return obj.IsOpen();
 		}
 		// Both true and false go to the client's open state. A failure to open or close reaches
 		// the caller as IPWorksException.
@@ -175,8 +171,7 @@ public sealed partial class Udpport : System.ComponentModel.Component, nsoftware
 		// The getter always returns a new empty array, never the last data sent, so this property
 		// works only as a send trigger.
 		get {
-			byte[] tmpAB = new byte[0];
-			return tmpAB;
+			return new byte[0];
 		}
 		// Each assignment calls SendAll once with the given bytes, so assigning the same array
 		// twice sends it twice.
@@ -196,8 +191,7 @@ public sealed partial class Udpport : System.ComponentModel.Component, nsoftware
 	public string DataToSend { 
 		// The getter always returns an empty string.
 		get {
-			string tmpS = "";
-			return tmpS;
+			return "";
 		}
 		// The string is encoded to bytes with TextCodec before sending, so the bytes sent depend
 		// on that codec.
@@ -229,8 +223,7 @@ public sealed partial class Udpport : System.ComponentModel.Component, nsoftware
 	[System.ComponentModel.DefaultValue(false)]
 	public bool DontRoute { 
 		get {
-			bool tmpZ = obj.GetDontRoute();
-			return tmpZ;
+			return obj.GetDontRoute();
 		}
 		set {
 			try {
@@ -248,8 +241,7 @@ public sealed partial class Udpport : System.ComponentModel.Component, nsoftware
 	[System.ComponentModel.DefaultValue(2048)]
 	public int InBufferSize { 
 		get {
-			int tmpI = obj.GetReceiveBufferSize();
-			return tmpI;
+			return obj.GetReceiveBufferSize();
 		}
 		set {
 			try {
@@ -267,8 +259,7 @@ public sealed partial class Udpport : System.ComponentModel.Component, nsoftware
 	[System.ComponentModel.DefaultValue("")]
 	public string LocalHost { 
 		get {
-			string tmpS = obj.GetLocalHost();
-			return tmpS;
+			return obj.GetLocalHost();
 		}
 		set {
 			try {
@@ -286,8 +277,7 @@ public sealed partial class Udpport : System.ComponentModel.Component, nsoftware
 	[System.ComponentModel.DefaultValue(0)]
 	public int LocalPort { 
 		get {
-			int tmpI = obj.GetLocalPort();
-			return tmpI;
+			return obj.GetLocalPort();
 		}
 		set {
 			try {
@@ -307,8 +297,7 @@ public sealed partial class Udpport : System.ComponentModel.Component, nsoftware
 		// This maps to the client's general buffer size, which is separate from the receive and
 		// send buffer sizes behind InBufferSize and OutBufferSize.
 		get {
-			int tmpI = obj.GetBufferSize();
-			return tmpI;
+			return obj.GetBufferSize();
 		}
 		set {
 			try {
@@ -326,8 +315,7 @@ public sealed partial class Udpport : System.ComponentModel.Component, nsoftware
 	[System.ComponentModel.DefaultValue(2048)]
 	public int OutBufferSize { 
 		get {
-			int tmpI = obj.GetSendBufferSize();
-			return tmpI;
+			return obj.GetSendBufferSize();
 		}
 		set {
 			try {
@@ -345,8 +333,7 @@ public sealed partial class Udpport : System.ComponentModel.Component, nsoftware
 	[System.ComponentModel.DefaultValue(0)]
 	public int QOSFlags { 
 		get {
-			int tmpI = obj.GetTypeOfService();
-			return tmpI;
+			return obj.GetTypeOfService();
 		}
 		set {
 			try {
@@ -364,8 +351,7 @@ public sealed partial class Udpport : System.ComponentModel.Component, nsoftware
 	[System.ComponentModel.DefaultValue("")]
 	public string RemoteHost { 
 		get {
-			string tmpS = obj.GetRemoteHost();
-			return tmpS;
+			return obj.GetRemoteHost();
 		}
 		set {
 			try {
@@ -383,8 +369,7 @@ public sealed partial class Udpport : System.ComponentModel.Component, nsoftware
 	[System.ComponentModel.DefaultValue(0)]
 	public int RemotePort { 
 		get {
-			int tmpI = obj.GetRemotePort();
-			return tmpI;
+			return obj.GetRemotePort();
 		}
 		set {
 			try {
@@ -403,8 +388,7 @@ public sealed partial class Udpport : System.ComponentModel.Component, nsoftware
 	public bool ShareLocalPort { 
 		get {
 			// ShareLocalPort is the client's address-reuse option under another name.
-			bool tmpZ = obj.GetReuseAddress();
-			return tmpZ;
+			return obj.GetReuseAddress();
 		}
 		set {
 			try {
@@ -423,8 +407,7 @@ public sealed partial class Udpport : System.ComponentModel.Component, nsoftware
 	public object SocketHandle { 
 		get {
 			// Returned as object and has no setter.
-			object tmpO = obj.GetSocket();
-			return tmpO;
+			return obj.GetSocket();
 		}
 	}
 
@@ -434,8 +417,7 @@ public sealed partial class Udpport : System.ComponentModel.Component, nsoftware
 	[System.ComponentModel.DefaultValue(0)]
 	public int TimeToLive { 
 		get {
-			int tmpI = obj.GetTtl();
-			return tmpI;
+			return obj.GetTtl();
 		}
 		set {
 			try {
@@ -454,8 +436,7 @@ public sealed partial class Udpport : System.ComponentModel.Component, nsoftware
 	public bool UseConnection { 
 		get {
 			// UseConnection is the client's connect-on-bind option under another name.
-			bool tmpZ = obj.GetConnectOnBind();
-			return tmpZ;
+			return obj.GetConnectOnBind();
 		}
 		set {
 			try {
