@@ -224,8 +224,7 @@ namespace core
     		{
     			throw new CoreException(5);
     		}
-    		bool found = last ==  - 2;
-    		return found;
+    		return last ==  - 2;
     	}
     	
     	public override void Close()

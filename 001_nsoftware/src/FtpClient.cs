@@ -318,9 +318,7 @@ namespace nsoftware
 			}
 
 			public nsoftware.core.Interop.StringValue GetRenameTo() {
-				nsoftware.core.Interop.StringValue cl = renameTo;
-
-				return cl;
+				return renameTo;
 			}
 
 			public virtual void SetPassiveMode(bool value) {
@@ -328,9 +326,7 @@ namespace nsoftware
 			}
 
 			public bool IsPassiveMode() {
-				bool cl = passiveMode;
-
-				return cl;
+				return passiveMode;
 			}
 
 			public void SetTransferMode( int value ) {

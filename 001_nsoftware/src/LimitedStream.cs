@@ -48,8 +48,7 @@ namespace core
                 }
                 data[offset++] = (byte) value;
             }
-            int result = index;
-            return result;
+            return index;
         }
         
         public override int ReadByte()

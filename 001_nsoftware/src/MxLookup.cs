@@ -34,8 +34,7 @@ class MxLookup : UdpSocket {
     
     public int GetTimeout5()
     {
-        int result = GetRemotePort();
-        return result;
+        return GetRemotePort();
     }
     
     public void SetTimeout7(int value)
@@ -45,8 +44,7 @@ class MxLookup : UdpSocket {
     
     public Interop.StringValue GetHost()
     {
-        Interop.StringValue result = Interop.StringValue.FromText(GetRemoteHost());
-        return result;
+        return Interop.StringValue.FromText(GetRemoteHost());
     }
     
     public void SetHost(Interop.StringValue host)
@@ -56,14 +54,12 @@ class MxLookup : UdpSocket {
     
     public Interop.StringValue GetQueryName()
     {
-        Interop.StringValue result = queryName;
-        return result;
+        return queryName;
     }
     
     public Interop.StringValue GetMailHost()
     {
-        Interop.StringValue result = mailHost;
-        return result;
+        return mailHost;
     }
     
     public int GetTransactionId()
@@ -82,8 +78,7 @@ class MxLookup : UdpSocket {
     
     public Interop.StringValue GetStatus()
     {
-        Interop.StringValue result = status;
-        return result;
+        return status;
     }
     
     private int ReadName(byte[] packet, int offset, Interop.ByteBuilder name)

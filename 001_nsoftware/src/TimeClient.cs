@@ -47,8 +47,7 @@ class TimeClient : UdpSocket {
     
     public int GetMode()
     {
-        int result = mode;
-        return result;
+        return mode;
     }
     
     private void ClearResults()
@@ -117,20 +116,17 @@ class TimeClient : UdpSocket {
     
     public Interop.StringValue GetLocalText()
     {
-        Interop.StringValue result = localText;
-        return result;
+        return localText;
     }
     
     public Interop.StringValue GetUtcText()
     {
-        Interop.StringValue result = utcText;
-        return result;
+        return utcText;
     }
     
     public int GetTimeout3()
     {
-        int result = GetRemotePort();
-        return result;
+        return GetRemotePort();
     }
     
     public void SetTimeout5(int value)
@@ -140,8 +136,7 @@ class TimeClient : UdpSocket {
     
     public Interop.StringValue GetHost()
     {
-        Interop.StringValue result = Interop.StringValue.FromText(GetRemoteHost());
-        return result;
+        return Interop.StringValue.FromText(GetRemoteHost());
     }
     
     public void SetHost(Interop.StringValue host)

@@ -37,8 +37,7 @@ namespace nsoftware.core
 		{
 			get 
 			{ 
-				object result = UserState;
-				return result; 
+				return UserState; 
 			}
 		}
 		
@@ -46,8 +45,7 @@ namespace nsoftware.core
 		{
 			get 
 			{ 
-				bool result = CompletedSync;
-				return result; 
+				return CompletedSync; 
 			}
 		}
 		
@@ -55,8 +53,7 @@ namespace nsoftware.core
 		{
 			get 
 			{ 
-				bool result = Completed;
-				return result; 
+				return Completed; 
 			}
 		}
 		

@@ -926,8 +926,7 @@ namespace nsoftware.core
 
 		internal byte[] GetEncoded()
 		{
-			byte[] retVal = _encoded.GetContents();
-			return retVal;
+			return _encoded.GetContents();
 		}
 	}
 }

@@ -10,8 +10,7 @@ namespace nsoftware.core {
         private StringValue encoding;
         internal ByteBuffer SetEncoding(StringValue charset) {
             this.encoding = charset;
-            ByteBuffer result = this;
-            return result;
+            return this;
         }
 
         /// <summary>
@@ -32,27 +31,23 @@ namespace nsoftware.core {
         internal ByteBuffer SetBuffer(byte[] data, int count) {
             this.buffer = data;
             this.length = count;
-            ByteBuffer result = this;
-            return result;
+            return this;
         }
 
         internal ByteBuffer SetBuffer(byte[] data) {
-            ByteBuffer result = this.SetBuffer(data, data.Length);
-            return result;
+            return this.SetBuffer(data, data.Length);
         }
 
         /// <summary>
         /// On an empty buffer the array itself is adopted, not copied.
         /// </summary>
         internal ByteBuffer SetOrAppend(byte[] data) {
-            ByteBuffer result = (this.length == 0) ? this.SetBuffer(data) : this.Append(data);
-            return result;
+            return (this.length == 0) ? this.SetBuffer(data) : this.Append(data);
         }
 
         internal ByteBuffer Append(ByteBuffer other) {
             this.Append(other.ToArray());
-            ByteBuffer result = this;
-            return result;
+            return this;
         }
 
         internal ByteBuffer Append(byte[] data) {
@@ -70,8 +65,7 @@ namespace nsoftware.core {
                 this.length += data.Length;
             }
 
-            ByteBuffer result = this;
-            return result;
+            return this;
         }
 
         /// <summary>
@@ -89,13 +83,11 @@ namespace nsoftware.core {
                 this.length += count;
             }
 
-            ByteBuffer result = this;
-            return result;
+            return this;
         }
 
         internal ByteBuffer AppendInt(int value) {
-            ByteBuffer result = this.Append(MimeHeaderCodec.ToMinimalBytes(value));
-            return result;
+            return this.Append(MimeHeaderCodec.ToMinimalBytes(value));
         }
 
         internal ByteBuffer Append(byte value) {
@@ -106,8 +98,7 @@ namespace nsoftware.core {
             }
 
             this.buffer[this.length++] = value;
-            ByteBuffer result = this;
-            return result;
+            return this;
         }
 
         /// <summary>
@@ -120,13 +111,11 @@ namespace nsoftware.core {
                 this.length -= end - start;
             }
 
-            ByteBuffer result = this;
-            return result;
+            return this;
         }
 
         internal ByteBuffer Truncate(int start) {
-            ByteBuffer result = this.Remove(start, this.length);
-            return result;
+            return this.Remove(start, this.length);
         }
 
         internal static int IndexOf(byte[] data, byte[] pattern, int from, int to) {
@@ -162,18 +151,15 @@ namespace nsoftware.core {
         }
 
         internal static int IndexOf(byte[] data, byte[] pattern) {
-            int result = ByteBuffer.IndexOf(data, pattern, (int) 0, data.Length);
-            return result;
+            return ByteBuffer.IndexOf(data, pattern, (int) 0, data.Length);
         }
 
         internal int IndexOf(byte[] pattern, int from) {
-            int result = ByteBuffer.IndexOf(this.buffer, pattern, from, this.length);
-            return result;
+            return ByteBuffer.IndexOf(this.buffer, pattern, from, this.length);
         }
 
         internal int IndexOf(byte[] pattern) {
-            int result = ByteBuffer.IndexOf(this.buffer, pattern, (int) 0, this.length);
-            return result;
+            return ByteBuffer.IndexOf(this.buffer, pattern, (int) 0, this.length);
         }
 
         internal static int LastIndexOf(byte[] data, byte[] pattern, int from, int to) {
@@ -208,18 +194,15 @@ namespace nsoftware.core {
         }
 
         internal static int LastIndexOf(byte[] data, byte[] pattern) {
-            int result = ByteBuffer.LastIndexOf(data, pattern, data.Length - (int) 1, (int) 0 - 1);
-            return result;
+            return ByteBuffer.LastIndexOf(data, pattern, data.Length - (int) 1, (int) 0 - 1);
         }
 
         internal int LastIndexOf(byte[] pattern, int from) {
-            int result = ByteBuffer.LastIndexOf(this.buffer, pattern, from, (int) 0 - 1);
-            return result;
+            return ByteBuffer.LastIndexOf(this.buffer, pattern, from, (int) 0 - 1);
         }
 
         internal int LastIndexOf(byte[] pattern) {
-            int result = ByteBuffer.LastIndexOf(this.buffer, pattern, this.length - (int) 1, (int) 0 - 1);
-            return result;
+            return ByteBuffer.LastIndexOf(this.buffer, pattern, this.length - (int) 1, (int) 0 - 1);
         }
 
         /// <summary>
@@ -229,43 +212,36 @@ namespace nsoftware.core {
         internal byte[] ToArray() {
             byte[] copy = new byte[this.length];
             SystemHelper.CopyArray(this.buffer, (int) 0, copy, (int) 0, this.length);
-            byte[] result = copy;
-            return result;
+            return copy;
         }
 
         internal byte[] Slice(int start, int end) {
             byte[] copy = new byte[end - start];
             SystemHelper.CopyArray(this.buffer, start, copy, (int) 0, end - start);
-            byte[] result = copy;
-            return result;
+            return copy;
         }
 
         internal byte[] Slice(int start) {
-            byte[] result = this.Slice(start, this.length);
-            return result;
+            return this.Slice(start, this.length);
         }
 
         internal int Length() {
-            int result = this.length;
-            return result;
+            return this.length;
         }
 
         internal byte[] GetData() {
-            byte[] result = this.buffer;
-            return result;
+            return this.buffer;
         }
 
         public StringValue ToStringValue() {
-            StringValue result = MimeHeaderCodec.ToDefaultStringRange(this.buffer, (int) 0, this.length);
-            return result;
+            return MimeHeaderCodec.ToDefaultStringRange(this.buffer, (int) 0, this.length);
         }
 
         /// <summary>
         /// Uses the charset given to SetEncoding.
         /// </summary>
         public StringValue DecodeString() {
-            StringValue result = MimeHeaderCodec.DecodeSegment(this.buffer, (int) 0, this.length, this.encoding);
-            return result;
+            return MimeHeaderCodec.DecodeSegment(this.buffer, (int) 0, this.length, this.encoding);
         }
 
         private byte[] buffer = new byte[256];

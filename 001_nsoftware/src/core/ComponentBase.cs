@@ -103,8 +103,7 @@ namespace nsoftware.core {
 
 		public virtual int GetCharsetMode()
 		{
-			int _ret = this.HeaderCodec.GetMode();
-			return _ret;
+			return this.HeaderCodec.GetMode();
 		}
 
 	}

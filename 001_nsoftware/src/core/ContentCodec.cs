@@ -99,8 +99,7 @@ namespace nsoftware.core
 
 		public int GetChunkSize()
 		{
-			int result = chunkSize;
-			return result;
+			return chunkSize;
 		}
 
 		public void SetChunkSize(int value)
@@ -111,8 +110,7 @@ namespace nsoftware.core
 
 		public StringValue GetFileName()
 		{
-			StringValue result = fileName;
-			return result;
+			return fileName;
 		}
 
 		public void SetFileName(StringValue value)
@@ -122,8 +120,7 @@ namespace nsoftware.core
 
 		public Byte[] GetSourceBytes()
 		{
-			Byte[] result = decodedData;
-			return result;
+			return decodedData;
 		}
 
 		public void SetSourceBytes(Byte[] value)
@@ -133,8 +130,7 @@ namespace nsoftware.core
 
 		public Byte[] GetFilePathBytes()
 		{
-			Byte[] result = encodedData;
-			return result;
+			return encodedData;
 		}
 
 		public void SetFilePathBytes(Byte[] value)
@@ -158,8 +154,7 @@ namespace nsoftware.core
 
 		public bool GetOverwrite()
 		{
-			bool result = overwrite;
-			return result;
+			return overwrite;
 		}
 
 		public void SetOverwrite(bool value)
@@ -170,8 +165,7 @@ namespace nsoftware.core
 
 		public bool GetBusy()
 		{
-			bool result = busy;
-			return result;
+			return busy;
 		}
 
 		public void SetBusy(bool value)
@@ -182,8 +176,7 @@ namespace nsoftware.core
 
 		public int GetEncodingKind()
 		{
-			int result = EncodingKind;
-			return result;
+			return EncodingKind;
 		}
 
 		public void SetEncodingKind(int value)
@@ -194,8 +187,7 @@ namespace nsoftware.core
 
 		public int GetReserved()
 		{
-			int result = reserved;
-			return result;
+			return reserved;
 		}
 
 		public void SetReserved(int value)
@@ -205,8 +197,7 @@ namespace nsoftware.core
 
 		public StringValue GetFileMode()
 		{
-			StringValue result = fileMode;
-			return result;
+			return fileMode;
 		}
 
 		public void SetFileMode(StringValue value)
@@ -226,8 +217,7 @@ namespace nsoftware.core
 			{
 				count = 0;
 			}
-			StringValue result = MimeHeaderCodec.ToAsciiStringRange(ReadBuffer, 0, count + length);
-			return result;
+			return MimeHeaderCodec.ToAsciiStringRange(ReadBuffer, 0, count + length);
 		}
 
 		/// <summary>
@@ -403,14 +393,12 @@ namespace nsoftware.core
 
 		public int GetErrorCount()
 		{
-			int result = 0;
-			return result;
+			return 0;
 		}
 
 		public int GetState()
 		{
-			int result = state;
-			return result;
+			return state;
 		}
 
 		public void Run(int operation)
@@ -882,8 +870,7 @@ namespace nsoftware.core
 		private static bool IsPrintable(int value)
 		{
 			// Bytes 32 to 126 except '=', plus tab.
-			bool result = value >= 32 && value <= 60 || value >= 62 && value <= 126 || value == 9;
-			return result;
+			return value >= 32 && value <= 60 || value >= 62 && value <= 126 || value == 9;
 		}
 
 		/// <summary>

@@ -124,8 +124,7 @@ namespace nsoftware.core
 			// below keeps ~0x0002 = 0xFFFD.
 			sum = (sum >> 16) + (sum & 65535);
 			sum += sum >> 16;
-			ushort checksum = (ushort) ~sum;
-			return checksum;
+			return (ushort) ~sum;
 		}
 		
 
@@ -233,8 +232,7 @@ namespace nsoftware.core
 
 		internal String GetRemoteHost()
 		{
-			String result = remoteHost;
-			return result;
+			return remoteHost;
 		}
 
 		internal void SetLocalHost(String host)
@@ -286,8 +284,7 @@ namespace nsoftware.core
 
 		internal int GetReceiveBufferSize()
 		{
-			int result = receiveBufferSize;
-			return result;
+			return receiveBufferSize;
 		}
 
 		internal void SetSendBufferSize(int value)
@@ -301,8 +298,7 @@ namespace nsoftware.core
 
 		internal int GetSendBufferSize()
 		{
-			int result = sendBufferSize;
-			return result;
+			return sendBufferSize;
 		}
 
 		internal void SetTimeToLive(int value)
@@ -322,8 +318,7 @@ namespace nsoftware.core
 
 		internal int GetTimeToLive()
 		{
-			int result = timeToLive;
-			return result;
+			return timeToLive;
 		}
 
 		internal void SetTypeOfService(int value)
@@ -343,8 +338,7 @@ namespace nsoftware.core
 
 		internal int GetTypeOfService()
 		{
-			int result = typeOfService;
-			return result;
+			return typeOfService;
 		}
 		
 		internal void SetDontRoute(bool value)
@@ -358,8 +352,7 @@ namespace nsoftware.core
 
 		internal bool GetDontRoute()
 		{
-			bool result = dontRoute;
-			return result;
+			return dontRoute;
 		}
 
 		/// <summary>Dispose closes the socket.</summary>
@@ -618,8 +611,7 @@ namespace nsoftware.core
 
 		internal bool GetUseConnect()
 		{
-			bool result = useConnect;
-			return result;
+			return useConnect;
 		}
 		
 		internal void SendRange(byte[] buffer, int offset, int count)
@@ -708,8 +700,7 @@ namespace nsoftware.core
 
 		internal bool GetReceiveEnabled()
 		{
-			bool result = receiveEnabled;
-			return result;
+			return receiveEnabled;
 		}
 
 		internal void SetMaxDataLength(int value)
@@ -719,8 +710,7 @@ namespace nsoftware.core
 
 		internal int GetMaxDataLength()
 		{
-			int result = GetBufferLength();
-			return result;
+			return GetBufferLength();
 		}
 
 		internal void SetBufferLength(int value)
@@ -741,8 +731,7 @@ namespace nsoftware.core
 
 		internal int GetBufferLength()
 		{
-			int result = bufferLength - 20;
-			return result;
+			return bufferLength - 20;
 		}
 
 		public virtual void OnDataReceived(int type, int code, byte[] data, bool checksumValid, String address)

@@ -89,14 +89,12 @@ namespace nsoftware.core
 
 		public int GetActiveMethod()
 		{
-			int retval = activeMethod;
-			return retval;
+			return activeMethod;
 		}
 
 		public StringValue SoapAction()
 		{
-			StringValue retval = soapAction;
-			return retval;
+			return soapAction;
 		}
 
 		public void SoapAction(StringValue newValue)
@@ -106,8 +104,7 @@ namespace nsoftware.core
 
 		public StringValue MethodName()
 		{
-			StringValue retval = methodName;
-			return retval;
+			return methodName;
 		}
 
 		public void MethodName(StringValue newValue)
@@ -118,8 +115,7 @@ namespace nsoftware.core
 
 		public StringValue MethodNamespace()
 		{
-			StringValue retval = methodNamespace;
-			return retval;
+			return methodNamespace;
 		}
 
 		public void MethodNamespace(StringValue newValue)
@@ -138,8 +134,7 @@ namespace nsoftware.core
 
 		public int AttributeCount()
 		{
-			int retval = attributeValues.Count();
-			return retval;
+			return attributeValues.Count();
 		}
 
 		public void RemoveAttribute(int count)
@@ -156,8 +151,7 @@ namespace nsoftware.core
 		{
 			index--;
 			ValidateAttributeIndex(index);
-			StringValue retval = (StringValue)attributeNames.GetAt(index);
-			return retval;
+			return (StringValue)attributeNames.GetAt(index);
 		}
 
 		public void SetAttributeName(int index, StringValue value)
@@ -171,8 +165,7 @@ namespace nsoftware.core
 		{
 			index--;
 			ValidateAttributeIndex(index);
-			StringValue retval = (StringValue)attributeValues.GetAt(index);
-			return retval;
+			return (StringValue)attributeValues.GetAt(index);
 		}
 
 		public void SetAttributeValue(int index, StringValue value)
@@ -184,8 +177,7 @@ namespace nsoftware.core
 
 		public int ParamCount()
 		{
-			int retval = paramNames.Count() - 1;
-			return retval;
+			return paramNames.Count() - 1;
 		}
 
 		public void ResizeParams(int count)
@@ -211,8 +203,7 @@ namespace nsoftware.core
 		public StringValue GetParamAttribute(int index)
 		{
 			ValidateParamIndex(index);
-			StringValue retval = (StringValue)paramAttributes.GetAt(index);
-			return retval;
+			return (StringValue)paramAttributes.GetAt(index);
 		}
 
 		public void SetParamAttribute(int index, StringValue value)
@@ -224,8 +215,7 @@ namespace nsoftware.core
 		public StringValue GetParamName(int index)
 		{
 			ValidateParamIndex(index);
-			StringValue retval = (StringValue)paramNames.GetAt(index);
-			return retval;
+			return (StringValue)paramNames.GetAt(index);
 		}
 
 		public void SetParamName(int index, StringValue value)
@@ -237,8 +227,7 @@ namespace nsoftware.core
 		public StringValue GetParamValue(int index)
 		{
 			ValidateParamIndex(index);
-			StringValue retval = (StringValue)paramValues.GetAt(index);
-			return retval;
+			return (StringValue)paramValues.GetAt(index);
 		}
 
 		public void SetParamValue(int index, StringValue value)
@@ -261,8 +250,7 @@ namespace nsoftware.core
 
 		public StringValue EncodingStyle()
 		{
-			StringValue retval = encodingStyle;
-			return retval;
+			return encodingStyle;
 		}
 
 		public void EncodingStyle(StringValue newValue)
@@ -272,8 +260,7 @@ namespace nsoftware.core
 
 		public StringValue Header()
 		{
-			StringValue retval = header;
-			return retval;
+			return header;
 		}
 
 		public void ExtractBody(StringValue newValue)
@@ -285,8 +272,7 @@ namespace nsoftware.core
 		{
 			byte[] body = GetBody();
 			byte[] text = body.Length > 0 ? body : GetResponseBody();
-			StringValue retval = MimeHeaderCodec.ToUtf8String(text);
-			return retval;
+			return MimeHeaderCodec.ToUtf8String(text);
 		}
 
 		public void SetRequestText(StringValue newValue)
@@ -296,8 +282,7 @@ namespace nsoftware.core
 
 		public int SequenceNumber()
 		{
-			int retval = sequenceNumber;
-			return retval;
+			return sequenceNumber;
 		}
 
 		public void SequenceNumber(int newValue)
@@ -307,8 +292,7 @@ namespace nsoftware.core
 
 		public int ReadNodeCount()
 		{
-			int retval = parser.GetErrorFlags();
-			return retval;
+			return parser.GetErrorFlags();
 		}
 
 		public void MoveToNode(int value)
@@ -318,62 +302,52 @@ namespace nsoftware.core
 
 		public int NodeDepth()
 		{
-			int retval = parser.GetAttributeCount();
-			return retval;
+			return parser.GetAttributeCount();
 		}
 
 		public StringValue ReadNodeValue(int index)
 		{
-			StringValue retval = parser.GetAttributeLocalName(index);
-			return retval;
+			return parser.GetAttributeLocalName(index);
 		}
 
 		public StringValue ReadNodeName(int index)
 		{
-			StringValue retval = parser.GetAttributeNamespaceAt(index);
-			return retval;
+			return parser.GetAttributeNamespaceAt(index);
 		}
 
 		public StringValue ReadNodeAttribute(int index)
 		{
-			StringValue retval = parser.GetAttributePrefix(index);
-			return retval;
+			return parser.GetAttributePrefix(index);
 		}
 
 		public StringValue ReadNodeChild(int index)
 		{
-			StringValue retval = parser.GetAttributeValueAt(index);
-			return retval;
+			return parser.GetAttributeValueAt(index);
 		}
 
 		public int ChildNodeCount()
 		{
-			int retval = parser.GetCurrentChildCount();
-			return retval;
+			return parser.GetCurrentChildCount();
 		}
 
 		public StringValue ReadNodeText()
 		{
-			StringValue retval = parser.GetCurrentName();
-			return retval;
+			return parser.GetCurrentName();
 		}
 
 		public StringValue ReadNodeTail()
 		{
-			StringValue retval = parser.GetCurrentValue();
-			return retval;
+			return parser.GetCurrentValue();
 		}
 
 		public StringValue ReadNodeData()
 		{
-			StringValue retval = parser.GetParentName();
-			return retval;
+			return parser.GetParentName();
 		}
 
 		public StringValue ReadSelectedPath()
 		{
-			StringValue retval = parser.GetCurrentFullPath();
-			return retval;
+			return parser.GetCurrentFullPath();
 		}
 
 		public void SelectNode(StringValue path)
@@ -383,14 +357,12 @@ namespace nsoftware.core
 
 		public StringValue ReadNodeKind()
 		{
-			StringValue retval = parser.GetCurrentLocalName();
-			return retval;
+			return parser.GetCurrentLocalName();
 		}
 
 		public StringValue ReadCurrentValue()
 		{
-			StringValue retval = parser.GetCurrentContent();
-			return retval;
+			return parser.GetCurrentContent();
 		}
 
 		public void BeginMethod(int action)
@@ -789,8 +761,7 @@ namespace nsoftware.core
 
 		public bool IsPassThrough()
 		{
-			bool retval = passThrough;
-			return retval;
+			return passThrough;
 		}
 
 		public void WriteBytes2(byte[] p)

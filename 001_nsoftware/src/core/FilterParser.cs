@@ -235,8 +235,7 @@ namespace nsoftware.core
 		{
 			if (encoded == null)
 			{ processFilter(); }
-			BerBuffer result = encoded;
-			return result;
+			return encoded;
 		}
 	}
 }

@@ -98,13 +98,11 @@ namespace nsoftware.core {
         public override object Next() {
                 object current = this.nextValue;
                 this.nextValue = this.FindNext();
-                object result = current;
-                return result;
+                return current;
             }
 
         public override bool HasMore() {
-                bool result = !(this.nextValue == null);
-                return result;
+                return !(this.nextValue == null);
             }
     }
 }

@@ -279,8 +279,7 @@ namespace nsoftware.core
 
 		internal string GetEmptyValue()
 		{
-			string value = "";
-			return value;
+			return "";
 		}
 
 		// Address lookup
@@ -409,14 +408,12 @@ namespace nsoftware.core
 
 		internal string GetAlias()
 		{
-			string value = "";
-			return value;
+			return "";
 		}
 
 		internal string GetScope()
 		{
-			string value = "";
-			return value;
+			return "";
 		}
 
 		internal void SetUnsupported(string value)
@@ -426,8 +423,7 @@ namespace nsoftware.core
 
 		internal int GetDefaultPort()
 		{
-			int value = 0;
-			return value;
+			return 0;
 		}
 
 		internal void SetUnsupported(int value)
@@ -437,8 +433,7 @@ namespace nsoftware.core
 
 		internal string GetDefaultName()
 		{
-			string value = "";
-			return value;
+			return "";
 		}
 
 		internal void SetUnsupportedValue(string value)

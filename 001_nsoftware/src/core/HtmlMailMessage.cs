@@ -41,8 +41,7 @@ internal class HtmlMailMessage : SmtpMailer {
     /// This returns StateBuild while a send is running and StateReset otherwise.
     /// </summary>
     public int CurrentState() {
-    int ret_val = mp_updati;
-    return ret_val;
+    return mp_updati;
     }
 
     public void ExecuteCommand(int p) {
@@ -140,8 +139,7 @@ internal class HtmlMailMessage : SmtpMailer {
     }
 
     public int GetAttachmentCount() {
-    int ret_val = mp_inlineFiles.Count();
-    return ret_val;
+    return mp_inlineFiles.Count();
     }
 
     public void RemoveAttachment(int i) {
@@ -179,8 +177,7 @@ internal class HtmlMailMessage : SmtpMailer {
     }
 
     public nsoftware.core.Interop.StringValue GetHtml() {
-    nsoftware.core.Interop.StringValue ret_val = m_htmlbuf.ToByteString();
-    return ret_val;
+    return m_htmlbuf.ToByteString();
     }
 
     /// <summary>
@@ -204,8 +201,7 @@ internal class HtmlMailMessage : SmtpMailer {
     }
 
     public nsoftware.core.Interop.StringValue BodyText() {
-    nsoftware.core.Interop.StringValue ret_val = m_textbuf.ToByteString();
-    return ret_val;
+    return m_textbuf.ToByteString();
     }
 
     public void SetText(nsoftware.core.Interop.StringValue text) {
@@ -215,8 +211,7 @@ internal class HtmlMailMessage : SmtpMailer {
     }
 
     public bool IsTagWriterEnabled() {
-    bool ret_val = mp_inlineHTML;
-    return ret_val;
+    return mp_inlineHTML;
     }
 
     public void SetTagWriterEnabled(bool inlineHTML) {

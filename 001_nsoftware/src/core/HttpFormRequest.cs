@@ -66,8 +66,7 @@ namespace nsoftware.core {
                     }
                 }
 
-                StringValue result = query.ToByteString();
-                return result;
+                return query.ToByteString();
             }
 
         public void BeginMethod(int method) {
@@ -174,8 +173,7 @@ namespace nsoftware.core {
             }
 
         public int GetActiveMethod() {
-                int result = this.formMethod;
-                return result;
+                return this.formMethod;
             }
 
         /// <summary>
@@ -198,8 +196,7 @@ namespace nsoftware.core {
             }
 
         public int ContentType() {
-                int result = this.formEncoding;
-                return result;
+                return this.formEncoding;
             }
 
         /// <summary>
@@ -212,8 +209,7 @@ namespace nsoftware.core {
             }
 
         public int FieldCount() {
-                int result = this.fieldNames.Count();
-                return result;
+                return this.fieldNames.Count();
             }
 
         /// <summary>
@@ -224,8 +220,7 @@ namespace nsoftware.core {
             }
 
         public StringValue GetFieldName(int fieldIndex) {
-                StringValue result = (StringValue) this.fieldNames.GetAt(fieldIndex - (int) 1);
-                return result;
+                return (StringValue) this.fieldNames.GetAt(fieldIndex - (int) 1);
             }
 
         public void SetFieldValue(int fieldIndex, StringValue value) {
@@ -233,8 +228,7 @@ namespace nsoftware.core {
             }
 
         public StringValue GetFieldValue(int fieldIndex) {
-                StringValue result = (StringValue) this.fieldValues.GetAt(fieldIndex - (int) 1);
-                return result;
+                return (StringValue) this.fieldValues.GetAt(fieldIndex - (int) 1);
             }
 
         /// <summary>

@@ -101,7 +101,7 @@ namespace nsoftware.core {
 		private ObjectList cookieNames;
 		private ObjectList cookieValues;
 
-		public int GetProxyMode() { int retval_ = proxyMode; return retval_; }
+		public int GetProxyMode() { return proxyMode; }
 		public void SetProxyMode(int value) {
 			proxyMode = value;
 		}
@@ -436,12 +436,11 @@ namespace nsoftware.core {
 				request.Append(StringValue.ToNativeString(this.extraHeaders));
 			}
 			request.Append(StringValue.ToNativeString(ComponentBase.NewLine));
-			byte[] retval_ = request.ToByteString().GetBytes();
-			return retval_;
+			return request.ToByteString().GetBytes();
 		}
 
 		// Generic (state) Settings
-		public int GetActiveMethod() { int retval_ = activeMethod; return retval_; }
+		public int GetActiveMethod() { return activeMethod; }
 
 		public void BeginMethod(int value) {
 			this.RunMethod(value);
@@ -509,7 +508,7 @@ namespace nsoftware.core {
 		}
 
 		// State Settings
-		public StringValue GetRawUrl() { StringValue retval_ = rawUrl; return retval_; }
+		public StringValue GetRawUrl() { return rawUrl; }
 
 		public void SetRawUrl(StringValue value) {
 			if (value == null) {
@@ -560,7 +559,7 @@ namespace nsoftware.core {
 			}
 		}
 
-		public StringValue GetScheme() { StringValue retval_ = scheme; return retval_; }
+		public StringValue GetScheme() { return scheme; }
 
 		public void SetScheme(StringValue value) {
 			if (value == null) {
@@ -572,7 +571,7 @@ namespace nsoftware.core {
 			this.BuildUrl();
 		}
 
-		public StringValue GetHost() { StringValue retval_ = host; return retval_; }
+		public StringValue GetHost() { return host; }
 
 		public void SetHost(StringValue value) {
 			if (value == null) {
@@ -584,14 +583,14 @@ namespace nsoftware.core {
 			this.BuildUrl();
 		}
 
-		public int GetPort() { int retval_ = port; return retval_; }
+		public int GetPort() { return port; }
 
 		public void SetPort(int value) {
 			port = value;
 			this.BuildUrl();
 		}
 
-		public StringValue GetPath() { StringValue retval_ = path; return retval_; }
+		public StringValue GetPath() { return path; }
 
 		public void SetPath(StringValue value) {
 			if (value == null) {
@@ -603,7 +602,7 @@ namespace nsoftware.core {
 			this.BuildUrl();
 		}
 
-		public StringValue GetProxyUser() { StringValue retval_ = proxyUser; return retval_; }
+		public StringValue GetProxyUser() { return proxyUser; }
 
 		public void SetProxyUser(StringValue value) {
 			if (value == null) {
@@ -615,7 +614,7 @@ namespace nsoftware.core {
 			this.SetUserName(proxyUser);
 		}
 
-		public StringValue GetProxyPassword() { StringValue retval_ = proxyPassword; return retval_; }
+		public StringValue GetProxyPassword() { return proxyPassword; }
 
 		public void SetProxyPassword(StringValue value) {
 			if (value == null) {
@@ -627,7 +626,7 @@ namespace nsoftware.core {
 			this.SetPassword(proxyPassword);
 		}
 
-		public StringValue GetProxyAuth() { StringValue retval_ = proxyAuthorization; return retval_; }
+		public StringValue GetProxyAuth() { return proxyAuthorization; }
 
 		public void SetProxyAuth(StringValue value) {
 			if (value == null) {
@@ -638,7 +637,7 @@ namespace nsoftware.core {
 		}
 
 		// Firewall
-		public StringValue GetFullUrl() { StringValue retval_ = proxyHost; return retval_; }
+		public StringValue GetFullUrl() { return proxyHost; }
 
 		public void SetFullUrl(StringValue value) {
 			if (value == null) {
@@ -648,14 +647,14 @@ namespace nsoftware.core {
 			proxyHost = value;
 		}
 
-		public int GetFullUrlPort() { int retval_ = proxyPort; return retval_; }
+		public int GetFullUrlPort() { return proxyPort; }
 
 		public void SetFullUrlPort(int value) {
 			proxyPort = value;
 		}
 
 		// Transfer Settings
-		public byte[] GetBody() { byte[] retval_ = body; return retval_; }
+		public byte[] GetBody() { return body; }
 
 		public void SetBody(byte[] value) {
 			if (value == null) {
@@ -673,7 +672,7 @@ namespace nsoftware.core {
 			}
 		}
 
-		public StringValue GetContentType() { StringValue retval_ = contentType; return retval_; }
+		public StringValue GetContentType() { return contentType; }
 
 		public void SetContentType(StringValue value) {
 			if (value == null) {
@@ -699,7 +698,7 @@ namespace nsoftware.core {
 			return retval_;
 		}
 
-		public StringValue GetUserName3() { StringValue retval_ = userName; return retval_; }
+		public StringValue GetUserName3() { return userName; }
 
 		public void SetUserName3(StringValue value) {
 			if (value == null) {
@@ -710,7 +709,7 @@ namespace nsoftware.core {
 			authorization = this.BuildBasicAuth(userName, password);
 		}
 
-		public StringValue GetPassword3() { StringValue retval_ = password; return retval_; }
+		public StringValue GetPassword3() { return password; }
 
 		public void SetPassword3(StringValue value) {
 			if (value == null) {
@@ -721,7 +720,7 @@ namespace nsoftware.core {
 			authorization = this.BuildBasicAuth(userName, password);
 		}
 
-		public StringValue GetAuthHeader() { StringValue retval_ = authorization; return retval_; }
+		public StringValue GetAuthHeader() { return authorization; }
 
 		public void SetAuthHeader(StringValue value) {
 			if (value == null) {
@@ -732,7 +731,7 @@ namespace nsoftware.core {
 		}
 
 		// Send Header Settings
-		public StringValue GetAccept() { StringValue retval_ = accept; return retval_; }
+		public StringValue GetAccept() { return accept; }
 
 		public void SetAccept(StringValue value) {
 			if (value == null) {
@@ -742,7 +741,7 @@ namespace nsoftware.core {
 			accept = value;
 		}
 
-		public StringValue GetFrom() { StringValue retval_ = fromAddress; return retval_; }
+		public StringValue GetFrom() { return fromAddress; }
 
 		public void SetFrom(StringValue value) {
 			if (value == null) {
@@ -752,7 +751,7 @@ namespace nsoftware.core {
 			fromAddress = value;
 		}
 
-		public StringValue GetUserAgent() { StringValue retval_ = userAgent; return retval_; }
+		public StringValue GetUserAgent() { return userAgent; }
 
 		public void SetUserAgent(StringValue value) {
 			if (value == null) {
@@ -762,7 +761,7 @@ namespace nsoftware.core {
 			userAgent = value;
 		}
 
-		public StringValue GetIfModifiedSince() { StringValue retval_ = ifModifiedSince; return retval_; }
+		public StringValue GetIfModifiedSince() { return ifModifiedSince; }
 
 		public void SetIfModifiedSince(StringValue value) {
 			if (value == null) {
@@ -772,7 +771,7 @@ namespace nsoftware.core {
 			ifModifiedSince = value;
 		}
 
-		public StringValue GetReferer() { StringValue retval_ = referer; return retval_; }
+		public StringValue GetReferer() { return referer; }
 
 		public void SetReferer(StringValue value) {
 			if (value == null) {
@@ -782,7 +781,7 @@ namespace nsoftware.core {
 			referer = value;
 		}
 
-		public StringValue GetPragma() { StringValue retval_ = pragma; return retval_; }
+		public StringValue GetPragma() { return pragma; }
 
 		public void SetPragma(StringValue value) {
 			if (value == null) {
@@ -792,16 +791,16 @@ namespace nsoftware.core {
 			pragma = value;
 		}
 
-		public StringValue GetExtraHeaders2() { StringValue retval_ = extraHeaders; return retval_; }
+		public StringValue GetExtraHeaders2() { return extraHeaders; }
 
 		public void SetExtraHeaders(StringValue value) {
 			extraHeaders = ConnectionBase.ExtractBody(value);
 		}
 
 		// Receive Header Settings
-		public StringValue GetStatusLine() { StringValue retval_ = statusLine; return retval_; }
+		public StringValue GetStatusLine() { return statusLine; }
 
-		public StringValue GetHttpVersion() { StringValue retval_ = httpVersion; return retval_; }
+		public StringValue GetHttpVersion() { return httpVersion; }
 
 		public void SetHttpVersion(StringValue value) {
 			if (value == null) {
@@ -811,19 +810,19 @@ namespace nsoftware.core {
 			httpVersion = value;
 		}
 
-		public int GetRedirectMode() { int retval_ = redirectMode; return retval_; }
+		public int GetRedirectMode() { return redirectMode; }
 
 		public void SetRedirectMode(int value) {
 			redirectMode = value;
 		}
 
-		public int GetBufferLimit() { int retval_ = bufferLimit; return retval_; }
+		public int GetBufferLimit() { return bufferLimit; }
 
 		public void SetBufferLimit(int value) {
 			bufferLimit = (value > 0 ? value : 0);
 		}
 
-		public int GetCookieCount() { int retval_ = cookieNames.Count(); return retval_; }
+		public int GetCookieCount() { return cookieNames.Count(); }
 
 		public void ResizeCookies(int newCount) {
 			int count = (newCount > 0 ? newCount : 0);
@@ -839,8 +838,7 @@ namespace nsoftware.core {
 
 		public StringValue GetCookieName(int index) {
 			this.ValidateCookieIndex(index = index - 1);
-			StringValue retval_ = StringValue.FromText(cookieNames.GetAt(index).ToString());
-			return retval_;
+			return StringValue.FromText(cookieNames.GetAt(index).ToString());
 		}
 
 		public void SetCookieName(int index, StringValue value) {
@@ -850,8 +848,7 @@ namespace nsoftware.core {
 
 		public StringValue GetCookieValue(int index) {
 			this.ValidateCookieIndex(index = index - 1);
-			StringValue retval_ = StringValue.FromText(cookieValues.GetAt(index).ToString());
-			return retval_;
+			return StringValue.FromText(cookieValues.GetAt(index).ToString());
 		}
 
 		public void SetCookieValue(int index, StringValue value) {
@@ -859,15 +856,15 @@ namespace nsoftware.core {
 			cookieValues.SetAt(value, index);
 		}
 
-		public StringValue GetMethodName() { StringValue retval_ = methodName; return retval_; }
+		public StringValue GetMethodName() { return methodName; }
 
 		public void SetMethodName(StringValue value) {
 			methodName = (value == null ? ComponentBase.EmptyBuffer : value);
 		}
 
-		public byte[] GetResponseBody() { byte[] retval_ = responseBody.ToArray(); return retval_; }
+		public byte[] GetResponseBody() { return responseBody.ToArray(); }
 
-		public StringValue GetRequestText() { StringValue retval_ = headerText.ToStringValue(); return retval_; }
+		public StringValue GetRequestText() { return headerText.ToStringValue(); }
 
 		public override void NotifyConnectResult(CoreException e)  {
 			base.NotifyConnectResult(e);

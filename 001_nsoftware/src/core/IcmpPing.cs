@@ -114,8 +114,7 @@ namespace nsoftware.core
 		}
 		internal int GetPacketSize()
 		{
-			int result = packetSize;
-			return result;
+			return packetSize;
 		}
 		internal void  SetPacketSize(int value)
 		{
@@ -128,18 +127,15 @@ namespace nsoftware.core
 		}
 		internal int GetQueueSize()
 		{
-			int result = this.GetMessageType();
-			return result;
+			return this.GetMessageType();
 		}
 		internal System.String GetResponder()
 		{
-			System.String result = responder;
-			return result;
+			return responder;
 		}
 		internal int GetElapsedTime()
 		{
-			int result = elapsedTime;
-			return result;
+			return elapsedTime;
 		}
 		internal void  PingHost(System.String host)
 		{

@@ -311,8 +311,7 @@ namespace nsoftware.core {
     
     #region PROPERTY PeekMode ...
     public bool GetPeekMode() {
-      bool _r = peekMode;
-      return _r;
+      return peekMode;
     }
 
     public void SetPeekMode(bool value) {
@@ -322,8 +321,7 @@ namespace nsoftware.core {
     
     #region PROPERTY CurrentAction ...
     public int GetCurrentAction() {
-      int _r = currentAction;
-      return _r;
+      return currentAction;
     }
     #endregion PROPERTY CurrentAction ...
     
@@ -333,8 +331,7 @@ namespace nsoftware.core {
     }
 
     public int GetRangeStart() {
-      int _r = rangeStart;
-      return _r;
+      return rangeStart;
     }
     #endregion PROPERTY RangeStart ...
     #region PROPERTY RangeEnd ...
@@ -343,8 +340,7 @@ namespace nsoftware.core {
     }
 
     public int GetRangeEnd() {
-      int _r = rangeEnd;
-      return _r;
+      return rangeEnd;
     }
     #endregion PROPERTY RangeEnd ...
     
@@ -356,8 +352,7 @@ namespace nsoftware.core {
     #endregion PROPERTY Command ...
     #region PROPERTY Mailbox ...
     public StringValue GetMailbox() {
-      StringValue _r = mailbox;
-      return _r;
+      return mailbox;
     }
 
     public void SetMailbox(StringValue value) {
@@ -366,14 +361,12 @@ namespace nsoftware.core {
     #endregion PROPERTY Mailbox ...
     #region PROPERTY MailboxFlags ...
     public StringValue GetMailboxFlags() {
-      StringValue _r = mailboxFlags;
-      return _r;
+      return mailboxFlags;
     }
     #endregion PROPERTY MailboxFlags ...
     #region PROPERTY MailPort ...
     public int GetMailPort() {
-      int _r = this.GetDestinationPort();
-      return _r;
+      return this.GetDestinationPort();
     }
 
     public void SetMailPort(int value) {
@@ -382,8 +375,7 @@ namespace nsoftware.core {
     #endregion PROPERTY MailPort ...
     #region PROPERTY MailServer ...
     public StringValue GetMailServer() {
-      StringValue _r = this.GetDestinationHost();
-      return _r;
+      return this.GetDestinationHost();
     }
 
     public void SetMailServer(StringValue value) {
@@ -412,44 +404,37 @@ namespace nsoftware.core {
     #endregion PROPERTY MessageCc ...
     #region PROPERTY MessageContentParameters ...
     public StringValue GetMessageContentParameters() {
-      StringValue _r = messageContentParameters;
-      return _r;
+      return messageContentParameters;
     }
     #endregion PROPERTY MessageContentParameters ...
     #region PROPERTY MessageContentType ...
     public StringValue GetMessageContentType() {
-      StringValue _r = messageContentType;
-      return _r;
+      return messageContentType;
     }
     #endregion PROPERTY MessageContentType ...
     #region PROPERTY MessageContentEncoding ...
     public StringValue GetMessageContentEncoding() {
-      StringValue _r = messageContentEncoding;
-      return _r;
+      return messageContentEncoding;
     }
     #endregion PROPERTY MessageContentEncoding ...
     #region PROPERTY MessageCount ...
     public int GetMessageCount() {
-      int _r = messageCount;
-      return _r;
+      return messageCount;
     }
     #endregion PROPERTY MessageCount ...
     #region PROPERTY MessageDate ...
     public StringValue GetMessageDate() {
-      StringValue _r = messageDate;
-      return _r;
+      return messageDate;
     }
     #endregion PROPERTY MessageDate ...
     #region PROPERTY MessageInternalDate ...
     public StringValue GetMessageInternalDate() {
-      StringValue _r = messageInternalDate;
-      return _r;
+      return messageInternalDate;
     }
     #endregion PROPERTY MessageInternalDate ...
     #region PROPERTY MessageFlags ...
     public StringValue GetMessageFlags() {
-      StringValue _r = messageFlags;
-      return _r;
+      return messageFlags;
     }
 
     public void SetMessageFlags(StringValue value) {
@@ -458,14 +443,12 @@ namespace nsoftware.core {
     #endregion PROPERTY MessageFlags ...
     #region PROPERTY MessageFrom ...
     public StringValue DefaultValues() {
-      StringValue _r = this.messageFrom;
-      return _r;
+      return this.messageFrom;
     }
     #endregion PROPERTY MessageFrom ...
     #region PROPERTY MessageHeaders ...
     public StringValue GetMessageHeaders() {
-      StringValue _r = this.messageHeaders;
-      return _r;
+      return this.messageHeaders;
     }
 
     public void SetMessageHeaders(StringValue value) {
@@ -474,38 +457,32 @@ namespace nsoftware.core {
     #endregion PROPERTY MessageHeaders ...
     #region PROPERTY MessageId ...
     public StringValue GetMessageId() {
-      StringValue _r = this.messageId;
-      return _r;
+      return this.messageId;
     }
     #endregion PROPERTY MessageId ...
     #region PROPERTY MessageInReplyTo ...
     public StringValue GetMessageInReplyTo() {
-      StringValue _r = messageInReplyTo;
-      return _r;
+      return messageInReplyTo;
     }
     #endregion PROPERTY MessageInReplyTo ...
     #region PROPERTY MessageNetId ...
     public StringValue GetMessageNetId() {
-      StringValue _r = messageNetId;
-      return _r;
+      return messageNetId;
     }
     #endregion PROPERTY MessageNetId ...
     #region PROPERTY MessageReplyTo ...
     public StringValue GetMessageReplyTo() {
-      StringValue _r = messageReplyTo;
-      return _r;
+      return messageReplyTo;
     }
     #endregion PROPERTY MessageReplyTo ...
     #region PROPERTY MessageSender ...
     public StringValue GetMessageSender() {
-      StringValue _r = messageSender;
-      return _r;
+      return messageSender;
     }
     #endregion PROPERTY MessageSender ...
     #region PROPERTY MessageSet ...
     public StringValue GetMessageSet() {
-      StringValue _r = messageSet;
-      return _r;
+      return messageSet;
     }
 
     public void SetMessageSet(StringValue value) {
@@ -514,20 +491,17 @@ namespace nsoftware.core {
     #endregion PROPERTY MessageSet ...
     #region PROPERTY MessageSize ...
     public int GetMessageSize() {
-      int _r = messageSize;
-      return _r;
+      return messageSize;
     }
     #endregion PROPERTY MessageSize ...
     #region PROPERTY MessageSubject ...
     public StringValue GetMessageSubject() {
-      StringValue _r = messageSubject;
-      return _r;
+      return messageSubject;
     }
     #endregion PROPERTY MessageSubject ...
     #region PROPERTY MessageText ...
     public StringValue GetMessageText() {
-      StringValue _r = messageText;
-      return _r;
+      return messageText;
     }
 
     public void SetMessageText(StringValue value) {
@@ -546,8 +520,7 @@ namespace nsoftware.core {
     #endregion PROPERTY MessageTo ...
     #region PROPERTY NewName ...
     public StringValue GetNewName() {
-      StringValue _r = newName;
-      return _r;
+      return newName;
     }
 
     public void SetNewName(StringValue value) {
@@ -556,8 +529,7 @@ namespace nsoftware.core {
     #endregion PROPERTY NewName ...
     #region PROPERTY PartId ...
     public StringValue GetPartId() {
-      StringValue _r = partId;
-      return _r;
+      return partId;
     }
 
     public void SetPartId(StringValue value) {
@@ -566,8 +538,7 @@ namespace nsoftware.core {
     #endregion PROPERTY PartId ...
     #region PROPERTY Password ...
     public StringValue GetLoginPassword() {
-      StringValue _r = password;
-      return _r;
+      return password;
     }
 
     public void SetLoginPassword(StringValue value) {
@@ -576,14 +547,12 @@ namespace nsoftware.core {
     #endregion PROPERTY Password ...
     #region PROPERTY RecentMessageCount ...
     public int TextCodec() {
-      int _r = recentMessageCount;
-      return _r;
+      return recentMessageCount;
     }
     #endregion PROPERTY RecentMessageCount ...
     #region PROPERTY SearchCriteria ...
     public StringValue GetSearchCriteria() {
-      StringValue _r = searchCriteria;
-      return _r;
+      return searchCriteria;
     }
 
     public void SetSearchCriteria(StringValue value) {
@@ -592,8 +561,7 @@ namespace nsoftware.core {
     #endregion PROPERTY SearchCriteria ...
     #region PROPERTY UidMode ...
     public bool IsUidMode() {
-      bool _r = uidMode;
-      return _r;
+      return uidMode;
     }
 
     public void SetUidMode(bool value) {
@@ -602,8 +570,7 @@ namespace nsoftware.core {
     #endregion PROPERTY UidMode ...
     #region PROPERTY User ...
     public StringValue GetUser() {
-      StringValue _r = user;
-      return _r;
+      return user;
     }
 
     public void SetUser(StringValue value) {
@@ -698,8 +665,7 @@ namespace nsoftware.core {
       }
       reader.ReadToken();
       builder.Append(StringValue.ToNativeString(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.FromText("<"), reader.ReadToken()), StringValue.FromText("@")), reader.ReadToken()), StringValue.FromText(">"))));
-      StringValue _r = builder.ToByteString();
-      return _r;
+      return builder.ToByteString();
     }
 
     private StringValue FormatAddressList(StringValue list) {
@@ -1229,8 +1195,7 @@ namespace nsoftware.core {
     }
 
     internal StringValue ReadMessageHeaders() {
-      StringValue _r = this.GetMessageHeaders();
-      return _r;
+      return this.GetMessageHeaders();
     }
 
     internal void SetMessageTextBytes(byte[] value) {
@@ -1238,8 +1203,7 @@ namespace nsoftware.core {
     }
 
     internal byte[] GetMessageTextBytes() {
-      byte[] _r = MimeHeaderCodec.ToAsciiBytes(messageText);
-      return _r;
+      return MimeHeaderCodec.ToAsciiBytes(messageText);
     }
 
     #region EventHandler Hooks ...

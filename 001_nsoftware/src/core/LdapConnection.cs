@@ -98,8 +98,7 @@ namespace nsoftware.core
 
 		public int GetProtocolVersion()
 		{
-			int result = protocolVersion;
-			return result;
+			return protocolVersion;
 		}
 
 		public void SetProtocolVersion(int value)
@@ -107,8 +106,7 @@ namespace nsoftware.core
 
 		public int GetMessageId()
 		{
-			int result = messageId;
-			return result;
+			return messageId;
 		}
 
 		public void SetMessageId(int value)
@@ -135,8 +133,7 @@ namespace nsoftware.core
 
 		public int GetActiveOperation()
 		{
-			int result = activeOperation;
-			return result;
+			return activeOperation;
 		}
 
 		/// <summary>
@@ -425,8 +422,7 @@ namespace nsoftware.core
 				}
 			}
 			result.WriteSequence();
-			BerBuffer ret = result;
-			return ret;
+			return result;
 		}
 
 		/// <summary>
@@ -478,8 +474,7 @@ namespace nsoftware.core
 
 		public int GetAttributeCount()
 		{
-			int result = attributeCount;
-			return result;
+			return attributeCount;
 		}
 
 		/// <summary>
@@ -503,8 +498,7 @@ namespace nsoftware.core
 
 		private bool HasAttributeIndex(int index)
 		{
-			bool result = index < attributeCount;
-			return result;
+			return index < attributeCount;
 		}
 
 		private void CheckAttributeIndex(int index)
@@ -518,8 +512,7 @@ namespace nsoftware.core
 		/// </summary>
 		public int GetAttributeFlag(int index)
 		{
-			int result = HasAttributeIndex(index) ? attributeFlags[index] : 0;
-			return result;
+			return HasAttributeIndex(index) ? attributeFlags[index] : 0;
 		}
 
 		public void SetAttributeFlag(int index, int value)
@@ -530,8 +523,7 @@ namespace nsoftware.core
 
 		public StringValue GetAttributeName(int index)
 		{
-			StringValue result = HasAttributeIndex(index) ? attributeNames[index] : ComponentBase.EmptyBuffer;
-			return result;
+			return HasAttributeIndex(index) ? attributeNames[index] : ComponentBase.EmptyBuffer;
 		}
 
 		public void SetAttributeName(int index, StringValue value)
@@ -542,8 +534,7 @@ namespace nsoftware.core
 
 		public byte[] GetAttributeValue(int index)
 		{
-			byte[] result = HasAttributeIndex(index) ? attributeValues[index] : ComponentBase.EmptyBytes;
-			return result;
+			return HasAttributeIndex(index) ? attributeValues[index] : ComponentBase.EmptyBytes;
 		}
 
 		public void SetAttributeValue(int index, byte[] value)
@@ -573,8 +564,7 @@ namespace nsoftware.core
 
 		public StringValue GetBaseDn()
 		{
-			StringValue result = baseDn;
-			return result;
+			return baseDn;
 		}
 
 		public void SetBaseDn(StringValue value)
@@ -582,8 +572,7 @@ namespace nsoftware.core
 
 		public bool GetDeleteOldRdn()
 		{
-			bool result = deleteOldRdn;
-			return result;
+			return deleteOldRdn;
 		}
 
 		public void SetDeleteOldRdn(bool value)
@@ -591,8 +580,7 @@ namespace nsoftware.core
 
 		public int GetNextMessageId()
 		{
-			int result = nextMessageId;
-			return result;
+			return nextMessageId;
 		}
 
 		public void SetNextMessageId(int value)
@@ -600,8 +588,7 @@ namespace nsoftware.core
 
 		public StringValue GetNewRdn()
 		{
-			StringValue result = newRdn;
-			return result;
+			return newRdn;
 		}
 
 		public void SetNewRdn(StringValue value)
@@ -609,8 +596,7 @@ namespace nsoftware.core
 
 		public StringValue GetPassword6()
 		{
-			StringValue result = bindPassword;
-			return result;
+			return bindPassword;
 		}
 
 		public void SetPassword6(StringValue value)
@@ -618,26 +604,22 @@ namespace nsoftware.core
 
 		public int GetResultCode()
 		{
-			int result = resultCode;
-			return result;
+			return resultCode;
 		}
 
 		public StringValue GetDiagnosticMessage()
 		{
-			StringValue result = diagnosticMessage;
-			return result;
+			return diagnosticMessage;
 		}
 
 		public StringValue GetMatchedDn()
 		{
-			StringValue result = matchedDn;
-			return result;
+			return matchedDn;
 		}
 
 		public int GetDerefAliases()
 		{
-			int result = derefAliases;
-			return result;
+			return derefAliases;
 		}
 
 		public void SetDerefAliases(int value)
@@ -645,8 +627,7 @@ namespace nsoftware.core
 
 		public StringValue GetSearchFilter()
 		{
-			StringValue result = searchFilter;
-			return result;
+			return searchFilter;
 		}
 
 		/// <summary>
@@ -663,8 +644,7 @@ namespace nsoftware.core
 
 		public bool GetReturnValues()
 		{
-			bool result = returnValues;
-			return result;
+			return returnValues;
 		}
 
 		public void SetReturnValues(bool value)
@@ -672,8 +652,7 @@ namespace nsoftware.core
 
 		public int GetSearchScope()
 		{
-			int result = searchScope;
-			return result;
+			return searchScope;
 		}
 
 		public void SetSearchScope(int value)
@@ -681,8 +660,7 @@ namespace nsoftware.core
 
 		public int GetSizeLimit()
 		{
-			int result = sizeLimit;
-			return result;
+			return sizeLimit;
 		}
 
 		public void SetSizeLimit(int value)
@@ -690,8 +668,7 @@ namespace nsoftware.core
 
 		public int GetTimeLimit()
 		{
-			int result = timeLimit;
-			return result;
+			return timeLimit;
 		}
 
 		public void SetTimeLimit(int value)
@@ -699,8 +676,7 @@ namespace nsoftware.core
 
 		public StringValue GetParsedFilter()
 		{
-			StringValue result = GetDestinationHost();
-			return result;
+			return GetDestinationHost();
 		}
 
 		public void SetParsedFilter(StringValue value)
@@ -708,8 +684,7 @@ namespace nsoftware.core
 
 		public int GetQueueLength()
 		{
-			int result = GetDestinationPort();
-			return result;
+			return GetDestinationPort();
 		}
 
 		public void Connect(int value)

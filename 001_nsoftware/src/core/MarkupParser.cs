@@ -157,8 +157,7 @@ namespace nsoftware.core
 		}
 		public int GetAttributeCount()
 		{
-			int count = this.attributeNames.Count();
-			return count;
+			return this.attributeNames.Count();
 		}
 		
 		public StringValue GetAttributeLocalName(int index)
@@ -209,8 +208,7 @@ namespace nsoftware.core
 		}
 		public int GetOpenElementCount()
 		{
-			int count = this.openElements.Count();
-			return count;
+			return this.openElements.Count();
 		}
 		public StringValue GetOpenElementName(int index)
 		{
@@ -225,8 +223,7 @@ namespace nsoftware.core
 		}
 		public int GetNamespaceCount()
 		{
-			int count = this.namespacePrefixes.Count();
-			return count;
+			return this.namespacePrefixes.Count();
 		}
 		public StringValue GetNamespaceUri(int index)
 		{
@@ -252,8 +249,7 @@ namespace nsoftware.core
 		}
 		public StringValue GetExtraNameChars()
 		{
-			StringValue chars = this.extraNameChars;
-			return chars;
+			return this.extraNameChars;
 		}
 		public void AddExtraNameChars(StringValue chars)
 		{
@@ -266,8 +262,7 @@ namespace nsoftware.core
 		}
 		public StringValue GetExtraWhitespaceChars()
 		{
-			StringValue chars = this.extraWhitespaceChars;
-			return chars;
+			return this.extraWhitespaceChars;
 		}
 		public void AddExtraWhitespaceChars(StringValue chars)
 		{
@@ -280,8 +275,7 @@ namespace nsoftware.core
 		}
 		public int GetErrorFlags()
 		{
-			int flags = this.errorFlags;
-			return flags;
+			return this.errorFlags;
 		}
 		public void SetErrorFlags(int flags)
 		{
@@ -289,8 +283,7 @@ namespace nsoftware.core
 		}
 		public bool GetEmitNewlines()
 		{
-			bool value = this.emitNewlines;
-			return value;
+			return this.emitNewlines;
 		}
 		public void SetEmitNewlines(bool value)
 		{
@@ -298,8 +291,7 @@ namespace nsoftware.core
 		}
 		public bool IsBuildingTree()
 		{
-			bool value = this.buildTree;
-			return value;
+			return this.buildTree;
 		}
 		public void SetBuildingTree(bool value)
 		{
@@ -311,8 +303,7 @@ namespace nsoftware.core
 		}
 		public bool IsXmlMode()
 		{
-			bool value = this.xmlMode;
-			return value;
+			return this.xmlMode;
 		}
 		public void SetXmlMode(bool value)
 		{
@@ -320,8 +311,7 @@ namespace nsoftware.core
 		}
 		public int GetCharacterCount()
 		{
-			int count = this.characterCount;
-			return count;
+			return this.characterCount;
 		}
 		public void FeedText(StringValue text)
 		{
@@ -441,8 +431,7 @@ namespace nsoftware.core
 			{
 			}
 			
-			StringValue result = localName.ToByteString();
-			return result;
+			return localName.ToByteString();
 		}
 		public StringValue GetCurrentContent()
 		{
@@ -576,18 +565,15 @@ namespace nsoftware.core
 		}
 		private bool IsWhitespace(char character)
 		{
-			bool result = character == ' ' || character == '\t' || character == '\n' || character == '\r' || character == 12 || this.extraWhitespaceChars.IndexOfChar(character) != -1;
-			return result;
+			return character == ' ' || character == '\t' || character == '\n' || character == '\r' || character == 12 || this.extraWhitespaceChars.IndexOfChar(character) != -1;
 		}
 		private bool IsNameChar(char character)
 		{
-			bool result = character >= 'A' && character <= 'Z' || character >= 'a' && character <= 'z' || character >= '0' && character <= '9' || character == '.' || character == '-' || character == '_' || character == ':' || this.extraNameChars.IndexOfChar(character) != -1;
-			return result;
+			return character >= 'A' && character <= 'Z' || character >= 'a' && character <= 'z' || character >= '0' && character <= '9' || character == '.' || character == '-' || character == '_' || character == ':' || this.extraNameChars.IndexOfChar(character) != -1;
 		}
 		private bool IsValidName(ByteBuilder name)
 		{
-			bool result = true;
-			return result;
+			return true;
 		}
 		private void AppendText(char character)
 		{

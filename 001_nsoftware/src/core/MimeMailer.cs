@@ -54,8 +54,7 @@ namespace nsoftware.core
 		}
 		public int CurrentState()
 		{
-			int state = currentTask;
-			return state;
+			return currentTask;
 		}
 		public void ExecuteCommand(int command)
 		{
@@ -171,8 +170,7 @@ namespace nsoftware.core
 		}
 		public StringValue CustomHeaders()
 		{
-			StringValue value = mimeHeaders;
-			return value;
+			return mimeHeaders;
 		}
 		public void CustomHeaders(StringValue value)
 		{
@@ -181,8 +179,7 @@ namespace nsoftware.core
 		public int GetPartCount()
 		{
 			// Excludes part 0, the body.
-			int count = message.GetPartCount() - 1;
-			return count;
+			return message.GetPartCount() - 1;
 		}
 		public void SetPartLimit(int count)
 		{
@@ -192,8 +189,7 @@ namespace nsoftware.core
 		}
 		public StringValue GetPart(int index)
 		{
-			StringValue value = message.GetPartFilePath(index);
-			return value;
+			return message.GetPartFilePath(index);
 		}
 		public void SetPartValue(int index, StringValue path)
 		{

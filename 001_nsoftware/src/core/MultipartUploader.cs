@@ -97,8 +97,7 @@ namespace nsoftware.core
 	}
 	
 	public int GetFileCount() {
-		int i = fileNames.Length;
-		return i;
+		return fileNames.Length;
 	}
 
 	public void SetFileName(int index, StringValue value) {
@@ -118,8 +117,7 @@ namespace nsoftware.core
 	public StringValue GetFileName(int index) {
 		index--;
 		this.CheckFileIndex(index);
-		StringValue i = fileNames[index];
-		return i;
+		return fileNames[index];
 	}
 
 	public void SetFileContents(int index, StringValue value) {
@@ -137,8 +135,7 @@ namespace nsoftware.core
 	public StringValue GetFileContents(int index) {
 		index--;
 		this.CheckFileIndex(index);
-		StringValue i = fileContents[index];
-		return i;
+		return fileContents[index];
 	}
 
 	private void CheckFieldIndex(int index) {
@@ -171,8 +168,7 @@ namespace nsoftware.core
 	}
 	
 	public int GetFieldCount() {
-		int i = fieldNames.Length;
-		return i;
+		return fieldNames.Length;
 	}
 
 	public void SetFieldName(int index, StringValue value) {
@@ -190,8 +186,7 @@ namespace nsoftware.core
 	public StringValue GetFieldName(int index) {
 		index--;
 		this.CheckFieldIndex(index);
-		StringValue i = fieldNames[index];
-		return i;
+		return fieldNames[index];
 	}
 
 	public void SetFieldValue(int index, StringValue value) {
@@ -209,13 +204,11 @@ namespace nsoftware.core
 	public StringValue GetFieldValue(int index) {
 		index--;
 		this.CheckFieldIndex(index);
-		StringValue i = fieldValues[index];
-		return i;
+		return fieldValues[index];
 	}
 	
 	public int GetActiveMethod() {
-		int i = activeMethod;
-		return i;
+		return activeMethod;
 	}
 	
 	public void BeginMethod(int method) {

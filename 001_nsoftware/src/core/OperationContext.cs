@@ -47,8 +47,7 @@ namespace nsoftware.core {
 		
 		public virtual int GetTimeout()
 		{
-			int value = this.Timeout;
-			return value;
+			return this.Timeout;
 		}
 
 
@@ -59,8 +58,7 @@ namespace nsoftware.core {
 		
 		public bool IsRunning()
 		{
-			bool value = false;
-			return value;
+			return false;
 		}
 		
 		public void ReportHalfProgress()

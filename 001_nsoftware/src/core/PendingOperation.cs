@@ -55,8 +55,7 @@ namespace nsoftware.core
 
 		internal bool IsIdle()
 		{
-			bool result = state == 0;
-			return result;
+			return state == 0;
 		}
 
 		private const int StateKey = 2;

@@ -184,8 +184,7 @@ namespace nsoftware.core
 			{
 				end = start + 256;
 			}
-			StringValue result = StringValue.FromText(address.SubstringRange(start, end));
-			return result;
+			return StringValue.FromText(address.SubstringRange(start, end));
 		}
 		/// <summary>
 		/// From and To must be set, or it throws 164 or 165. RSET comes first so nothing from an
@@ -567,8 +566,7 @@ namespace nsoftware.core
 		/// </summary>
 		public int CurrentState()
 		{
-			int state = currentCommand;
-			return state;
+			return currentCommand;
 		}
 		public void Username(StringValue value)
 		{
@@ -576,8 +574,7 @@ namespace nsoftware.core
 		}
 		public StringValue Username()
 		{
-			StringValue value = username;
-			return value;
+			return username;
 		}
 		public void Password(StringValue value)
 		{
@@ -585,13 +582,11 @@ namespace nsoftware.core
 		}
 		public StringValue Password()
 		{
-			StringValue value = password;
-			return value;
+			return password;
 		}
 		public StringValue GetMessageText()
 		{
-			StringValue value = GetDestinationHost();
-			return value;
+			return GetDestinationHost();
 		}
 		public void SendLine2(StringValue host)
 		{
@@ -606,8 +601,7 @@ namespace nsoftware.core
 		}
 		public int GetResponseCode()
 		{
-			int value = GetDestinationPort();
-			return value;
+			return GetDestinationPort();
 		}
 		public void SetPort(int port)
 		{
@@ -615,8 +609,7 @@ namespace nsoftware.core
 		}
 		public StringValue From()
 		{
-			StringValue value = from;
-			return value;
+			return from;
 		}
 		public void From(StringValue value)
 		{
@@ -624,8 +617,7 @@ namespace nsoftware.core
 		}
 		public StringValue ToAddresses()
 		{
-			StringValue value = toAddresses;
-			return value;
+			return toAddresses;
 		}
 		public void ToAddresses(StringValue value)
 		{
@@ -633,8 +625,7 @@ namespace nsoftware.core
 		}
 		public StringValue CcAddresses()
 		{
-			StringValue value = ccAddresses;
-			return value;
+			return ccAddresses;
 		}
 		public void CcAddresses(StringValue value)
 		{
@@ -642,8 +633,7 @@ namespace nsoftware.core
 		}
 		public StringValue BccAddresses()
 		{
-			StringValue value = bccAddresses;
-			return value;
+			return bccAddresses;
 		}
 		public void BccAddresses(StringValue value)
 		{
@@ -651,8 +641,7 @@ namespace nsoftware.core
 		}
 		public StringValue ReplyTo()
 		{
-			StringValue value = replyTo;
-			return value;
+			return replyTo;
 		}
 		public void ReplyTo(StringValue value)
 		{
@@ -660,8 +649,7 @@ namespace nsoftware.core
 		}
 		public StringValue Date()
 		{
-			StringValue value = date;
-			return value;
+			return date;
 		}
 		public void Date(StringValue value)
 		{
@@ -672,8 +660,7 @@ namespace nsoftware.core
 		/// </summary>
 		public StringValue DateValue()
 		{
-			StringValue value = date;
-			return value;
+			return date;
 		}
 		public void DateValue(StringValue value)
 		{
@@ -684,8 +671,7 @@ namespace nsoftware.core
 		/// </summary>
 		public StringValue Subject()
 		{
-			StringValue value = base.HeaderCodec.EncodeHeaderWithSettings(subject, lineLength);
-			return value;
+			return base.HeaderCodec.EncodeHeaderWithSettings(subject, lineLength);
 		}
 		public void Subject(StringValue value)
 		{
@@ -693,8 +679,7 @@ namespace nsoftware.core
 		}
 		public StringValue CustomHeaders()
 		{
-			StringValue value = customHeaders;
-			return value;
+			return customHeaders;
 		}
 		public void CustomHeaders(StringValue value)
 		{
@@ -717,8 +702,7 @@ namespace nsoftware.core
 					bodyBytes = ComponentBase.EmptyBytes;
 				}
 			}
-			byte[] value = bodyBytes;
-			return value;
+			return bodyBytes;
 		}
 		/// <summary>
 		/// These bytes replace the converted text until the next SetText.
@@ -729,8 +713,7 @@ namespace nsoftware.core
 		}
 		public StringValue BodyText()
 		{
-			StringValue value = MimeHeaderCodec.ToAsciiString(GetBodyBytes());
-			return value;
+			return MimeHeaderCodec.ToAsciiString(GetBodyBytes());
 		}
 		public void SetText(StringValue value)
 		{
@@ -739,8 +722,7 @@ namespace nsoftware.core
 		}
 		public StringValue LocalHost()
 		{
-			StringValue value = localHost;
-			return value;
+			return localHost;
 		}
 		public void LocalHost(StringValue value)
 		{
@@ -748,8 +730,7 @@ namespace nsoftware.core
 		}
 		public int LineLength()
 		{
-			int value = lineLength;
-			return value;
+			return lineLength;
 		}
 		/// <summary>
 		/// Negative values are stored as 0.
@@ -768,8 +749,7 @@ namespace nsoftware.core
 		}
 		public bool UseEhlo()
 		{
-			bool value = useEhlo;
-			return value;
+			return useEhlo;
 		}
 		public void UseEhlo(bool value)
 		{

@@ -18,8 +18,7 @@ namespace nsoftware.core {
         /// Index just past the delimiter that ended the current token, or 0 before the first token.
         /// </summary>
         private int RestStart() {
-                int start = this.tokenEnd + ((this.tokenEnd < 0 || this.delimiter.Length() < 1) ? 1 : this.delimiter.Length());
-                return start;
+                return this.tokenEnd + ((this.tokenEnd < 0 || this.delimiter.Length() < 1) ? 1 : this.delimiter.Length());
             }
 
         internal StringValue NextToken() {

@@ -136,8 +136,7 @@ internal class TapPagerCodec : UdpSocket
     {
         // The stored level is 0 or 1 and is returned as 1 or 2. It is written as the first integer
         // of every packet, and 0 selects the older notification layout.
-        int ret = protocolLevel + 1;
-        return ret;
+        return protocolLevel + 1;
     }
 
     public void SetPriority(int value)
@@ -155,8 +154,7 @@ internal class TapPagerCodec : UdpSocket
 
     public int GetPriority()
     {
-        int ret = indexValue;
-        return ret;
+        return indexValue;
     }
 
     public void SetAckFlags(int value)
@@ -167,8 +165,7 @@ internal class TapPagerCodec : UdpSocket
 
     public int AckFlags()
     {
-        int ret = statusValue;
-        return ret;
+        return statusValue;
     }
 
     public void SetErrorFlags(int value)
@@ -178,8 +175,7 @@ internal class TapPagerCodec : UdpSocket
 
     public int CurrentOperation()
     {
-        int ret = currentOperation;
-        return ret;
+        return currentOperation;
     }
 
     public void Execute(int operation)
@@ -358,8 +354,7 @@ internal class TapPagerCodec : UdpSocket
 
     public StringValue Scope()
     {
-        StringValue ret = scope;
-        return ret;
+        return scope;
     }
 
     public void SetScope(StringValue value)
@@ -371,8 +366,7 @@ internal class TapPagerCodec : UdpSocket
 
     public int MessageNumber()
     {
-        int ret = messageNumber;
-        return ret;
+        return messageNumber;
     }
 
     public void SetMessageNumber(int value)
@@ -382,8 +376,7 @@ internal class TapPagerCodec : UdpSocket
 
     public int SequenceNumber()
     {
-        int ret = sequenceNumber;
-        return ret;
+        return sequenceNumber;
     }
 
     public void SetSequenceNumber(int value)
@@ -393,8 +386,7 @@ internal class TapPagerCodec : UdpSocket
 
     public int LineCount()
     {
-        int ret = lineCount;
-        return ret;
+        return lineCount;
     }
 
     public void SetLineCount(int value)
@@ -418,8 +410,7 @@ internal class TapPagerCodec : UdpSocket
     private bool IsValidIndex(int index)
     {
         // Valid indexes are 1..lineCount, and each one maps to array slot index−1.
-        bool ret = index > 0 && !(index > lineCount);
-        return ret;
+        return index > 0 && !(index > lineCount);
     }
 
     private void CheckIndex(int index)
@@ -433,10 +424,9 @@ internal class TapPagerCodec : UdpSocket
     {
         // Out-of-range reads return empty or zero values instead of throwing. Setters reject the
         // same indexes with 6301.
-        StringValue ret = IsValidIndex(index) ?
+        return IsValidIndex(index) ?
             fieldValues[index - 1] :
             ComponentBase.EmptyBuffer;
-        return ret;
     }
 
     public void SetFieldValue(int index, StringValue value)
@@ -447,10 +437,9 @@ internal class TapPagerCodec : UdpSocket
 
     public int FieldType(int index)
     {
-        int ret = IsValidIndex(index) ?
+        return IsValidIndex(index) ?
             fieldTypes[index - 1] :
             0;
-        return ret;
     }
 
     public void SetFieldType(int index, int value)
@@ -461,10 +450,9 @@ internal class TapPagerCodec : UdpSocket
 
     public byte[] FieldBytes(int index)
     {
-        byte[] ret = IsValidIndex(index) ?
+        return IsValidIndex(index) ?
             fieldBytes[index - 1] :
             ComponentBase.EmptyBytes;
-        return ret;
     }
 
     public void SetFieldBytes(int index, byte[] value)
@@ -499,8 +487,7 @@ internal class TapPagerCodec : UdpSocket
 
     public int Counter()
     {
-        int ret = counter;
-        return ret;
+        return counter;
     }
 
     public void SetCounter(int value)
@@ -510,8 +497,7 @@ internal class TapPagerCodec : UdpSocket
 
     public StringValue SenderName()
     {
-        StringValue ret = senderName;
-        return ret;
+        return senderName;
     }
 
     public void SetSenderName(StringValue value)
@@ -521,8 +507,7 @@ internal class TapPagerCodec : UdpSocket
 
     public StringValue RecipientName()
     {
-        StringValue ret = recipientName;
-        return ret;
+        return recipientName;
     }
 
     public void SetRecipientName(StringValue value)
@@ -532,8 +517,7 @@ internal class TapPagerCodec : UdpSocket
 
     public int ReservedA()
     {
-        int ret = reservedA;
-        return ret;
+        return reservedA;
     }
 
     public void SetReservedA(int value)
@@ -543,8 +527,7 @@ internal class TapPagerCodec : UdpSocket
 
     public int ReservedB()
     {
-        int ret = reservedB;
-        return ret;
+        return reservedB;
     }
 
     public void SetReservedB(int value)
@@ -554,8 +537,7 @@ internal class TapPagerCodec : UdpSocket
 
     public int ReservedC()
     {
-        int ret = reservedC;
-        return ret;
+        return reservedC;
     }
 
     public void SetReservedC(int value)
@@ -711,14 +693,12 @@ internal class TapPagerCodec : UdpSocket
     private static byte[] FormatNumber(ulong value)
     {
         // The unsigned overload keeps values above the int range as positive text.
-        byte[] ret = MimeHeaderCodec.ToDefaultBytes(StringValue.FromText(value.ToString()));
-        return ret;
+        return MimeHeaderCodec.ToDefaultBytes(StringValue.FromText(value.ToString()));
     }
 
     private static byte[] FormatNumber(long value)
     {
-        byte[] ret = MimeHeaderCodec.ToDefaultBytes(StringValue.FromText(value.ToString()));
-        return ret;
+        return MimeHeaderCodec.ToDefaultBytes(StringValue.FromText(value.ToString()));
     }
 
     /// <summary>
@@ -1180,14 +1160,12 @@ internal class SnppClient : ConnectionBase
 
     public int OperationState()
     {
-        int ret = currentAction;
-        return ret;
+        return currentAction;
     }
 
     public StringValue ServerHost()
     {
-        StringValue ret = this.GetDestinationHost();
-        return ret;
+        return this.GetDestinationHost();
     }
 
     public void WriteRaw(StringValue value)
@@ -1197,8 +1175,7 @@ internal class SnppClient : ConnectionBase
 
     public int ReplyCode()
     {
-        int ret = this.GetDestinationPort();
-        return ret;
+        return this.GetDestinationPort();
     }
 
     public void Timeout(int value)
@@ -1208,8 +1185,7 @@ internal class SnppClient : ConnectionBase
 
     public StringValue PagerNumber()
     {
-        StringValue ret = this.pagerNumber;
-        return ret;
+        return this.pagerNumber;
     }
 
     public void SetPagerNumber(StringValue value)
@@ -1219,8 +1195,7 @@ internal class SnppClient : ConnectionBase
 
     public StringValue MessageText()
     {
-        StringValue ret = this.messageText;
-        return ret;
+        return this.messageText;
     }
 
     public void SetMessageText(StringValue value)
@@ -1230,8 +1205,7 @@ internal class SnppClient : ConnectionBase
 
     public StringValue CallbackNumber()
     {
-        StringValue ret = callbackNumber;
-        return ret;
+        return callbackNumber;
     }
 
     public void ExtractBody(StringValue value)

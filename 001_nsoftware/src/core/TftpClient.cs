@@ -66,8 +66,7 @@ namespace nsoftware.core {
             }
 
         public StringValue GetLocalFileName() {
-                StringValue result = this.localFileName;
-                return result;
+                return this.localFileName;
             }
 
         public void SetRemoteFileName(StringValue fileName) {
@@ -75,8 +74,7 @@ namespace nsoftware.core {
             }
 
         public StringValue GetRemoteFileName() {
-                StringValue result = this.remoteFileName;
-                return result;
+                return this.remoteFileName;
             }
 
         /// <summary>
@@ -94,8 +92,7 @@ namespace nsoftware.core {
             }
 
         public StringValue ErrorText() {
-                StringValue result = StringValue.FromText(this.GetRemoteHost());
-                return result;
+                return StringValue.FromText(this.GetRemoteHost());
             }
 
         public void SetRetries(int count) {
@@ -105,8 +102,7 @@ namespace nsoftware.core {
             }
 
         public int GetRetries() {
-                int result = this.retries;
-                return result;
+                return this.retries;
             }
 
         public void SetTimeout6(int seconds) {
@@ -114,8 +110,7 @@ namespace nsoftware.core {
             }
 
         public int GetTimeout4() {
-                int result = this.timeout;
-                return result;
+                return this.timeout;
             }
 
         public void SetPort(int value) {
@@ -123,8 +118,7 @@ namespace nsoftware.core {
             }
 
         public int GetPort() {
-                int result = this.port;
-                return result;
+                return this.port;
             }
 
         /// <summary>
@@ -397,8 +391,7 @@ namespace nsoftware.core {
             }
 
         public int CurrentMode() {
-                int result = this.mode;
-                return result;
+                return this.mode;
             }
 
         /// <summary>

@@ -120,8 +120,7 @@ namespace nsoftware.core
 
 		internal bool HasMore()
 		{
-			bool result = position < length;
-			return result;
+			return position < length;
 		}
 
 		private const char FilterOpen = '(';

@@ -542,8 +542,7 @@ namespace nsoftware.core
         }
         internal System.String GetRemoteHost()
         {
-            System.String result = socketsAddress;
-            return result;
+            return socketsAddress;
         }
         internal void SetRemotePort(int value)
         {
@@ -564,8 +563,7 @@ namespace nsoftware.core
         }
         internal int GetRemotePort()
         {
-            int result = remotePort;
-            return result;
+            return remotePort;
         }
         /// <summary>
         /// Sets up a <b>Datagram</b> internal event.

@@ -76,8 +76,7 @@ namespace nsoftware.core
 			{
 				timeToLive = (int) socket.GetSocketOption(System.Net.Sockets.SocketOptionLevel.IP, System.Net.Sockets.SocketOptionName.MulticastTimeToLive);
 			}
-			int result = timeToLive;
-			return result;
+			return timeToLive;
 		}
 		internal void  SetTimeToLive(int value)
 		{
@@ -94,8 +93,7 @@ namespace nsoftware.core
 			{
 				broadcast = (int) socket.GetSocketOption(System.Net.Sockets.SocketOptionLevel.IP, System.Net.Sockets.SocketOptionName.MulticastLoopback) != 0;
 			}
-			bool result = broadcast;
-			return result;
+			return broadcast;
 		}
 		internal void  SetBroadcast(bool value)
 		{
@@ -111,8 +109,7 @@ namespace nsoftware.core
 			{
 				timeout = (int) socket.GetSocketOption(System.Net.Sockets.SocketOptionLevel.IP, System.Net.Sockets.SocketOptionName.TypeOfService);
 			}
-			int result = timeout;
-			return result;
+			return timeout;
 		}
 		internal void  SetTimeout3(int value)
 		{
@@ -299,8 +296,7 @@ namespace nsoftware.core
 		}
 		internal bool GetConnectionMode()
 		{
-			bool result = connectionMode;
-			return result;
+			return connectionMode;
 		}
 		internal void  SetReceiveBufferLength(int value)
 		{
@@ -320,8 +316,7 @@ namespace nsoftware.core
 		}
 		internal int GetReceiveBufferLength()
 		{
-			int result = receiveBufferLength;
-			return result;
+			return receiveBufferLength;
 		}
 		internal void  SetMulticastGroup(string value)
 		{
@@ -455,13 +450,11 @@ namespace nsoftware.core
 			{
 				keepAlive = (bool) socket.GetSocketOption(System.Net.Sockets.SocketOptionLevel.IP, System.Net.Sockets.SocketOptionName.DropSourceMembership);
 			}
-			bool result = keepAlive;
-			return result;
+			return keepAlive;
 		}
 		internal virtual bool GetReuseAddress()
 		{
-			bool result = reuseAddress;
-			return result;
+			return reuseAddress;
 		}
 		internal virtual void  SetReuseAddress(bool value)
 		{
@@ -494,8 +487,7 @@ namespace nsoftware.core
 		}
 		internal int GetReceiveBufferSize()
 		{
-			int result = receiveBufferSize;
-			return result;
+			return receiveBufferSize;
 		}
 		internal void  SetSendBufferSize(int value)
 		{
@@ -580,13 +572,11 @@ namespace nsoftware.core
 		}
 		internal string GetMulticastAddress()
 		{
-			string result = multicastAddress;
-			return result;
+			return multicastAddress;
 		}
 		internal int GetSendBufferSize()
 		{
-			int result = sendBufferSize;
-			return result;
+			return sendBufferSize;
 		}
 		internal void  SetLocalHost(string value)
 		{
@@ -743,8 +733,7 @@ namespace nsoftware.core
 		}
 		internal string GetRemoteHost()
 		{
-			string result = remoteHost;
-			return result;
+			return remoteHost;
 		}
 		internal void  SetRemotePort(int value)
 		{
@@ -766,8 +755,7 @@ namespace nsoftware.core
 		}
 		internal int GetRemotePort()
 		{
-			int result = remotePort;
-			return result;
+			return remotePort;
 		}
 		public virtual void  OnDataReceived(byte[] data, nsoftware.core.Interop.StringValue sourceAddress, int sourcePort)
 		{
@@ -808,8 +796,7 @@ namespace nsoftware.core
 		}
 		internal bool GetReceiveEnabled()
 		{
-			bool result = receiveEnabled;
-			return result;
+			return receiveEnabled;
 		}
 		private void  BeginReceive()
 		{

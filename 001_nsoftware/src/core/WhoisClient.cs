@@ -36,8 +36,7 @@ namespace nsoftware.core
 	}
 	
 	public StringValue GetQuery() {
-		StringValue i = this.query;
-		return i;
+		return this.query;
 	}
 
 	public void RunQuery(StringValue domain) {
@@ -160,13 +159,11 @@ namespace nsoftware.core
 	}
 
 	public StringValue GetResponse() {
-		StringValue i = this.response.ToByteString();
-		return i;
+		return this.response.ToByteString();
 	}
 
 	public StringValue GetReferralServer() {
-		StringValue i = this.referralServer;
-		return i;
+		return this.referralServer;
 	}
 
 	public void SetReferralServer(StringValue value) {
@@ -184,8 +181,7 @@ namespace nsoftware.core
 	}
 
 	public StringValue GetServer() {
-		StringValue i = this.server;
-		return i;
+		return this.server;
 	}
 
 	public void ExtractBody(StringValue value) {

@@ -390,16 +390,12 @@ namespace nsoftware.core
 
 		public int GetCurrentAction()
 		{
-			int retVal = currentAction;
-
-			return retVal;
+			return currentAction;
 		}
 
 		public StringValue GetResponseText()
 		{
-			StringValue retVal = GetDestinationHost();
-
-			return retVal;
+			return GetDestinationHost();
 		}
 
 		public void WriteText(StringValue value)
@@ -409,9 +405,7 @@ namespace nsoftware.core
 
 		public int GetStatusCode()
 		{
-			int retVal = GetDestinationPort();
-
-			return retVal;
+			return GetDestinationPort();
 		}
 
 		public void SetTimeout2(int value)
@@ -421,9 +415,7 @@ namespace nsoftware.core
 
 		public StringValue GetUserName5()
 		{
-			StringValue retVal = userName;
-
-			return retVal;
+			return userName;
 		}
 
 		public void SetUserName5(StringValue value)
@@ -433,9 +425,7 @@ namespace nsoftware.core
 
 		public StringValue GetPassword5()
 		{
-			StringValue retVal = password;
-
-			return retVal;
+			return password;
 		}
 
 		public void SetPassword5(StringValue value)
@@ -474,8 +464,7 @@ namespace nsoftware.core
 			catch (Exception)
 			{
 			}
-			int retVal = messageCount;
-			return retVal;
+			return messageCount;
 		}
 
 		public int GetMailboxSize()
@@ -487,15 +476,12 @@ namespace nsoftware.core
 			catch (Exception)
 			{
 			}
-			int retVal = mailboxSize;
-			return retVal;
+			return mailboxSize;
 		}
 
 		public int GetMessageNumber()
 		{
-			int retVal = messageNumber;
-
-			return retVal;
+			return messageNumber;
 		}
 
 		public void SetMessageNumber(int value)
@@ -537,9 +523,7 @@ namespace nsoftware.core
 
 		public int GetTopLines()
 		{
-			int retVal = topLines;
-
-			return retVal;
+			return topLines;
 		}
 
 		public void SetTopLines(int value)
@@ -606,8 +590,7 @@ namespace nsoftware.core
 
 		internal StringValue GetBodyText()
 		{
-			StringValue retVal = GetMessageText();
-			return retVal;
+			return GetMessageText();
 		}
 
 		internal void SetMessageBytes(byte[] data)
@@ -617,8 +600,7 @@ namespace nsoftware.core
 
 		internal byte[] GetMessageBytes()
 		{
-			byte[] retVal = (bodyBuffer == null) ? ComponentBase.EmptyBytes : bodyBuffer.ToArray();
-			return retVal;
+			return (bodyBuffer == null) ? ComponentBase.EmptyBytes : bodyBuffer.ToArray();
 		}
 
 		public override void NotifyConnectResult(CoreException error)
@@ -902,14 +884,12 @@ namespace nsoftware.core
 
 		public int GetActiveAction()
 		{
-			int retVal = activeAction;
-			return retVal;
+			return activeAction;
 		}
 
 		public StringValue GetPermissions()
 		{
-			StringValue retVal = permissions;
-			return retVal;
+			return permissions;
 		}
 
 		public void SetPermissions(StringValue value)
@@ -919,8 +899,7 @@ namespace nsoftware.core
 
 		public StringValue GetRemotePath()
 		{
-			StringValue retVal = remotePath;
-			return retVal;
+			return remotePath;
 		}
 
 		public void ExtractBody(StringValue value)
@@ -930,8 +909,7 @@ namespace nsoftware.core
 
 		public StringValue GetRemoteStatus()
 		{
-			StringValue retVal = GetHostname();
-			return retVal;
+			return GetHostname();
 		}
 
 		public void SetRemoteStatus(StringValue value)
@@ -941,8 +919,7 @@ namespace nsoftware.core
 
 		public StringValue GetLocalStatus()
 		{
-			StringValue retVal = GetDomain();
-			return retVal;
+			return GetDomain();
 		}
 
 		public void SetLocalStatus(StringValue value)
@@ -952,8 +929,7 @@ namespace nsoftware.core
 
 		public int GetMode()
 		{
-			int retVal = mode;
-			return retVal;
+			return mode;
 		}
 
 		public void SetMode(int value)
@@ -1330,9 +1306,7 @@ namespace nsoftware.core
 
 		public StringValue GetCommandLine()
 		{
-			StringValue retVal = GetHostname();
-
-			return retVal;
+			return GetHostname();
 		}
 
 		public void ExtractBody(StringValue value)
@@ -1342,9 +1316,7 @@ namespace nsoftware.core
 
 		public StringValue GetDataLine()
 		{
-			StringValue retVal = GetDomain();
-
-			return retVal;
+			return GetDomain();
 		}
 
 		public void SetDataLine(StringValue value)
@@ -1425,8 +1397,7 @@ namespace nsoftware.core
 
 		private static bool IsWhitespace(char c)
 		{
-			bool retVal = c == ' ' || c == '\t';
-			return retVal;
+			return c == ' ' || c == '\t';
 		}
 
 		public void SetHeaderText(StringValue value)
@@ -1436,20 +1407,17 @@ namespace nsoftware.core
 
 		public int GetHeaderCount()
 		{
-			int retVal = headerCount;
-			return retVal;
+			return headerCount;
 		}
 
 		public StringValue GetHeaderName(int index)
 		{
-			StringValue retVal = headerNames[index];
-			return retVal;
+			return headerNames[index];
 		}
 
 		public StringValue GetHeaderValue(int index)
 		{
-			StringValue retVal = headerValues[index];
-			return retVal;
+			return headerValues[index];
 		}
 
 		private StringValue ReadFoldedLine()
@@ -1571,9 +1539,7 @@ namespace nsoftware.core
 
 		public StringValue GetDataLine()
 		{
-			StringValue retVal = GetDomain();
-
-			return retVal;
+			return GetDomain();
 		}
 
 		public void SetResponseLine(StringValue value)
@@ -1587,9 +1553,7 @@ namespace nsoftware.core
 
 		public StringValue GetResponseLine()
 		{
-			StringValue retVal = GetHostname();
-
-			return retVal;
+			return GetHostname();
 		}
 
 		public void ExtractBody(StringValue value)

@@ -7,17 +7,13 @@ internal class AddressResolver{
 		// An empty name resolves the local machine's host name.
 		StringValue h = ((hostname.Length()>0) ? hostname : StringValue.FromText(Dns.GetHostName()));
 
-		IPAddress I = new_ip_resolve(h);
-
-		return I;
+		return new_ip_resolve(h);
 	}
 
 	static internal IPAddress ParseAddress(StringValue hostname) {
 		if (hostname.Length()==0) throw new ConversionException();
 
-		IPAddress I = new_ip_resolve(hostname);
-
-		return I;
+		return new_ip_resolve(hostname);
 	}
 
 	static IPAddress new_ip_resolve(StringValue Hostname)
@@ -39,8 +35,7 @@ internal class AddressResolver{
 	}
 
 	static internal IPAddress GetLocalAddress() {
-		IPAddress I=ResolveHost(StringValue.FromText(""));
-		return I;
+		return ResolveHost(StringValue.FromText(""));
 	}
 
 	static internal Byte[] GetAddressBytes(IPAddress addr) {

@@ -13,8 +13,7 @@ namespace nsoftware.core.Interop
         [System.Runtime.CompilerServices.SpecialName]
         public int Length()
 		{
-			int length = Used;
-            return length;
+			return Used;
 		}
 
 		protected byte[] Data;
@@ -69,18 +68,15 @@ namespace nsoftware.core.Interop
         }
         public virtual ByteBuilder Append(object value)
         {
-            ByteBuilder result = this.Append(value.ToString());
-            return result;
+            return this.Append(value.ToString());
         }
         public virtual ByteBuilder Append(ByteBuilder other)
         {
-            ByteBuilder result = this.Append(StringValue.ToNativeString(other.ToByteString()));
-            return result;
+            return this.Append(StringValue.ToNativeString(other.ToByteString()));
         }
         public virtual ByteBuilder Append(byte[] data)
         {
-            ByteBuilder result = this.Append(data, 0, data.Length);
-            return result;
+            return this.Append(data, 0, data.Length);
         }
         public virtual ByteBuilder Append(byte[] data, int offset, int length)
         {
@@ -100,13 +96,11 @@ namespace nsoftware.core.Interop
         }
         public virtual ByteBuilder Append(string text)
         {
-            ByteBuilder result = this.Append(MimeHeaderCodec.ToDefaultBytes(StringValue.FromText(text)));
-            return result;
+            return this.Append(MimeHeaderCodec.ToDefaultBytes(StringValue.FromText(text)));
         }
         public virtual ByteBuilder Append(char value)
         {
-            ByteBuilder result = this.Append((byte)value);
-            return result;
+            return this.Append((byte)value);
         }
         public virtual ByteBuilder Append(char[] chars, int offset, int length)
         {
@@ -117,13 +111,11 @@ namespace nsoftware.core.Interop
                 // Each char keeps only its low byte.
                 bytes[index] = (byte)chars[index + offset];
             }
-            ByteBuilder result = this.Append(bytes, 0, length);
-            return result;
+            return this.Append(bytes, 0, length);
         }
         public char CharAt(int index)
         {
-            char value = (char)Data[index];
-            return value;
+            return (char)Data[index];
         }
         public void SetCharAt(int index, char value)
         {
@@ -140,8 +132,7 @@ namespace nsoftware.core.Interop
 		}
         public StringValue ToByteString()
 		{
-			StringValue result = MimeHeaderCodec.ToDefaultStringRange(this.ToArray(), 0, Used);
-            return result;
+			return MimeHeaderCodec.ToDefaultStringRange(this.ToArray(), 0, Used);
 		}
 	}
 }

@@ -30,24 +30,20 @@ namespace nsoftware.core.Interop
         [System.Runtime.CompilerServices.SpecialName]
         public static ByteStream FromFileStream(System.IO.FileStream file)
 		{
-			ByteStream stream = new ByteStream((System.IO.Stream) file);
-			return stream;
+			return new ByteStream((System.IO.Stream) file);
 		}
 
         public virtual long Seek(long position)
 		{
-			long result = BaseStream.Seek(position, System.IO.SeekOrigin.Begin);
-            return result;
+			return BaseStream.Seek(position, System.IO.SeekOrigin.Begin);
 		}
         public virtual int ReadByte()
 		{
-			int value = BaseStream.ReadByte();
-            return value;
+			return BaseStream.ReadByte();
 		}
         public virtual int Read(byte[] buffer)
 		{
-			int count = this.Read(buffer, 0, buffer.Length);
-            return count;
+			return this.Read(buffer, 0, buffer.Length);
 		}
         /// <summary>
         /// Returns -1 instead of 0 at end of stream. A request for 0 bytes also yields -1.
@@ -96,8 +92,7 @@ namespace nsoftware.core.Interop
         /// </summary>
         public virtual byte[] ToByteArray()
         {
-            byte[] result = BaseStream is System.IO.MemoryStream ? ((System.IO.MemoryStream)BaseStream).ToArray() : null;
-            return result;
+            return BaseStream is System.IO.MemoryStream ? ((System.IO.MemoryStream)BaseStream).ToArray() : null;
         }
         public virtual void Close()
         {

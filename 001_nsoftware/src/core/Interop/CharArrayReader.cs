@@ -8,9 +8,7 @@ namespace nsoftware.core.Interop
 		private int position;
         public int CharCount()
 		{
-            int count = chars.Length;
-			
-            return count;
+            return chars.Length;
 		}
         /// <summary>
         /// Returns -1 once every char is consumed. Otherwise copies up to length chars, fewer near

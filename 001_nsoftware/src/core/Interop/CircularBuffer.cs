@@ -11,8 +11,7 @@ namespace nsoftware.core.Interop
         [System.Runtime.CompilerServices.SpecialName]
         private int ReadableLength()
         {
-           int length = this.ReadableSize();
-           return length;
+           return this.ReadableSize();
         }
 
         private int readIndex = 0;
@@ -99,8 +98,7 @@ namespace nsoftware.core.Interop
 
         public int MaxSize()
 		{
-			int size = Capacity;
-            return size;
+			return Capacity;
 		}
 
         /// <summary>

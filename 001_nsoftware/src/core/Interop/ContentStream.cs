@@ -5,8 +5,7 @@ namespace nsoftware.core.Interop
         public byte[] GetContents()
         {
             // Copy of everything written, since the base is a MemoryStream.
-            byte[] data = ToByteArray();
-            return data;
+            return ToByteArray();
         }
         public ContentStream()
 		{

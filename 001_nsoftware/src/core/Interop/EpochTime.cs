@@ -17,17 +17,14 @@ internal class EpochTime {
 	}
 
 	public static long FromTicks(long val) {
-		long dt = val/10000 - epochMillis;
-
-		return dt;
+		return val/10000 - epochMillis;
 	}
 
 	/// <summary>
 	/// Adds the 1970 offset back: 0 gives 621,355,968,000,000,000 ticks.
 	/// </summary>
 	public static long ToTicks(long val) {
-		long ticks = (val + epochMillis) * 10000;
-		return ticks;
+		return (val + epochMillis) * 10000;
 	}
 }; // end of file
 }

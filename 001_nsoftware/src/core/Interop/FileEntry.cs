@@ -45,8 +45,7 @@ internal partial class FileEntry {
 
 	internal long LastModified() {
 		// Milliseconds since 1970 of the UTC last-write time.
-		long dt = EpochTime.FromTicks(this.Value.LastWriteTimeUtc.Ticks);
-		return dt;
+		return EpochTime.FromTicks(this.Value.LastWriteTimeUtc.Ticks);
 	}
 
 	internal bool TrySetLastModified(long timestamp) {
@@ -56,9 +55,7 @@ internal partial class FileEntry {
 
 	internal static FileEntry CreateTempFile(string filename, string extension) {
 		// The name is the temp folder plus the given name, a unique id, a dot and the extension.
-		FileEntry F=new FileEntry(Path.GetTempPath()+filename+Guid.NewGuid().ToString("N")+"."+extension);
-
-		return F;
+		return new FileEntry(Path.GetTempPath()+filename+Guid.NewGuid().ToString("N")+"."+extension);
 	}
 
 	internal bool MoveTo(FileEntry filepath) {
@@ -78,8 +75,7 @@ internal partial class FileEntry {
 	}
 
 	internal FileEntry Clone() {
-		FileEntry F=new FileEntry(StringValue.ToNativeString(this.GetPathValue()));
-		return F;
+		return new FileEntry(StringValue.ToNativeString(this.GetPathValue()));
 	}
 
 	internal string GetFullPath() {

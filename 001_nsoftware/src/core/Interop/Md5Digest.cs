@@ -37,28 +37,23 @@ namespace nsoftware.core.Interop
 			// Keeps the count in 0..31. A count of 0 still works, because C# masks the right-shift
 			// count of 32 to 0, so the result is value itself.
 			bits &= 31;
-			uint result = ((value << bits) | (value >> (32 - bits)));
-			return result;
+			return ((value << bits) | (value >> (32 - bits)));
 		}
 		private uint F(uint x, uint y, uint z)
 		{
-			uint result = ((x & y) | (~x & z));
-			return result;
+			return ((x & y) | (~x & z));
 		}
 		private uint G(uint x, uint y, uint z)
 		{
-			uint result = ((x & z) | (y & ~z));
-			return result;
+			return ((x & z) | (y & ~z));
 		}
 		private uint H(uint x, uint y, uint z)
 		{
-			uint result = (x ^ y ^ z);
-			return result;
+			return (x ^ y ^ z);
 		}
 		private uint I(uint x, uint y, uint z)
 		{
-			uint result = (y ^ (x | ~z));
-			return result;
+			return (y ^ (x | ~z));
 		}
 		/// <summary>
 		/// The step order is fixed: add the round function, message word and constant, rotate, then
@@ -100,8 +95,7 @@ namespace nsoftware.core.Interop
 		{
 			Reset();
 			Update(input);
-			byte[] digest = Finish();
-			return digest;
+			return Finish();
 		}
 		public void Reset()
 		{
@@ -116,8 +110,7 @@ namespace nsoftware.core.Interop
 		/// </summary>
 		public uint[] GetState()
 		{
-			uint[] result = state;
-			return result;
+			return state;
 		}
 		private void Update(byte[] input)
 		{
@@ -180,8 +173,7 @@ namespace nsoftware.core.Interop
 			}
 			Update(padding);
 			Update(bits);
-			byte[] digest = ToBytes(state);
-			return digest;
+			return ToBytes(state);
 		}
 		private void Transform(byte[] block)
 		{

@@ -85,8 +85,7 @@ internal class StringTokenizer:TokenEnumerator {
 
 	internal bool HasMoreTokens() {
 		this.changed=this.SkipDelimiters(this.cursor);
-		bool success=this.changed < this.end;
-		return success;
+		return this.changed < this.end;
 	}
 
 	internal StringValue NextToken() {
@@ -99,8 +98,7 @@ internal class StringTokenizer:TokenEnumerator {
 		}
 		int start=this.cursor;
 		this.cursor=this.ScanToken(this.cursor);
-		StringValue token=StringValue.FromText(this.str.SubstringRange(start,this.cursor));
-		return token;
+		return StringValue.FromText(this.str.SubstringRange(start,this.cursor));
 	}
 
 	internal StringValue NextTokenWithDelims(StringValue delim) {
@@ -108,14 +106,11 @@ internal class StringTokenizer:TokenEnumerator {
 		this.delim=delim;
 		Changed=true;
 		UpdateMaxDelimiter();
-		StringValue token=NextToken();
-
-		return token;
+		return NextToken();
 	}
 
 	public override bool HasMore () {
-		bool b=this.HasMoreTokens();
-		return b;
+		return this.HasMoreTokens();
 	}
 
 	public override object Next() {

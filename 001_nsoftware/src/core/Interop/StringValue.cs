@@ -28,21 +28,18 @@ internal partial class StringValue{
 
 	public static string ToNativeString(StringValue S) {
 		// Null maps to null in both directions, so absent values pass straight through.
-		string r = (S == null) ? null : S.Value;
-		return r;
+		return (S == null) ? null : S.Value;
 	}
 
 	public static StringValue FromText(string S) {
-		StringValue r = (S == null) ? null : new StringValue(S);
-		return r;
+		return (S == null) ? null : new StringValue(S);
 	}
 
 	/// <summary>
 	/// Both arguments must be non-null. A null one throws NullReferenceException.
 	/// </summary>
 	public static StringValue Concat(StringValue A, StringValue B) {
-		StringValue R = new StringValue(A.Value + B.Value);
-		return R;
+		return new StringValue(A.Value + B.Value);
 	}
 
 	//Wrapper methods:

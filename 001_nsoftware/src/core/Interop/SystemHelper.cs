@@ -11,9 +11,7 @@ internal class SystemHelper{
 	/// millisecond.
 	/// </summary>
 	static internal long CurrentTimeMillis() {
-		long diff=DateTime.Now.Ticks/10000;
-
-		return diff;
+		return DateTime.Now.Ticks/10000;
 	}
 
 	static internal void CopyArray(Array Base,int Start,Array Target,int TargetStart,int Length) {

@@ -7,13 +7,11 @@ namespace nsoftware.core.Interop
 	{
         public static byte[] EncodeText(string text)
         {
-            byte[] bytes = MimeHeaderCodec.ToDefaultBytes(StringValue.FromText(text));
-            return bytes;
+            return MimeHeaderCodec.ToDefaultBytes(StringValue.FromText(text));
         }
         public static string DecodeText(byte[] data)
         {
-            string text = StringValue.ToNativeString(MimeHeaderCodec.ToDefaultString(data));
-            return text;
+            return StringValue.ToNativeString(MimeHeaderCodec.ToDefaultString(data));
         }
 	}
 }

@@ -9,8 +9,7 @@ namespace nsoftware.core.Interop
         {
             // Decodes the whole memory buffer with Encoding.Default, regardless of position.
             byte[] data = ToByteArray();
-            string text = System.Text.Encoding.Default.GetString(data, 0, data.Length);
-            return text;
+            return System.Text.Encoding.Default.GetString(data, 0, data.Length);
         }
 	}
 }

@@ -10,9 +10,7 @@ internal class TokenEnumerator {
 	}
 
 	public virtual bool HasMore() {
-		bool success=false;
-
-		return success;
+		return false;
 	}
 }; // end of file
 }

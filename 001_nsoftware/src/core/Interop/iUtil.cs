@@ -49,28 +49,24 @@ namespace nsoftware.core.Interop
         public long GetPosition()
         {
 
-            long position = file.Position;
-            return position;
+            return file.Position;
         }
 
         [System.Runtime.CompilerServices.SpecialName]
         internal long Length()
         {
 
-            long length = file.Length;
-            return length;
+            return file.Length;
         }
 
         public int ReadByte2()
         {
-            int value = file.ReadByte();
-            return value;
+            return file.ReadByte();
         }
 
         public int ReadBytes(byte[] buffer)
         {
-            int count = this.Read2(buffer, 0, buffer.Length);
-            return count;
+            return this.Read2(buffer, 0, buffer.Length);
         }
 
         public virtual int Read2(byte[] buffer, int offset, int length)
@@ -97,8 +93,7 @@ namespace nsoftware.core.Interop
             {
                 throw new System.IO.IOException("EOF");
             }
-            byte result = (byte)value;
-            return result;
+            return (byte)value;
         }
 
         public void Seek2(long position)
@@ -171,8 +166,7 @@ namespace nsoftware.core.Interop
         }
         internal int GetLocalPort()
         {
-            int port = ((System.Net.IPEndPoint)socket.LocalEndPoint).Port;
-            return port;
+            return ((System.Net.IPEndPoint)socket.LocalEndPoint).Port;
         }
         internal System.Net.Sockets.Socket Accept()
         {
@@ -192,13 +186,11 @@ namespace nsoftware.core.Interop
         internal System.IAsyncResult BeginAccept(System.AsyncCallback callback, object state)
         {
             // The asynchronous accept does not apply acceptTimeout.
-            System.IAsyncResult result = socket.BeginAccept(callback, state);
-            return result;
+            return socket.BeginAccept(callback, state);
         }
         internal System.Net.Sockets.Socket EndAccept(System.IAsyncResult result)
         {
-            System.Net.Sockets.Socket accepted = socket.EndAccept(result);
-            return accepted;
+            return socket.EndAccept(result);
         }
         internal void Close()
         {
