@@ -46,7 +46,7 @@ namespace core
     	private void FillBuffer()
     	{
     		int kept = end - position;
-    		System.Array.Copy((System.Array) buffer, position, (System.Array) buffer, 0, kept);
+    		System.Array.Copy(buffer, position, buffer, 0, kept);
     		position = 0;
     		try
     		{
@@ -72,7 +72,7 @@ namespace core
     		int kept = end - position;
     		byte[] previous = buffer;
     		buffer = new byte[capacity = size];
-    		System.Array.Copy((System.Array) previous, position, (System.Array) buffer, 0, kept);
+    		System.Array.Copy(previous, position, buffer, 0, kept);
     		position = 0;
     		try
     		{
@@ -142,7 +142,7 @@ namespace core
     			}
     			else
     			{
-    				System.Array.Copy((System.Array) buffer, position, (System.Array) data, offset, available);
+    				System.Array.Copy(buffer, position, data, offset, available);
     				position += available;
     				result = available;
     			}
@@ -156,7 +156,7 @@ namespace core
     		else if (position + count >= delimiterIndex && delimiterIndex < end)
     		{
     			partial = delimiterIndex - position;
-    			System.Array.Copy((System.Array) buffer, position, (System.Array) data, offset, partial);
+    			System.Array.Copy(buffer, position, data, offset, partial);
     			position = delimiterIndex;
     			result = partial;
     		}
@@ -174,7 +174,7 @@ namespace core
     		}
     		else
     		{
-    			System.Array.Copy((System.Array) buffer, position, (System.Array) data, offset, count);
+    			System.Array.Copy(buffer, position, data, offset, count);
     			position += count;
     			result = count;
     		}

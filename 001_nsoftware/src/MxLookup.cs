@@ -290,7 +290,7 @@ class MxLookup : UdpSocket {
                 labelLength = dot - start;
             }
             packet[position++] = (byte) labelLength;
-            System.Array.Copy((System.Array) nameBytes, start, (System.Array) packet, position, labelLength);
+            System.Array.Copy(nameBytes, start, packet, position, labelLength);
             position += labelLength;
             start = dot + 1;
         }

@@ -58,10 +58,10 @@ namespace nsoftware.core {
                     // Grows to the needed size plus a quarter: 200 bytes held plus 100 appended
                     // gives 375. The old array is read as the source argument before the new one
                     // is assigned.
-                    SystemHelper.CopyArray(this.buffer, (int) 0, this.buffer = new byte[required + required / 4], (int) 0, this.length);
+                    SystemHelper.CopyArray(this.buffer, 0, this.buffer = new byte[required + required / 4], 0, this.length);
                 }
 
-                SystemHelper.CopyArray(data, (int) 0, this.buffer, this.length, data.Length);
+                SystemHelper.CopyArray(data, 0, this.buffer, this.length, data.Length);
                 this.length += data.Length;
             }
 
@@ -76,7 +76,7 @@ namespace nsoftware.core {
                 int count = end - start;
                 int required = this.length + count;
                 if (this.buffer.Length < required) {
-                    SystemHelper.CopyArray(this.buffer, (int) 0, this.buffer = new byte[required + required / 4], (int) 0, this.length);
+                    SystemHelper.CopyArray(this.buffer, 0, this.buffer = new byte[required + required / 4], 0, this.length);
                 }
 
                 SystemHelper.CopyArray(data, start, this.buffer, this.length, count);
@@ -94,7 +94,7 @@ namespace nsoftware.core {
             if (this.buffer.Length == this.length) {
                 // Growth of a quarter plus one keeps a zero-length array growing: 0 becomes 1, and
                 // 8 becomes 11.
-                SystemHelper.CopyArray(this.buffer, (int) 0, this.buffer = new byte[this.length + this.length / 4 + 1], (int) 0, this.length);
+                SystemHelper.CopyArray(this.buffer, 0, this.buffer = new byte[this.length + this.length / 4 + 1], 0, this.length);
             }
 
             this.buffer[this.length++] = value;
@@ -122,17 +122,17 @@ namespace nsoftware.core {
             // The search range is [from, to), and last is one past the final start where the
             // pattern still fits. For example, to 10 with a 3-byte pattern gives starts up to 7.
             // An empty pattern gives -1.
-            int last = to - pattern.Length + (int) 1;
+            int last = to - pattern.Length + 1;
             int found;
             if (pattern.Length == 0 || last < 0) {
-                found = -(int) 1;
+                found = -1;
             }
             else {
                 byte first = pattern[0];
                 for (int position = from; position < last; position++) {
                     if (data[position] == first) {
                         int matched;
-                        for (matched = (int) 1; matched < pattern.Length; matched++) {
+                        for (matched = 1; matched < pattern.Length; matched++) {
                             if (data[position + matched] != pattern[matched]) {
                                 break;
                             }
@@ -144,14 +144,14 @@ namespace nsoftware.core {
                     }
                 }
 
-                found = -(int) 1;
+                found = -1;
             }
 
             return found;
         }
 
         internal static int IndexOf(byte[] data, byte[] pattern) {
-            return ByteBuffer.IndexOf(data, pattern, (int) 0, data.Length);
+            return ByteBuffer.IndexOf(data, pattern, 0, data.Length);
         }
 
         internal int IndexOf(byte[] pattern, int from) {
@@ -159,23 +159,23 @@ namespace nsoftware.core {
         }
 
         internal int IndexOf(byte[] pattern) {
-            return ByteBuffer.IndexOf(this.buffer, pattern, (int) 0, this.length);
+            return ByteBuffer.IndexOf(this.buffer, pattern, 0, this.length);
         }
 
         internal static int LastIndexOf(byte[] data, byte[] pattern, int from, int to) {
             // from is the last index a match may end on. It becomes the last possible start, and
             // the scan runs down to to + 1. From 9 with a 3-byte pattern, the scan starts at 7.
-            from -= pattern.Length - (int) 1;
+            from -= pattern.Length - 1;
             int found;
             if (from < 0) {
-                found = -(int) 1;
+                found = -1;
             }
             else {
                 byte first = pattern[0];
                 for (int position = from; position > to; position--) {
                     if (data[position] == first) {
                         int matched;
-                        for (matched = (int) 1; matched < pattern.Length; matched++) {
+                        for (matched = 1; matched < pattern.Length; matched++) {
                             if (data[position + matched] != pattern[matched]) {
                                 break;
                             }
@@ -187,22 +187,22 @@ namespace nsoftware.core {
                     }
                 }
 
-                found = -(int) 1;
+                found = -1;
             }
 
             return found;
         }
 
         internal static int LastIndexOf(byte[] data, byte[] pattern) {
-            return ByteBuffer.LastIndexOf(data, pattern, data.Length - (int) 1, (int) 0 - 1);
+            return ByteBuffer.LastIndexOf(data, pattern, data.Length - 1, -1);
         }
 
         internal int LastIndexOf(byte[] pattern, int from) {
-            return ByteBuffer.LastIndexOf(this.buffer, pattern, from, (int) 0 - 1);
+            return ByteBuffer.LastIndexOf(this.buffer, pattern, from, -1);
         }
 
         internal int LastIndexOf(byte[] pattern) {
-            return ByteBuffer.LastIndexOf(this.buffer, pattern, this.length - (int) 1, (int) 0 - 1);
+            return ByteBuffer.LastIndexOf(this.buffer, pattern, this.length - 1, -1);
         }
 
         /// <summary>
@@ -211,13 +211,13 @@ namespace nsoftware.core {
         /// </summary>
         internal byte[] ToArray() {
             byte[] copy = new byte[this.length];
-            SystemHelper.CopyArray(this.buffer, (int) 0, copy, (int) 0, this.length);
+            SystemHelper.CopyArray(this.buffer, 0, copy, 0, this.length);
             return copy;
         }
 
         internal byte[] Slice(int start, int end) {
             byte[] copy = new byte[end - start];
-            SystemHelper.CopyArray(this.buffer, start, copy, (int) 0, end - start);
+            SystemHelper.CopyArray(this.buffer, start, copy, 0, end - start);
             return copy;
         }
 
@@ -234,14 +234,14 @@ namespace nsoftware.core {
         }
 
         public StringValue ToStringValue() {
-            return MimeHeaderCodec.ToDefaultStringRange(this.buffer, (int) 0, this.length);
+            return MimeHeaderCodec.ToDefaultStringRange(this.buffer, 0, this.length);
         }
 
         /// <summary>
         /// Uses the charset given to SetEncoding.
         /// </summary>
         public StringValue DecodeString() {
-            return MimeHeaderCodec.DecodeSegment(this.buffer, (int) 0, this.length, this.encoding);
+            return MimeHeaderCodec.DecodeSegment(this.buffer, 0, this.length, this.encoding);
         }
 
         private byte[] buffer = new byte[256];

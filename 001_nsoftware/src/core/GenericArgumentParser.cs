@@ -6,16 +6,16 @@ namespace nsoftware.core {
     /// yields a@x, then "c"; surrounding spaces are dropped.
     /// </summary>
     internal class GenericArgumentParser : TokenEnumerator {
-        private const int StateQuoted = (int) 1;
-        private const int StateAngle = (int) 2;
-        private const int StateBare = (int) 3;
-        private const int StateDone = (int) 4;
+        private const int StateQuoted = 1;
+        private const int StateAngle = 2;
+        private const int StateBare = 3;
+        private const int StateDone = 4;
         private int length;
         private object nextValue;
         private StringValue text;
-        private int state = (int) 3;
-        private int start = (int) 0;
-        private int position = (int) 0;
+        private int state = 3;
+        private int start = 0;
+        private int position = 0;
         internal GenericArgumentParser(StringValue text) {
                 this.text = text;
                 this.length = text.Length();
@@ -54,7 +54,7 @@ namespace nsoftware.core {
                         // inside an angle-bracketed part, ended by '>'
                         if (current == '>') {
                             this.state = StateDone;
-                            return this.text.SubstringRange(this.start, this.position - (int) 1);
+                            return this.text.SubstringRange(this.start, this.position - 1);
                         }
 
                         // A comma before '>' abandons the bracket and starts a new entry.
@@ -87,7 +87,7 @@ namespace nsoftware.core {
                             this.start = this.position;
                             // position - 1 excludes the comma; adjacent commas yield an empty
                             // entry.
-                            return this.text.SubstringRange(from, this.position - (int) 1).Trim();
+                            return this.text.SubstringRange(from, this.position - 1).Trim();
                         }
 
                         break;

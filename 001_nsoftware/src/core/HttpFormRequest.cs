@@ -6,10 +6,10 @@ namespace nsoftware.core {
     /// a multipart body, 2 as a query string on the URL. Public field indices are 1-based.
     /// </summary>
     internal class HttpFormRequest : HttpRequestControl {
-        private const int ContentIdle = (int) 0;
+        private const int ContentIdle = 0;
         internal const int ContentSending = 1;
         private const int ContentResetting = 2;
-        internal const int EncodingUrl = (int) 0;
+        internal const int EncodingUrl = 0;
         internal const int EncodingMultipart = 1;
         internal const int EncodingRaw = 2;
         private IFormListener formListener;
@@ -35,11 +35,11 @@ namespace nsoftware.core {
             }
 
         public void Cancel() {
-                this.BeginMethod((int) 0);
+                this.BeginMethod(0);
             }
 
         public void Finish() {
-                this.BeginMethod((int) 2);
+                this.BeginMethod(2);
             }
 
         public void Send() {
@@ -58,10 +58,10 @@ namespace nsoftware.core {
         private StringValue BuildQuery() {
                 ByteBuilder query = new ByteBuilder();
                 for (int index = 0; index < this.fieldNames.Count(); index++) {
-                    query.Append(UrlEncoder.UrlEncode(StringValue.ToNativeString(this.GetFieldName(index + (int) 1))));
+                    query.Append(UrlEncoder.UrlEncode(StringValue.ToNativeString(this.GetFieldName(index + 1))));
                     query.Append('=');
-                    query.Append(UrlEncoder.UrlEncode(StringValue.ToNativeString(this.GetFieldValue(index + (int) 1))));
-                    if (index < this.fieldNames.Count() - (int) 1) {
+                    query.Append(UrlEncoder.UrlEncode(StringValue.ToNativeString(this.GetFieldValue(index + 1))));
+                    if (index < this.fieldNames.Count() - 1) {
                         query.Append('&');
                     }
                 }
@@ -78,15 +78,15 @@ namespace nsoftware.core {
         /// method claims formMethod under the lock and is rejected with 154 while one is active.
         /// </summary>
         private void RunMethod(int method) {
-                if (method == (int) 0) {
+                if (method == 0) {
                     this.CancelOperation();
                     return;
                 }
 
                 ThreadLockHelper.AcquireLock(this.LockObject);
                 try {
-                    if (this.formMethod != (int) 0) {
-                        throw new CoreException((int) 154);
+                    if (this.formMethod != 0) {
+                        throw new CoreException(154);
                     }
 
                     this.ResetTicks();
@@ -99,47 +99,47 @@ namespace nsoftware.core {
                 try {
                     // Method 2 builds no form content. It clears all fields and resets the
                     // encoding and Content-Type to URL-encoded before handing 4 to the base.
-                    if (method == (int) 2) {
-                        this.RemoveField((int) 0);
-                        this.SetContentType((int) 0);
-                        base.BeginMethod((int) 4);
+                    if (method == 2) {
+                        this.RemoveField(0);
+                        this.SetContentType(0);
+                        base.BeginMethod(4);
                         // just wipe
                         return;
                     }
 
                     switch (this.formEncoding) {
                     // switch kind of request
-                    case (int) 0:
+                    case 0:
                         // x-www-form-urlencoded
                         base.SetBody(MimeHeaderCodec.ToDefaultBytes(this.BuildQuery()));
-                        base.BeginMethod((int) 2);
+                        base.BeginMethod(2);
                         break;
-                    case (int) 1:
+                    case 1:
                         // multipart-form
                         this.formMessage.Run(5);
                         // One MIME part per field.
                         this.formMessage.SetPartCount(this.FieldCount());
                         for (int index = 0; index < this.fieldNames.Count(); index++) {
-                            this.formMessage.SetPartBytes(index, MimeHeaderCodec.ToDefaultBytes(this.GetFieldValue(index + (int) 1)));
-                            this.formMessage.SetPartEncodingIndex(index, (int) 0);
+                            this.formMessage.SetPartBytes(index, MimeHeaderCodec.ToDefaultBytes(this.GetFieldValue(index + 1)));
+                            this.formMessage.SetPartEncodingIndex(index, 0);
                             // Each part is named by a form-data Content-Disposition header
                             // carrying the field name as given.
-                            this.formMessage.SetPartHeader(index, StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.FromText("Content-Disposition: form-data; name=\""), this.GetFieldName(index + (int) 1)), StringValue.FromText("\"")), ComponentBase.NewLine));
+                            this.formMessage.SetPartHeader(index, StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.FromText("Content-Disposition: form-data; name=\""), this.GetFieldName(index + 1)), StringValue.FromText("\"")), ComponentBase.NewLine));
                         }
 
                         // A form with zero or one field is still built with two parts.
-                        if (this.formMessage.GetPartCount() < (int) 2) {
-                            this.formMessage.SetPartCount((int) 2);
+                        if (this.formMessage.GetPartCount() < 2) {
+                            this.formMessage.SetPartCount(2);
                         }
 
-                        this.formMessage.Run((int) 4);
+                        this.formMessage.Run(4);
                         // Replaces the plain multipart/form-data type set by SetContentType with
                         // one carrying the generated boundary in quotes.
                         this.SetContentType(StringValue.Concat(StringValue.Concat(StringValue.FromText("multipart/form-data; boundary=\""), this.formMessage.GetBoundary()), StringValue.FromText("\"")));
                         base.SetBody(this.formMessage.GetData());
                         base.BeginMethod(2);
                         break;
-                    case (int) 2:
+                    case 2:
                         StringValue baseUrl = this.GetRawUrl();
                         this.SetRawUrl(StringValue.Concat(StringValue.Concat(baseUrl, StringValue.FromText(StringValue.ToNativeString(baseUrl).IndexOf('?') >= 0 ? "&" : "?")), this.BuildQuery()));
                         try {
@@ -183,13 +183,13 @@ namespace nsoftware.core {
         public void SetContentType(int encoding) {
                 this.formEncoding = encoding;
                 switch (this.formEncoding) {
-                case (int) 0:
+                case 0:
                     this.SetContentType(StringValue.FromText("application/x-www-form-urlencoded"));
                     break;
-                case (int) 1:
+                case 1:
                     this.SetContentType(StringValue.FromText("multipart/form-data"));
                     break;
-                case (int) 2:
+                case 2:
                     this.SetContentType(StringValue.FromText(""));
                     break;
                 }
@@ -216,19 +216,19 @@ namespace nsoftware.core {
         /// fieldIndex is 1-based.
         /// </summary>
         public void SetFieldName(int fieldIndex, StringValue name) {
-                this.fieldNames.SetAt(name, fieldIndex - (int) 1);
+                this.fieldNames.SetAt(name, fieldIndex - 1);
             }
 
         public StringValue GetFieldName(int fieldIndex) {
-                return (StringValue) this.fieldNames.GetAt(fieldIndex - (int) 1);
+                return (StringValue) this.fieldNames.GetAt(fieldIndex - 1);
             }
 
         public void SetFieldValue(int fieldIndex, StringValue value) {
-                this.fieldValues.SetAt(value, fieldIndex - (int) 1);
+                this.fieldValues.SetAt(value, fieldIndex - 1);
             }
 
         public StringValue GetFieldValue(int fieldIndex) {
-                return (StringValue) this.fieldValues.GetAt(fieldIndex - (int) 1);
+                return (StringValue) this.fieldValues.GetAt(fieldIndex - 1);
             }
 
         /// <summary>
@@ -241,7 +241,7 @@ namespace nsoftware.core {
                         this.formListener.OnConnected(error.GetCode(), error.GetDescription());
                     }
                     else {
-                        this.formListener.OnConnected((int) 0, StringValue.FromText("OK"));
+                        this.formListener.OnConnected(0, StringValue.FromText("OK"));
                     }
                 }
             }
@@ -252,7 +252,7 @@ namespace nsoftware.core {
                         this.formListener.OnDisconnected(error.GetCode(), error.GetDescription());
                     }
                     else {
-                        this.formListener.OnDisconnected((int) 0, StringValue.FromText("OK"));
+                        this.formListener.OnDisconnected(0, StringValue.FromText("OK"));
                     }
                 }
             }
@@ -280,19 +280,19 @@ namespace nsoftware.core {
         /// data and progress notifications below follow the same rule.
         /// </summary>
         public override void NotifyStatusCode(int direction) {
-                if (direction == (int) 1 && this.formListener != null && this.PendingError == null) {
+                if (direction == 1 && this.formListener != null && this.PendingError == null) {
                     this.formListener.OnStartTransfer();
                 }
             }
 
         public override void NotifyDataChunk(int direction, int bytesTransferred, byte[] data) {
-                if (direction == (int) 1 && this.formListener != null && this.PendingError == null) {
+                if (direction == 1 && this.formListener != null && this.PendingError == null) {
                     this.formListener.OnTransfer(bytesTransferred, data);
                 }
             }
 
         public override void NotifyProgress(int direction) {
-                if (direction == (int) 1 && this.formListener != null && this.PendingError == null) {
+                if (direction == 1 && this.formListener != null && this.PendingError == null) {
                     this.formListener.OnEndTransfer();
                 }
             }

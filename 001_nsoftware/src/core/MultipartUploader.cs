@@ -74,7 +74,7 @@ namespace nsoftware.core
 	public void ResizeFiles(int count) {
 		// A negative count is treated as zero. Entries are kept up to the smaller of the old and
 		// new lengths, so shrinking drops the tail and growing leaves the new slots null.
-		int i = count < 0 ? (int)0 : count;
+		int i = count < 0 ? 0 : count;
 		StringValue[] vec = fileNames;
 		StringValue[] vec2 = fileContents;
 		ThreadLockHelper.AcquireLock(LockObject);
@@ -145,7 +145,7 @@ namespace nsoftware.core
 	}
 	
 	public void ResizeFields(int count) {
-		int i = count < 0 ? (int)0 : count;
+		int i = count < 0 ? 0 : count;
 		StringValue[] vec = fieldNames;
 		StringValue[] vec2 = fieldValues;
 		ThreadLockHelper.AcquireLock(LockObject);

@@ -8,7 +8,7 @@ namespace nsoftware.core {
         private StringValue text;
         private StringValue delimiter;
         private int tokenStart;
-        private int tokenEnd = (int) 0 - 1;
+        private int tokenEnd = -1;
         internal SplitEnumerator(StringValue text, StringValue delimiter) {
                 this.text = (text != null) ? text : ComponentBase.EmptyBuffer;
                 this.delimiter = (delimiter != null) ? delimiter : ComponentBase.EmptyBuffer;
@@ -26,7 +26,7 @@ namespace nsoftware.core {
                 StringValue token;
                 if (this.tokenStart < this.text.Length()) {
                     this.tokenEnd = this.text.IndexOfTextFrom(StringValue.ToNativeString(this.delimiter), this.tokenStart);
-                    if (this.tokenEnd == (int) 0 - 1) {
+                    if (this.tokenEnd == -1) {
                         this.tokenEnd = this.text.Length();
                     }
 

@@ -15,9 +15,9 @@ namespace nsoftware.core {
         /// Four header bytes precede every payload: two for the opcode and two for the block
         /// number. Adding the 512-byte block gives the 516-byte packet.
         /// </summary>
-        private const int HeaderSize = (((int) 2 + (int) 1) + (int) 1);
-        private const int BlockSize = (int) 512;
-        private const int PacketSize = ((int) 512 + (int) 2 + (int) 2);
+        private const int HeaderSize = ((2 + 1) + 1);
+        private const int BlockSize = 512;
+        private const int PacketSize = (512 + 2 + 2);
         private int sendLength;
         private int receiveLength;
         private int remotePort;
@@ -30,8 +30,8 @@ namespace nsoftware.core {
         /// Both buffers hold exactly one full packet. OnReceive drops anything longer, so the copy
         /// into receiveBuffer stays in bounds.
         /// </summary>
-        private byte[] receiveBuffer = new byte[(int) 512 + (int) 4];
-        private byte[] sendBuffer = new byte[(int) 512 + (int) 4];
+        private byte[] receiveBuffer = new byte[512 + 4];
+        private byte[] sendBuffer = new byte[512 + 4];
         private StringValue localFileName = StringValue.FromText("");
         private StringValue remoteFileName = StringValue.FromText("");
         private StringValue remoteAddress = StringValue.FromText("");
@@ -130,7 +130,7 @@ namespace nsoftware.core {
                 ThreadLockHelper.AcquireLock(this.LockObject);
                 try {
                     if (this.PendingError == null) {
-                        this.PendingError = new CoreException((int) 301);
+                        this.PendingError = new CoreException(301);
                     }
 
                     try {
@@ -205,27 +205,27 @@ namespace nsoftware.core {
                     byte[] block;
                     int selected = operation;
                     switch (selected) {
-                    case (int) 1:
+                    case 1:
                         // Read request: receive the remote file.
-                        this.remotePort = (int) 0;
+                        this.remotePort = 0;
                         // Without a local file name, each block is handed to the data event as a
                         // copy instead of being written.
                         if (this.localFileName.Length() > 0) {
                             try {
                                 output = new WriteFileStream(StringValue.ToNativeString(this.localFileName));
                             } catch (System.IO.IOException) {
-                                throw new CoreException((int) 8127);
+                                throw new CoreException(8127);
                             }
                         }
 
                         // The reply to a read request is data block 1. OnReceive only accepts a
                         // packet whose block number equals blockNumber.
-                        this.blockNumber = (int) 1;
+                        this.blockNumber = 1;
                         this.SendRequest(OpRead);
                         // SendRequest throws on an error packet; any other unexpected opcode ends
                         // here with 123.
                         if (this.lastOpcode != OpData) {
-                            throw new CoreException((int) 123);
+                            throw new CoreException(123);
                         }
 
                         this.RaiseStarted();
@@ -234,36 +234,36 @@ namespace nsoftware.core {
                          ; ) {
                             // Overall limit: Timeout is read as whole seconds counted from
                             // startTime (0: no limit). Once it is exceeded the transfer fails with 201.
-                            if (this.startTime != 0 && this.startTime + this.Timeout * 1000 - SystemHelper.CurrentTimeMillis() <= (int) 0) {
-                                throw new CoreException((int) 201);
+                            if (this.startTime != 0 && this.startTime + this.Timeout * 1000 - SystemHelper.CurrentTimeMillis() <= 0) {
+                                throw new CoreException(201);
                             }
 
                             if (output != null) {
                                 try {
                                     // Payload size is the packet length minus the 4-byte header,
                                     // from 0 to 512.
-                                    count = this.receiveLength - (int) 4;
-                                    output.Write(this.receiveBuffer, (int) 4, count);
+                                    count = this.receiveLength - 4;
+                                    output.Write(this.receiveBuffer, 4, count);
                                     // When writing to a file, the data event receives an empty
                                     // array rather than the bytes.
                                     chunk = ComponentBase.EmptyBytes;
                                 }
                                 catch (System.IO.IOException) {
-                                    throw new CoreException((int) 128);
+                                    throw new CoreException(128);
                                 }
                             }
                             else {
-                                count = this.receiveLength - (int) 4;
+                                count = this.receiveLength - 4;
                                 chunk = new byte[count];
-                                SystemHelper.CopyArray(this.receiveBuffer, (int) 4, chunk, (int) 0, chunk.Length);
+                                SystemHelper.CopyArray(this.receiveBuffer, 4, chunk, 0, chunk.Length);
                             }
 
                             // Running total, since every earlier block is a full 512 bytes: block
                             // 3 with 100 bytes gives 2 * 512 + 100 = 1124.
-                            this.RaiseData((this.blockNumber - 1) * (int) 512 + count, chunk);
+                            this.RaiseData((this.blockNumber - 1) * 512 + count, chunk);
                             // A block shorter than 512, including an empty one, ends the transfer.
                             // So a file whose size is a multiple of 512 ends with an empty block.
-                            if (count < (int) 512) {
+                            if (count < 512) {
                                 // Last block: acknowledge without waiting.
                                 this.SendAck(!WaitForAck);
                                 break;
@@ -274,7 +274,7 @@ namespace nsoftware.core {
                                 // that block arrives.
                                 this.SendAck(WaitForAck);
                                 if (this.lastOpcode != OpData) {
-                                    throw new CoreException((int) 123);
+                                    throw new CoreException(123);
                                 }
                             }
 
@@ -282,26 +282,26 @@ namespace nsoftware.core {
                         // end data receive loop
                         this.RaiseCompleted();
                         break;
-                    case (int) 2:
+                    case 2:
                         // Write request: send the local file.
                         if (this.localFileName.Length() == 0) {
-                            throw new CoreException((int) 126);
+                            throw new CoreException(126);
                         }
 
-                        this.remotePort = (int) 0;
+                        this.remotePort = 0;
                         try {
                             input = new ReadFileStream(StringValue.ToNativeString(this.localFileName));
                         } catch (System.IO.IOException) {
-                            throw new CoreException((int) 8127);
+                            throw new CoreException(8127);
                         }
 
                         // The server acknowledges a write request with ACK block 0, which
                         // OnReceive matches against blockNumber.
-                        this.blockNumber = (int) 0;
+                        this.blockNumber = 0;
                         this.SendRequest(OpWrite);
                         // Both the opcode and block 0 must match, else 125.
-                        if (this.lastOpcode != OpAck || (int) ((this.receiveBuffer[2] << 8) + this.receiveBuffer[3]) != (int) 0) {
-                            throw new CoreException((int) 125);
+                        if (this.lastOpcode != OpAck || (int) ((this.receiveBuffer[2] << 8) + this.receiveBuffer[3]) != 0) {
+                            throw new CoreException(125);
                         }
 
                         this.RaiseStarted();
@@ -310,11 +310,11 @@ namespace nsoftware.core {
                         // -1 forces the first pass. The loop ends after a block shorter than 512
                         // bytes (0 bytes for a multiple of 512) has been sent and acknowledged.
                         read = -1;
-                        this.blockNumber = (int) 1;
+                        this.blockNumber = 1;
                         // begin data send loop
-                        while (read == -1 || read == (int) 512) {
-                            if (this.startTime != 0 && this.startTime + this.Timeout * 1000 - SystemHelper.CurrentTimeMillis() <= (int) 0) {
-                                throw new CoreException((int) 201);
+                        while (read == -1 || read == 512) {
+                            if (this.startTime != 0 && this.startTime + this.Timeout * 1000 - SystemHelper.CurrentTimeMillis() <= 0) {
+                                throw new CoreException(201);
                             }
 
                             // The block number is big-endian in bytes 2 and 3; for example, 300
@@ -322,28 +322,28 @@ namespace nsoftware.core {
                             this.sendBuffer[2] = (byte) (this.blockNumber / 256);
                             this.sendBuffer[3] = (byte) (this.blockNumber % 256);
                             try {
-                                read = input.Read(this.sendBuffer, (int) 4, (int) 512);
+                                read = input.Read(this.sendBuffer, 4, 512);
                             } catch (System.IO.IOException) {
-                                throw new CoreException((int) 129);
+                                throw new CoreException(129);
                             }
 
                             // An end-of-stream result of -1 is sent as an empty block so the loop
                             // can end.
                             if (read == -1) {
-                                read = (int) 0;
+                                read = 0;
                             }
 
-                            this.sendLength = (int) 4 + read;
+                            this.sendLength = 4 + read;
                             // Sends the block and resends it until the ACK carrying the same block
                             // number arrives.
                             this.WaitForPacket(WaitForAck);
                             if (this.lastOpcode != OpAck) {
-                                throw new CoreException((int) 125);
+                                throw new CoreException(125);
                             }
 
                             block = new byte[read];
-                            SystemHelper.CopyArray(this.sendBuffer, (int) 4, block, (int) 0, block.Length);
-                            this.RaiseData((this.blockNumber - 1) * (int) 512 + read, block);
+                            SystemHelper.CopyArray(this.sendBuffer, 4, block, 0, block.Length);
+                            this.RaiseData((this.blockNumber - 1) * 512 + read, block);
                             this.blockNumber++;
                         }
                         // end data send loop
@@ -359,7 +359,7 @@ namespace nsoftware.core {
                             output.Close();
                         }
                         catch (System.IO.IOException) {
-                            throw new CoreException((int) 128);
+                            throw new CoreException(128);
                         }
                     }
 
@@ -400,24 +400,24 @@ namespace nsoftware.core {
         /// first, because the reply is matched against it.
         /// </summary>
         internal void SendRequest(byte opcode) {
-                this.sendLength = (int) 0;
+                this.sendLength = 0;
                 byte[] nameBytes, modeBytes;
                 int errorCode;
                 this.sendBuffer[this.sendLength++] = 0;
                 this.sendBuffer[this.sendLength++] = opcode;
                 nameBytes = MimeHeaderCodec.ToDefaultBytes(this.remoteFileName);
-                SystemHelper.CopyArray(nameBytes, (int) 0, this.sendBuffer, this.sendLength, nameBytes.Length);
+                SystemHelper.CopyArray(nameBytes, 0, this.sendBuffer, this.sendLength, nameBytes.Length);
                 this.sendLength += nameBytes.Length;
                 this.sendBuffer[this.sendLength++] = (byte) 0;
                 modeBytes = MimeHeaderCodec.ToDefaultBytes(StringValue.FromText("octet"));
-                SystemHelper.CopyArray(modeBytes, (int) 0, this.sendBuffer, this.sendLength, modeBytes.Length);
+                SystemHelper.CopyArray(modeBytes, 0, this.sendBuffer, this.sendLength, modeBytes.Length);
                 this.sendLength += modeBytes.Length;
                 this.sendBuffer[this.sendLength++] = (byte) 0;
                 this.WaitForPacket(WaitForAck);
                 if (this.lastOpcode == OpError) {
                     // it's an error message
-                    errorCode = ((this.receiveBuffer[2] & (int) 255) << (int) 8) + (this.receiveBuffer[3] & (int) 255);
-                    throw new CoreException((int) 124, StringValue.Concat(StringValue.Concat(StringValue.FromText("Code: [" + errorCode + "] "), MimeHeaderCodec.ToAsciiStringRange(this.receiveBuffer, (int) 4, this.receiveLength - (int) 4)), StringValue.FromText(".")));
+                    errorCode = ((this.receiveBuffer[2] & 255) << 8) + (this.receiveBuffer[3] & 255);
+                    throw new CoreException(124, StringValue.Concat(StringValue.Concat(StringValue.FromText("Code: [" + errorCode + "] "), MimeHeaderCodec.ToAsciiStringRange(this.receiveBuffer, 4, this.receiveLength - 4)), StringValue.FromText(".")));
                 }
             }
 
@@ -426,7 +426,7 @@ namespace nsoftware.core {
         /// expected next.
         /// </summary>
         internal void SendAck(bool wait) {
-                this.sendLength = (int) 0;
+                this.sendLength = 0;
                 int errorCode;
                 this.sendBuffer[this.sendLength++] = 0;
                 this.sendBuffer[this.sendLength++] = OpAck;
@@ -439,8 +439,8 @@ namespace nsoftware.core {
                 }
                 else if (this.lastOpcode == OpError) {
                     // It's an error message
-                    errorCode = ((this.receiveBuffer[2] & (int) 255) << (int) 8) + (this.receiveBuffer[3] & (int) 255);
-                    throw new CoreException((int) 124, StringValue.Concat(StringValue.Concat(StringValue.FromText("Code: [" + errorCode + "] "), MimeHeaderCodec.ToAsciiStringRange(this.receiveBuffer, (int) 4, this.receiveLength - (int) 4)), StringValue.FromText(".")));
+                    errorCode = ((this.receiveBuffer[2] & 255) << 8) + (this.receiveBuffer[3] & 255);
+                    throw new CoreException(124, StringValue.Concat(StringValue.Concat(StringValue.FromText("Code: [" + errorCode + "] "), MimeHeaderCodec.ToAsciiStringRange(this.receiveBuffer, 4, this.receiveLength - 4)), StringValue.FromText(".")));
                 }
             }
 
@@ -455,7 +455,7 @@ namespace nsoftware.core {
                     // Cleared before sending so a flag left from the previous exchange cannot end
                     // this wait.
                     this.packetReceived = false;
-                    this.SendTo(this.sendBuffer, (int) 0, this.sendLength);
+                    this.SendTo(this.sendBuffer, 0, this.sendLength);
                     // Send the request.
                     this.SetReceiveReady(true);
                     if (!wait) {
@@ -467,7 +467,7 @@ namespace nsoftware.core {
                     long deadline = SystemHelper.CurrentTimeMillis() + this.timeout * 1000;
                     int attemptsLeft = this.retries;
                     // while not received yet and we have attempts left
-                    while (!this.packetReceived && attemptsLeft > (int) 0) {
+                    while (!this.packetReceived && attemptsLeft > 0) {
                         // A cancel or error recorded on another thread ends the wait at once.
                         if (this.PendingError != null) {
                             throw this.PendingError;
@@ -475,14 +475,14 @@ namespace nsoftware.core {
 
                         ThreadLockHelper.AcquireLock(this.LockObject);
                         try {
-                            this.ReportProgress(this.timeout * (int) 1000 + 1);
+                            this.ReportProgress(this.timeout * 1000 + 1);
                         }
                         finally {
                             ThreadLockHelper.ReleaseLock(this.LockObject);
                         }
 
                         if (SystemHelper.CurrentTimeMillis() >= deadline) {
-                            this.SendTo(this.sendBuffer, (int) 0, this.sendLength);
+                            this.SendTo(this.sendBuffer, 0, this.sendLength);
                             deadline = SystemHelper.CurrentTimeMillis() + this.timeout * 1000;
                             attemptsLeft--;
                         }
@@ -490,7 +490,7 @@ namespace nsoftware.core {
                     }
                     // packet received or attempts completed
                     if (!this.packetReceived) {
-                        throw new CoreException((int) 201);
+                        throw new CoreException(201);
                     }
 
                     return;
@@ -512,8 +512,8 @@ namespace nsoftware.core {
                 }
 
                 // Reported through the error event only; the transfer keeps waiting.
-                if (data.Length > (int) 512 + (int) 4) {
-                    this.OnError(new CoreException((int) 122, StringValue.FromText("Packet too large.")));
+                if (data.Length > 512 + 4) {
+                    this.OnError(new CoreException(122, StringValue.FromText("Packet too large.")));
                     return;
                 }
 
@@ -536,8 +536,8 @@ namespace nsoftware.core {
                 }
 
                 this.receiveLength = data.Length;
-                SystemHelper.CopyArray(data, (int) 0, this.receiveBuffer, (int) 0, this.receiveLength);
-                this.lastOpcode = ((this.receiveBuffer[0] & 255) << (int) 8) + (this.receiveBuffer[1] & 255);
+                SystemHelper.CopyArray(data, 0, this.receiveBuffer, 0, this.receiveLength);
+                this.lastOpcode = ((this.receiveBuffer[0] & 255) << 8) + (this.receiveBuffer[1] & 255);
                 // An error packet, or a packet whose bytes 2 and 3 equal blockNumber, is the awaited
                 // reply. A packet with another number still overwrites receiveBuffer and lastOpcode
                 // but leaves the wait running.

@@ -26,7 +26,7 @@ namespace nsoftware.core.Interop
 			if (length > Data.Length)
 			{
 				byte[] grown = new byte[length];
-				System.Array.Copy((System.Array) Data, 0, (System.Array) grown, 0, Used);
+				System.Array.Copy(Data, 0, grown, 0, Used);
 				Data = grown;
 				Capacity = length;
 			}
@@ -127,7 +127,7 @@ namespace nsoftware.core.Interop
 		public virtual byte[] ToArray()
 		{
 			byte[] result = new byte[Used];
-			System.Array.Copy((System.Array) Data, 0, (System.Array) result, 0, Used);
+			System.Array.Copy(Data, 0, result, 0, Used);
             return result;
 		}
         public StringValue ToByteString()

@@ -28,7 +28,7 @@ namespace nsoftware.core.Interop
 				{
 					length = chars.Length - position;
 				}
-				System.Array.Copy((System.Array) chars, position, (System.Array) buffer, offset, length);
+				System.Array.Copy(chars, position, buffer, offset, length);
 				position += length;
                 count = length;
 			}

@@ -35,7 +35,7 @@ namespace nsoftware.core.Interop
 			else
 			{
 				delimiter = new byte[value.Length];
-				System.Array.Copy((System.Array) value, 0, (System.Array) delimiter, 0, value.Length);
+				System.Array.Copy(value, 0, delimiter, 0, value.Length);
 			}
 		}
         public byte[] GetDelimiter()
@@ -48,7 +48,7 @@ namespace nsoftware.core.Interop
 			else
 			{
                 copy = new byte[delimiter.Length];
-				System.Array.Copy((System.Array) delimiter, 0, (System.Array) copy, 0, delimiter.Length);
+				System.Array.Copy(delimiter, 0, copy, 0, delimiter.Length);
 				result = copy;
 			}
             return result;
@@ -111,12 +111,12 @@ namespace nsoftware.core.Interop
 			// an empty second copy, and Used wraps to 0.
 			if (Used + length < Capacity)
 			{
-				System.Array.Copy((System.Array) data, offset, (System.Array) Data, Used, length);
+				System.Array.Copy(data, offset, Data, Used, length);
 			}
 			else
 			{
-				System.Array.Copy((System.Array) data, offset, (System.Array) Data, Used, Capacity - Used);
-				System.Array.Copy((System.Array) data, offset + (Capacity - Used), (System.Array) Data, 0, length - (Capacity - Used));
+				System.Array.Copy(data, offset, Data, Used, Capacity - Used);
+				System.Array.Copy(data, offset + (Capacity - Used), Data, 0, length - (Capacity - Used));
 			}
 			Used = (Used + length) % Capacity;
 			isEmpty = false;
@@ -255,12 +255,12 @@ namespace nsoftware.core.Interop
 				range = new byte[length];
 				if (start < end)
 				{
-					System.Array.Copy((System.Array) Data, start, (System.Array) range, 0, length);
+					System.Array.Copy(Data, start, range, 0, length);
 				}
 				else
 				{
-					System.Array.Copy((System.Array) Data, start, (System.Array) range, 0, Capacity - start);
-					System.Array.Copy((System.Array) Data, 0, (System.Array) range, Capacity - start, end);
+					System.Array.Copy(Data, start, range, 0, Capacity - start);
+					System.Array.Copy(Data, 0, range, Capacity - start, end);
 				}
 				result = range;
 			}
