@@ -48,8 +48,7 @@ Module Module1
             CurrentPrice = Convert.ToInt32(SymbolReader.ReadLine())
             SymbolReader.Close()
         Catch ex As IOException
-            Dim e As IOException = ex
-            MsgBox(e.Message + ". Please exit Pocket Stock Monitor and soft-reset the Pocket PC.", MsgBoxStyle.Information, "File Error...")
+            MsgBox(ex.Message + ". Please exit Pocket Stock Monitor and soft-reset the Pocket PC.", MsgBoxStyle.Information, "File Error...")
         End Try
         Try
             ' A failed or short settings read leaves the symbol empty, so no fetch happens.
