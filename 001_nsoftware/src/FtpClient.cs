@@ -861,7 +861,7 @@ namespace nsoftware
 
 							if( PendingError != null ) {
 
-								if( PendingError.b() == 201 ) {
+								if( PendingError.GetCode() == 201 ) {
 									try {
 										((SocksClient)this).StartConnection( false, 0L );
 									}
@@ -886,7 +886,7 @@ namespace nsoftware
 					// Once an error is pending, events are no longer passed to the host; the same
 					// rule holds for every callback below.
 					if( PendingError == null && eventSink != null ) {
-						eventSink.b( direction, message );
+						eventSink.OnPITrail( direction, message );
 					}
 				}
 				finally {
@@ -898,7 +898,7 @@ namespace nsoftware
 				nsoftware.core.Interop.ThreadLockHelper.AcquireLock( LockObject );
 				try {
 					if( PendingError == null && eventSink != null ) {
-						eventSink.b();
+						eventSink.OnStartTransfer();
 					}
 				}
 				finally {
@@ -908,7 +908,7 @@ namespace nsoftware
 
 			public override void OnPacket( int count, byte[] data ) {
 				if( PendingError == null && eventSink != null ) {
-					eventSink.a( count, data );
+					eventSink.OnTransfer( count, data );
 				}
 			}
 
@@ -916,7 +916,7 @@ namespace nsoftware
 				nsoftware.core.Interop.ThreadLockHelper.AcquireLock( LockObject );
 				try {
 					if( PendingError == null && eventSink != null ) {
-						eventSink.a();
+						eventSink.OnEndTransfer();
 					}
 				}
 				finally {
@@ -926,18 +926,18 @@ namespace nsoftware
 
 			public virtual void OnListEntry( nsoftware.core.Interop.StringValue dirEntry, nsoftware.core.Interop.StringValue fileName, bool isDir, int fileSize, nsoftware.core.Interop.StringValue fileTime ) {
 				if( PendingError == null && eventSink != null ) {
-					eventSink.a( dirEntry, fileName, isDir, fileSize, fileTime );
+					eventSink.OnDirList( dirEntry, fileName, isDir, fileSize, fileTime );
 				}
 			}
 
 			public override void NotifyError( CoreException error ) {
 				if( PendingError == null && eventSink != null ) {
 					if( error != null ) {
-						eventSink.a( error.b(), error.c() );
+						eventSink.OnError( error.GetCode(), error.GetDescription() );
 					}
 					else {
 						// A null error is reported to the host as code 0 with "OK".
-						eventSink.a( 0, nsoftware.core.Interop.StringValue.FromText("OK") );
+						eventSink.OnError( 0, nsoftware.core.Interop.StringValue.FromText("OK") );
 					}
 				}
 			}

@@ -343,7 +343,7 @@ class MxLookup : UdpSocket {
         }
         if (listener != null)
         {
-            listener.a(id, domain, host, preference, ttl, code, description);
+            listener.OnResponse(id, domain, host, preference, ttl, code, description);
         }
     }
     
@@ -351,7 +351,7 @@ class MxLookup : UdpSocket {
         pendingId = 0;
         if (listener != null)
         {
-            listener.a(error.b(), error.c());
+            listener.OnError(error.GetCode(), error.GetDescription());
         }
     }
 }

@@ -147,7 +147,7 @@ class TimeClient : UdpSocket {
     public override void OnError(CoreException error) {
         if (errorListener != null)
         {
-            errorListener.a(error.b(), error.c());
+            errorListener.OnError(error.GetCode(), error.GetDescription());
         }
     }
     

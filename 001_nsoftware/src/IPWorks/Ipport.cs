@@ -105,11 +105,9 @@ namespace nsoftware.IPWorks {
 		}
 
 		/// <summary>
-		/// The IIpportEvents overloads map to events by signature. a(int, StringValue) raises
-		/// OnConnected, a(byte[], bool) raises OnDataIn, b raises OnDisconnected, c raises OnError
-		/// and a() raises OnReadyToSend. Renaming one means matching the interface.
+		/// Each IIpportEvents member raises the event of its name.
 		/// </summary>
-		void nsoftware.core.IIpportEvents.a(int statusCode, nsoftware.core.Interop.StringValue description) {
+		void nsoftware.core.IIpportEvents.OnConnected(int statusCode, nsoftware.core.Interop.StringValue description) {
 			if (connectedHandler != null) {
 				IpportConnectedEventArgs e = new IpportConnectedEventArgs();
 					e._StatusCode = statusCode;
@@ -121,7 +119,7 @@ namespace nsoftware.IPWorks {
 		/// This method stores text in the args as passed, without copying it. The EOL flag goes
 		/// through as the core supplied it.
 		/// </summary>
-		void nsoftware.core.IIpportEvents.a(byte[] text, bool EOL) {
+		void nsoftware.core.IIpportEvents.OnDataIn(byte[] text, bool EOL) {
 			if (dataInHandler != null) {
 				IpportDataInEventArgs e = new IpportDataInEventArgs();
 					e._TextB = text;
@@ -129,7 +127,7 @@ namespace nsoftware.IPWorks {
 				dataInHandler(this, e);
 			}
 		}
-		void nsoftware.core.IIpportEvents.b(int statusCode, nsoftware.core.Interop.StringValue description) {
+		void nsoftware.core.IIpportEvents.OnDisconnected(int statusCode, nsoftware.core.Interop.StringValue description) {
 			if (disconnectedHandler != null) {
 				IpportDisconnectedEventArgs e = new IpportDisconnectedEventArgs();
 					e._StatusCode = statusCode;
@@ -137,7 +135,7 @@ namespace nsoftware.IPWorks {
 				disconnectedHandler(this, e);
 			}
 		}
-		void nsoftware.core.IIpportEvents.c(int errorCode, nsoftware.core.Interop.StringValue description) {
+		void nsoftware.core.IIpportEvents.OnError(int errorCode, nsoftware.core.Interop.StringValue description) {
 			if (errorHandler != null) {
 				IpportErrorEventArgs e = new IpportErrorEventArgs();
 					e._ErrorCode = errorCode;
@@ -149,7 +147,7 @@ namespace nsoftware.IPWorks {
 		/// OnReadyToSend carries an args object with no data, and a new one is created for each
 		/// raise.
 		/// </summary>
-		void nsoftware.core.IIpportEvents.a() {
+		void nsoftware.core.IIpportEvents.OnReadyToSend() {
 			if (readyToSendHandler != null) {
 				IpportReadyToSendEventArgs e = new IpportReadyToSendEventArgs();
 				readyToSendHandler(this, e);

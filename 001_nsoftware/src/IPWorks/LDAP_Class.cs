@@ -73,7 +73,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	/// Event args are built only when a handler is attached, so with no subscriber the description
 	/// is never converted to a native string.
 	/// </summary>
-	void nsoftware.core.ILdapEvents.a(int errorCode, nsoftware.core.Interop.StringValue description) {
+	void nsoftware.core.ILdapEvents.OnError(int errorCode, nsoftware.core.Interop.StringValue description) {
 		if (onError != null) {
 			LdapErrorEventArgs e = new LdapErrorEventArgs();
 			e._ErrorCode = errorCode;
@@ -93,7 +93,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	/// Each call fills a fresh args object, so a handler can keep the args after it returns without
 	/// later results overwriting them.
 	/// </summary>
-	void nsoftware.core.ILdapEvents.a(int messageId, nsoftware.core.Interop.StringValue DN, int resultCode, nsoftware.core.Interop.StringValue description) {
+	void nsoftware.core.ILdapEvents.OnResult(int messageId, nsoftware.core.Interop.StringValue DN, int resultCode, nsoftware.core.Interop.StringValue description) {
 		if (onResult != null) {
 			LdapResultEventArgs e = new LdapResultEventArgs();
 			e._MessageId = messageId;
@@ -115,7 +115,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	/// This event has the same shape as the OnResult callback above but its own handler list, so subscribing only to
 	/// OnResult does not observe search completion.
 	/// </summary>
-	void nsoftware.core.ILdapEvents.b(int messageId, nsoftware.core.Interop.StringValue DN, int resultCode, nsoftware.core.Interop.StringValue description) {
+	void nsoftware.core.ILdapEvents.OnSearchComplete(int messageId, nsoftware.core.Interop.StringValue DN, int resultCode, nsoftware.core.Interop.StringValue description) {
 		if (onSearchComplete != null) {
 			LdapSearchCompleteEventArgs e = new LdapSearchCompleteEventArgs();
 			e._MessageId = messageId;
@@ -136,7 +136,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	/// <summary>
 	/// Carries only the message id and the entry's DN.
 	/// </summary>
-	void nsoftware.core.ILdapEvents.b(int messageId, nsoftware.core.Interop.StringValue DN) {
+	void nsoftware.core.ILdapEvents.OnSearchResult(int messageId, nsoftware.core.Interop.StringValue DN) {
 		if (onSearchResult != null) {
 			LdapSearchResultEventArgs e = new LdapSearchResultEventArgs();
 			e._MessageId = messageId;

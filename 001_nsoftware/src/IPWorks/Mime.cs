@@ -80,7 +80,7 @@ namespace nsoftware.IPWorks {
 		/// Called by the core with the percentage. An args object is built only when someone is
 		/// subscribed, and the handlers run on the calling thread.
 		/// </summary>
-		void nsoftware.core.ProgressHandler.a(int percentDone) {
+		void nsoftware.core.ProgressHandler.OnProgress(int percentDone) {
 			if (progressHandler != null) {
 				MimeProgressEventArgs args = new MimeProgressEventArgs();
 				args._PercentDone = percentDone;

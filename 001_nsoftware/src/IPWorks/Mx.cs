@@ -64,7 +64,7 @@ namespace nsoftware.IPWorks {
 		/// <summary>
 		/// Error callback from the core. Nothing is allocated when OnError has no subscriber.
 		/// </summary>
-		void nsoftware.core.IDnsListener.a(int errorCode, nsoftware.core.Interop.StringValue description) {
+		void nsoftware.core.IDnsListener.OnError(int errorCode, nsoftware.core.Interop.StringValue description) {
 			if (errorHandler != null) {
 				MxErrorEventArgs args = new MxErrorEventArgs();
 				args._ErrorCode = errorCode;
@@ -76,7 +76,7 @@ namespace nsoftware.IPWorks {
 		/// <summary>
 		/// Response callback. Each call raises OnResponse once with that call's values.
 		/// </summary>
-		void nsoftware.core.IDnsListener.a(int requestId, nsoftware.core.Interop.StringValue domain, nsoftware.core.Interop.StringValue mailServer, int precedence, int timeToLive, int statusCode, nsoftware.core.Interop.StringValue description) {
+		void nsoftware.core.IDnsListener.OnResponse(int requestId, nsoftware.core.Interop.StringValue domain, nsoftware.core.Interop.StringValue mailServer, int precedence, int timeToLive, int statusCode, nsoftware.core.Interop.StringValue description) {
 			if (responseHandler != null) {
 				MxResponseEventArgs args = new MxResponseEventArgs();
 				args._RequestId = requestId;

@@ -52,7 +52,7 @@ namespace nsoftware.IPWorks {
 		/// Nothing is allocated when OnError has no subscriber; the handlers run on the calling
 		/// thread.
 		/// </summary>
-		void nsoftware.core.IErrorListener.a(int errorCode, nsoftware.core.Interop.StringValue description) {
+		void nsoftware.core.IErrorListener.OnError(int errorCode, nsoftware.core.Interop.StringValue description) {
 			if (errorHandler != null) {
 				NetclockErrorEventArgs args = new NetclockErrorEventArgs();
 				args._ErrorCode = errorCode;

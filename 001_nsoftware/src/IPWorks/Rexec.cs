@@ -244,7 +244,7 @@ public sealed partial class Rexec : Component
   /// The relay calls this. The event args are built only when a handler is attached; with none, the
   /// notification is dropped without effect.
   /// </summary>
-  void nsoftware.core.IRexecEvents.a(int statusCode, nsoftware.core.Interop.StringValue description) {
+  void nsoftware.core.IRexecEvents.OnConnected(int statusCode, nsoftware.core.Interop.StringValue description) {
     if (onConnected != null) {
       RexecConnectedEventArgs e = new RexecConnectedEventArgs();
       e._StatusCode = statusCode;
@@ -255,7 +255,7 @@ public sealed partial class Rexec : Component
     }
   }
 
-  void nsoftware.core.IRexecEvents.b(int statusCode, nsoftware.core.Interop.StringValue description) {
+  void nsoftware.core.IRexecEvents.OnDisconnected(int statusCode, nsoftware.core.Interop.StringValue description) {
     if (onDisconnected != null) {
       RexecDisconnectedEventArgs e = new RexecDisconnectedEventArgs();
       e._StatusCode = statusCode;
@@ -264,7 +264,7 @@ public sealed partial class Rexec : Component
     }
   }
 
-  void nsoftware.core.IRexecEvents.c(int errorCode, nsoftware.core.Interop.StringValue description) {
+  void nsoftware.core.IRexecEvents.OnError(int errorCode, nsoftware.core.Interop.StringValue description) {
     if (onError != null) {
       RexecErrorEventArgs e = new RexecErrorEventArgs();
       e._ErrorCode = errorCode;
@@ -277,7 +277,7 @@ public sealed partial class Rexec : Component
   /// The byte array is stored as given and shared by every handler through the same args object, so
   /// a handler that changes it alters what later handlers see.
   /// </summary>
-  void nsoftware.core.IRexecEvents.a(byte[] text, bool EOL) {
+  void nsoftware.core.IRexecEvents.OnStderr(byte[] text, bool EOL) {
     if (onStderr != null) {
       RexecStderrEventArgs e = new RexecStderrEventArgs();
       e._TextB = text;
@@ -290,7 +290,7 @@ public sealed partial class Rexec : Component
   /// This follows the same rule as the OnStderr callback above: nothing is built when OnStdout has no handler, and
   /// all handlers share one args instance and one array.
   /// </summary>
-  void nsoftware.core.IRexecEvents.b(byte[] text, bool EOL) {
+  void nsoftware.core.IRexecEvents.OnStdout(byte[] text, bool EOL) {
     if (onStdout != null) {
       RexecStdoutEventArgs e = new RexecStdoutEventArgs();
       e._TextB = text;

@@ -244,7 +244,7 @@ public sealed partial class Rshell : Component
   /// The relay calls this. The event args are built only when a handler is attached; with none, the
   /// notification is dropped without effect.
   /// </summary>
-  void nsoftware.core.IRshellEvents.a(int statusCode, nsoftware.core.Interop.StringValue description) {
+  void nsoftware.core.IRshellEvents.OnConnected(int statusCode, nsoftware.core.Interop.StringValue description) {
     if (onConnected != null) {
       RshellConnectedEventArgs e = new RshellConnectedEventArgs();
       e._StatusCode = statusCode;
@@ -255,7 +255,7 @@ public sealed partial class Rshell : Component
     }
   }
 
-  void nsoftware.core.IRshellEvents.b(int statusCode, nsoftware.core.Interop.StringValue description) {
+  void nsoftware.core.IRshellEvents.OnDisconnected(int statusCode, nsoftware.core.Interop.StringValue description) {
     if (onDisconnected != null) {
       RshellDisconnectedEventArgs e = new RshellDisconnectedEventArgs();
       e._StatusCode = statusCode;
@@ -264,7 +264,7 @@ public sealed partial class Rshell : Component
     }
   }
 
-  void nsoftware.core.IRshellEvents.c(int errorCode, nsoftware.core.Interop.StringValue description) {
+  void nsoftware.core.IRshellEvents.OnError(int errorCode, nsoftware.core.Interop.StringValue description) {
     if (onError != null) {
       RshellErrorEventArgs e = new RshellErrorEventArgs();
       e._ErrorCode = errorCode;
@@ -277,7 +277,7 @@ public sealed partial class Rshell : Component
   /// The byte array is stored as given and shared by every handler through the same args object, so
   /// a handler that changes it alters what later handlers see.
   /// </summary>
-  void nsoftware.core.IRshellEvents.a(byte[] text, bool EOL) {
+  void nsoftware.core.IRshellEvents.OnStderr(byte[] text, bool EOL) {
     if (onStderr != null) {
       RshellStderrEventArgs e = new RshellStderrEventArgs();
       e._TextB = text;
@@ -290,7 +290,7 @@ public sealed partial class Rshell : Component
   /// This follows the same rule as the OnStderr callback above: nothing is built when OnStdout has no handler, and
   /// all handlers share one args instance and one array.
   /// </summary>
-  void nsoftware.core.IRshellEvents.b(byte[] text, bool EOL) {
+  void nsoftware.core.IRshellEvents.OnStdout(byte[] text, bool EOL) {
     if (onStdout != null) {
       RshellStdoutEventArgs e = new RshellStdoutEventArgs();
       e._TextB = text;

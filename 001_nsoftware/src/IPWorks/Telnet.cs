@@ -32,7 +32,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
   /// Every listener callback returns early when no handler is attached, so no event arguments are built
   /// for events nobody observes.
   /// </summary>
-  void IDecoderListener.a(int commandCode) {
+  void IDecoderListener.OnCommand(int commandCode) {
     if (OnCommand == null) {
       return;
     }
@@ -44,7 +44,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
     OnCommand.Invoke(this, e);
   }
 
-  void IDecoderListener.a(int statusCode, StringValue description) {
+  void IDecoderListener.OnConnected(int statusCode, StringValue description) {
     if (OnConnected == null) {
       return;
     }
@@ -56,7 +56,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
     OnConnected.Invoke(this, e);
   }
 
-  void IDecoderListener.a(byte[] text) {
+  void IDecoderListener.OnDataIn(byte[] text) {
     if (OnDataIn == null) {
       return;
     }
@@ -68,7 +68,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
     OnDataIn.Invoke(this, e);
   }
 
-  void IDecoderListener.b(int statusCode, StringValue description) {
+  void IDecoderListener.OnDisconnected(int statusCode, StringValue description) {
     if (OnDisconnected == null) {
       return;
     }
@@ -79,7 +79,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
     OnDisconnected.Invoke(this, e);
   }
 
-  void IDecoderListener.b(int optionCode) {
+  void IDecoderListener.OnDo(int optionCode) {
     if (OnDo == null) {
       return;
     }
@@ -89,7 +89,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
     OnDo.Invoke(this, e);
   }
 
-  void IDecoderListener.c(int optionCode) {
+  void IDecoderListener.OnDont(int optionCode) {
     if (OnDont == null) {
       return;
     }
@@ -99,7 +99,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
     OnDont.Invoke(this, e);
   }
 
-  void IDecoderListener.c(int errorCode, StringValue description) {
+  void IDecoderListener.OnError(int errorCode, StringValue description) {
     if (OnError == null) {
       return;
     }
@@ -110,7 +110,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
     OnError.Invoke(this, e);
   }
 
-  void IDecoderListener.a() {
+  void IDecoderListener.OnReadyToSend() {
     if (OnReadyToSend == null) {
       return;
     }
@@ -119,7 +119,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
     OnReadyToSend.Invoke(this, e);
   }
 
-  void IDecoderListener.b(byte[] subOption) {
+  void IDecoderListener.OnSubOption(byte[] subOption) {
     if (OnSubOption == null) {
       return;
     }
@@ -130,7 +130,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
     OnSubOption.Invoke(this, e);
   }
 
-  void IDecoderListener.d(int optionCode) {
+  void IDecoderListener.OnWill(int optionCode) {
     if (OnWill == null) {
       return;
     }
@@ -140,7 +140,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
     OnWill.Invoke(this, e);
   }
 
-  void IDecoderListener.e(int optionCode) {
+  void IDecoderListener.OnWont(int optionCode) {
     if (OnWont == null) {
       return;
     }

@@ -27,7 +27,7 @@ namespace nsoftware.IPWorks
    /// Callback from the uploader. The event-args object and its strings are built only when a
    /// handler is attached, so with no subscribers no conversion work is done.
    /// </summary>
-   void nsoftware.core.IUploadEventSink.a(int statusCode, nsoftware.core.Interop.StringValue description)
+   void nsoftware.core.IUploadEventSink.OnConnected(int statusCode, nsoftware.core.Interop.StringValue description)
    {
 
      if (onConnected != null)
@@ -42,7 +42,7 @@ namespace nsoftware.IPWorks
    }
 
 
-   void nsoftware.core.IUploadEventSink.b(int statusCode, nsoftware.core.Interop.StringValue description)
+   void nsoftware.core.IUploadEventSink.OnDisconnected(int statusCode, nsoftware.core.Interop.StringValue description)
    {
 
      if (onDisconnected != null)
@@ -60,7 +60,7 @@ namespace nsoftware.IPWorks
    /// Carries no data. The args object exists only so this handler has the same shape as the other
    /// events.
    /// </summary>
-   void nsoftware.core.IUploadEventSink.a()
+   void nsoftware.core.IUploadEventSink.OnEndTransfer()
    {
 
      if (onEndTransfer != null)
@@ -72,7 +72,7 @@ namespace nsoftware.IPWorks
    }
 
 
-   void nsoftware.core.IUploadEventSink.c(int errorCode, nsoftware.core.Interop.StringValue description)
+   void nsoftware.core.IUploadEventSink.OnError(int errorCode, nsoftware.core.Interop.StringValue description)
    {
 
      if (onError != null)
@@ -86,7 +86,7 @@ namespace nsoftware.IPWorks
    }
 
 
-   void nsoftware.core.IUploadEventSink.a(nsoftware.core.Interop.StringValue field, nsoftware.core.Interop.StringValue value)
+   void nsoftware.core.IUploadEventSink.OnHeader(nsoftware.core.Interop.StringValue field, nsoftware.core.Interop.StringValue value)
    {
 
      if (onHeader != null)
@@ -104,7 +104,7 @@ namespace nsoftware.IPWorks
    /// All five cookie strings are converted to .NET strings, and the secure flag is passed through
    /// as given.
    /// </summary>
-   void nsoftware.core.IUploadEventSink.a(nsoftware.core.Interop.StringValue name, nsoftware.core.Interop.StringValue value, nsoftware.core.Interop.StringValue expires, nsoftware.core.Interop.StringValue domain, nsoftware.core.Interop.StringValue path, bool secure)
+   void nsoftware.core.IUploadEventSink.OnSetCookie(nsoftware.core.Interop.StringValue name, nsoftware.core.Interop.StringValue value, nsoftware.core.Interop.StringValue expires, nsoftware.core.Interop.StringValue domain, nsoftware.core.Interop.StringValue path, bool secure)
    {
 
      if (onSetCookie != null)
@@ -122,7 +122,7 @@ namespace nsoftware.IPWorks
    }
 
 
-   void nsoftware.core.IUploadEventSink.b()
+   void nsoftware.core.IUploadEventSink.OnStartTransfer()
    {
 
      if (onStartTransfer != null)
@@ -138,7 +138,7 @@ namespace nsoftware.IPWorks
    /// The chunk is the same byte array the uploader passed in, stored by reference and not decoded.
    /// Handlers that want text must decode it themselves.
    /// </summary>
-   void nsoftware.core.IUploadEventSink.a(int bytesTransferred, byte[] text)
+   void nsoftware.core.IUploadEventSink.OnTransfer(int bytesTransferred, byte[] text)
    {
 
      if (onTransfer != null)
@@ -155,7 +155,7 @@ namespace nsoftware.IPWorks
    /// <summary>
    /// percentDone is forwarded as given, with no clamping to 0..100 here.
    /// </summary>
-   void nsoftware.core.IUploadEventSink.a(int percentDone)
+   void nsoftware.core.IUploadEventSink.OnUploadProgress(int percentDone)
    {
 
      if (onUploadProgress != null)

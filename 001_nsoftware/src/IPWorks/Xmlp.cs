@@ -177,7 +177,7 @@ namespace nsoftware.IPWorks
     
 
     //callback
-    void nsoftware.core.IXmlEventSink.a(byte[] text) {
+    void nsoftware.core.IXmlEventSink.OnCharacters(byte[] text) {
       // The parser's byte array is stored as is and not copied. Decoding to a string waits until a
       // handler reads Text.
       if (onCharacters != null) {
@@ -188,7 +188,7 @@ namespace nsoftware.IPWorks
     }
 
     //callback
-    void nsoftware.core.IXmlEventSink.a(nsoftware.core.Interop.StringValue text) {
+    void nsoftware.core.IXmlEventSink.OnComment(nsoftware.core.Interop.StringValue text) {
       // Raises OnComment. When no handler is attached, the comment text is never converted.
       if (onComment != null) {
         XmlpCommentEventArgs e = new XmlpCommentEventArgs();
@@ -198,7 +198,7 @@ namespace nsoftware.IPWorks
     }
 
     //callback
-    void nsoftware.core.IXmlEventSink.a(nsoftware.core.Interop.StringValue nameSpace, nsoftware.core.Interop.StringValue element, nsoftware.core.Interop.StringValue QName, bool isEmpty) {
+    void nsoftware.core.IXmlEventSink.OnEndElement(nsoftware.core.Interop.StringValue nameSpace, nsoftware.core.Interop.StringValue element, nsoftware.core.Interop.StringValue QName, bool isEmpty) {
       // Raises OnEndElement. All three names are converted before the handler runs, so the handler
       // never sees a half-filled argument.
       if (onEndElement != null) {
@@ -212,7 +212,7 @@ namespace nsoftware.IPWorks
     }
 
     //callback
-    void nsoftware.core.IXmlEventSink.b(nsoftware.core.Interop.StringValue prefix) {
+    void nsoftware.core.IXmlEventSink.OnEndPrefixMapping(nsoftware.core.Interop.StringValue prefix) {
       // Raises OnEndPrefixMapping with the prefix that goes out of scope.
       if (onEndPrefixMapping != null) {
         XmlpEndPrefixMappingEventArgs e = new XmlpEndPrefixMappingEventArgs();
@@ -222,7 +222,7 @@ namespace nsoftware.IPWorks
     }
 
     //callback
-    void nsoftware.core.IXmlEventSink.a(int errorCode, nsoftware.core.Interop.StringValue description) {
+    void nsoftware.core.IXmlEventSink.OnError(int errorCode, nsoftware.core.Interop.StringValue description) {
       // Raises OnError. The numeric code is forwarded unchanged, and only the description is
       // converted.
       if (onError != null) {
@@ -234,7 +234,7 @@ namespace nsoftware.IPWorks
     }
 
     //callback
-    void nsoftware.core.IXmlEventSink.a(nsoftware.core.Interop.StringValue entity, nsoftware.core.Interop.StringValue[] value) {
+    void nsoftware.core.IXmlEventSink.OnEvalEntity(nsoftware.core.Interop.StringValue entity, nsoftware.core.Interop.StringValue[] value) {
       // value is an in/out slot. value[0] must exist, because it is read before the handler runs
       // and overwritten after. With no handler attached, value[0] is left exactly as the parser
       // gave it.
@@ -251,7 +251,7 @@ namespace nsoftware.IPWorks
     }
 
     //callback
-    void nsoftware.core.IXmlEventSink.c(nsoftware.core.Interop.StringValue text) {
+    void nsoftware.core.IXmlEventSink.OnIgnorableWhitespace(nsoftware.core.Interop.StringValue text) {
       // Raises OnIgnorableWhitespace with the whitespace text.
       if (onIgnorableWhitespace != null) {
         XmlpIgnorableWhitespaceEventArgs e = new XmlpIgnorableWhitespaceEventArgs();
@@ -261,7 +261,7 @@ namespace nsoftware.IPWorks
     }
 
     //callback
-    void nsoftware.core.IXmlEventSink.d(nsoftware.core.Interop.StringValue text) {
+    void nsoftware.core.IXmlEventSink.OnMeta(nsoftware.core.Interop.StringValue text) {
       // Raises OnMeta.
       if (onMeta != null) {
         XmlpMetaEventArgs e = new XmlpMetaEventArgs();
@@ -271,7 +271,7 @@ namespace nsoftware.IPWorks
     }
 
     //callback
-    void nsoftware.core.IXmlEventSink.e(nsoftware.core.Interop.StringValue text) {
+    void nsoftware.core.IXmlEventSink.OnPI(nsoftware.core.Interop.StringValue text) {
       // Raises OnPI with the processing-instruction text.
       if (onPI != null) {
         XmlpPIEventArgs e = new XmlpPIEventArgs();
@@ -281,7 +281,7 @@ namespace nsoftware.IPWorks
     }
 
     //callback
-    void nsoftware.core.IXmlEventSink.a(nsoftware.core.Interop.StringValue sectionId, nsoftware.core.Interop.StringValue text) {
+    void nsoftware.core.IXmlEventSink.OnSpecialSection(nsoftware.core.Interop.StringValue sectionId, nsoftware.core.Interop.StringValue text) {
       // Raises OnSpecialSection with the section name and its body text.
       if (onSpecialSection != null) {
         XmlpSpecialSectionEventArgs e = new XmlpSpecialSectionEventArgs();
@@ -292,7 +292,7 @@ namespace nsoftware.IPWorks
     }
 
     //callback
-    void nsoftware.core.IXmlEventSink.b(nsoftware.core.Interop.StringValue nameSpace, nsoftware.core.Interop.StringValue element, nsoftware.core.Interop.StringValue QName, bool isEmpty) {
+    void nsoftware.core.IXmlEventSink.OnStartElement(nsoftware.core.Interop.StringValue nameSpace, nsoftware.core.Interop.StringValue element, nsoftware.core.Interop.StringValue QName, bool isEmpty) {
       // Raises OnStartElement. The argument layout matches the end-element callback, so handlers
       // can match the two events by Namespace, Element and QName.
       if (onStartElement != null) {
@@ -306,7 +306,7 @@ namespace nsoftware.IPWorks
     }
 
     //callback
-    void nsoftware.core.IXmlEventSink.b(nsoftware.core.Interop.StringValue prefix, nsoftware.core.Interop.StringValue URI) {
+    void nsoftware.core.IXmlEventSink.OnStartPrefixMapping(nsoftware.core.Interop.StringValue prefix, nsoftware.core.Interop.StringValue URI) {
       // Raises OnStartPrefixMapping with the prefix and its URI.
       if (onStartPrefixMapping != null) {
         XmlpStartPrefixMappingEventArgs e = new XmlpStartPrefixMappingEventArgs();
@@ -869,20 +869,20 @@ namespace nsoftware.IPWorks
   /// <summary>The exception thrown by the Xmlp class.</summary>
   /// <remarks>See the Code property for an explanation of the error condition.</remarks>
   public partial class IPWorksException : Exception {
-    private nsoftware.core.CoreException ce;
-    internal IPWorksException(nsoftware.core.CoreException ce) : base(ce.Message, ce) { this.ce = ce; }
+    private nsoftware.core.CoreException coreException;
+    internal IPWorksException(nsoftware.core.CoreException ce) : base(ce.Message, ce) { this.coreException = ce; }
     /// <summary>A code paired with the error.</summary>
     public int Code {
       // Returns -1 when no CoreException is attached. The setter discards the value, so Code
       // cannot be overridden.
-      get { return ce == null ? -1 : ce.b(); }
+      get { return coreException == null ? -1 : coreException.GetCode(); }
       set { }
     }
     /// <summary>The message paired with the error.</summary>
     public override string Message {
       // Returns an empty string when no CoreException is attached. Otherwise the text comes from
       // that exception.
-      get { return nsoftware.core.Interop.StringValue.ToNativeString(ce == null ? new nsoftware.core.Interop.StringValue("") : ce.c()); }
+      get { return nsoftware.core.Interop.StringValue.ToNativeString(coreException == null ? new nsoftware.core.Interop.StringValue("") : coreException.GetDescription()); }
     }
   }
 

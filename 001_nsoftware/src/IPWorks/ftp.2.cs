@@ -65,7 +65,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 	/// handler is attached. Each core string is converted to a .NET string first, so handlers never
 	/// receive core string values.
 	/// </summary>
-	void nsoftware.core.IFtpEventSink.a( nsoftware.core.Interop.StringValue dirEntry, nsoftware.core.Interop.StringValue fileName, bool isDir, int fileSize, nsoftware.core.Interop.StringValue fileTime ) {
+	void nsoftware.core.IFtpEventSink.OnDirList( nsoftware.core.Interop.StringValue dirEntry, nsoftware.core.Interop.StringValue fileName, bool isDir, int fileSize, nsoftware.core.Interop.StringValue fileTime ) {
 		if ( OnDirList != null ) {
 			FtpDirListEventArgs e = new FtpDirListEventArgs();
 			e._DirEntry = nsoftware.core.Interop.StringValue.ToNativeString( dirEntry );
@@ -82,7 +82,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 	/// The start and end transfer notifications carry no data, so their argument objects have no
 	/// fields to fill.
 	/// </summary>
-	void nsoftware.core.IFtpEventSink.a() {
+	void nsoftware.core.IFtpEventSink.OnEndTransfer() {
 		if ( OnEndTransfer != null ) {
 			FtpEndTransferEventArgs e = new FtpEndTransferEventArgs();
 
@@ -94,7 +94,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 	/// The core error code and description reach OnError unchanged; no mapping to other codes
 	/// happens here.
 	/// </summary>
-	void nsoftware.core.IFtpEventSink.a( int errorCode, nsoftware.core.Interop.StringValue description ) {
+	void nsoftware.core.IFtpEventSink.OnError( int errorCode, nsoftware.core.Interop.StringValue description ) {
 		if ( OnError != null ) {
 			FtpErrorEventArgs e = new FtpErrorEventArgs();
 			e._ErrorCode = errorCode;
@@ -108,7 +108,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 	/// Each protocol line the core sends or receives is forwarded with its direction as a plain
 	/// int, exactly as the core reports it.
 	/// </summary>
-	void nsoftware.core.IFtpEventSink.b( int direction, nsoftware.core.Interop.StringValue message ) {
+	void nsoftware.core.IFtpEventSink.OnPITrail( int direction, nsoftware.core.Interop.StringValue message ) {
 		if ( OnPITrail != null ) {
 			FtpPITrailEventArgs e = new FtpPITrailEventArgs();
 			e._Direction = direction;
@@ -118,7 +118,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 		}
 	}
 
-	void nsoftware.core.IFtpEventSink.b() {
+	void nsoftware.core.IFtpEventSink.OnStartTransfer() {
 		if ( OnStartTransfer != null ) {
 			FtpStartTransferEventArgs e = new FtpStartTransferEventArgs();
 
@@ -130,7 +130,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 	/// The byte array is stored as the same reference the core passed in. A handler that writes
 	/// into it changes that buffer.
 	/// </summary>
-	void nsoftware.core.IFtpEventSink.a( int bytesTransferred, byte[] text ) {
+	void nsoftware.core.IFtpEventSink.OnTransfer( int bytesTransferred, byte[] text ) {
 		if ( OnTransfer != null ) {
 			FtpTransferEventArgs e = new FtpTransferEventArgs();
 			e._BytesTransferred = bytesTransferred;

@@ -100,7 +100,7 @@ public sealed partial class Icmpport : Component, DatagramCallbacks {
 	/// Called by the socket for each incoming message. With no subscriber no event args are built;
 	/// the source address is converted from StringValue to a .NET string before handlers see it.
 	/// </summary>
-	void DatagramCallbacks.a(int messageType, int messageSubType, byte[] messageData, int checksum, StringValue sourceAddress) {
+	void DatagramCallbacks.OnDataIn(int messageType, int messageSubType, byte[] messageData, int checksum, StringValue sourceAddress) {
 		if (this.onDataInHandler != null ) {
 			IcmpportDataInEventArgs e = new IcmpportDataInEventArgs();
 			e._MessageType =  messageType;   
@@ -120,7 +120,7 @@ public sealed partial class Icmpport : Component, DatagramCallbacks {
 	/// <summary>
 	/// Same pattern as the OnDataIn callback above: nothing is allocated when no handler is attached.
 	/// </summary>
-	void DatagramCallbacks.a(int errorCode, StringValue description) {
+	void DatagramCallbacks.OnError(int errorCode, StringValue description) {
 		if (this.onErrorHandler != null ) {
 			IcmpportErrorEventArgs e = new IcmpportErrorEventArgs();
 			e._ErrorCode =  errorCode;   
@@ -131,7 +131,7 @@ public sealed partial class Icmpport : Component, DatagramCallbacks {
 		}
 	}
 
-	void DatagramCallbacks.a() {
+	void DatagramCallbacks.OnReadyToSend() {
 		if (this.onReadyToSendHandler != null )
       {
 			IcmpportReadyToSendEventArgs e = new IcmpportReadyToSendEventArgs();

@@ -45,7 +45,7 @@ namespace nsoftware.IPWorks {
 	/// <para>&nbsp;&nbsp;&nbsp;&nbsp;Repeat for more messages, or Disconnect()</para>
 	/// <para><b>Deleting Messages</b></para>
 	/// <para>Once you have retrieved a message, you may want to delete it from the server. The Delete method can be used for this purpose.</para></summary>
-	public sealed partial class Pop : System.ComponentModel.Component , nsoftware.core.ac{
+	public sealed partial class Pop : System.ComponentModel.Component , nsoftware.core.IPop3Events{
 	
 		/// <summary>
 		/// Chains to the one-argument constructor with null. obj must be assigned there, because
@@ -160,11 +160,9 @@ namespace nsoftware.IPWorks {
 
 
 		/// <summary>
-		/// This explicit implementation and the other a and b overloads below differ only by
-		/// parameter list. This parameterless a raises OnEndTransfer, so changing any signature
-		/// sends the callback to a different event.
+		/// Each IPop3Events member raises the event of its name.
 		/// </summary>
-		void nsoftware.core.ac.a() {
+		void nsoftware.core.IPop3Events.OnEndTransfer() {
 			if (mOnEndTransfer != null) {
 				PopEndTransferEventArgs e = new PopEndTransferEventArgs();
 				mOnEndTransfer(this, e);
@@ -175,7 +173,7 @@ namespace nsoftware.IPWorks {
 		/// Raises OnError with the description converted to a .NET string. When no handler is
 		/// attached, nothing is built or converted.
 		/// </summary>
-		void nsoftware.core.ac.a(int errorCode, nsoftware.core.Interop.StringValue description) {
+		void nsoftware.core.IPop3Events.OnError(int errorCode, nsoftware.core.Interop.StringValue description) {
 			if (mOnError != null) {
 				PopErrorEventArgs e = new PopErrorEventArgs();
 				e._ErrorCode = errorCode;
@@ -188,7 +186,7 @@ namespace nsoftware.IPWorks {
 		/// Raises OnHeader once per field and value pair, with both converted to .NET strings only
 		/// when a handler is attached.
 		/// </summary>
-		void nsoftware.core.ac.a(nsoftware.core.Interop.StringValue field, nsoftware.core.Interop.StringValue value) {
+		void nsoftware.core.IPop3Events.OnHeader(nsoftware.core.Interop.StringValue field, nsoftware.core.Interop.StringValue value) {
 			if (mOnHeader != null) {
 				PopHeaderEventArgs e = new PopHeaderEventArgs();
 				e._Field = nsoftware.core.Interop.StringValue.ToNativeString(field);
@@ -201,7 +199,7 @@ namespace nsoftware.IPWorks {
 		/// Raises OnPITrail. direction is passed on as the int received, with no mapping in this
 		/// class.
 		/// </summary>
-		void nsoftware.core.ac.b(int direction, nsoftware.core.Interop.StringValue message) {
+		void nsoftware.core.IPop3Events.OnPITrail(int direction, nsoftware.core.Interop.StringValue message) {
 			if (mOnPITrail != null) {
 				PopPITrailEventArgs e = new PopPITrailEventArgs();
 				e._Direction = direction;
@@ -210,7 +208,7 @@ namespace nsoftware.IPWorks {
 			}
 		}
 
-		void nsoftware.core.ac.b() {
+		void nsoftware.core.IPop3Events.OnStartTransfer() {
 			if (mOnStartTransfer != null) {
 				PopStartTransferEventArgs e = new PopStartTransferEventArgs();
 				mOnStartTransfer(this, e);
@@ -222,7 +220,7 @@ namespace nsoftware.IPWorks {
 		/// the same array the caller passed, and a handler that writes into it changes what later
 		/// handlers see.
 		/// </summary>
-		void nsoftware.core.ac.a(int bytesTransferred, byte[] text, bool EOL) {
+		void nsoftware.core.IPop3Events.OnTransfer(int bytesTransferred, byte[] text, bool EOL) {
 			if (mOnTransfer != null) {
 				PopTransferEventArgs e = new PopTransferEventArgs();
 				e._BytesTransferred = bytesTransferred;
@@ -698,7 +696,7 @@ namespace nsoftware.IPWorks {
 
 
 	/// <summary><para>The Rcp component is used for downloading and uploading files to and from a remote computer.</para></summary>
-	public sealed partial class Rcp : System.ComponentModel.Component , nsoftware.core.a{
+	public sealed partial class Rcp : System.ComponentModel.Component , nsoftware.core.IRcpEvents{
 	
 		/// <summary>
 		/// Chains to the one-argument constructor with null. obj must be assigned there, because
@@ -788,11 +786,9 @@ namespace nsoftware.IPWorks {
 
 
 		/// <summary>
-		/// Raises OnConnected. The a overload taking an int and a StringValue raises OnConnected,
-		/// while the a taking only an int raises OnProgress, so the overloads are told apart by
-		/// their parameters alone.
+		/// Raises OnConnected.
 		/// </summary>
-		void nsoftware.core.a.a(int statusCode, nsoftware.core.Interop.StringValue description) {
+		void nsoftware.core.IRcpEvents.OnConnected(int statusCode, nsoftware.core.Interop.StringValue description) {
 			if (mOnConnected != null) {
 				RcpConnectedEventArgs e = new RcpConnectedEventArgs();
 				e._StatusCode = statusCode;
@@ -801,7 +797,7 @@ namespace nsoftware.IPWorks {
 			}
 		}
 
-		void nsoftware.core.a.b(int statusCode, nsoftware.core.Interop.StringValue description) {
+		void nsoftware.core.IRcpEvents.OnDisconnected(int statusCode, nsoftware.core.Interop.StringValue description) {
 			if (mOnDisconnected != null) {
 				RcpDisconnectedEventArgs e = new RcpDisconnectedEventArgs();
 				e._StatusCode = statusCode;
@@ -814,7 +810,7 @@ namespace nsoftware.IPWorks {
 		/// Raises OnError with the description converted to a .NET string, only when a handler is
 		/// attached.
 		/// </summary>
-		void nsoftware.core.a.c(int errorCode, nsoftware.core.Interop.StringValue description) {
+		void nsoftware.core.IRcpEvents.OnError(int errorCode, nsoftware.core.Interop.StringValue description) {
 			if (mOnError != null) {
 				RcpErrorEventArgs e = new RcpErrorEventArgs();
 				e._ErrorCode = errorCode;
@@ -827,7 +823,7 @@ namespace nsoftware.IPWorks {
 		/// percentDone is passed on as given, with no clamping here, so handlers should not assume
 		/// it stays within a fixed range.
 		/// </summary>
-		void nsoftware.core.a.a(int percentDone) {
+		void nsoftware.core.IRcpEvents.OnProgress(int percentDone) {
 			if (mOnProgress != null) {
 				RcpProgressEventArgs e = new RcpProgressEventArgs();
 				e._PercentDone = percentDone;

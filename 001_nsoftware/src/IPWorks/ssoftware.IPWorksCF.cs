@@ -1114,7 +1114,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 	/// Explicit interface implementation: only code holding an ISoapListener reference can call
 	/// this, which keeps the Fire methods off the component's public surface.
 	/// </summary>
-	void nsoftware.core.ISoapListener.a(int  statusCode, nsoftware.core.Interop.StringValue description){
+	void nsoftware.core.ISoapListener.OnConnected(int  statusCode, nsoftware.core.Interop.StringValue description){
 		// The argument object and its string conversions are built only when at least one handler
 		// is attached.
 		if (OnConnected != null){
@@ -1125,7 +1125,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		}
 	}
 	
-	void nsoftware.core.ISoapListener.b(int  statusCode, nsoftware.core.Interop.StringValue description){
+	void nsoftware.core.ISoapListener.OnDisconnected(int  statusCode, nsoftware.core.Interop.StringValue description){
 		if (OnDisconnected != null){
 			SoapDisconnectedEventArgs e = new SoapDisconnectedEventArgs();
 			e._StatusCode = statusCode;
@@ -1134,14 +1134,14 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		}
 	}
 	
-	void nsoftware.core.ISoapListener.a(){
+	void nsoftware.core.ISoapListener.OnEndTransfer(){
 		if (OnEndTransfer != null){
 			SoapEndTransferEventArgs e = new SoapEndTransferEventArgs();
 			OnEndTransfer(this, e);
 		}
 	}
 	
-	void nsoftware.core.ISoapListener.c(int  errorCode, nsoftware.core.Interop.StringValue description){
+	void nsoftware.core.ISoapListener.OnError(int  errorCode, nsoftware.core.Interop.StringValue description){
 		if (OnError != null){
 			SoapErrorEventArgs e = new SoapErrorEventArgs();
 			e._ErrorCode = errorCode;
@@ -1150,7 +1150,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		}
 	}
 	
-	void nsoftware.core.ISoapListener.a(nsoftware.core.Interop.StringValue field, nsoftware.core.Interop.StringValue  value){
+	void nsoftware.core.ISoapListener.OnHeader(nsoftware.core.Interop.StringValue field, nsoftware.core.Interop.StringValue  value){
 		if (OnHeader != null){
 			SoapHeaderEventArgs e = new SoapHeaderEventArgs();
 			e._Field = nsoftware.core.Interop.StringValue.ToNativeString(field);
@@ -1163,7 +1163,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 	/// All five strings are converted before the handler runs, so the handler sees plain .NET
 	/// strings. The secure flag is passed through as received.
 	/// </summary>
-	void nsoftware.core.ISoapListener.a(nsoftware.core.Interop.StringValue name, nsoftware.core.Interop.StringValue  value, nsoftware.core.Interop.StringValue  expires, nsoftware.core.Interop.StringValue domain, nsoftware.core.Interop.StringValue  path, bool   secure){
+	void nsoftware.core.ISoapListener.OnSetCookie(nsoftware.core.Interop.StringValue name, nsoftware.core.Interop.StringValue  value, nsoftware.core.Interop.StringValue  expires, nsoftware.core.Interop.StringValue domain, nsoftware.core.Interop.StringValue  path, bool   secure){
 		if (OnSetCookie != null){
 			SoapSetCookieEventArgs e = new SoapSetCookieEventArgs();
 			e._Name = nsoftware.core.Interop.StringValue.ToNativeString(name);
@@ -1176,7 +1176,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		}
 	}
 	
-	void nsoftware.core.ISoapListener.b(){
+	void nsoftware.core.ISoapListener.OnStartTransfer(){
 		if (OnStartTransfer != null){
 			SoapStartTransferEventArgs e = new SoapStartTransferEventArgs();
 			OnStartTransfer(this, e);
@@ -1187,7 +1187,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 	/// The count is passed through as the core supplied it. No total or percentage is worked out
 	/// here.
 	/// </summary>
-	void nsoftware.core.ISoapListener.a(int  bytesTransferred){
+	void nsoftware.core.ISoapListener.OnTransfer(int  bytesTransferred){
 		if (OnTransfer != null){
 			SoapTransferEventArgs e = new SoapTransferEventArgs();
 			e._BytesTransferred = bytesTransferred;

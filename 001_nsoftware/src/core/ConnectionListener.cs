@@ -443,7 +443,7 @@ namespace nsoftware.core
 				// The flag is wrapped in a one-element array so the callback can change it. It
 				// starts true.
 				bool[] takeClient = new bool[] {accept};
-				callbacks.a(takeClient);
+				callbacks.OnConnectionRequest(takeClient);
 				accept = takeClient[0];
 			}
 		}
@@ -454,11 +454,11 @@ namespace nsoftware.core
 			{
 				if (error != null)
 				{
-					callbacks.a(index, error.b(), error.c());
+					callbacks.OnConnected(index, error.GetCode(), error.GetDescription());
 				}
 				else
 				{
-					callbacks.a(index, 0, StringValue.FromText("OK"));
+					callbacks.OnConnected(index, 0, StringValue.FromText("OK"));
 				}
 			}
 		}
@@ -467,7 +467,7 @@ namespace nsoftware.core
 		{
 			if (callbacks != null)
 			{
-				callbacks.a(index, data, flag);
+				callbacks.OnDataIn(index, data, flag);
 			}
 		}
 
@@ -477,11 +477,11 @@ namespace nsoftware.core
 			{
 				if (error != null)
 				{
-					callbacks.b(index, error.b(), error.c());
+					callbacks.OnDisconnected(index, error.GetCode(), error.GetDescription());
 				}
 				else
 				{
-					callbacks.b(index, 0, StringValue.FromText("OK"));
+					callbacks.OnDisconnected(index, 0, StringValue.FromText("OK"));
 				}
 			}
 		}
@@ -490,7 +490,7 @@ namespace nsoftware.core
 		{
 			if (callbacks != null)
 			{
-				callbacks.a(index);
+				callbacks.OnReadyToSend(index);
 			}
 		}
 
@@ -502,11 +502,11 @@ namespace nsoftware.core
 				{
 					// The error text gets a space and the slot index appended, such as "text 5".
 					// Success reports "OK 5".
-					callbacks.a(error.b(), StringValue.FromText(StringValue.ToNativeString(StringValue.Concat(error.c(), StringValue.FromText(" "))) + index));
+					callbacks.OnError(error.GetCode(), StringValue.FromText(StringValue.ToNativeString(StringValue.Concat(error.GetDescription(), StringValue.FromText(" "))) + index));
 				}
 				else
 				{
-					callbacks.a(0, StringValue.FromText("OK " + index));
+					callbacks.OnError(0, StringValue.FromText("OK " + index));
 				}
 			}
 		}

@@ -30,8 +30,6 @@ namespace nsoftware.core {
 			return 0;
 		}
 
-		internal int b() { return code; }
-		internal StringValue c() { return description; }
 		internal int GetCode() { return code; }
 		internal int GetMessageType() { return code; }
 		internal StringValue GetDescription() { return description; }

@@ -220,7 +220,7 @@ namespace nsoftware.core
 				}
 				catch (CoreException e)
 				{
-					if (p <= 512 || e.b() != (int)SocketError.AddressAlreadyInUse)
+					if (p <= 512 || e.GetCode() != (int)SocketError.AddressAlreadyInUse)
 					{
 						SetLinger(0);
 						throw;

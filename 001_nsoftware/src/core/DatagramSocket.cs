@@ -738,7 +738,7 @@ namespace nsoftware.core
 		{
 			if (callbacks != null)
 			{
-				callbacks.a(type, code, data, (checksumValid) ? 1 : 0, StringValue.FromText(address));
+				callbacks.OnDataIn(type, code, data, (checksumValid) ? 1 : 0, StringValue.FromText(address));
 			}
 		}
 
@@ -749,11 +749,11 @@ namespace nsoftware.core
 			{
 				if (error == null)
 				{
-					callbacks.a(0, StringValue.FromText("OK"));
+					callbacks.OnError(0, StringValue.FromText("OK"));
 				}
 				else
 				{
-					callbacks.a(error.b(), StringValue.FromText(error.Message));
+					callbacks.OnError(error.GetCode(), StringValue.FromText(error.Message));
 				}
 			}
 		}
@@ -762,7 +762,7 @@ namespace nsoftware.core
 		{
 			if (callbacks != null)
 			{
-				callbacks.a();
+				callbacks.OnReadyToSend();
 			}
 		}
 	}

@@ -444,7 +444,7 @@ namespace nsoftware.core
 
 					if (PendingError != null)
 					{
-						if (PendingError.b() == 201)
+						if (PendingError.GetCode() == 201)
 						{
 							try
 							{
@@ -545,7 +545,7 @@ namespace nsoftware.core
 			}
 			catch (CoreException e)
 			{
-				if (e.b() == 11173) throw;
+				if (e.GetCode() == 11173) throw;
 			}
 
 			paramNames.SetCount(0);
@@ -611,11 +611,11 @@ namespace nsoftware.core
 			{
 				if (e != null)
 				{
-					listener.a(e.b(), e.c());
+					listener.OnConnected(e.GetCode(), e.GetDescription());
 				}
 				else
 				{
-					listener.a(0, StringValue.FromText("OK"));
+					listener.OnConnected(0, StringValue.FromText("OK"));
 				}
 			}
 		}
@@ -626,11 +626,11 @@ namespace nsoftware.core
 			{
 				if (e != null)
 				{
-					listener.b(e.b(), e.c());
+					listener.OnDisconnected(e.GetCode(), e.GetDescription());
 				}
 				else
 				{
-					listener.b(0, StringValue.FromText("OK"));
+					listener.OnDisconnected(0, StringValue.FromText("OK"));
 				}
 			}
 		}
@@ -639,7 +639,7 @@ namespace nsoftware.core
 		{
 			if (listener != null)
 			{
-				listener.c(e.b(), e.c());
+				listener.OnError(e.GetCode(), e.GetDescription());
 			}
 		}
 
@@ -647,7 +647,7 @@ namespace nsoftware.core
 		{
 			if (listener != null)
 			{
-				listener.a(field, value);
+				listener.OnHeader(field, value);
 			}
 		}
 
@@ -655,7 +655,7 @@ namespace nsoftware.core
 		{
 			if (listener != null)
 			{
-				listener.a(name, value, expires, domain, path, secure);
+				listener.OnSetCookie(name, value, expires, domain, path, secure);
 			}
 		}
 
@@ -663,7 +663,7 @@ namespace nsoftware.core
 		{
 			if (type == 1 && listener != null && PendingError == null)
 			{
-				listener.b();
+				listener.OnStartTransfer();
 			}
 		}
 
@@ -671,7 +671,7 @@ namespace nsoftware.core
 		{
 			if (type == 1 && listener != null && PendingError == null)
 			{
-				listener.a(statusCode);
+				listener.OnTransfer(statusCode);
 			}
 		}
 
@@ -679,7 +679,7 @@ namespace nsoftware.core
 		{
 			if (type == 1 && listener != null && PendingError == null)
 			{
-				listener.a();
+				listener.OnEndTransfer();
 			}
 		}
 
@@ -907,25 +907,25 @@ namespace nsoftware.core
 					}
 					break;
 				case 5: /* IAC DO */
-					OnValueReceived(c);
+					OnDo(c);
 					segmentStart = i + 1;
 					segmentLength = 0;
 					state = 1;
 					break;
 				case 6: /* IAC DONT */
-					OnCountReceived(c);
+					OnDont(c);
 					segmentStart = i + 1;
 					segmentLength = 0;
 					state = 1;
 					break;
 				case 7: /* IAC WILL */
-					OnDataLength(c);
+					OnWill(c);
 					segmentStart = i + 1;
 					segmentLength = 0;
 					state = 1;
 					break;
 				case 8: /* IAC WONT */
-					OnDataValue(c);
+					OnWont(c);
 					segmentStart = i + 1;
 					segmentLength = 0;
 					state = 1;
@@ -978,7 +978,7 @@ namespace nsoftware.core
 		{
 			if (listener != null)
 			{
-				listener.a(type);
+				listener.OnCommand(type);
 			}
 		}
 
@@ -988,11 +988,11 @@ namespace nsoftware.core
 			{
 				if (e != null)
 				{
-					listener.a(e.b(), e.c());
+					listener.OnConnected(e.GetCode(), e.GetDescription());
 				}
 				else
 				{
-					listener.a(0, StringValue.FromText("OK"));
+					listener.OnConnected(0, StringValue.FromText("OK"));
 				}
 			}
 		}
@@ -1001,7 +1001,7 @@ namespace nsoftware.core
 		{
 			if (listener != null)
 			{
-				listener.a(data);
+				listener.OnDataIn(data);
 			}
 		}
 
@@ -1011,28 +1011,28 @@ namespace nsoftware.core
 			{
 				if (e != null)
 				{
-					listener.b(e.b(), e.c());
+					listener.OnDisconnected(e.GetCode(), e.GetDescription());
 				}
 				else
 				{
-					listener.b(0, StringValue.FromText("OK"));
+					listener.OnDisconnected(0, StringValue.FromText("OK"));
 				}
 			}
 		}
 
-		public virtual void OnValueReceived(int iCommand)
+		public virtual void OnDo(int iCommand)
 		{
 			if (listener != null)
 			{
-				listener.b(iCommand);
+				listener.OnDo(iCommand);
 			}
 		}
 
-		public virtual void OnCountReceived(int iCommand)
+		public virtual void OnDont(int iCommand)
 		{
 			if (listener != null)
 			{
-				listener.c(iCommand);
+				listener.OnDont(iCommand);
 			}
 		}
 
@@ -1040,7 +1040,7 @@ namespace nsoftware.core
 		{
 			if (listener != null)
 			{
-				listener.c(e.b(), e.c());
+				listener.OnError(e.GetCode(), e.GetDescription());
 			}
 		}
 
@@ -1049,7 +1049,7 @@ namespace nsoftware.core
 			base.NotifyConnected();
 			if (listener != null)
 			{
-				listener.a();
+				listener.OnReadyToSend();
 			}
 		}
 
@@ -1057,23 +1057,23 @@ namespace nsoftware.core
 		{
 			if (listener != null)
 			{
-				listener.b(data);
+				listener.OnSubOption(data);
 			}
 		}
 
-		public virtual void OnDataLength(int refnum)
+		public virtual void OnWill(int refnum)
 		{
 			if (listener != null)
 			{
-				listener.d(refnum);
+				listener.OnWill(refnum);
 			}
 		}
 
-		public virtual void OnDataValue(int refnum)
+		public virtual void OnWont(int refnum)
 		{
 			if (listener != null)
 			{
-				listener.e(refnum);
+				listener.OnWont(refnum);
 			}
 		}
 

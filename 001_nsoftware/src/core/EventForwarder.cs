@@ -21,7 +21,7 @@ namespace nsoftware.core {
 			message.OnTextNode(prefix);
 		}
 
-		public override void RaiseComment(StringValue text) {
+		public override void RaiseIgnorableWhitespace(StringValue text) {
 			message.AppendTextSegment(text);
 		}
 
@@ -37,15 +37,15 @@ namespace nsoftware.core {
 			message.WriteCloseTag(namespaceUri, localName, qualifiedName, isEmpty);
 		}
 
-		public override void RaiseCdata(StringValue text) {
+		public override void RaiseProcessingInstruction(StringValue text) {
 			message.WriteProcessingInstruction(text);
 		}
 
-		public override void RaiseText(StringValue text) {
+		public override void RaiseComment(StringValue text) {
 			message.WriteComment(text);
 		}
 
-		public override void RaiseProcessingInstruction(StringValue target, StringValue data) {
+		public override void RaiseSpecialSection(StringValue target, StringValue data) {
 			message.WriteCData(target, data);
 		}
 

@@ -242,7 +242,7 @@ namespace nsoftware.core
 					{
 						// On error 201 a StartConnection call is tried before the rethrow, and its
 						// own failure is ignored.
-						if (PendingError.b() == 201)
+						if (PendingError.GetCode() == 201)
 						{
 							try
 							{
@@ -442,7 +442,7 @@ namespace nsoftware.core
 				}
 				catch (CoreException e)
 				{
-					if (e.b() == 447)
+					if (e.GetCode() == 447)
 					{ break; }
 					throw e;
 				}
@@ -464,7 +464,7 @@ namespace nsoftware.core
 					}
 					catch (CoreException e)
 					{
-						if (e.b() == 447)
+						if (e.GetCode() == 447)
 						{ break; }
 						throw e;
 					}
@@ -987,7 +987,7 @@ namespace nsoftware.core
 								{
 									diagnosticMessage = GetResultText(resultCode);
 								}
-								NotifySearchResult(id, matchedDn, resultCode, diagnosticMessage);
+								NotifySearchComplete(id, matchedDn, resultCode, diagnosticMessage);
 								break;
 							}
 
@@ -1013,17 +1013,17 @@ namespace nsoftware.core
 		}
 
 		public virtual void NotifyResult(int id, StringValue dn, int code, StringValue description)
-		{ if (Listener != null) { Listener.a(id, dn, code, description); } }
+		{ if (Listener != null) { Listener.OnResult(id, dn, code, description); } }
 
 		public virtual void NotifyEntry(int id, StringValue dn)
-		{ if (Listener != null) { Listener.b(id, dn); } }
+		{ if (Listener != null) { Listener.OnSearchResult(id, dn); } }
 
-		public virtual void NotifySearchResult(int id, StringValue dn, int code, StringValue description)
-		{ if (Listener != null) { Listener.b(id, dn, code, description); } }
+		public virtual void NotifySearchComplete(int id, StringValue dn, int code, StringValue description)
+		{ if (Listener != null) { Listener.OnSearchComplete(id, dn, code, description); } }
 
 		public override void NotifyError(CoreException error)
 		{
-			if (Listener != null) Listener.a(error.b(), error.c());
+			if (Listener != null) Listener.OnError(error.GetCode(), error.GetDescription());
 		}
 
 		internal ILdapEvents Listener = null;

@@ -3,42 +3,42 @@ using nsoftware.core.Interop;
 
 namespace nsoftware.core {
 	internal interface IXmlEventSink {
-		void a(byte[] text);
-		void a(StringValue text);
-		void a(StringValue nameSpace, StringValue element, StringValue QName, bool isEmpty);
-		void b(StringValue prefix);
-		void a(int errorCode, StringValue description);
-		void a(StringValue entity, StringValue[] value);
-		void c(StringValue text);
-		void d(StringValue text);
-		void e(StringValue text);
-		void a(StringValue sectionId, StringValue text);
-		void b(StringValue nameSpace, StringValue element, StringValue QName, bool isEmpty);
-		void b(StringValue prefix, StringValue URI);
+		void OnCharacters(byte[] text);
+		void OnComment(StringValue text);
+		void OnEndElement(StringValue nameSpace, StringValue element, StringValue QName, bool isEmpty);
+		void OnEndPrefixMapping(StringValue prefix);
+		void OnError(int errorCode, StringValue description);
+		void OnEvalEntity(StringValue entity, StringValue[] value);
+		void OnIgnorableWhitespace(StringValue text);
+		void OnMeta(StringValue text);
+		void OnPI(StringValue text);
+		void OnSpecialSection(StringValue sectionId, StringValue text);
+		void OnStartElement(StringValue nameSpace, StringValue element, StringValue QName, bool isEmpty);
+		void OnStartPrefixMapping(StringValue prefix, StringValue URI);
 	}
 	internal interface IDecoderListener {
-		void a(int commandCode);
-		void a(int statusCode, StringValue description);
-		void a(byte[] text);
-		void b(int statusCode, StringValue description);
-		void b(int optionCode);
-		void c(int optionCode);
-		void c(int errorCode, StringValue description);
-		void a();
-		void b(byte[] subOption);
-		void d(int optionCode);
-		void e(int optionCode);
+		void OnCommand(int commandCode);
+		void OnConnected(int statusCode, StringValue description);
+		void OnDataIn(byte[] text);
+		void OnDisconnected(int statusCode, StringValue description);
+		void OnDo(int optionCode);
+		void OnDont(int optionCode);
+		void OnError(int errorCode, StringValue description);
+		void OnReadyToSend();
+		void OnSubOption(byte[] subOption);
+		void OnWill(int optionCode);
+		void OnWont(int optionCode);
 	}
 	internal interface IUploadEventSink {
-		void a(int statusCode, StringValue description);
-		void b(int statusCode, StringValue description);
-		void a();
-		void c(int errorCode, StringValue description);
-		void a(StringValue field, StringValue value);
-		void a(StringValue name, StringValue value, StringValue expires, StringValue domain, StringValue path, bool secure);
-		void b();
-		void a(int bytesTransferred, byte[] text);
-		void a(int percentDone);
+		void OnConnected(int statusCode, StringValue description);
+		void OnDisconnected(int statusCode, StringValue description);
+		void OnEndTransfer();
+		void OnError(int errorCode, StringValue description);
+		void OnHeader(StringValue field, StringValue value);
+		void OnSetCookie(StringValue name, StringValue value, StringValue expires, StringValue domain, StringValue path, bool secure);
+		void OnStartTransfer();
+		void OnTransfer(int bytesTransferred, byte[] text);
+		void OnUploadProgress(int percentDone);
 	}
 	internal interface INntpEvents {
 		void OnEnd();
@@ -52,14 +52,14 @@ namespace nsoftware.core {
 		void OnArticleData(int bytesTransferred, byte[] text, bool EOL);
 	}
 	internal interface ISoapListener {
-		void a(int  statusCode, StringValue description);
-		void b(int  statusCode, StringValue description);
-		void a();
-		void c(int  errorCode, StringValue description);
-		void a(StringValue field, StringValue  value);
-		void a(StringValue name, StringValue  value, StringValue  expires, StringValue domain, StringValue  path, bool   secure);
-		void b();
-		void a(int  bytesTransferred);
+		void OnConnected(int  statusCode, StringValue description);
+		void OnDisconnected(int  statusCode, StringValue description);
+		void OnEndTransfer();
+		void OnError(int  errorCode, StringValue description);
+		void OnHeader(StringValue field, StringValue  value);
+		void OnSetCookie(StringValue name, StringValue  value, StringValue  expires, StringValue domain, StringValue  path, bool   secure);
+		void OnStartTransfer();
+		void OnTransfer(int  bytesTransferred);
 	}
 	internal interface IHttpListener {
 		void OnConnected(int statusCode, StringValue description);
@@ -90,12 +90,12 @@ namespace nsoftware.core {
 		void FireTransfer(int bytesTransferred);
 	}
 	internal interface IFtpEventSink {
-		void a( StringValue dirEntry, StringValue fileName, bool isDir, int fileSize, StringValue fileTime );
-		void a();
-		void a( int errorCode, StringValue description );
-		void b( int direction, StringValue message );
-		void b();
-		void a( int bytesTransferred, byte[] text );
+		void OnDirList( StringValue dirEntry, StringValue fileName, bool isDir, int fileSize, StringValue fileTime );
+		void OnEndTransfer();
+		void OnError( int errorCode, StringValue description );
+		void OnPITrail( int direction, StringValue message );
+		void OnStartTransfer();
+		void OnTransfer( int bytesTransferred, byte[] text );
 	}
 	internal interface ClientContext {
 		void FireDataEnd();
@@ -104,34 +104,34 @@ namespace nsoftware.core {
 		void FireDataStart();
 		void FirePacket(int bytesTransferred);
 	}
-	internal interface ac {
-		void a();
-		void a(int errorCode, StringValue description);
-		void a(StringValue field, StringValue value);
-		void b(int direction, StringValue message);
-		void b();
-		void a(int bytesTransferred, byte[] text, bool EOL);
+	internal interface IPop3Events {
+		void OnEndTransfer();
+		void OnError(int errorCode, StringValue description);
+		void OnHeader(StringValue field, StringValue value);
+		void OnPITrail(int direction, StringValue message);
+		void OnStartTransfer();
+		void OnTransfer(int bytesTransferred, byte[] text, bool EOL);
 	}
 	internal interface IRshellEvents {
-		void a(int statusCode, StringValue description);
-		void b(int statusCode, StringValue description);
-		void c(int errorCode, StringValue description);
-		void a(byte[] text, bool EOL);
-		void b(byte[] text, bool EOL);
+		void OnConnected(int statusCode, StringValue description);
+		void OnDisconnected(int statusCode, StringValue description);
+		void OnError(int errorCode, StringValue description);
+		void OnStderr(byte[] text, bool EOL);
+		void OnStdout(byte[] text, bool EOL);
 	}
 	internal interface IRexecEvents {
-		void a(int statusCode, StringValue description);
-		void b(int statusCode, StringValue description);
-		void c(int errorCode, StringValue description);
-		void a(byte[] text, bool EOL);
-		void b(byte[] text, bool EOL);
+		void OnConnected(int statusCode, StringValue description);
+		void OnDisconnected(int statusCode, StringValue description);
+		void OnError(int errorCode, StringValue description);
+		void OnStderr(byte[] text, bool EOL);
+		void OnStdout(byte[] text, bool EOL);
 	}
 	internal interface IIpportEvents {
-		void a(int statusCode, StringValue description);
-		void a(byte[] text, bool EOL);
-		void b(int statusCode, StringValue description);
-		void c(int errorCode, StringValue description);
-		void a();
+		void OnConnected(int statusCode, StringValue description);
+		void OnDataIn(byte[] text, bool EOL);
+		void OnDisconnected(int statusCode, StringValue description);
+		void OnError(int errorCode, StringValue description);
+		void OnReadyToSend();
 	}
 	internal interface ITftpEventSink {
 		void OnEndTransfer();
@@ -147,16 +147,16 @@ namespace nsoftware.core {
 		void FireTransfer(int bytesTransferred);
 	}
 	internal interface ILdapEvents {
-		void a(int errorCode, StringValue description);
-		void a(int messageId, StringValue DN, int resultCode, StringValue description);
-		void b(int messageId, StringValue DN, int resultCode, StringValue description);
-		void b(int messageId, StringValue DN);
+		void OnError(int errorCode, StringValue description);
+		void OnResult(int messageId, StringValue DN, int resultCode, StringValue description);
+		void OnSearchComplete(int messageId, StringValue DN, int resultCode, StringValue description);
+		void OnSearchResult(int messageId, StringValue DN);
 	}
-	internal interface a {
-		void a(int statusCode, StringValue description);
-		void b(int statusCode, StringValue description);
-		void c(int errorCode, StringValue description);
-		void a(int percentDone);
+	internal interface IRcpEvents {
+		void OnConnected(int statusCode, StringValue description);
+		void OnDisconnected(int statusCode, StringValue description);
+		void OnError(int errorCode, StringValue description);
+		void OnProgress(int percentDone);
 	}
 	internal interface IUdpEvents {
 		void DatagramIn(byte[] datagram, StringValue sourceAddress, int sourcePort);
@@ -169,9 +169,9 @@ namespace nsoftware.core {
 		void OnReadyToSend();
 	}
 	internal interface DatagramCallbacks {
-		void a(int messageType, int messageSubType, byte[] messageData, int checksum, StringValue sourceAddress);
-		void a(int errorCode, StringValue description);
-		void a();
+		void OnDataIn(int messageType, int messageSubType, byte[] messageData, int checksum, StringValue sourceAddress);
+		void OnError(int errorCode, StringValue description);
+		void OnReadyToSend();
 	}
 	internal interface ITracerouteEvents {
 		void FireError(int errorCode, StringValue description);
@@ -183,8 +183,8 @@ namespace nsoftware.core {
 		void OnStatus(int direction, StringValue message);
 	}
 	internal interface IDnsListener {
-		void a(int errorCode, StringValue description);
-		void a(int requestId, StringValue domain, StringValue mailServer, int precedence, int timeToLive, int statusCode, StringValue description);
+		void OnError(int errorCode, StringValue description);
+		void OnResponse(int requestId, StringValue domain, StringValue mailServer, int precedence, int timeToLive, int statusCode, StringValue description);
 	}
 	internal interface ConnectionListener2 {
 		void OnLookupError(int errorCode, StringValue description);
@@ -194,19 +194,19 @@ namespace nsoftware.core {
 		void OnProgress(int percentDone);
 	}
 	internal interface ProgressHandler {
-		void a(int percentDone);
+		void OnProgress(int percentDone);
 	}
 	internal interface IPingEvents {
 		void OnError(int errorCode, StringValue description);
 	}
 	internal interface IErrorListener {
-		void a(int errorCode, StringValue description);
+		void OnError(int errorCode, StringValue description);
 	}
 	internal interface ClientHost {
 		void FireError(int errorCode, StringValue description);
 	}
-	internal interface bp {
-		void a(int value);
+	internal interface IWaitListener {
+		void OnWait(int value);
 	}
 	internal interface IFormListener {
 		void OnConnected(int statusCode, StringValue description);
@@ -231,12 +231,12 @@ namespace nsoftware.core {
 		void OnError(int errorCode, StringValue description);
 	}
 	internal interface ListenerCallbacks {
-		void a(bool[] accept);
-		void a(int index, int statusCode, StringValue description);
-		void a(int index, byte[] data, bool flag);
-		void b(int index, int statusCode, StringValue description);
-		void a(int index);
-		void a(int errorCode, StringValue description);
+		void OnConnectionRequest(bool[] accept);
+		void OnConnected(int index, int statusCode, StringValue description);
+		void OnDataIn(int index, byte[] data, bool flag);
+		void OnDisconnected(int index, int statusCode, StringValue description);
+		void OnReadyToSend(int index);
+		void OnError(int errorCode, StringValue description);
 	}
 	/// <summary>Marks an owner whose connections use the secure default port.</summary>
 	internal interface MessageSource {

@@ -604,7 +604,7 @@ namespace nsoftware.core
 				}
 				case 1:
 				{
-					this.RaiseComment(this.textBuffer.ToByteString());
+					this.RaiseIgnorableWhitespace(this.textBuffer.ToByteString());
 					break;
 				}
 				case 2:
@@ -630,7 +630,7 @@ namespace nsoftware.core
 					}
 					if (end < this.textBuffer.Length())
 					{
-						this.RaiseComment(StringValue.FromText(this.textBuffer.ToByteString().SubstringFrom(end)));
+						this.RaiseIgnorableWhitespace(StringValue.FromText(this.textBuffer.ToByteString().SubstringFrom(end)));
 					}
 					break;
 				}
@@ -836,7 +836,7 @@ namespace nsoftware.core
 			}
 			if (this.xmlMode)
 			{
-				if (this.openElements.IsEmpty() || !name.b(this.openElements.PeekLast()))
+				if (this.openElements.IsEmpty() || !name.TextEquals(this.openElements.PeekLast()))
 				{
 					throw new CoreException(10201);
 				}
@@ -858,13 +858,13 @@ namespace nsoftware.core
 		private void EndComment()
 		{
 			this.FlushText(0);
-			this.RaiseText(this.tokenBuffer.ToByteString());
+			this.RaiseComment(this.tokenBuffer.ToByteString());
 			this.tokenBuffer.Resize(0);
 		}
 		private void EndProcessingInstruction()
 		{
 			this.FlushText(0);
-			this.RaiseCdata(this.tokenBuffer.ToByteString());
+			this.RaiseProcessingInstruction(this.tokenBuffer.ToByteString());
 			this.tokenBuffer.Resize(0);
 		}
 		private void EndDeclaration()
@@ -875,7 +875,7 @@ namespace nsoftware.core
 		}
 		private void EndCdataSection()
 		{
-			this.RaiseProcessingInstruction(this.tokenBuffer.ToByteString(), this.textBuffer.ToByteString());
+			this.RaiseSpecialSection(this.tokenBuffer.ToByteString(), this.textBuffer.ToByteString());
 			this.tokenBuffer.Resize(0);
 			this.textBuffer.Resize(0);
 		}
@@ -1550,28 +1550,28 @@ namespace nsoftware.core
 		{
 			if (this.eventSink != null)
 			{
-				this.eventSink.a(MimeHeaderCodec.ToDefaultBytes(text));
+				this.eventSink.OnCharacters(MimeHeaderCodec.ToDefaultBytes(text));
 			}
 		}
 		public virtual void RaiseNamespaceDeclaration(StringValue prefix, StringValue uri)
 		{
 			if (this.eventSink != null)
 			{
-				this.eventSink.b(prefix, uri);
+				this.eventSink.OnStartPrefixMapping(prefix, uri);
 			}
 		}
 		public virtual void RaiseNamespaceEnd(StringValue prefix)
 		{
 			if (this.eventSink != null)
 			{
-				this.eventSink.b(prefix);
+				this.eventSink.OnEndPrefixMapping(prefix);
 			}
 		}
-		public virtual void RaiseComment(StringValue text)
+		public virtual void RaiseIgnorableWhitespace(StringValue text)
 		{
 			if (this.eventSink != null)
 			{
-				this.eventSink.c(text);
+				this.eventSink.OnIgnorableWhitespace(text);
 			}
 		}
 		public virtual void RaiseEntityReference(StringValue name, ByteBuilder value)
@@ -1582,7 +1582,7 @@ namespace nsoftware.core
 				StringValue[] initial = new StringValue[1];
 				initial[0] = value.ToByteString();
 				values = initial;
-				this.eventSink.a(name, values);
+				this.eventSink.OnEvalEntity(name, values);
 				value.Resize(0);
 				value.Append(StringValue.ToNativeString(values[0]));
 			}
@@ -1591,49 +1591,49 @@ namespace nsoftware.core
 		{
 			if (this.eventSink != null)
 			{
-				this.eventSink.b(namespaceUri, localName, name, isEmpty);
+				this.eventSink.OnStartElement(namespaceUri, localName, name, isEmpty);
 			}
 		}
 		public virtual void RaiseEndElement(StringValue namespaceUri, StringValue localName, StringValue name, bool isEmpty)
 		{
 			if (this.eventSink != null)
 			{
-				this.eventSink.a(namespaceUri, localName, name, isEmpty);
+				this.eventSink.OnEndElement(namespaceUri, localName, name, isEmpty);
 			}
 		}
-		public virtual void RaiseCdata(StringValue text)
+		public virtual void RaiseProcessingInstruction(StringValue text)
 		{
 			if (this.eventSink != null)
 			{
-				this.eventSink.e(text);
+				this.eventSink.OnPI(text);
 			}
 		}
-		public virtual void RaiseText(StringValue text)
+		public virtual void RaiseComment(StringValue text)
 		{
 			if (this.eventSink != null)
 			{
-				this.eventSink.a(text);
+				this.eventSink.OnComment(text);
 			}
 		}
-		public virtual void RaiseProcessingInstruction(StringValue target, StringValue data)
+		public virtual void RaiseSpecialSection(StringValue target, StringValue data)
 		{
 			if (this.eventSink != null)
 			{
-				this.eventSink.a(target, data);
+				this.eventSink.OnSpecialSection(target, data);
 			}
 		}
 		public virtual void RaiseDeclaration(StringValue text)
 		{
 			if (this.eventSink != null)
 			{
-				this.eventSink.d(text);
+				this.eventSink.OnMeta(text);
 			}
 		}
 		public virtual void RaiseError(CoreException error)
 		{
 			if (this.eventSink != null && error != null)
 			{
-				this.eventSink.a(error.b(), error.c());
+				this.eventSink.OnError(error.GetCode(), error.GetDescription());
 			}
 		}
 	}

@@ -1078,7 +1078,7 @@ namespace nsoftware.core {
 
 		public virtual void OnProgress(int percent) {
 			if (progressHandler != null) {
-				progressHandler.a(percent);
+				progressHandler.OnProgress(percent);
 			}
 		}
 	}

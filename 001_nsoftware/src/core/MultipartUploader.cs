@@ -307,7 +307,7 @@ namespace nsoftware.core
 					if (PendingError != null) {
 						// For error 201, StartConnection(false, 0) is called first. Its own errors
 						// are ignored so the original error is what surfaces.
-						if (PendingError.b() == 201) {
+						if (PendingError.GetCode() == 201) {
 							try {
 								((SocksClient)this).StartConnection(false, 0);
 							}
@@ -329,10 +329,10 @@ namespace nsoftware.core
 		// A null error is reported as code 0 with the text "OK".
 		if (sink != null) {
 			if (error != null) {
-				sink.a(error.b(),error.c());
+				sink.OnConnected(error.GetCode(),error.GetDescription());
 			}
 			else {
-				sink.a(0,((StringValue.FromText("OK"))));
+				sink.OnConnected(0,((StringValue.FromText("OK"))));
 			}
 		}
 	}
@@ -340,58 +340,58 @@ namespace nsoftware.core
 	public override void NotifyDisconnect(CoreException error) {
 		if (sink != null) {
 			if (error != null) {
-				sink.b(error.b(),error.c());
+				sink.OnDisconnected(error.GetCode(),error.GetDescription());
 			}
 			else {
-				sink.b(0,((StringValue.FromText("OK"))));
+				sink.OnDisconnected(0,((StringValue.FromText("OK"))));
 			}
 		}
 	}
 	
 	public override void NotifyError(CoreException error) {
 		if (sink != null) {
-			sink.c(error.b(),error.c());
+			sink.OnError(error.GetCode(),error.GetDescription());
 		}
 	}
 	
 	public override void NotifyHeader(StringValue name, StringValue value) {
 		if (sink != null) {
-			sink.a(name, value);
+			sink.OnHeader(name, value);
 		}
 	}
 	
 	public override void NotifyCookie(StringValue name, StringValue value, StringValue expires, StringValue domain, StringValue path, bool secure) {
 		if (sink != null) {
-			sink.a(name, value, expires, domain, path, secure);
+			sink.OnSetCookie(name, value, expires, domain, path, secure);
 		}
 	}
 	
 	public override void NotifyStatusCode(int direction) {
 		// Status and progress events are suppressed once an error is pending.
 		if (direction == 0 && sink != null && PendingError == null) {
-			sink.a(0);
+			sink.OnUploadProgress(0);
 		}
 		if (direction == 1 && sink != null && PendingError == null) {
-			sink.b();
+			sink.OnStartTransfer();
 		}
 	}
 
 	public override void NotifyDataChunk(int direction, int count, byte[] data) {
 		if (direction == 0 && sink != null && PendingError == null) {
 			// The multiply is done in long so count*100 cannot overflow int.
-			sink.a((int)(((long)count * 100) / totalLength));
+			sink.OnUploadProgress((int)(((long)count * 100) / totalLength));
 		}
 		if (direction == 1 && sink != null && PendingError == null) {
-			sink.a(count, data);
+			sink.OnTransfer(count, data);
 		}
 	}
 	
 	public override void NotifyProgress(int direction) {
 		if (direction == 0 && sink != null && PendingError == null) {
-			sink.a(100);
+			sink.OnUploadProgress(100);
 		}
 		if (direction == 1 && sink != null && PendingError == null) {
-			sink.a();
+			sink.OnEndTransfer();
 		}
 	}
 

@@ -9,7 +9,7 @@ namespace nsoftware.core {
 	{
 		protected internal object LockObject;
 		protected internal CoreException PendingError;
-		private bp progressHandler;
+		private IWaitListener progressHandler;
 		protected internal int Timeout;
 		protected internal System.Threading.Thread Worker;
 		
@@ -23,7 +23,7 @@ namespace nsoftware.core {
 			this.Worker = value;
 		}
 		
-		internal void SetProgressHandler(bp value)
+		internal void SetProgressHandler(IWaitListener value)
 		{
 			this.progressHandler = value;
 		}
@@ -104,7 +104,7 @@ namespace nsoftware.core {
 				
 				if (null != this.progressHandler)
 				{
-					this.progressHandler.a(value);
+					this.progressHandler.OnWait(value);
 				}
 				
 				if (value > 0)

@@ -950,7 +950,7 @@ namespace nsoftware.core
             {
                 // Only 0x76, raised when the name cannot be resolved locally, leads to the
                 // hostname form. Any other error propagates.
-                if (error.b() != 0x76)
+                if (error.GetCode() != 0x76)
                 {
                     throw error;
                 }
@@ -1383,11 +1383,11 @@ namespace nsoftware.core
             {
                 if (error != null)
                 {
-                    this.events.a(error.b(), error.c());
+                    this.events.OnConnected(error.GetCode(), error.GetDescription());
                 }
                 else
                 {
-                    this.events.a(0, StringValue.FromText("OK"));
+                    this.events.OnConnected(0, StringValue.FromText("OK"));
                 }
             }
         }
@@ -1396,7 +1396,7 @@ namespace nsoftware.core
         {
             if (this.events != null)
             {
-                this.events.a(data, lineComplete);
+                this.events.OnDataIn(data, lineComplete);
             }
         }
 
@@ -1404,7 +1404,7 @@ namespace nsoftware.core
         {
             if (this.events != null)
             {
-                this.events.c(error.b(), error.c());
+                this.events.OnError(error.GetCode(), error.GetDescription());
             }
         }
 
@@ -1412,7 +1412,7 @@ namespace nsoftware.core
         {
             if (this.events != null)
             {
-                this.events.a();
+                this.events.OnReadyToSend();
             }
         }
 
@@ -1427,11 +1427,11 @@ namespace nsoftware.core
             {
                 if (error != null)
                 {
-                    this.events.b(error.b(), error.c());
+                    this.events.OnDisconnected(error.GetCode(), error.GetDescription());
                 }
                 else
                 {
-                    this.events.b(0, StringValue.FromText("OK"));
+                    this.events.OnDisconnected(0, StringValue.FromText("OK"));
                 }
             }
         }

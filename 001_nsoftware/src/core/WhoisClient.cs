@@ -117,7 +117,7 @@ namespace nsoftware.core
 					}
 				}
 				catch (CoreException ex) {
-					if (ex.b() != 32000) {
+					if (ex.GetCode() != 32000) {
 						throw ex;
 					}
 				}

@@ -49,7 +49,7 @@ namespace nsoftware.core
 
 		private bool loginFlag;
 
-		private ac pop3Events;
+		private IPop3Events pop3Events;
 
 		private int currentAction = 0;
 
@@ -71,9 +71,9 @@ namespace nsoftware.core
 
 		public Pop3Client(object owner, object context) : base(owner, context)
 		{
-			if (owner is ac)
+			if (owner is IPop3Events)
 			{
-				this.pop3Events = (ac)owner;
+				this.pop3Events = (IPop3Events)owner;
 			}
 
 			this.SetInitialData(ComponentBase.CrLfPattern);
@@ -367,7 +367,7 @@ namespace nsoftware.core
 					currentAction = 0;
 					if (PendingError != null)
 					{
-						if (PendingError.b() == 201)
+						if (PendingError.GetCode() == 201)
 						{
 							try
 							{
@@ -755,7 +755,7 @@ namespace nsoftware.core
 			{
 				if (PendingError == null && pop3Events != null)
 				{
-					pop3Events.b(direction, message);
+					pop3Events.OnPITrail(direction, message);
 				}
 			}
 			finally
@@ -771,7 +771,7 @@ namespace nsoftware.core
 			{
 				if (PendingError == null && pop3Events != null)
 				{
-					pop3Events.a(field, value);
+					pop3Events.OnHeader(field, value);
 				}
 			}
 			finally
@@ -787,7 +787,7 @@ namespace nsoftware.core
 			{
 				if (PendingError == null && pop3Events != null)
 				{
-					pop3Events.b();
+					pop3Events.OnStartTransfer();
 				}
 			}
 			finally
@@ -800,7 +800,7 @@ namespace nsoftware.core
 		{
 			if (PendingError == null && pop3Events != null)
 			{
-				pop3Events.a(bytesTransferred, data, lineComplete);
+				pop3Events.OnTransfer(bytesTransferred, data, lineComplete);
 			}
 		}
 
@@ -811,7 +811,7 @@ namespace nsoftware.core
 			{
 				if (PendingError == null && pop3Events != null)
 				{
-					pop3Events.a();
+					pop3Events.OnEndTransfer();
 				}
 			}
 			finally
@@ -824,7 +824,7 @@ namespace nsoftware.core
 		{
 			if (PendingError == null && pop3Events != null)
 			{
-				pop3Events.a(error.b(), error.c());
+				pop3Events.OnError(error.GetCode(), error.GetDescription());
 			}
 		}
 	}
@@ -843,7 +843,7 @@ namespace nsoftware.core
 
 		private WriteFileStream outputFile;
 
-		private a transferSink;
+		private IRcpEvents transferSink;
 
 		private StringValue permissions = StringValue.FromText("0600");
 
@@ -861,9 +861,9 @@ namespace nsoftware.core
 
 		public RemoteFileUploader(object owner, object context) : base(context)
 		{
-			if (owner is a)
+			if (owner is IRcpEvents)
 			{
-				transferSink = (a)owner;
+				transferSink = (IRcpEvents)owner;
 			}
 		}
 
@@ -1142,7 +1142,7 @@ namespace nsoftware.core
 			remaining -= data.Length;
 			if (transferSink != null && size > 0)
 			{
-				transferSink.a((int)((long)(size - remaining) * 100 / size));
+				transferSink.OnProgress((int)((long)(size - remaining) * 100 / size));
 			}
 			if (remaining <= 0)
 			{
@@ -1177,7 +1177,7 @@ namespace nsoftware.core
 		{
 			if (transferSink != null && size > 0)
 			{
-				transferSink.a((int)((long)count * 100 / size));
+				transferSink.OnProgress((int)((long)count * 100 / size));
 			}
 		}
 
@@ -1188,11 +1188,11 @@ namespace nsoftware.core
 			{
 				if (error != null)
 				{
-					transferSink.a(error.b(), error.c());
+					transferSink.OnConnected(error.GetCode(), error.GetDescription());
 				}
 				else
 				{
-					transferSink.a(0, StringValue.FromText("OK"));
+					transferSink.OnConnected(0, StringValue.FromText("OK"));
 				}
 			}
 		}
@@ -1204,11 +1204,11 @@ namespace nsoftware.core
 			{
 				if (error != null)
 				{
-					transferSink.b(error.b(), error.c());
+					transferSink.OnDisconnected(error.GetCode(), error.GetDescription());
 				}
 				else
 				{
-					transferSink.b(0, StringValue.FromText("OK"));
+					transferSink.OnDisconnected(0, StringValue.FromText("OK"));
 				}
 			}
 		}
@@ -1217,7 +1217,7 @@ namespace nsoftware.core
 		{
 			if (transferSink != null)
 			{
-				transferSink.c(error.b(), error.c());
+				transferSink.OnError(error.GetCode(), error.GetDescription());
 			}
 		}
 	}
@@ -1331,11 +1331,11 @@ namespace nsoftware.core
 			{
 				if (error != null)
 				{
-					rexecEvents.a(error.b(), error.c());
+					rexecEvents.OnConnected(error.GetCode(), error.GetDescription());
 				}
 				else
 				{
-					rexecEvents.a(0, StringValue.FromText("OK"));
+					rexecEvents.OnConnected(0, StringValue.FromText("OK"));
 				}
 			}
 		}
@@ -1347,11 +1347,11 @@ namespace nsoftware.core
 			{
 				if (error != null)
 				{
-					rexecEvents.b(error.b(), error.c());
+					rexecEvents.OnDisconnected(error.GetCode(), error.GetDescription());
 				}
 				else
 				{
-					rexecEvents.b(0, StringValue.FromText("OK"));
+					rexecEvents.OnDisconnected(0, StringValue.FromText("OK"));
 				}
 			}
 		}
@@ -1360,7 +1360,7 @@ namespace nsoftware.core
 		{
 			if (rexecEvents != null)
 			{
-				rexecEvents.b(data, lineComplete);
+				rexecEvents.OnStdout(data, lineComplete);
 			}
 		}
 
@@ -1368,7 +1368,7 @@ namespace nsoftware.core
 		{
 			if (rexecEvents != null)
 			{
-				rexecEvents.a(data, lineComplete);
+				rexecEvents.OnStderr(data, lineComplete);
 			}
 		}
 
@@ -1376,7 +1376,7 @@ namespace nsoftware.core
 		{
 			if (rexecEvents != null)
 			{
-				rexecEvents.c(error.b(), error.c());
+				rexecEvents.OnError(error.GetCode(), error.GetDescription());
 			}
 		}
 	}
@@ -1573,11 +1573,11 @@ namespace nsoftware.core
 			{
 				if (error != null)
 				{
-					rshellEvents.a(error.b(), error.c());
+					rshellEvents.OnConnected(error.GetCode(), error.GetDescription());
 				}
 				else
 				{
-					rshellEvents.a(0, StringValue.FromText("OK"));
+					rshellEvents.OnConnected(0, StringValue.FromText("OK"));
 				}
 			}
 		}
@@ -1589,11 +1589,11 @@ namespace nsoftware.core
 			{
 				if (error != null)
 				{
-					rshellEvents.b(error.b(), error.c());
+					rshellEvents.OnDisconnected(error.GetCode(), error.GetDescription());
 				}
 				else
 				{
-					rshellEvents.b(0, StringValue.FromText("OK"));
+					rshellEvents.OnDisconnected(0, StringValue.FromText("OK"));
 				}
 			}
 		}
@@ -1602,7 +1602,7 @@ namespace nsoftware.core
 		{
 			if (rshellEvents != null)
 			{
-				rshellEvents.b(data, lineComplete);
+				rshellEvents.OnStdout(data, lineComplete);
 			}
 		}
 
@@ -1610,7 +1610,7 @@ namespace nsoftware.core
 		{
 			if (rshellEvents != null)
 			{
-				rshellEvents.a(data, lineComplete);
+				rshellEvents.OnStderr(data, lineComplete);
 			}
 		}
 
@@ -1618,7 +1618,7 @@ namespace nsoftware.core
 		{
 			if (rshellEvents != null)
 			{
-				rshellEvents.c(error.b(), error.c());
+				rshellEvents.OnError(error.GetCode(), error.GetDescription());
 			}
 		}
 	}

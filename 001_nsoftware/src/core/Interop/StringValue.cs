@@ -14,12 +14,12 @@ internal partial class StringValue{
 	}
 
 	/// <summary>Equal when the other value holds the same text (lists search by this).</summary>
-	internal bool b(object other) {
+	internal bool TextEquals(object other) {
 		return other is StringValue && this.Value == ((StringValue) other).Value;
 	}
 
 	public override bool Equals(object other) {
-		return b(other);
+		return TextEquals(other);
 	}
 
 	internal int Length() {
