@@ -79,7 +79,7 @@ namespace nsoftware.core
 		}
 		public StringValue GetAttributeValue(StringValue name)
 		{
-			int position = this.attributeNames.IndexOfItem((object)name);
+			int position = this.attributeNames.IndexOfItem(name);
 			StringValue value;
 			if (position >= 0)
 			{
@@ -101,7 +101,7 @@ namespace nsoftware.core
 		}
 		public StringValue ResolvePrefix(StringValue prefix)
 		{
-			int position = this.localPrefixes.IndexOfItem((object)prefix);
+			int position = this.localPrefixes.IndexOfItem(prefix);
 			StringValue uri;
 			if (position >= 0)
 			{
@@ -522,13 +522,13 @@ namespace nsoftware.core
 					return;
 				}
 			}
-			int position = this.currentNode.ranks.IndexOfItem((object)step);
+			int position = this.currentNode.ranks.IndexOfItem(step);
 			if (position != -1)
 			{
 				this.currentNode = (ScopedTable)this.currentNode.tags.GetAt(position);
 				return;
 			}
-			position = this.currentNode.weights.IndexOfItem((object)step);
+			position = this.currentNode.weights.IndexOfItem(step);
 			if (position != -1)
 			{
 				this.currentNode = (ScopedTable)this.currentNode.tags.GetAt(position);
@@ -720,8 +720,8 @@ namespace nsoftware.core
 			this.attributeName = StringValue.FromText("");
 			if (this.xmlMode)
 			{
-				this.openElements.Add((object)this.elementName);
-				this.namespaceMarks.Append((object)this.namespacePrefixes.Count());
+				this.openElements.Add(this.elementName);
+				this.namespaceMarks.Append(this.namespacePrefixes.Count());
 			}
 		}
 		private void EndAttributeName()
@@ -748,10 +748,10 @@ namespace nsoftware.core
 				StringValue prefix = StringValue.FromText(this.attributeName.SubstringFrom(start));
 				StringValue uri = this.tokenBuffer.ToByteString();
 
-				this.namespacePrefixes.Add((object)prefix);
-				this.namespaceUris.Add((object)uri);
-				this.localPrefixes.Add((object)prefix);
-				this.localUris.Add((object)uri);
+				this.namespacePrefixes.Add(prefix);
+				this.namespaceUris.Add(uri);
+				this.localPrefixes.Add(prefix);
+				this.localUris.Add(uri);
 				this.RaiseNamespaceDeclaration(prefix, uri);
 			}
 			else
@@ -766,9 +766,9 @@ namespace nsoftware.core
 				{
 				}
 			
-				this.attributeNames.Add((object)this.attributeName);
-				this.attributeNamespaces.Add((object)namespaceUri.ToByteString());
-				this.attributeValues.Add((object)this.tokenBuffer.ToByteString());
+				this.attributeNames.Add(this.attributeName);
+				this.attributeNamespaces.Add(namespaceUri.ToByteString());
+				this.attributeValues.Add(this.tokenBuffer.ToByteString());
 			}
 			this.attributeName = StringValue.FromText("");
 			this.tokenBuffer.Resize(0);
@@ -829,9 +829,9 @@ namespace nsoftware.core
 			this.RaiseEndElement(namespaceUri.ToByteString(), localName.ToByteString(), name, isEmpty);
 			if (this.buildTree && this.treeNode.parent != null)
 			{
-				this.treeNode.parent.tags.Add((object)this.treeNode);
-				this.treeNode.parent.ranks.Add((object)this.treeNode.secondary);
-				this.treeNode.parent.weights.Add((object)this.treeNode.tertiary);
+				this.treeNode.parent.tags.Add(this.treeNode);
+				this.treeNode.parent.ranks.Add(this.treeNode.secondary);
+				this.treeNode.parent.weights.Add(this.treeNode.tertiary);
 				this.treeNode = this.treeNode.parent;
 			}
 			if (this.xmlMode)
@@ -884,7 +884,7 @@ namespace nsoftware.core
 			int colon = name.IndexOfChar(':');
 			localName.Append(name.SubstringFrom(colon + 1));
 			string prefix = colon > 0 ? name.SubstringRange(0, colon) : "";
-			int position = this.namespacePrefixes.LastIndexOfItem((object)prefix);
+			int position = this.namespacePrefixes.LastIndexOfItem(prefix);
 			// Undeclared, the empty prefix means no namespace and "xml" is bound by definition.
 			if (position < 0 && prefix != "" && prefix != "xml")
 			{
@@ -912,7 +912,7 @@ namespace nsoftware.core
 			else
 			{
 				prefix = StringValue.FromText(name.SubstringRange(0, colon));
-				position = this.namespacePrefixes.LastIndexOfItem((object)prefix);
+				position = this.namespacePrefixes.LastIndexOfItem(prefix);
 				if (position < 0 && !prefix.Equals("xml"))
 				{
 					if ((this.errorFlags & 1) != 0)
