@@ -298,7 +298,7 @@ namespace nsoftware.IPWorks {
 			}
 			set {
 				try {
-					obj.SetExtraHeadersBytes(((byte[]) value));
+					obj.SetExtraHeadersBytes(value);
 				}
 				catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 			}
@@ -309,7 +309,7 @@ namespace nsoftware.IPWorks {
 			}
 			set {
 				try {
-					obj.SetExtraHeadersBytes(nsoftware.core.Interop.TextCodec.EncodeText(((String) value)));
+					obj.SetExtraHeadersBytes(nsoftware.core.Interop.TextCodec.EncodeText(value));
 				}
 				catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 			}
@@ -899,7 +899,7 @@ namespace nsoftware.IPWorks {
 			}
 			set {
 				try {
-					obj.SetExtraHeadersBytes(((byte[]) value));
+					obj.SetExtraHeadersBytes(value);
 				}
 				catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 			}
@@ -910,7 +910,7 @@ namespace nsoftware.IPWorks {
 			}
 			set {
 				try {
-					obj.SetExtraHeadersBytes(nsoftware.core.Interop.TextCodec.EncodeText(((String) value)));
+					obj.SetExtraHeadersBytes(nsoftware.core.Interop.TextCodec.EncodeText(value));
 				}
 				catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 			}

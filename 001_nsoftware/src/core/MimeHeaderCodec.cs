@@ -36,7 +36,7 @@ namespace nsoftware.core
 		ObjectList allowedCharsets;
 		internal void SetMode(int value) 		{
 			// Values outside 0 to 1 fall back to ModeDefault. ModeLimit is the exclusive bound.
-			mode = (value < 0 || value >= 2) ? (int) (ModeDefault) : value;
+			mode = (value < 0 || value >= 2) ? ModeDefault : value;
 			allowedCharsets = new ObjectList();
 			switch (mode) 			{
 				case ModeDefault :
@@ -66,7 +66,7 @@ namespace nsoftware.core
 		}
 
 		internal StringValue GetEncodingCharset() 		{
-			return (readCharset == null) ? (StringValue) (EmptyString) : (readCharset);
+			return (readCharset == null) ? EmptyString : (readCharset);
 		}
 
 		internal void SetEncodingCharset(StringValue value) 		{
@@ -74,14 +74,14 @@ namespace nsoftware.core
 		}
 
 		internal StringValue GetDecodingCharset() 		{
-			return (writeCharset == null) ? (StringValue) (EmptyString) : (writeCharset);
+			return (writeCharset == null) ? EmptyString : (writeCharset);
 		}
 
 		static StringValue CharsetFor(char c, ObjectList allowed) 		{
 			// Any character above 0x7F maps to ISO-2022-JP, but only if that charset is allowed.
 			// Otherwise the character is left as plain text.
-			StringValue candidate = (((c & 0xFF80) != 0)) ? (StringValue) (Iso2022JpCharset) : (StringValue) (NoCharset);
-			return ((allowed.Contains(candidate))) ? (StringValue) (candidate) : (StringValue) (NoCharset);
+			StringValue candidate = (((c & 0xFF80) != 0)) ? Iso2022JpCharset : NoCharset;
+			return ((allowed.Contains(candidate))) ? candidate : NoCharset;
 		}
 
 		internal StringValue EncodeHeaderStandard(StringValue text, int flags) 		{
@@ -339,11 +339,11 @@ namespace nsoftware.core
 		}
 
 		internal StringValue DecodeBytes(byte[] data) 		{
-			return (readCharset != null && readCharset.Length() > 0) ? (StringValue) (DecodeWithCharsetName(data, readCharset)) : (StringValue) (ToDefaultString(data));
+			return (readCharset != null && readCharset.Length() > 0) ? DecodeWithCharsetName(data, readCharset) : ToDefaultString(data);
 		}
 
 		internal byte[] GetBytes2(StringValue text) 		{
-			return (writeCharset != null && writeCharset.Length() > 0) ? (byte[]) (EncodeWithCharsetName(StringValue.ToNativeString(text), StringValue.ToNativeString(writeCharset))) : (byte[]) (ToDefaultBytes(text));
+			return (writeCharset != null && writeCharset.Length() > 0) ? EncodeWithCharsetName(StringValue.ToNativeString(text), StringValue.ToNativeString(writeCharset)) : ToDefaultBytes(text);
 		}
 
 		internal void ExtractCharset(StringValue contentType) 		{

@@ -130,7 +130,7 @@ namespace nsoftware.core
 				int length = receivedData.Length();
 				if (length > 0)
 				{
-					switch ((char) receivedData.CharAt(0))
+					switch (receivedData.CharAt(0))
 					{
 						case '1':
 						{

@@ -300,7 +300,7 @@ namespace nsoftware.core {
                         this.blockNumber = 0;
                         this.SendRequest(OpWrite);
                         // Both the opcode and block 0 must match, else 125.
-                        if (this.lastOpcode != OpAck || (int) ((this.receiveBuffer[2] << 8) + this.receiveBuffer[3]) != 0) {
+                        if (this.lastOpcode != OpAck || ((this.receiveBuffer[2] << 8) + this.receiveBuffer[3]) != 0) {
                             throw new CoreException(125);
                         }
 
@@ -541,7 +541,7 @@ namespace nsoftware.core {
                 // An error packet, or a packet whose bytes 2 and 3 equal blockNumber, is the awaited
                 // reply. A packet with another number still overwrites receiveBuffer and lastOpcode
                 // but leaves the wait running.
-                this.packetReceived = this.lastOpcode == OpError || this.blockNumber == (int) ((this.receiveBuffer[2] << 8) + this.receiveBuffer[3]);
+                this.packetReceived = this.lastOpcode == OpError || this.blockNumber == ((this.receiveBuffer[2] << 8) + this.receiveBuffer[3]);
                 if (this.packetReceived) {
                     this.SetReceiveReady(false);
                     ThreadLockHelper.Pause(this.LockObject);

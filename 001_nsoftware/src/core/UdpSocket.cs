@@ -63,7 +63,7 @@ namespace nsoftware.core
         internal System.Object GetSocket()
         {
             System.Object result = this.socket;
-            return (System.Object)result;
+            return result;
         }
         internal void Send(byte[] s)
         {
@@ -187,7 +187,7 @@ namespace nsoftware.core
                 {
                     // A socket that is already present keeps its binding; only its remote endpoint
                     // is taken over.
-                    remoteIpe = (System.Net.EndPoint)socket.RemoteEndPoint;
+                    remoteIpe = socket.RemoteEndPoint;
                 }
                 localIpe = null;
                 // The receive buffer is reallocated here, so SetBufferSize takes effect at the
