@@ -31,7 +31,7 @@ namespace nsoftware.core
 		internal ByteStream Input;
 		internal ByteStream Output;
 
-		protected internal int EncodingKind = 0;
+		protected internal int EncodingKind = EncodingUu;
 		private StringValue fileName = StringValue.FromText("");
 		private StringValue fileMode = StringValue.FromText("755");
 		private Byte[] encodedData = ComponentBase.EmptyBytes;
@@ -73,7 +73,7 @@ namespace nsoftware.core
 
 		public void DecodeFile()
 		{
-			Run(1);
+			Run(StateDecodeFile);
 		}
 
 		/// <summary>
@@ -81,12 +81,12 @@ namespace nsoftware.core
 		/// </summary>
 		public void EncodeToBuffer()
 		{
-			Run(3);
+			Run(StateDecodeBuffer);
 		}
 
 		public void EncodeFile()
 		{
-			Run(2);
+			Run(StateEncodeFile);
 		}
 
 		/// <summary>
@@ -94,7 +94,7 @@ namespace nsoftware.core
 		/// </summary>
 		public void DecodeToBuffer()
 		{
-			Run(4);
+			Run(StateEncodeBuffer);
 		}
 
 		public int GetChunkSize()
@@ -409,7 +409,7 @@ namespace nsoftware.core
 		private void Execute(int operation)
 		{
 			// A call made while an operation is running returns without doing anything.
-			if (state != 0)
+			if (state != StateNone)
 			{
 				return;
 			}
@@ -566,7 +566,7 @@ namespace nsoftware.core
 				// Closes both streams and resets state even after a failure, so the codec can run
 				// again.
 				CloseStreams();
-				state = 0;
+				state = StateNone;
 			}
 		}
 

@@ -14,7 +14,7 @@ internal class HtmlMailMessage : SmtpMailer {
     private MarkupParser m_tagAttrs;
     private ClientContext m_h;
     private bool mp_inlineHTML = false;
-    private int mp_updati = 0;
+    private int mp_updati = StateReset;
     private Interop.ObjectList mp_inlineFiles = new Interop.ObjectList();
     private Interop.ObjectList mp_inlineNames = new Interop.ObjectList();
 
@@ -68,11 +68,11 @@ internal class HtmlMailMessage : SmtpMailer {
     
     m_tree_html.SetPartBytes(0, HeaderCodec.GetBytes2(m_textbuf.ToByteString()));
     m_tree_html.SetPartContentType(0, nsoftware.core.Interop.StringValue.FromText("text/plain"));
-    m_tree_html.SetPartEncodingIndex(0, 1);
+    m_tree_html.SetPartEncodingIndex(0, MimeMessage.EncodingQuotedPrintable);
     
     m_tree_html.SetPartBytes(1, HeaderCodec.GetBytes2(m_htmlbuf.ToByteString()));
     m_tree_html.SetPartContentType(1, nsoftware.core.Interop.StringValue.FromText("text/html"));
-    m_tree_html.SetPartEncodingIndex(1, 1);
+    m_tree_html.SetPartEncodingIndex(1, MimeMessage.EncodingQuotedPrintable);
     
     nsoftware.core.Interop.StringValue charset = HeaderCodec.GetDecodingCharset();
     // The charset parameter is added only when a decoding charset is set, and then to both parts
@@ -83,7 +83,7 @@ internal class HtmlMailMessage : SmtpMailer {
     }
     // The alternative tree must be built first because its data and header become part 0 of the
     // related tree.
-    m_tree_html.Run(4);
+    m_tree_html.Run(MimeMessage.ActionSaveMemory);
     
     // Part 0 holds the multipart/alternative section and parts 1..n hold the inline files, one per
     // list index.
@@ -91,7 +91,7 @@ internal class HtmlMailMessage : SmtpMailer {
     m_tree_attachment.SetContentType(nsoftware.core.Interop.StringValue.FromText("multipart/related"));
     
     m_tree_attachment.SetPartBytes(0, m_tree_html.GetData());
-    m_tree_attachment.SetPartEncodingIndex(0, 4);
+    m_tree_attachment.SetPartEncodingIndex(0, MimeMessage.EncodingBinary);
     m_tree_attachment.SetPartHeader(0, m_tree_html.GetHeader());
     
     Interop.ByteBuilder buf = new Interop.ByteBuilder();
@@ -102,7 +102,7 @@ internal class HtmlMailMessage : SmtpMailer {
     continue;
     }
     m_tree_attachment.SetPartFilePath(i + 1, cur);
-    m_tree_attachment.SetPartEncodingIndex(i + 1, 2);
+    m_tree_attachment.SetPartEncodingIndex(i + 1, MimeMessage.EncodingBase64);
     buf.Resize(0);
     // The image subtype is taken from the text after the last dot, so "logo.png" gives
     // "image/png".
@@ -114,22 +114,22 @@ internal class HtmlMailMessage : SmtpMailer {
     buf.Append(nsoftware.core.Interop.StringValue.ToNativeString(nsoftware.core.Interop.StringValue.Concat(nsoftware.core.Interop.StringValue.Concat(nsoftware.core.Interop.StringValue.Concat(nsoftware.core.Interop.StringValue.FromText("Content-ID: <"), this.GetOrCreateContentId(i, cur)), nsoftware.core.Interop.StringValue.FromText(">")), nsoftware.core.ComponentBase.NewLine)));
     m_tree_attachment.SetPartHeader(i + 1, buf.ToByteString());
     }
-    m_tree_attachment.Run(4);
+    m_tree_attachment.Run(MimeMessage.ActionSaveMemory);
     // The MIME headers follow the user's own headers.
     CustomHeaders(nsoftware.core.Interop.StringValue.Concat(CustomHeaders(), m_tree_attachment.GetHeader()));
     // This preamble line precedes the MIME data in the text handed to the base mailer.
     nsoftware.core.Interop.StringValue boundary = nsoftware.core.Interop.StringValue.Concat(nsoftware.core.Interop.StringValue.Concat(nsoftware.core.ComponentBase.NewLine, nsoftware.core.Interop.StringValue.FromText("This is a message encoded in MIME format.")), nsoftware.core.ComponentBase.NewLine);
     base.SetText(nsoftware.core.Interop.StringValue.Concat(boundary, nsoftware.core.MimeHeaderCodec.ToAsciiString(m_tree_attachment.GetData())));
-    base.ExecuteCommand(3);
-    base.ExecuteCommand(2); }
+    base.ExecuteCommand(CommandMail);
+    base.ExecuteCommand(CommandQuit); }
     catch (CoreException ae) {
     // Only the first error is kept; later failures during the same send do not replace it.
     if (PendingError == null) { PendingError = ae; }
     }
     finally { CoreException p1 = PendingError;
-    m_tree_html.Run(5);
-    m_tree_attachment.Run(5);
-    base.ExecuteCommand(4);
+    m_tree_html.Run(MimeMessage.ActionReset);
+    m_tree_attachment.Run(MimeMessage.ActionReset);
+    base.ExecuteCommand(CommandReset);
     Interop.ThreadLockHelper.AcquireLock(LockObject);
     try { mp_updati = StateReset;
     if ((object) p1 != null) { throw new CoreException(p1); } }

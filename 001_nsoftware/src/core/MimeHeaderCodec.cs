@@ -36,7 +36,7 @@ namespace nsoftware.core
 		ObjectList allowedCharsets;
 		internal void SetMode(int value) 		{
 			// Values outside 0 to 1 fall back to ModeDefault. ModeLimit is the exclusive bound.
-			mode = (value < 0 || value >= 2) ? ModeDefault : value;
+			mode = (value < 0 || value >= ModeLimit) ? ModeDefault : value;
 			allowedCharsets = new ObjectList();
 			switch (mode) 			{
 				case ModeDefault :
@@ -135,7 +135,7 @@ namespace nsoftware.core
 			else 			{
 				ByteBuffer encoded = new ByteBuffer();
 				ContentCodec codec = new ContentCodec(null, new object());
-				codec.SetEncodingKind(1);
+				codec.SetEncodingKind(ContentCodec.EncodingBase64);
 				int position = 0;
 				// After plain text, a leading space or tab is written raw so it stays visible as a
 				// separator. After an encoded word, the encoded text starts with a space instead,
@@ -175,7 +175,7 @@ namespace nsoftware.core
 							end = text.Length();
 						}
 						codec.SetSourceBytes(EncodeWithCharsetName(text.SubstringRange(position, end), StringValue.ToNativeString(charset)));
-						codec.Run(4);
+						codec.Run(ContentCodec.StateEncodeBuffer);
 						encoded.Append(ToAsciiBytes(StringValue.Concat(StringValue.Concat(StringValue.FromText("=?"), charset), StringValue.FromText("?B?")))).Append(codec.GetFilePathBytes()).Append(ToAsciiBytes(StringValue.FromText("?=")));
 						lineLength = AppendFolded(output, encoded.ToArray(), lineLength);
 						position = end;
@@ -287,8 +287,8 @@ namespace nsoftware.core
 					try 					{
 						ContentCodec codec = new ContentCodec(null, new object());
 						codec.SetFilePathBytes(ToAsciiBytes(payload));
-						codec.SetEncodingKind(encoding.EqualsIgnoreCase("b") ? 1 : 2);
-						codec.Run(3);
+						codec.SetEncodingKind(encoding.EqualsIgnoreCase("b") ? ContentCodec.EncodingBase64 : ContentCodec.EncodingQuotedPrintable);
+						codec.Run(ContentCodec.StateDecodeBuffer);
 						// If a word fails to decode, the exception is swallowed and the word is
 						// left out of the result.
 						decoded = StringValue.Concat(decoded, DecodeWithCharsetName(codec.GetSourceBytes(), charset));

@@ -95,7 +95,7 @@ namespace nsoftware.core
 					{
 						tempFile = FileEntry.CreateTempFile("ipw", "tmp");
 						message.SetData(MimeHeaderCodec.ToDefaultBytes(StringValue.FromText(tempFile.GetFullPath())));
-						message.Run(3);
+						message.Run(MimeMessage.ActionSaveFile);
 						base.CustomHeaders(StringValue.Concat(CustomHeaders(), message.GetHeader()));
 						base.SetText(StringValue.Concat(StringValue.Concat(StringValue.Concat(ComponentBase.NewLine, StringValue.FromText("This is a message encoded in MIME format.")), ComponentBase.NewLine), ComponentBase.NewLine));
 						SetSecondaryFilePath(StringValue.FromText(tempFile.GetFullPath()));
@@ -108,7 +108,7 @@ namespace nsoftware.core
 						base.SetText(BodyText());
 						SetSecondaryFilePath(ComponentBase.EmptyBuffer);
 					}
-					base.ExecuteCommand(3);
+					base.ExecuteCommand(CommandMail);
 				}
 				catch (CoreException ex)
 				{
@@ -123,7 +123,7 @@ namespace nsoftware.core
 					CoreException firstError = PendingError;
 					try
 					{
-						base.ExecuteCommand(2);
+						base.ExecuteCommand(CommandQuit);
 					}
 					catch (CoreException ex)
 					{
@@ -217,12 +217,12 @@ namespace nsoftware.core
 		{
 			if (((ComponentBase) this).HeaderCodec.GetDecodingCharset().Length() != 0)
 			{
-				message.SetPartEncodingIndex(0, 0);
+				message.SetPartEncodingIndex(0, MimeMessage.EncodingSevenBit);
 				message.SetPartContentTypeParams(0, StringValue.Concat(StringValue.Concat(StringValue.FromText("charset=\""), ((ComponentBase) this).HeaderCodec.GetDecodingCharset()), StringValue.FromText("\"")));
 			}
 			else
 			{
-				message.SetPartEncodingIndex(0, 1);
+				message.SetPartEncodingIndex(0, MimeMessage.EncodingQuotedPrintable);
 			}
 			message.SetPartContentType(0, StringValue.FromText("text/plain"));
 			message.SetPartBytes(0, text == null ? ComponentBase.EmptyBytes : ((ComponentBase) this).HeaderCodec.GetBytes2(text));

@@ -61,12 +61,12 @@ namespace nsoftware.core {
 
 		private static System.Collections.Hashtable CreateExtensionTable() {
 			System.Collections.Hashtable table = new System.Collections.Hashtable();
-			StringValue[] htm = new StringValue[] { StringValue.FromText("text/html"), Encodings[1] };
-			StringValue[] txt = new StringValue[] { StringValue.FromText("text/plain"), Encodings[1] };
-			StringValue[] jpg = new StringValue[] { StringValue.FromText("image/jpg"), Encodings[2] };
-			StringValue[] gif = new StringValue[] { StringValue.FromText("image/gif"), Encodings[1] };
-			StringValue[] bmp = new StringValue[] { StringValue.FromText("image/bmp"), Encodings[1] };
-			StringValue[] exe = new StringValue[] { StringValue.FromText("application/stream"), Encodings[2] };
+			StringValue[] htm = new StringValue[] { StringValue.FromText("text/html"), Encodings[EncodingQuotedPrintable] };
+			StringValue[] txt = new StringValue[] { StringValue.FromText("text/plain"), Encodings[EncodingQuotedPrintable] };
+			StringValue[] jpg = new StringValue[] { StringValue.FromText("image/jpg"), Encodings[EncodingBase64] };
+			StringValue[] gif = new StringValue[] { StringValue.FromText("image/gif"), Encodings[EncodingQuotedPrintable] };
+			StringValue[] bmp = new StringValue[] { StringValue.FromText("image/bmp"), Encodings[EncodingQuotedPrintable] };
+			StringValue[] exe = new StringValue[] { StringValue.FromText("application/stream"), Encodings[EncodingBase64] };
 			table.Add("htm", htm);
 			table.Add("txt", txt);
 			table.Add("jpg", jpg);
@@ -87,15 +87,15 @@ namespace nsoftware.core {
 		public MimeMessage(object handler, object lockObject) : base(lockObject) {
 			random = null;
 			codec = new ContentCodec(null, new object());
-			activeAction = 0;
-			lastAction = 0;
+			activeAction = ActionNone;
+			lastAction = ActionNone;
 			boundary = StringValue.FromText("");
 			boundaryPrefix = StringValue.FromText("boundary");
 			partCount = 0;
 			partOffsets = new long[101];
 			partLengths = new long[101];
 			partData = new byte[101][];
-			partFields = CreateFieldTable(101, 10);
+			partFields = CreateFieldTable(101, FieldCount);
 			progressHandler = null;
 			// The handler is kept only if it is a ProgressHandler; anything else disables progress
 			// reporting.
@@ -124,36 +124,36 @@ namespace nsoftware.core {
 		/// </summary>
 		private void ClearParts() {
 			for (int i = 0; i <= 100; i++) {
-				for (int j = 0; j < 10; j++) {
+				for (int j = 0; j < FieldCount; j++) {
 					partFields[i][j] = StringValue.FromText("");
 				}
 			}
 			for (int i = 0; i <= 100; i++) {
 				partData[i] = ComponentBase.EmptyBytes;
 				partOffsets[i] = partLengths[i] = 0L;
-				partFields[i][6] = StringValue.FromText("");
+				partFields[i][FieldEncoding] = StringValue.FromText("");
 			}
-			partFields[100][6] = StringValue.FromText("");
+			partFields[100][FieldEncoding] = StringValue.FromText("");
 		}
 
 		public void ParseFile() {
-			Run(1);
+			Run(ActionParseFile);
 		}
 
 		public void ParseMemory() {
-			Run(2);
+			Run(ActionParseMemory);
 		}
 
 		public void SaveToFile() {
-			Run(3);
+			Run(ActionSaveFile);
 		}
 
 		public void SaveToMemory() {
-			Run(4);
+			Run(ActionSaveMemory);
 		}
 
 		public void Reset() {
-			Run(5);
+			Run(ActionReset);
 		}
 
 		public int CurrentState() {
@@ -176,20 +176,20 @@ namespace nsoftware.core {
 		}
 
 		public StringValue GetContentType() {
-			return partFields[100][1];
+			return partFields[100][FieldContentType];
 		}
 
 		public void SetContentType(StringValue value) {
-			partFields[100][1] = value != null ? value : ComponentBase.EmptyBuffer;
+			partFields[100][FieldContentType] = value != null ? value : ComponentBase.EmptyBuffer;
 			BuildHeader(100);
 		}
 
 		public StringValue GetContentTypeParams() {
-			return partFields[100][2];
+			return partFields[100][FieldContentTypeParams];
 		}
 
 		public void SetContentTypeParams(StringValue value) {
-			partFields[100][2] = value != null ? value : ComponentBase.EmptyBuffer;
+			partFields[100][FieldContentTypeParams] = value != null ? value : ComponentBase.EmptyBuffer;
 			BuildHeader(100);
 		}
 
@@ -199,7 +199,7 @@ namespace nsoftware.core {
 		/// </summary>
 		public byte[] GetData() {
 			byte[] data;
-			if (lastAction != 2 && lastAction != 1) {
+			if (lastAction != ActionParseMemory && lastAction != ActionParseFile) {
 				data = partData[100];
 			} else {
 				try {
@@ -229,11 +229,11 @@ namespace nsoftware.core {
 		}
 
 		public StringValue GetHeader() {
-			return partFields[100][0];
+			return partFields[100][FieldHeader];
 		}
 
 		public void SetHeader(StringValue value) {
-			partFields[100][0] = value != null ? NormalizeHeader(value) : ComponentBase.EmptyBuffer;
+			partFields[100][FieldHeader] = value != null ? NormalizeHeader(value) : ComponentBase.EmptyBuffer;
 		}
 
 		private bool IsValidPart(int index) {
@@ -250,52 +250,52 @@ namespace nsoftware.core {
 		}
 
 		public StringValue GetPartContentId(int index) {
-			return IsValidPart(index) ? partFields[index][3] : ComponentBase.EmptyBuffer;
+			return IsValidPart(index) ? partFields[index][FieldContentId] : ComponentBase.EmptyBuffer;
 		}
 
 		public void SetPartContentId(int index, StringValue value) {
 			CheckPart(index);
-			partFields[index][3] = value != null ? value : ComponentBase.EmptyBuffer;
+			partFields[index][FieldContentId] = value != null ? value : ComponentBase.EmptyBuffer;
 			BuildHeader(index);
 		}
 
 		public StringValue GetPartContentType(int index) {
-			return IsValidPart(index) ? partFields[index][1] : ComponentBase.EmptyBuffer;
+			return IsValidPart(index) ? partFields[index][FieldContentType] : ComponentBase.EmptyBuffer;
 		}
 
 		public void SetPartContentType(int index, StringValue value) {
 			CheckPart(index);
-			partFields[index][1] = value != null ? value : ComponentBase.EmptyBuffer;
+			partFields[index][FieldContentType] = value != null ? value : ComponentBase.EmptyBuffer;
 			BuildHeader(index);
 		}
 
 		public StringValue GetPartContentTypeParams(int index) {
-			return IsValidPart(index) ? partFields[index][2] : ComponentBase.EmptyBuffer;
+			return IsValidPart(index) ? partFields[index][FieldContentTypeParams] : ComponentBase.EmptyBuffer;
 		}
 
 		public void SetPartContentTypeParams(int index, StringValue value) {
 			CheckPart(index);
-			partFields[index][2] = value != null ? value : ComponentBase.EmptyBuffer;
+			partFields[index][FieldContentTypeParams] = value != null ? value : ComponentBase.EmptyBuffer;
 			BuildHeader(index);
 		}
 
 		public StringValue GetPartDisposition(int index) {
-			return IsValidPart(index) ? partFields[index][4] : ComponentBase.EmptyBuffer;
+			return IsValidPart(index) ? partFields[index][FieldDisposition] : ComponentBase.EmptyBuffer;
 		}
 
 		public void SetPartDisposition(int index, StringValue value) {
 			CheckPart(index);
-			partFields[index][4] = value != null ? value : ComponentBase.EmptyBuffer;
+			partFields[index][FieldDisposition] = value != null ? value : ComponentBase.EmptyBuffer;
 			BuildHeader(index);
 		}
 
 		public StringValue GetPartDispositionParams(int index) {
-			return IsValidPart(index) ? partFields[index][5] : ComponentBase.EmptyBuffer;
+			return IsValidPart(index) ? partFields[index][FieldDispositionParams] : ComponentBase.EmptyBuffer;
 		}
 
 		public void SetPartDispositionParams(int index, StringValue value) {
 			CheckPart(index);
-			partFields[index][5] = value != null ? value : ComponentBase.EmptyBuffer;
+			partFields[index][FieldDispositionParams] = value != null ? value : ComponentBase.EmptyBuffer;
 			BuildHeader(index);
 		}
 
@@ -308,23 +308,23 @@ namespace nsoftware.core {
 					return i;
 				}
 			}
-			return 0;
+			return EncodingSevenBit;
 		}
 
 		/// <summary>
 		/// Returns -1 for an index outside 0 to partCount-1.
 		/// </summary>
 		public int GetPartEncodingIndex(int index) {
-			return IsValidPart(index) ? EncodingIndexOf(partFields[index][6]) : -1;
+			return IsValidPart(index) ? EncodingIndexOf(partFields[index][FieldEncoding]) : -1;
 		}
 
 		public void SetPartEncodingIndex(int index, int encoding) {
 			CheckPart(index);
 			// An out-of-range encoding index falls back to 7bit.
 			if (encoding < 0 || encoding > 4) {
-				encoding = 0;
+				encoding = EncodingSevenBit;
 			}
-			partFields[index][6] = Encodings[encoding];
+			partFields[index][FieldEncoding] = Encodings[encoding];
 			BuildHeader(index);
 		}
 
@@ -337,14 +337,14 @@ namespace nsoftware.core {
 			ByteStream source = null;
 			try {
 				switch (lastAction) {
-				case 1:
+				case ActionParseFile:
 					try {
 						source = new ReadFileStream(StringValue.ToNativeString(MimeHeaderCodec.ToDefaultString(partData[100])));
 					} catch (System.IO.FileNotFoundException) {
 						throw new CoreException(4);
 					}
 					break;
-				case 2:
+				case ActionParseMemory:
 					source = new ByteArrayStream(partData[100]);
 					break;
 				}
@@ -362,10 +362,10 @@ namespace nsoftware.core {
 				}
 				try {
 					switch (GetPartEncodingIndex(index)) {
-					case 1:
+					case EncodingQuotedPrintable:
 						codec.DecodeQuotedPrintable();
 						break;
-					case 2:
+					case EncodingBase64:
 						codec.DecodeBase64();
 						break;
 					default: {
@@ -383,7 +383,7 @@ namespace nsoftware.core {
 				if (toFile) {
 					// The temp file path is cached in the FilePath field, so later GetPartFilePath
 					// calls return it without decoding again.
-					partFields[index][9] = StringValue.FromText(tempFile.GetFullPath());
+					partFields[index][FieldFilePath] = StringValue.FromText(tempFile.GetFullPath());
 				} else {
 					partData[index] = ((ContentStream)codec.Output).GetContents();
 				}
@@ -410,14 +410,14 @@ namespace nsoftware.core {
 			if (!IsValidPart(index)) {
 				path = StringValue.FromText("");
 			} else {
-				StringValue current = partFields[index][9];
+				StringValue current = partFields[index][FieldFilePath];
 				if (current.Length() > 0) {
 					path = current;
-				} else if (lastAction != 2 && lastAction != 1) {
+				} else if (lastAction != ActionParseMemory && lastAction != ActionParseFile) {
 					path = StringValue.FromText("");
 				} else {
 					DecodePart(index, true);
-					path = partFields[index][9];
+					path = partFields[index][FieldFilePath];
 				}
 			}
 			return path;
@@ -425,20 +425,20 @@ namespace nsoftware.core {
 
 		public void SetPartFilePath(int index, StringValue value) {
 			CheckPart(index);
-			partFields[index][9] = value != null ? value : ComponentBase.EmptyBuffer;
+			partFields[index][FieldFilePath] = value != null ? value : ComponentBase.EmptyBuffer;
 			// Defaults are filled in only when neither encoding nor content type is set: base64
 			// and application/octet-stream, then overridden from the extension table when it
 			// matches.
-			if (partFields[index][6].Length() == 0 && partFields[index][1].Length() == 0) {
+			if (partFields[index][FieldEncoding].Length() == 0 && partFields[index][FieldContentType].Length() == 0) {
 				StringValue fileName = new FileEntry(StringValue.ToNativeString(value)).GetName();
-				SetPartEncodingIndex(index, 2);
+				SetPartEncodingIndex(index, EncodingBase64);
 				SetPartContentType(index, StringValue.FromText("application/octet-stream"));
 				try {
 					string extension = fileName.SubstringFrom(fileName.LastIndexOfChar('.') + 1);
 					StringValue[] known;
 					if ((known = (StringValue[])extensionTypes[extension]) != null) {
-						partFields[index][1] = known[0];
-						partFields[index][6] = known[1];
+						partFields[index][FieldContentType] = known[0];
+						partFields[index][FieldEncoding] = known[1];
 					}
 				} catch (Exception) {
 				}
@@ -454,7 +454,7 @@ namespace nsoftware.core {
 			byte[] data;
 			if (!IsValidPart(index)) {
 				data = ComponentBase.EmptyBytes;
-			} else if (lastAction != 2 && lastAction != 1) {
+			} else if (lastAction != ActionParseMemory && lastAction != ActionParseFile) {
 				data = partData[index];
 			} else {
 				DecodePart(index, false);
@@ -470,14 +470,14 @@ namespace nsoftware.core {
 			// control byte other than CR, LF or tab makes the part base64 application/octet-stream
 			// and stops the scan; otherwise it becomes text/plain, with the encoding chosen by
 			// whether any byte is above '~'.
-			if (partFields[index][6].Length() == 0 && partFields[index][1].Length() == 0) {
+			if (partFields[index][FieldEncoding].Length() == 0 && partFields[index][FieldContentType].Length() == 0) {
 				byte[] data = partData[index];
 				bool hasEightBit = false;
 				for (int i = data.Length - 1; i >= 0; i--) {
 					char c = (char)data[i];
 					if (c < ' ' && c != '\r' && c != '\n' && c != '\t') {
-						partFields[index][6] = Encodings[2];
-						partFields[index][1] = StringValue.FromText("application/octet-stream");
+						partFields[index][FieldEncoding] = Encodings[EncodingBase64];
+						partFields[index][FieldContentType] = StringValue.FromText("application/octet-stream");
 						BuildHeader(index);
 						return;
 					}
@@ -485,36 +485,36 @@ namespace nsoftware.core {
 						hasEightBit = true;
 					}
 				}
-				partFields[index][6] = hasEightBit ? Encodings[1] : Encodings[2];
-				partFields[index][1] = StringValue.FromText("text/plain");
+				partFields[index][FieldEncoding] = hasEightBit ? Encodings[EncodingQuotedPrintable] : Encodings[EncodingBase64];
+				partFields[index][FieldContentType] = StringValue.FromText("text/plain");
 				BuildHeader(index);
 			}
 		}
 
 		public StringValue GetPartFileName(int index) {
-			return IsValidPart(index) ? partFields[index][7] : ComponentBase.EmptyBuffer;
+			return IsValidPart(index) ? partFields[index][FieldFileName] : ComponentBase.EmptyBuffer;
 		}
 
 		public void SetPartFileName(int index, StringValue value) {
 			CheckPart(index);
-			partFields[index][7] = value != null ? value : ComponentBase.EmptyBuffer;
+			partFields[index][FieldFileName] = value != null ? value : ComponentBase.EmptyBuffer;
 			BuildDispositionParams(index);
 			BuildHeader(index);
 		}
 
 		public StringValue GetPartName(int index) {
-			return IsValidPart(index) ? partFields[index][8] : ComponentBase.EmptyBuffer;
+			return IsValidPart(index) ? partFields[index][FieldName] : ComponentBase.EmptyBuffer;
 		}
 
 		public void SetPartName(int index, StringValue value) {
 			CheckPart(index);
-			partFields[index][8] = value != null ? value : ComponentBase.EmptyBuffer;
+			partFields[index][FieldName] = value != null ? value : ComponentBase.EmptyBuffer;
 			BuildContentTypeParams(index);
 			BuildHeader(index);
 		}
 
 		public StringValue GetPartHeader(int index) {
-			return IsValidPart(index) ? partFields[index][0] : ComponentBase.EmptyBuffer;
+			return IsValidPart(index) ? partFields[index][FieldHeader] : ComponentBase.EmptyBuffer;
 		}
 
 		/// <summary>
@@ -540,7 +540,7 @@ namespace nsoftware.core {
 
 		public void SetPartHeader(int index, StringValue value) {
 			CheckPart(index);
-			partFields[index][0] = value != null ? NormalizeHeader(value) : ComponentBase.EmptyBuffer;
+			partFields[index][FieldHeader] = value != null ? NormalizeHeader(value) : ComponentBase.EmptyBuffer;
 		}
 
 		public int GetPartLength(int index) {
@@ -548,9 +548,9 @@ namespace nsoftware.core {
 			int length;
 			if (!IsValidPart(index)) {
 				length = 0;
-			} else if (lastAction == 1 || lastAction == 2) {
+			} else if (lastAction == ActionParseFile || lastAction == ActionParseMemory) {
 				switch (GetPartEncodingIndex(index)) {
-				case 2:
+				case EncodingBase64:
 					length = (int)Math.Floor((double)(partLengths[index] * 3L / 4L));
 					break;
 				default:
@@ -558,7 +558,7 @@ namespace nsoftware.core {
 					break;
 				}
 			} else {
-				path = partFields[index][9];
+				path = partFields[index][FieldFilePath];
 				if (path.Length() == 0) {
 					length = partData[index].Length;
 				} else {
@@ -581,7 +581,7 @@ namespace nsoftware.core {
 		/// Valid counts are 0 to 99; anything else throws 280 and leaves partCount unchanged.
 		/// </summary>
 		public void SetPartCount(int count) {
-			if (count >= 0 && count < 100) {
+			if (count >= 0 && count < MaxParts) {
 				partCount = count;
 			} else {
 				throw new CoreException(280);
@@ -686,7 +686,7 @@ namespace nsoftware.core {
 
 		private void ParseContentTypeParams(int index) {
 			StringValue value;
-			StringValue parameters = partFields[index][2];
+			StringValue parameters = partFields[index][FieldContentTypeParams];
 			if (index == 100) {
 				value = GetParameter(parameters, StringValue.FromText("boundary="));
 				if (value != null) {
@@ -695,7 +695,7 @@ namespace nsoftware.core {
 			} else {
 				value = GetParameter(parameters, StringValue.FromText("name="));
 				if (value != null) {
-					partFields[index][8] = value;
+					partFields[index][FieldName] = value;
 				}
 			}
 		}
@@ -703,26 +703,26 @@ namespace nsoftware.core {
 		private void ParseContentType(int index) {
 			int separator = fieldValue.IndexOfChar(';');
 			if (separator == -1) {
-				partFields[index][1] = fieldValue;
+				partFields[index][FieldContentType] = fieldValue;
 			} else {
-				partFields[index][1] = StringValue.FromText(fieldValue.SubstringRange(0, separator));
+				partFields[index][FieldContentType] = StringValue.FromText(fieldValue.SubstringRange(0, separator));
 				StringValue parameters = StringValue.FromText(fieldValue.SubstringFrom(separator + 1).Trim());
-				partFields[index][2] = parameters;
+				partFields[index][FieldContentTypeParams] = parameters;
 				ParseContentTypeParams(index);
 			}
 		}
 
 		private void ParseDispositionParams(int index) {
 			StringValue value;
-			StringValue parameters = partFields[index][5];
+			StringValue parameters = partFields[index][FieldDispositionParams];
 			if (index != 100) {
 				value = GetParameter(parameters, StringValue.FromText("name="));
 				if (value != null) {
-					partFields[index][8] = value;
+					partFields[index][FieldName] = value;
 				}
 				value = GetParameter(parameters, StringValue.FromText("filename="));
 				if (value != null) {
-					partFields[index][7] = value;
+					partFields[index][FieldFileName] = value;
 				}
 			}
 		}
@@ -730,11 +730,11 @@ namespace nsoftware.core {
 		private void ParseDisposition(int index) {
 			int separator = fieldValue.IndexOfChar(';');
 			if (separator == -1) {
-				partFields[index][4] = fieldValue;
+				partFields[index][FieldDisposition] = fieldValue;
 			} else {
-				partFields[index][4] = StringValue.FromText(fieldValue.SubstringRange(0, separator));
+				partFields[index][FieldDisposition] = StringValue.FromText(fieldValue.SubstringRange(0, separator));
 				StringValue parameters = StringValue.FromText(fieldValue.SubstringFrom(separator + 1).Trim());
-				partFields[index][5] = parameters;
+				partFields[index][FieldDispositionParams] = parameters;
 				ParseDispositionParams(index);
 			}
 		}
@@ -745,7 +745,7 @@ namespace nsoftware.core {
 		/// </summary>
 		internal void ParseHeaders(int index) {
 			headerPos = 0;
-			partFields[index][0] = headerText;
+			partFields[index][FieldHeader] = headerText;
 			while (ReadFieldName()) {
 				ReadFieldValue();
 				if (fieldName.EqualsIgnoreCase("MIME-Version")) {
@@ -755,13 +755,13 @@ namespace nsoftware.core {
 						throw new CoreException(281);
 					}
 				} else if (fieldName.EqualsIgnoreCase("Content-Id")) {
-					partFields[index][3] = fieldValue;
+					partFields[index][FieldContentId] = fieldValue;
 				} else if (fieldName.EqualsIgnoreCase("Content-Type")) {
 					ParseContentType(index);
 				} else if (fieldName.EqualsIgnoreCase("Content-Disposition")) {
 					ParseDisposition(index);
 				} else if (fieldName.EqualsIgnoreCase("Content-Transfer-Encoding")) {
-					partFields[index][6] = fieldValue;
+					partFields[index][FieldEncoding] = fieldValue;
 				}
 			}
 		}
@@ -777,14 +777,14 @@ namespace nsoftware.core {
 			if (headerText.Length() == 0) {
 				headerText = StringValue.Concat(reader.ReadToEnd(), ComponentBase.NewLine);
 			}
-			partFields[100][0] = headerText;
+			partFields[100][FieldHeader] = headerText;
 			ParseHeaders(100);
 			partOffsets[100] = reader.GetPosition();
 			// With no boundary the whole body becomes part 0, which shares the message header.
 			if (boundary.Length() == 0) {
 				partLengths[100] = length - partOffsets[100];
 				partCount = 1;
-				partFields[0][0] = partFields[100][0];
+				partFields[0][FieldHeader] = partFields[100][FieldHeader];
 				partLengths[0] = partLengths[100];
 			} else {
 				reader.SetDelimiter(MimeHeaderCodec.ToAsciiBytes(StringValue.Concat(StringValue.FromText("--"), boundary)));
@@ -795,7 +795,7 @@ namespace nsoftware.core {
 				StringValue delimiter = StringValue.Concat(StringValue.FromText("--"), boundary);
 				int delimiterLength = delimiter.Length() + 2;
 				partCount = 0;
-				while (partCount < 100) {
+				while (partCount < MaxParts) {
 					reader.SetDelimiter(ComponentBase.CrLfCrLfBytes);
 					StringValue line = reader.ReadToEnd();
 					// The reader stops just after "--boundary", so a chunk starting with "--" is
@@ -840,9 +840,9 @@ namespace nsoftware.core {
 				byte[] seedBytes = new byte[5];
 				random.NextBytes(seedBytes);
 				codec.SetSourceBytes(seedBytes);
-				codec.SetEncodingKind(1);
+				codec.SetEncodingKind(ContentCodec.EncodingBase64);
 				try {
-					codec.Run(4);
+					codec.Run(ContentCodec.StateEncodeBuffer);
 				} catch (CoreException) {
 				}
 				boundary = StringValue.Concat(boundaryPrefix, MimeHeaderCodec.ToAsciiString(codec.GetFilePathBytes()));
@@ -850,8 +850,8 @@ namespace nsoftware.core {
 		}
 
 		private void BuildContentTypeParams(int index) {
-			StringValue name = partFields[index][8];
-			partFields[index][2] = name.Length() > 0
+			StringValue name = partFields[index][FieldName];
+			partFields[index][FieldContentTypeParams] = name.Length() > 0
 				? StringValue.Concat(StringValue.Concat(StringValue.FromText("name=\""), name), StringValue.FromText("\""))
 				: ComponentBase.EmptyBuffer;
 		}
@@ -861,8 +861,8 @@ namespace nsoftware.core {
 		/// filename starts with "; filename=".
 		/// </summary>
 		private void BuildDispositionParams(int index) {
-			StringValue name = partFields[index][8];
-			StringValue filename = partFields[index][7];
+			StringValue name = partFields[index][FieldName];
+			StringValue filename = partFields[index][FieldFileName];
 			ByteBuilder result = new ByteBuilder();
 			if (name.Length() > 0) {
 				result.Append(StringValue.ToNativeString(StringValue.Concat(StringValue.Concat(StringValue.FromText("name=\""), name), StringValue.FromText("\""))));
@@ -870,7 +870,7 @@ namespace nsoftware.core {
 			if (filename.Length() > 0) {
 				result.Append(StringValue.ToNativeString(StringValue.Concat(StringValue.Concat(StringValue.FromText("; filename=\""), filename), StringValue.FromText("\""))));
 			}
-			partFields[index][5] = result.ToByteString();
+			partFields[index][FieldDispositionParams] = result.ToByteString();
 		}
 
 		private void BuildHeader(int index) {
@@ -879,17 +879,17 @@ namespace nsoftware.core {
 			if (index == 100) {
 				res.Append(StringValue.ToNativeString(StringValue.Concat(StringValue.FromText("MIME-Version: 1.0 (produced by the IP*Works! MIME Component)"), ComponentBase.NewLine)));
 			}
-			StringValue value = partFields[index][3];
+			StringValue value = partFields[index][FieldContentId];
 			if (value.Length() > 0) {
 				res.Append(StringValue.ToNativeString(base.HeaderCodec.EncodeHeaderWithSettings(StringValue.Concat(StringValue.FromText("Content-Id: "), value), 70))).Append(StringValue.ToNativeString(ComponentBase.NewLine));
 			}
-			StringValue valueStr = partFields[index][1];
+			StringValue valueStr = partFields[index][FieldContentType];
 			// With no content type the message defaults to multipart/mixed when it has parts and
 			// text/plain otherwise; parts always default to text/plain.
 			if (valueStr.Length() == 0) {
 				valueStr = StringValue.FromText(index == 100 && partCount > 0 ? "multipart/mixed" : "text/plain");
 			}
-			StringValue cattr = partFields[index][2];
+			StringValue cattr = partFields[index][FieldContentTypeParams];
 			if (cattr.Length() == 0) {
 				if (index == 100 && partCount > 0) {
 					// Building the message header can generate and fix the boundary as a side
@@ -903,30 +903,30 @@ namespace nsoftware.core {
 			// The parameters go on a folded continuation line (CRLF plus tab) after the type.
 			res.Append(StringValue.ToNativeString(base.HeaderCodec.EncodeHeaderWithSettings(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.FromText("Content-Type: "), valueStr), StringValue.FromText(";\r\n\t")), cattr), 70)));
 			res.Append(StringValue.ToNativeString(ComponentBase.NewLine));
-			StringValue disp = partFields[index][4];
+			StringValue disp = partFields[index][FieldDisposition];
 			StringValue dispAttr;
 			if (disp.Length() > 0) {
-				dispAttr = partFields[index][5];
+				dispAttr = partFields[index][FieldDispositionParams];
 				if (dispAttr.Length() > 0) {
 					disp = StringValue.Concat(StringValue.Concat(disp, StringValue.FromText("; ")), dispAttr);
 				}
 				res.Append(StringValue.ToNativeString(base.HeaderCodec.EncodeHeaderWithSettings(StringValue.Concat(StringValue.FromText("Content-Disposition: "), disp), 70)));
 				res.Append(StringValue.ToNativeString(ComponentBase.NewLine));
 			}
-			StringValue encoding = partFields[index][6];
+			StringValue encoding = partFields[index][FieldEncoding];
 			if (encoding.Length() > 0) {
 				res.Append(StringValue.ToNativeString(StringValue.Concat(StringValue.Concat(StringValue.FromText("Content-Transfer-Encoding: "), encoding), ComponentBase.NewLine)));
 			}
-			partFields[index][0] = res.ToByteString();
+			partFields[index][FieldHeader] = res.ToByteString();
 		}
 
 		private void WritePart(ByteStream output, int index) {
 			codec.Output = output;
 			try {
 				ByteStream source;
-				if (partFields[index][9].Length() > 0) {
+				if (partFields[index][FieldFilePath].Length() > 0) {
 					try {
-						source = new ReadFileStream(StringValue.ToNativeString(partFields[index][9]));
+						source = new ReadFileStream(StringValue.ToNativeString(partFields[index][FieldFilePath]));
 					} catch (System.IO.FileNotFoundException) {
 						throw new CoreException(4);
 					}
@@ -939,10 +939,10 @@ namespace nsoftware.core {
 				progressBase += progressPct;
 				try {
 					switch (GetPartEncodingIndex(index)) {
-					case 1:
+					case EncodingQuotedPrintable:
 						codec.EncodeQuotedPrintable();
 						break;
-					case 2:
+					case EncodingBase64:
 						codec.EncodeBase64();
 						break;
 					default: {
@@ -991,7 +991,7 @@ namespace nsoftware.core {
 					}
 					for (int i = 0; i < partCount; i++) {
 						output.Write(ComponentBase.CrLfPattern);
-						output.Write(MimeHeaderCodec.ToAsciiBytes(partFields[i][0]));
+						output.Write(MimeHeaderCodec.ToAsciiBytes(partFields[i][FieldHeader]));
 						output.Write(ComponentBase.CrLfPattern);
 						WritePart(output, i);
 						output.Write(bnd);
@@ -1011,7 +1011,7 @@ namespace nsoftware.core {
 		/// Only one action may run at a time; a second call while one is active throws 284.
 		/// </summary>
 		private void Execute(int action) {
-			if (activeAction != 0) {
+			if (activeAction != ActionNone) {
 				throw new CoreException(284);
 			}
 			ByteStream input = null;
@@ -1021,35 +1021,35 @@ namespace nsoftware.core {
 					activeAction = action;
 					StringValue fileName;
 					switch (action) {
-					case 1:
+					case ActionParseFile:
 						// For ParseFile, slot 100's data holds the file name; it is saved across
 						// ClearParts so later part reads can reopen the file.
 						savedData = partData[100];
-						headerText = partFields[100][0];
+						headerText = partFields[100][FieldHeader];
 						fileName = MimeHeaderCodec.ToDefaultString(savedData);
 						input = new ReadFileStream(StringValue.ToNativeString(fileName));
 						ClearParts();
 						partData[100] = savedData;
 						Parse(input, new FileEntry(StringValue.ToNativeString(fileName)).Length());
 						break;
-					case 2:
+					case ActionParseMemory:
 						savedData = partData[100];
-						headerText = partFields[100][0];
+						headerText = partFields[100][FieldHeader];
 						input = new ByteArrayStream(partData[100]);
 						ClearParts();
 						partData[100] = savedData;
 						Parse(input, (long)savedData.Length);
 						break;
-					case 3:
+					case ActionSaveFile:
 						output = new WriteFileStream(StringValue.ToNativeString(MimeHeaderCodec.ToDefaultString(partData[100])));
 						WriteMessage(output);
 						break;
-					case 4:
+					case ActionSaveMemory:
 						output = new ContentStream();
 						WriteMessage(output);
 						partData[100] = ((ContentStream)output).GetContents();
 						break;
-					case 5:
+					case ActionReset:
 						ClearParts();
 						break;
 					}
@@ -1072,7 +1072,7 @@ namespace nsoftware.core {
 				// These run even when the action fails, so a failed parse still leaves lastAction
 				// set to that parse.
 				lastAction = action;
-				activeAction = 0;
+				activeAction = ActionNone;
 			}
 		}
 

@@ -36,7 +36,7 @@ namespace nsoftware.core
 		private StringValue bodyText;
 		private byte[] bodyBytes;
 		private bool connectionFailed = false;
-		private int currentCommand = 0;
+		private int currentCommand = CommandNone;
 		private int lineLength = 72;
 		private bool useEhlo = true;
 		private StringValue localHost = StringValue.FromText("");
@@ -69,45 +69,45 @@ namespace nsoftware.core
 		}
 		public void Connect()
 		{
-			ExecuteCommand(1);
+			ExecuteCommand(CommandConnect);
 		}
 		public void Disconnect()
 		{
-			ExecuteCommand(2);
+			ExecuteCommand(CommandQuit);
 		}
 		public void ExpandList(StringValue address)
 		{
 			ToAddresses(address);
-			ExecuteCommand(5);
+			ExecuteCommand(CommandExpand);
 		}
 		public void Reset()
 		{
-			ExecuteCommand(0);
+			ExecuteCommand(CommandNone);
 		}
 		public void ResetFields()
 		{
-			ExecuteCommand(4);
+			ExecuteCommand(CommandReset);
 		}
 		public void SendMail()
 		{
-			ExecuteCommand(3);
+			ExecuteCommand(CommandMail);
 		}
 		public void SendAndMail()
 		{
-			ExecuteCommand(7);
+			ExecuteCommand(CommandSendAndMail);
 		}
 		public void SendMessage()
 		{
-			ExecuteCommand(9);
+			ExecuteCommand(CommandSend);
 		}
 		public void SendOrMail()
 		{
-			ExecuteCommand(8);
+			ExecuteCommand(CommandSendOrMail);
 		}
 		public void VerifyAddress(StringValue address)
 		{
 			ToAddresses(address);
-			ExecuteCommand(6);
+			ExecuteCommand(CommandVerify);
 		}
 		/// <summary>
 		/// Reads until a final reply. A null command skips the progress event; EnsureConnected
@@ -393,12 +393,12 @@ namespace nsoftware.core
 					{ // smtp auth login
 						ReadReply(StringValue.FromText("AUTH LOGIN"));
 						ContentCodec codec = new ContentCodec(null, LockObject);
-						codec.EncodingKind = 1;
+						codec.EncodingKind = ContentCodec.EncodingBase64;
 						codec.SetSourceBytes(MimeHeaderCodec.ToDefaultBytes(username));
-						codec.Run(4);
+						codec.Run(ContentCodec.StateEncodeBuffer);
 						ReadReply(MimeHeaderCodec.ToAsciiString(codec.GetFilePathBytes()));
 						codec.SetSourceBytes(MimeHeaderCodec.ToDefaultBytes(password));
-						codec.Run(4);
+						codec.Run(ContentCodec.StateEncodeBuffer);
 						ReadReply(MimeHeaderCodec.ToAsciiString(codec.GetFilePathBytes()));
 					}
 				}
@@ -450,7 +450,7 @@ namespace nsoftware.core
 		/// </summary>
 		private void RunCommand(int command)
 		{
-			if (command == 0)
+			if (command == CommandNone)
 			{
 				CancelOperation();
 				return;
@@ -458,7 +458,7 @@ namespace nsoftware.core
 			ThreadLockHelper.AcquireLock(LockObject);
 			try
 			{
-				if (currentCommand != 0)
+				if (currentCommand != CommandNone)
 				{
 					throw new CoreException(166);
 				}
@@ -539,7 +539,7 @@ namespace nsoftware.core
 				ThreadLockHelper.AcquireLock(LockObject);
 				try
 				{
-					currentCommand = 0;
+					currentCommand = CommandNone;
 					if (PendingError != null)
 					{
 						if (PendingError.GetCode() == 201)
