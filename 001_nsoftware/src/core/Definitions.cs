@@ -403,7 +403,7 @@ namespace nsoftware.core
 				case 1:
 					BuildEnvelope();
 					SetExtraHeaders(StringValue.Concat(StringValue.FromText("SOAPAction: "), soapAction));
-					base.BeginMethod(2);
+					base.BeginMethod(MethodPost);
 					base.SetBody(null);
 					ParseFault();
 					break;
@@ -411,14 +411,14 @@ namespace nsoftware.core
 					base.SetBody(null);
 					parser.ResetParser();
 					ResizeParams(0);
-					base.BeginMethod(4);
+					base.BeginMethod(MethodReset);
 					break;
 				case 3:
 					BuildEnvelope();
 					break;
 				case 4:
 					SetExtraHeaders(StringValue.Concat(StringValue.FromText("SOAPAction: "), soapAction));
-					base.BeginMethod(2);
+					base.BeginMethod(MethodPost);
 					base.SetBody(null);
 					break;
 				case 5:

@@ -13,8 +13,8 @@ namespace nsoftware.core {
         internal const int EncodingMultipart = 1;
         internal const int EncodingRaw = 2;
         private IFormListener formListener;
-        private int formMethod = 0;
-        private int formEncoding = 0;
+        private int formMethod = ContentIdle;
+        private int formEncoding = EncodingUrl;
         private ObjectList fieldNames = new ObjectList();
         private ObjectList fieldValues = new ObjectList();
         private MimeMessage formMessage;
@@ -35,20 +35,20 @@ namespace nsoftware.core {
             }
 
         public void Cancel() {
-                this.BeginMethod(0);
+                this.BeginMethod(ContentIdle);
             }
 
         public void Finish() {
-                this.BeginMethod(2);
+                this.BeginMethod(ContentResetting);
             }
 
         public void Send() {
-                this.BeginMethod(1);
+                this.BeginMethod(ContentSending);
             }
 
         public void ExtractBody(StringValue url) {
                 this.SetRawUrl(url);
-                this.BeginMethod(1);
+                this.BeginMethod(ContentSending);
             }
 
         /// <summary>
@@ -78,14 +78,14 @@ namespace nsoftware.core {
         /// method claims formMethod under the lock and is rejected with 154 while one is active.
         /// </summary>
         private void RunMethod(int method) {
-                if (method == 0) {
+                if (method == ContentIdle) {
                     this.CancelOperation();
                     return;
                 }
 
                 ThreadLockHelper.AcquireLock(this.LockObject);
                 try {
-                    if (this.formMethod != 0) {
+                    if (this.formMethod != ContentIdle) {
                         throw new CoreException(154);
                     }
 
@@ -99,29 +99,29 @@ namespace nsoftware.core {
                 try {
                     // Method 2 builds no form content. It clears all fields and resets the
                     // encoding and Content-Type to URL-encoded before handing 4 to the base.
-                    if (method == 2) {
+                    if (method == ContentResetting) {
                         this.RemoveField(0);
-                        this.SetContentType(0);
-                        base.BeginMethod(4);
+                        this.SetContentType(EncodingUrl);
+                        base.BeginMethod(MethodReset);
                         // just wipe
                         return;
                     }
 
                     switch (this.formEncoding) {
                     // switch kind of request
-                    case 0:
+                    case EncodingUrl:
                         // x-www-form-urlencoded
                         base.SetBody(MimeHeaderCodec.ToDefaultBytes(this.BuildQuery()));
-                        base.BeginMethod(2);
+                        base.BeginMethod(MethodPost);
                         break;
-                    case 1:
+                    case EncodingMultipart:
                         // multipart-form
-                        this.formMessage.Run(5);
+                        this.formMessage.Run(MimeMessage.ActionReset);
                         // One MIME part per field.
                         this.formMessage.SetPartCount(this.FieldCount());
                         for (int index = 0; index < this.fieldNames.Count(); index++) {
                             this.formMessage.SetPartBytes(index, MimeHeaderCodec.ToDefaultBytes(this.GetFieldValue(index + 1)));
-                            this.formMessage.SetPartEncodingIndex(index, 0);
+                            this.formMessage.SetPartEncodingIndex(index, MimeMessage.EncodingSevenBit);
                             // Each part is named by a form-data Content-Disposition header
                             // carrying the field name as given.
                             this.formMessage.SetPartHeader(index, StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.FromText("Content-Disposition: form-data; name=\""), this.GetFieldName(index + 1)), StringValue.FromText("\"")), ComponentBase.NewLine));
@@ -132,18 +132,18 @@ namespace nsoftware.core {
                             this.formMessage.SetPartCount(2);
                         }
 
-                        this.formMessage.Run(4);
+                        this.formMessage.Run(MimeMessage.ActionSaveMemory);
                         // Replaces the plain multipart/form-data type set by SetContentType with
                         // one carrying the generated boundary in quotes.
                         this.SetContentType(StringValue.Concat(StringValue.Concat(StringValue.FromText("multipart/form-data; boundary=\""), this.formMessage.GetBoundary()), StringValue.FromText("\"")));
                         base.SetBody(this.formMessage.GetData());
-                        base.BeginMethod(2);
+                        base.BeginMethod(MethodPost);
                         break;
-                    case 2:
+                    case EncodingRaw:
                         StringValue baseUrl = this.GetRawUrl();
                         this.SetRawUrl(StringValue.Concat(StringValue.Concat(baseUrl, StringValue.FromText(StringValue.ToNativeString(baseUrl).IndexOf('?') >= 0 ? "&" : "?")), this.BuildQuery()));
                         try {
-                            base.BeginMethod(1);
+                            base.BeginMethod(MethodGet);
                         }
                         finally {
                             this.SetRawUrl(baseUrl);
@@ -161,7 +161,7 @@ namespace nsoftware.core {
                     try {
                         // Cleared before the rethrow so the next call is accepted even after a
                         // failure.
-                        this.formMethod = 0;
+                        this.formMethod = ContentIdle;
                         if (this.PendingError != null) {
                             throw this.PendingError;
                         }
@@ -183,13 +183,13 @@ namespace nsoftware.core {
         public void SetContentType(int encoding) {
                 this.formEncoding = encoding;
                 switch (this.formEncoding) {
-                case 0:
+                case EncodingUrl:
                     this.SetContentType(StringValue.FromText("application/x-www-form-urlencoded"));
                     break;
-                case 1:
+                case EncodingMultipart:
                     this.SetContentType(StringValue.FromText("multipart/form-data"));
                     break;
-                case 2:
+                case EncodingRaw:
                     this.SetContentType(StringValue.FromText(""));
                     break;
                 }

@@ -45,7 +45,7 @@ namespace nsoftware.core {
 		private StringValue statusLine = null;
 
 		// Transfer Settings
-		private int port = 80;
+		private int port = DefaultPort;
 		private byte[] body = ComponentBase.EmptyBytes;
 		private StringValue contentType = null;
 		private int proxyMode;
@@ -55,7 +55,7 @@ namespace nsoftware.core {
         protected internal bool IsTunnelled;
 		public HttpRequestControl(object owner_, object context) : base(owner_, context) {
 
-			activeMethod = 0;
+			activeMethod = MethodNone;
 			httpVersion = StringValue.FromText("HTTP/1.0");
 			userAgent = StringValue.FromText("/Example Vendor's HTTP Control");
 			proxyHost = StringValue.FromText("");
@@ -81,7 +81,7 @@ namespace nsoftware.core {
 				this.SetSendTimeout(20000);
 				this.SetBufferSize(20000);
 			} catch (CoreException) {}
-			codec.EncodingKind = 1;
+			codec.EncodingKind = ContentCodec.EncodingBase64;
 			this.ResetProperties();
 		}
 
@@ -116,30 +116,30 @@ namespace nsoftware.core {
 		// HTTP Methods
 		public void RequestGet(StringValue strURL) {
 			this.SetRawUrl(strURL);
-			this.BeginMethod(1);
+			this.BeginMethod(MethodGet);
 		}
 
 		public void RequestHead(StringValue strURL) {
 			this.SetRawUrl(strURL);
-			this.BeginMethod(3);
+			this.BeginMethod(MethodHead);
 		}
 
 		public void Cancel() {
-			this.BeginMethod(0);
+			this.BeginMethod(MethodNone);
 		}
 
 		public void RequestPost(StringValue strURL) {
 			this.SetRawUrl(strURL);
-			this.BeginMethod(2);
+			this.BeginMethod(MethodPost);
 		}
 
 		public void RequestPut(StringValue strURL) {
 			this.SetRawUrl(strURL);
-			this.BeginMethod(5);
+			this.BeginMethod(MethodPut);
 		}
 
 		public void Reset() {
-			this.BeginMethod(4);
+			this.BeginMethod(MethodReset);
 		}
 
 		public void AddCookie(StringValue nameArray, StringValue value) {
@@ -232,7 +232,7 @@ namespace nsoftware.core {
 				this.CloseFile();
 				this.CheckStatus();
 			}
-			if (parseState == 2 && redirectLocation.Length() == 0) {
+			if (parseState == StateBody && redirectLocation.Length() == 0) {
 				this.NotifyProgress(1);
 			}
 		}
@@ -241,7 +241,7 @@ namespace nsoftware.core {
 			int i = statusLine.IndexOfChar(' ');
 			StringValue reply = StringValue.FromText((i == -1 ? "No reply code from server." : statusLine.SubstringFrom(i + 1)));
 			if (!reply.StartsWithText("2")) {
-				if ((activeMethod == 1 || activeMethod == 3) && (reply.StartsWithText("304") || reply.StartsWithText("305")) || (redirectMode == 0 || redirectMode == 2 && redirectLocation.IndexOfText("://") != -1 && !redirectLocation.StartsWithText(StringValue.ToNativeString(StringValue.Concat(scheme, StringValue.FromText(":")))))) {
+				if ((activeMethod == MethodGet || activeMethod == MethodHead) && (reply.StartsWithText("304") || reply.StartsWithText("305")) || (redirectMode == 0 || redirectMode == 2 && redirectLocation.IndexOfText("://") != -1 && !redirectLocation.StartsWithText(StringValue.ToNativeString(StringValue.Concat(scheme, StringValue.FromText(":")))))) {
 					redirectLocation = StringValue.FromText("");
 				}
 				throw new CoreException(151, reply);
@@ -261,12 +261,12 @@ namespace nsoftware.core {
 
 		public override void NotifyData(byte[] data, bool final_) {
 			switch (parseState) {
-			case 0:
+			case StateStatusLine:
 				base.NotifyData(data, final_);
-				parseState = 1;
+				parseState = StateHeaders;
 				base.SetKeepAlive(true);
 				break;
-			case 1:
+			case StateHeaders:
 				if (data.Length > 0) {
 					this.headerText.Append(data).Append(ComponentBase.CrLfPattern);
 					StringValue headerLine = MimeHeaderCodec.ToAsciiString(data);
@@ -323,28 +323,28 @@ namespace nsoftware.core {
 				}
 				else
 				{
-					parseState = 2;
+					parseState = StateBody;
 					bytesReceived = 0;
 					if (redirectLocation.Length() == 0) {
 						if (base.filePath.Length() > 0) {
 							try {
 								this.OpenFile();
-								bodyTarget = 2;
+								bodyTarget = TargetFile;
 							} catch (CoreException exception) {
-								bodyTarget = 0;
+								bodyTarget = TargetNone;
                                 ((SocksClient)this).NotifyError(exception);
 							}
 						} else {
-							bodyTarget = 1;
+							bodyTarget = TargetBuffer;
 						}
 						this.NotifyStatusCode(1);
 					}
 					base.SetInitialData(ComponentBase.EmptyBytes);
 				}
 				break;
-			case 2:
+			case StateBody:
 				bytesReceived += data.Length;
-				if (bodyTarget == 1) {
+				if (bodyTarget == TargetBuffer) {
 					if (bufferLimit == 0 || bytesReceived <= bufferLimit) {
 						this.responseBody.Append(data);
 					}
@@ -356,11 +356,11 @@ namespace nsoftware.core {
 							this.responseBody.Append(data, 0, limit);
 						}
 					}
-				} else if (bodyTarget == 2) {
+				} else if (bodyTarget == TargetFile) {
 					try {
 						base.WriteToFile(data, ComponentBase.EmptyBytes);
 					} catch (CoreException exception) {
-						bodyTarget = 0;
+						bodyTarget = TargetNone;
                         ((SocksClient)this).NotifyError(exception);
 					}
 				}
@@ -372,7 +372,7 @@ namespace nsoftware.core {
 		}
 
 		private void ResetProperties() {
-			port = 80;
+			port = DefaultPort;
 			body = ComponentBase.EmptyBytes;
 			rawUrl = scheme = host = path = contentType = userName = password = authorization = accept = fromAddress = ifModifiedSince = referer = pragma = extraHeaders = statusLine = secondaryFilePath = filePath = StringValue.FromText("");
 			methodName = proxyUser = proxyPassword = proxyAuthorization = redirectLocation = StringValue.FromText("");
@@ -387,7 +387,7 @@ namespace nsoftware.core {
 
 		private byte[] BuildRequest(StringValue method) {
 			ByteBuilder request = new ByteBuilder(StringValue.ToNativeString(StringValue.Concat(method, StringValue.FromText(" "))));
-			bool isDefaultPort = (this.port == 80);
+			bool isDefaultPort = (this.port == DefaultPort);
 			if (this.proxyHost.Length() > 0) {
 				request.Append(StringValue.ToNativeString(StringValue.Concat(StringValue.Concat(this.scheme, StringValue.FromText("://")), this.host)));
 				if (!isDefaultPort) {
@@ -447,31 +447,31 @@ namespace nsoftware.core {
 		}
 
 		private void RunMethod(int state) {
-			if (state == 0) {
+			if (state == MethodNone) {
 				this.CancelOperation();
 			} else {
 				ThreadLockHelper.AcquireLock(LockObject);
                 try 
                 {
-                    if (activeMethod != 0) { throw new CoreException(154); } this.ResetTicks(); activeMethod = state;
+                    if (activeMethod != MethodNone) { throw new CoreException(154); } this.ResetTicks(); activeMethod = state;
                 }
                 finally { ThreadLockHelper.ReleaseLock(LockObject); }
-                statusLine = StringValue.FromText(""); redirectLocation = StringValue.FromText(""); parseState = 0; headerText.Reset(); responseBody.Reset();
+                statusLine = StringValue.FromText(""); redirectLocation = StringValue.FromText(""); parseState = StateStatusLine; headerText.Reset(); responseBody.Reset();
 				try {
 					switch (state) {
-					case 1:
+					case MethodGet:
 						SendSimpleRequest( (methodName.Length() > 0 ? methodName : StringValue.FromText("GET") ));
 						break;
-					case 2:
+					case MethodPost:
 						SendRequestWithBody( (methodName.Length() > 0 ? methodName : StringValue.FromText("POST") ));
 						break;
-					case 5:
+					case MethodPut:
 						SendRequestWithBody( (methodName.Length() > 0 ? methodName : StringValue.FromText("PUT") ));
 						break;
-					case 3:
+					case MethodHead:
 						SendSimpleRequest( (methodName.Length() > 0 ? methodName : StringValue.FromText("HEAD") ));
 						break;
-					case 4:
+					case MethodReset:
 						this.ResetProperties();
 						break;
 					}
@@ -483,7 +483,7 @@ namespace nsoftware.core {
 					this.CloseFile();
 					ThreadLockHelper.AcquireLock(LockObject);
                     try {
-                	activeMethod = 0;
+                	activeMethod = MethodNone;
                     if (PendingError != null) 
                     {
                         if (PendingError.GetCode() == 151 && redirectLocation.Length() > 0)         
@@ -549,7 +549,7 @@ namespace nsoftware.core {
 			scheme = url.Name;
 			host = url.Value;
 			try {
-				SetDestinationPort((url.Index != -1 ? url.Index : 80));
+				SetDestinationPort((url.Index != -1 ? url.Index : DefaultPort));
 			} catch (CoreException) {
 			}
 			port = this.GetDestinationPort();
@@ -690,7 +690,7 @@ namespace nsoftware.core {
 			else {
 				codec.SetSourceBytes(MimeHeaderCodec.ToDefaultBytes(StringValue.Concat(StringValue.Concat(user, StringValue.FromText(":")), pw)));
 				try {
-					codec.Run(4);
+					codec.Run(ContentCodec.StateEncodeBuffer);
 				} catch (CoreException) {
 				}
 				retval_ = StringValue.Concat(StringValue.FromText("Basic "), MimeHeaderCodec.ToAsciiString(codec.GetFilePathBytes()));

@@ -13,7 +13,7 @@ namespace nsoftware.core
 	internal const int StateActive = 1;
 	private const int StateClearing = 2;
 
-	private int activeMethod = 0;
+	private int activeMethod = StateIdle;
 	private StringValue[] fieldNames = new StringValue[0];
 	private StringValue[] fieldValues = new StringValue[0];
 	private StringValue[] fileNames = new StringValue[0];
@@ -48,20 +48,20 @@ namespace nsoftware.core
 	}
 	
 	public void Cancel() {
-		this.BeginMethod(0);
+		this.BeginMethod(StateIdle);
 	}
 	
 	public void Clear() {
-		this.BeginMethod(2);
+		this.BeginMethod(StateClearing);
 	}
 	
 	public void Send() {
-		this.BeginMethod(1);
+		this.BeginMethod(StateActive);
 	}
 	
 	public void ExtractBody(StringValue url) {
 		this.SetRawUrl(url);
-		this.BeginMethod(1);
+		this.BeginMethod(StateActive);
 	}
 
 
@@ -217,7 +217,7 @@ namespace nsoftware.core
 	
 	private void RunMethod(int method) {
 		// Method 0 skips the busy check, so a cancel can interrupt a running send or clear.
-		if (method == 0) {
+		if (method == StateIdle) {
 			this.CancelOperation();
 		}
 		else {
@@ -225,7 +225,7 @@ namespace nsoftware.core
 			try {
 				// Only one method may run at a time. A second one started while another is active
 				// throws 532.
-				if (activeMethod != 0) {
+				if (activeMethod != StateIdle) {
 					throw new CoreException(532);
 				}
 				this.ResetTicks();
@@ -238,13 +238,13 @@ namespace nsoftware.core
 			FileEntry file = null;
 			try {
 				switch (method) {
-					case 2:
+					case StateClearing:
 						this.ResizeFields(0);
 						this.ResizeFiles(0);
-						base.BeginMethod(4);
+						base.BeginMethod(MethodReset);
 						break;
-					case 1:
-						writer.Run(5);
+					case StateActive:
+						writer.Run(MimeMessage.ActionReset);
 						int fi = this.GetFieldCount();
 						int fo = this.GetFileCount();
 						
@@ -253,7 +253,7 @@ namespace nsoftware.core
 						writer.SetPartCount(fi + fo);
 						for (int i=0; i<fi; ++i) {
 							writer.SetPartBytes(i,MimeHeaderCodec.ToDefaultBytes(fieldValues[i]));
-							writer.SetPartEncodingIndex(i, 0);
+							writer.SetPartEncodingIndex(i, MimeMessage.EncodingSevenBit);
 
 							writer.SetPartHeader(i, StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.FromText("Content-Disposition: form-data; name=\"" ), fieldNames[i]), StringValue.FromText("\"" )), ComponentBase.NewLine));
 						}
@@ -263,7 +263,7 @@ namespace nsoftware.core
 							writer.SetPartFilePath(fi+i,fileContents[i]);
 							writer.SetPartDisposition(fi+i,StringValue.FromText("form-data"));
 							writer.SetPartContentType(fi+i,StringValue.FromText("application/octet-stream"));
-							writer.SetPartEncodingIndex(fi+i, 4);
+							writer.SetPartEncodingIndex(fi+i, MimeMessage.EncodingBinary);
 							writer.SetPartHeader(fi+i, StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.Concat(StringValue.FromText("Content-Disposition: form-data; name=\"" ), fileNames[i]), StringValue.FromText("\"; filename=\"" )), fileContents[i]), StringValue.FromText("\"" )), ComponentBase.NewLine), StringValue.FromText("Content-Type: application/octet-stream")), ComponentBase.NewLine));
 						}
 						// With no fields and no files, no temp file is made and no content type or
@@ -272,7 +272,7 @@ namespace nsoftware.core
 							file = FileEntry.CreateTempFile("ipw","tmp");
 							writer.SetData(MimeHeaderCodec.ToDefaultBytes(StringValue.FromText(file.GetPath())));
 							
-							writer.Run(3);
+							writer.Run(MimeMessage.ActionSaveFile);
 							
 							SetContentType(StringValue.Concat(StringValue.Concat(StringValue.FromText("multipart/form-data; boundary=\"" ), writer.GetBoundary()), StringValue.FromText("\"" )));
 							SetSecondaryFilePath(StringValue.FromText(file.GetPath()));
@@ -280,7 +280,7 @@ namespace nsoftware.core
 						// One is added so the progress divisor is never zero. For a 999-byte body
 						// it is 1000, so 500 bytes sent reports 50.
 						totalLength = file == null ? (long)1 : file.Length() + (long)1;
-						base.BeginMethod(2);
+						base.BeginMethod(MethodPost);
 						break;
 					}
 				}
@@ -303,7 +303,7 @@ namespace nsoftware.core
 				try {
 					// The active method is cleared before any rethrow, so the component accepts a
 					// new method after a failure.
-					activeMethod = 0;
+					activeMethod = StateIdle;
 					if (PendingError != null) {
 						// For error 201, StartConnection(false, 0) is called first. Its own errors
 						// are ignored so the original error is what surfaces.
