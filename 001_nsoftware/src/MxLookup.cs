@@ -20,7 +20,7 @@ class MxLookup : UdpSocket {
         }
         try
         {
-            SetTimeout7(53);
+            SetTimeout7(DnsPort);
         }
         catch (CoreException e)
         {

@@ -17,7 +17,7 @@ class TimeClient : UdpSocket {
     private Interop.StringValue utcText = Interop.StringValue.FromText("");
     private Interop.StringValue localText = Interop.StringValue.FromText("");
     private IErrorListener errorListener;
-    private int mode = 0;
+    private int mode = ModeNone;
     
     public TimeClient(object owner, object context) : base(owner, context)
     {
@@ -27,7 +27,7 @@ class TimeClient : UdpSocket {
         }
         try
         {
-            SetRemotePort(37);
+            SetRemotePort(TimePort);
             SetRemoteHost(Interop.StringValue.ToNativeString(DefaultServer));
         }
         catch (CoreException e)
@@ -37,12 +37,12 @@ class TimeClient : UdpSocket {
     
     public void StartContinuous()
     {
-        SetMode(2);
+        SetMode(ModeContinuous);
     }
     
     public void StartSingle()
     {
-        SetMode(1);
+        SetMode(ModeSingle);
     }
     
     public int GetMode()
@@ -81,13 +81,13 @@ class TimeClient : UdpSocket {
     
     private void Run(int value)
     {
-        if (value == 0)
+        if (value == ModeNone)
         {
             Stop();
             return ;
         }
          Interop.ThreadLockHelper.AcquireLock(LockObject); try { {
-            if (mode != 0)
+            if (mode != ModeNone)
             {
                 throw new CoreException(174);
             }
@@ -109,7 +109,7 @@ class TimeClient : UdpSocket {
         }
         finally
         {
-            mode = 0;
+            mode = ModeNone;
             SetOpen(false);
         }
     }

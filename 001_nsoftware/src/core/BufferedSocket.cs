@@ -13,7 +13,7 @@ namespace nsoftware.core
 	{
 		// This is the state "variable" for sending.  It indicates whether
 		// we wait for completion or return at once.
-		private int mode = 0;
+		private int mode = BlockingMode;
 		/// <summary>
 		/// Activate picks blocking when it gets a nonzero start time. The send paths set their own
 		/// mode, and SendBlocking always restores non-blocking when it finishes.

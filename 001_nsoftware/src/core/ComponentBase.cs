@@ -34,7 +34,7 @@ namespace nsoftware.core {
 		
 		public ComponentBase()
 		{
-			HeaderCodec.SetMode(0);
+			HeaderCodec.SetMode(MimeHeaderCodec.ModeDefault);
 		}
 
 		/// <summary>

@@ -13,7 +13,7 @@ namespace nsoftware.core {
         private int length;
         private object nextValue;
         private StringValue text;
-        private int state = 3;
+        private int state = StateBare;
         private int start = 0;
         private int position = 0;
         internal GenericArgumentParser(StringValue text) {

@@ -55,7 +55,7 @@ namespace nsoftware.core {
       try {
         this.SetSendTimeout(20000);
         this.SetBufferSize(20000);
-        this.SetDestinationPort((owner is MessageSource)?993:143);
+        this.SetDestinationPort((owner is MessageSource)?ImapsPort:ImapPort);
       }
       catch (CoreException) {
       }

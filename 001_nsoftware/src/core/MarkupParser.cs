@@ -1167,7 +1167,7 @@ namespace nsoftware.core
 					break;
 				}
 
-				case 28:
+				case StateDeclarationBracket:
 				{
 					if (character == ']')
 					{
@@ -1186,7 +1186,7 @@ namespace nsoftware.core
 					this.tokenBuffer.Append(character);
 					break;
 				}
-				case 27:
+				case StateDeclarationDoubleQuote:
 				{
 					if (character == '\"')
 					{

@@ -60,7 +60,7 @@ class NntpClient : ConnectionBase {
     private bool atLineStart;
 
     private int currentOperation = 0;
-    private int receiveState = 0;
+    private int receiveState = StateIdle;
     private int offset = 0;
     private int lineLength = 80;
     private int firstArticle = 0;
@@ -98,7 +98,7 @@ class NntpClient : ConnectionBase {
             SetBufferSize(5000);
             // The default port is 563 when the sink is a MessageSource, and 119 otherwise. Setup
             // errors here are ignored.
-            SetDestinationPort(sink is MessageSource ? 563 : 119);
+            SetDestinationPort(sink is MessageSource ? DefaultSecurePort : DefaultPort);
         }
         catch (CoreException)
         { }
@@ -116,7 +116,7 @@ class NntpClient : ConnectionBase {
     /// </summary>
     public void Connect()
     {
-        Perform(1);
+        Perform(ConnectOperation);
     }
 
     /// <summary>
@@ -124,7 +124,7 @@ class NntpClient : ConnectionBase {
     /// </summary>
     public void Disconnect()
     {
-        Perform(2);
+        Perform(DisconnectOperation);
     }
 
     /// <summary>
@@ -132,7 +132,7 @@ class NntpClient : ConnectionBase {
     /// </summary>
     public void GetArticle()
     {
-        Perform(6);
+        Perform(ArticleOperation);
     }
 
     /// <summary>
@@ -140,7 +140,7 @@ class NntpClient : ConnectionBase {
     /// </summary>
     public void GetBody()
     {
-        Perform(8);
+        Perform(BodyOperation);
     }
 
     /// <summary>
@@ -148,7 +148,7 @@ class NntpClient : ConnectionBase {
     /// </summary>
     public void GetHead()
     {
-        Perform(7);
+        Perform(HeadOperation);
     }
 
     /// <summary>
@@ -156,7 +156,7 @@ class NntpClient : ConnectionBase {
     /// </summary>
     public void GetOverview()
     {
-        Perform(5);
+        Perform(OverviewOperation);
     }
 
     /// <summary>
@@ -164,7 +164,7 @@ class NntpClient : ConnectionBase {
     /// </summary>
     public void GetXPat()
     {
-        Perform(11);
+        Perform(XPatOperation);
     }
 
     /// <summary>
@@ -172,7 +172,7 @@ class NntpClient : ConnectionBase {
     /// </summary>
     public void Cancel()
     {
-        Perform(0);
+        Perform(CancelOperation2);
     }
 
     /// <summary>
@@ -180,7 +180,7 @@ class NntpClient : ConnectionBase {
     /// </summary>
     public void ListGroups()
     {
-        Perform(3);
+        Perform(ListOperation);
     }
 
     /// <summary>
@@ -188,7 +188,7 @@ class NntpClient : ConnectionBase {
     /// </summary>
     public void NewGroups()
     {
-        Perform(4);
+        Perform(NewGroupsOperation);
     }
 
     /// <summary>
@@ -196,7 +196,7 @@ class NntpClient : ConnectionBase {
     /// </summary>
     public void Post()
     {
-        Perform(9);
+        Perform(PostOperation);
     }
 
     /// <summary>
@@ -204,7 +204,7 @@ class NntpClient : ConnectionBase {
     /// </summary>
     public void ResetState()
     {
-        Perform(10);
+        Perform(ResetOperation);
     }
 
     /*
@@ -278,7 +278,7 @@ class NntpClient : ConnectionBase {
         try
         {
             SetWorker(Thread.CurrentThread);
-            while (receiveState != 0)
+            while (receiveState != StateIdle)
             {
                 if (!IsConnected())
                 {
@@ -594,7 +594,7 @@ class NntpClient : ConnectionBase {
     {
         // Cancel skips the lock and the busy check so it can interrupt an operation that is still
         // running.
-        if (aIndex == 0)
+        if (aIndex == CancelOperation2)
         {
             CancelOperation();
             return;
@@ -613,7 +613,7 @@ class NntpClient : ConnectionBase {
             ResetTicks();
             // Every operation except Connect and Disconnect logs in first when there is no
             // connection.
-            if (!IsConnected() && aIndex != 1 && aIndex != 2)
+            if (!IsConnected() && aIndex != ConnectOperation && aIndex != DisconnectOperation)
             {
                 Login();
             }
@@ -633,48 +633,48 @@ class NntpClient : ConnectionBase {
             {
                 switch (aIndex)
                 {
-                    case 1:
+                    case ConnectOperation:
                         Login();
                         break;
-                    case 2:
+                    case DisconnectOperation:
                         Logout();
                         break;
-                    case 3:
+                    case ListOperation:
                         ReadLines(StringValue.FromText("LIST"));
-                        ReceiveUntilDone(3);
+                        ReceiveUntilDone(StateList);
                         break;
-                    case 4:
+                    case NewGroupsOperation:
                         ReadLines(StringValue.Concat(StringValue.FromText("NEWGROUPS "), newGroupsSince));
                         // NEWGROUPS lines have the same layout as LIST lines, so both use the
                         // group-list state.
-                        ReceiveUntilDone(3);
+                        ReceiveUntilDone(StateList);
                         break;
-                    case 5:
+                    case OverviewOperation:
                         // In mode 1, the encoding charset is set to ISO-2022-JP before the reply
                         // arrives, so the data that follows is decoded with it.
-                        if (HeaderCodec.GetMode() == 1)
+                        if (HeaderCodec.GetMode() == MimeHeaderCodec.ModeEncodedWords)
                         {
                             HeaderCodec.SetEncodingCharset(MimeHeaderCodec.Iso2022JpCharset);
                         }
 
                         ReadLines(StringValue.Concat(StringValue.FromText("XOVER "), overviewRange));
-                        ReceiveUntilDone(4);
+                        ReceiveUntilDone(StateOverview);
                         break;
-                    case 6:
+                    case ArticleOperation:
                         PrepareArticle();
                         ReadLines(StringValue.Concat(StringValue.FromText("ARTICLE "), articleId));
                         // ARTICLE and HEAD both start in the header state. BODY starts directly in
                         // the body state.
-                        ReceiveUntilDone(1);
+                        ReceiveUntilDone(StateHeaders);
                         break;
-                    case 7:
+                    case HeadOperation:
                         PrepareArticle();
                         ReadLines(StringValue.Concat(StringValue.FromText("HEAD "), articleId));
-                        ReceiveUntilDone(1);
+                        ReceiveUntilDone(StateHeaders);
                         break;
-                    case 8:
+                    case BodyOperation:
                         PrepareArticle();
-                        if (HeaderCodec.GetMode() == 1)
+                        if (HeaderCodec.GetMode() == MimeHeaderCodec.ModeEncodedWords)
                         {
                             HeaderCodec.SetEncodingCharset(MimeHeaderCodec.Iso2022JpCharset);
                         }
@@ -694,22 +694,22 @@ class NntpClient : ConnectionBase {
 
                         atLineStart = true;
                         OnBegin();
-                        ReceiveUntilDone(2);
+                        ReceiveUntilDone(StateBody);
                         break;
-                    case 10:
+                    case ResetOperation:
                         ResetFields();
                         break;
-                    case 9:
+                    case PostOperation:
                         DoPost();
                         break;
-                    case 11:
+                    case XPatOperation:
                         SendXPat();
-                        ReceiveUntilDone(5);
+                        ReceiveUntilDone(StateXPat);
                         break;
-                    case 13:
+                    case GroupOperation:
                         SelectGroup();
                         break;
-                    case 12:
+                    case SendCommandOperation:
                         // An empty command sends nothing.
                         if (command.Length() > 0)
                         {
@@ -981,7 +981,7 @@ class NntpClient : ConnectionBase {
         // another operation runs.
         if (groupName.Length() > 0)
         {
-            PerformOperation(13);
+            PerformOperation(GroupOperation);
         }
     }
 
@@ -1038,7 +1038,7 @@ class NntpClient : ConnectionBase {
     public void SendCommand(StringValue pCmd)
     {
         command = pCmd != null ? pCmd : ComponentBase.EmptyBuffer;
-        PerformOperation(12);
+        PerformOperation(SendCommandOperation);
     }
 
     public int GetOffset()
@@ -1123,10 +1123,10 @@ class NntpClient : ConnectionBase {
         int lState = receiveState;
         switch (lState)
         {
-            case 0:
+            case StateIdle:
                 base.NotifyData(aBytes, aEol);
                 break;
-            case 1:
+            case StateHeaders:
                 // Header lines are handled only when complete. An empty line ends the headers and
                 // moves to body state. A lone "." ends a HEAD reply here without entering body
                 // state.
@@ -1149,12 +1149,12 @@ class NntpClient : ConnectionBase {
                         }
 
                         atLineStart = true;
-                        receiveState = 2;
+                        receiveState = StateBody;
                         OnBegin();
                     }
                     else if (aBytes.Length == 1 && aBytes[0] == 46)
                     {
-                        receiveState = 0;
+                        receiveState = StateIdle;
                         ThreadLockHelper.Pause(LockObject);
                     }
                     else
@@ -1202,7 +1202,7 @@ class NntpClient : ConnectionBase {
                     }
                 }
                 break;
-            case 2:
+            case StateBody:
                 liDataLength = aBytes.Length;
 
                 // Check if this is the last line
@@ -1213,7 +1213,7 @@ class NntpClient : ConnectionBase {
                     {
                         CloseFile();
                         OnEnd();
-                        receiveState = 0;
+                        receiveState = StateIdle;
                         ThreadLockHelper.Pause(LockObject);
                         break;
                     }
@@ -1262,7 +1262,7 @@ class NntpClient : ConnectionBase {
                 if (lineBuffer.Length() == 0 ||
                     (lineBuffer.Length() == 1 && lineBuffer.GetData()[0] == 46))
                 {
-                    receiveState = 0;
+                    receiveState = StateIdle;
                     ThreadLockHelper.Pause(LockObject);
                 }
                 else if (aEol)
@@ -1272,13 +1272,13 @@ class NntpClient : ConnectionBase {
                         lState = receiveState;
                         switch (lState)
                         {
-                            case 3:
+                            case StateList:
                                 ParseGroupLine(lineBuffer.ToStringValue());
                                 break;
-                            case 4:
+                            case StateOverview:
                                 ParseOverviewLine(lineBuffer.ToStringValue());
                                 break;
-                            case 5:
+                            case StateXPat:
                                 ParseXPatLine(lineBuffer.ToStringValue());
                                 break;
                         }

@@ -66,9 +66,9 @@ namespace nsoftware.core
         /// </summary>
         public SocksClient(object owner, Socket existingSocket, object context) : base(context)
         {
-            this.state = 0;
-            this.socks5State = 0;
-            this.proxyType = 0;
+            this.state = StateIdle;
+            this.socks5State = Socks5Idle;
+            this.proxyType = ProxyNone;
             this.keepAlive = true;
             this.initialData = ComponentBase.EmptyBytes;
             this.bufferSize = 0x800;
@@ -131,7 +131,7 @@ namespace nsoftware.core
             try
             {
                 // An existing socket can be attached only while Idle.
-                if (this.state != 0)
+                if (this.state != StateIdle)
                 {
                     throw new CoreException(0x2ee0);
                 }
@@ -151,7 +151,7 @@ namespace nsoftware.core
             ThreadLockHelper.AcquireLock(LockObject);
             try
             {
-                return ((this.state == 2) ? this.socket.GetSocketHandle() : null);
+                return ((this.state == StateConnected) ? this.socket.GetSocketHandle() : null);
             }
             finally
             {
@@ -205,7 +205,7 @@ namespace nsoftware.core
             {
                 // Connection settings can change only while Idle or Disconnecting. Connecting or
                 // Connected throws.
-                if ((this.state != 0) && (this.state != 3))
+                if ((this.state != StateIdle) && (this.state != StateDisconnecting))
                 {
                     throw new CoreException(0x1f6);
                 }
@@ -225,7 +225,7 @@ namespace nsoftware.core
             ThreadLockHelper.AcquireLock(LockObject);
             try
             {
-                if ((this.state != 0) && (this.state != 3))
+                if ((this.state != StateIdle) && (this.state != StateDisconnecting))
                 {
                     throw new CoreException(0x1f7);
                 }
@@ -245,14 +245,14 @@ namespace nsoftware.core
             ThreadLockHelper.AcquireLock(LockObject);
             try
             {
-                if ((this.state != 0) && (this.state != 3))
+                if ((this.state != StateIdle) && (this.state != StateDisconnecting))
                 {
                     throw new CoreException(0x1f5);
                 }
                 this.proxyType = value;
                 if (this.proxyPort == 0)
                 {
-                    this.proxyPort = (value == 1) ? 80 : 0x438;
+                    this.proxyPort = (value == ProxyHttp) ? 80 : 0x438;
                 }
             }
             finally
@@ -271,11 +271,11 @@ namespace nsoftware.core
             if ((this.userName.Length() != 0) || (this.password.Length() != 0))
             {
                 ContentCodec codec = new ContentCodec(null, new object());
-                codec.EncodingKind = 1;
+                codec.EncodingKind = ContentCodec.EncodingBase64;
                 codec.SetSourceBytes(MimeHeaderCodec.ToDefaultBytes(StringValue.Concat(StringValue.Concat(this.userName, StringValue.FromText(":")), this.password)));
                 try
                 {
-                    codec.Run(4);
+                    codec.Run(ContentCodec.StateEncodeBuffer);
                 }
                 catch (CoreException)
                 {
@@ -296,7 +296,7 @@ namespace nsoftware.core
             ThreadLockHelper.AcquireLock(LockObject);
             try
             {
-                if ((this.state != 0) && (this.state != 3))
+                if ((this.state != StateIdle) && (this.state != StateDisconnecting))
                 {
                     throw new CoreException(504);
                 }
@@ -317,7 +317,7 @@ namespace nsoftware.core
             ThreadLockHelper.AcquireLock(LockObject);
             try
             {
-                if ((this.state != 0) && (this.state != 3))
+                if ((this.state != StateIdle) && (this.state != StateDisconnecting))
                 {
                     throw new CoreException(0x1f9);
                 }
@@ -338,7 +338,7 @@ namespace nsoftware.core
             ThreadLockHelper.AcquireLock(LockObject);
             try
             {
-                if ((this.state != 0) && (this.state != 3))
+                if ((this.state != StateIdle) && (this.state != StateDisconnecting))
                 {
                     throw new CoreException(0x1fa);
                 }
@@ -361,7 +361,7 @@ namespace nsoftware.core
             ThreadLockHelper.AcquireLock(LockObject);
             try
             {
-                if ((this.state != 0) && (this.state != 3))
+                if ((this.state != StateIdle) && (this.state != StateDisconnecting))
                 {
                     throw new CoreException(0x1fb);
                 }
@@ -430,7 +430,7 @@ namespace nsoftware.core
             ThreadLockHelper.AcquireLock(LockObject);
             try
             {
-                if ((this.state != 0) && (this.state != 3))
+                if ((this.state != StateIdle) && (this.state != StateDisconnecting))
                 {
                     throw new CoreException(0x65);
                 }
@@ -450,7 +450,7 @@ namespace nsoftware.core
             ThreadLockHelper.AcquireLock(LockObject);
             try
             {
-                if ((this.state != 0) && (this.state != 3))
+                if ((this.state != StateIdle) && (this.state != StateDisconnecting))
                 {
                     throw new CoreException(100);
                 }
@@ -475,11 +475,11 @@ namespace nsoftware.core
             {
                 if (open)
                 {
-                    if (this.state == 1)
+                    if (this.state == StateConnecting)
                     {
                         throw new CoreException(0x451);
                     }
-                    if (this.state == 2)
+                    if (this.state == StateConnected)
                     {
                         throw new CoreException(0x68);
                     }
@@ -501,7 +501,7 @@ namespace nsoftware.core
         {
             if (open)
             {
-                if (this.proxyType != 0)
+                if (this.proxyType != ProxyNone)
                 {
                     this.socket.SetRemoteHost(StringValue.ToNativeString(this.proxyHost));
                     this.socket.SetRemotePort(this.proxyPort);
@@ -511,7 +511,7 @@ namespace nsoftware.core
                     this.socket.SetRemoteHost(StringValue.ToNativeString(this.destinationHost));
                     this.socket.SetRemotePort(this.destinationPort);
                 }
-                this.state = 1;
+                this.state = StateConnecting;
                 this.PendingError = null;
             }
             else
@@ -521,12 +521,12 @@ namespace nsoftware.core
                 {
                     return;
                 }
-                this.state = 3;
+                this.state = StateDisconnecting;
             }
             // A Timeout of 0 gives a start time of 0, so the call returns at once. Otherwise it
             // blocks until a handler moves the state off the value just set: Connected or Idle for
             // an open, Idle for a close.
-            this.waitMode = (startTime == 0) ? 2 : 1;
+            this.waitMode = (startTime == 0) ? WaitNonBlocking : WaitBlocking;
             int previousState = this.state;
             this.socket.SetTimeout(base.Timeout);
             this.socket.SetReceiveEnabled(true);
@@ -538,10 +538,10 @@ namespace nsoftware.core
             {
                 // A failed start leaves the component Idle so settings can be changed and the
                 // connect retried.
-                this.state = 0;
+                this.state = StateIdle;
                 throw activateError;
             }
-            if (this.waitMode == 1)
+            if (this.waitMode == WaitBlocking)
             {
                 while (previousState == this.state)
                 {
@@ -553,7 +553,7 @@ namespace nsoftware.core
                     {
                         // If waiting fails, the half-made link is torn down before the error is
                         // rethrown.
-                        this.state = 0;
+                        this.state = StateIdle;
                         this.socket.Activate(false, 0L);
                         throw waitError;
                     }
@@ -562,7 +562,7 @@ namespace nsoftware.core
         }
 
         public bool IsConnected() => 
-            ((this.state == 2) ? true : false);
+            ((this.state == StateConnected) ? true : false);
 
         public void SetKeepAlive(bool value)
         {
@@ -572,7 +572,7 @@ namespace nsoftware.core
                 this.keepAlive = value;
                 // Applied to the socket now only when Connected. Otherwise it takes effect when
                 // negotiation ends.
-                if (this.state == 2)
+                if (this.state == StateConnected)
                 {
                     this.socket.SetReceiveEnabled(value);
                 }
@@ -617,7 +617,7 @@ namespace nsoftware.core
                 }
                 // While not Connected, the stored value is applied when the connection completes.
                 // During negotiation the socket's terminator is set by the protocol.
-                if (this.state == 2)
+                if (this.state == StateConnected)
                 {
                     this.socket.SetTerminator(this.initialData);
                 }
@@ -645,7 +645,7 @@ namespace nsoftware.core
             ThreadLockHelper.AcquireLock(LockObject);
             try
             {
-                if (this.state != 2)
+                if (this.state != StateConnected)
                 {
                     throw new CoreException(0x475);
                 }
@@ -667,7 +667,7 @@ namespace nsoftware.core
             ThreadLockHelper.AcquireLock(LockObject);
             try
             {
-                if (this.state != 2)
+                if (this.state != StateConnected)
                 {
                     throw new CoreException(0x475);
                 }
@@ -687,7 +687,7 @@ namespace nsoftware.core
             ThreadLockHelper.AcquireLock(LockObject);
             try
             {
-                return ((this.state == 2) ? this.socket.GetTransferredCount() : 0);
+                return ((this.state == StateConnected) ? this.socket.GetTransferredCount() : 0);
             }
             finally
             {
@@ -703,7 +703,7 @@ namespace nsoftware.core
                 this.bufferSize = value;
                 // Applied now only when Connected, because during negotiation the size is set per
                 // protocol message.
-                if (this.state == 2)
+                if (this.state == StateConnected)
                 {
                     this.socket.SetBufferSize(value);
                 }
@@ -789,7 +789,7 @@ namespace nsoftware.core
                 base.Timeout = value;
                 // A zero value is not pushed to the socket unless Connected. StartConnection
                 // copies the current value anyway.
-                if ((value > 0) || (this.state == 2))
+                if ((value > 0) || (this.state == StateConnected))
                 {
                     this.socket.SetTimeout(value);
                 }
@@ -889,7 +889,7 @@ namespace nsoftware.core
         private void SendSocks4Request()
         {
             byte[] address = this.EncodeDestinationAddress();
-            if (address[0] != 1)
+            if (address[0] != AddressTypeIpv4)
             {
                 try
                 {
@@ -919,7 +919,7 @@ namespace nsoftware.core
         private void ProcessSocks4Response(byte[] data, bool lineComplete)
         {
             // data[1] is the SOCKS4 status byte, and 90 means granted.
-            if (data[1] == 90)
+            if (data[1] == Socks4Granted)
             {
                 this.CompleteConnection();
             }
@@ -930,7 +930,7 @@ namespace nsoftware.core
                 {
                     // The table is indexed by code minus 90, so 91 to 93 have text. Any other code
                     // throws on the index and is reported with the number only.
-                    message = StringValue.Concat(StringValue.FromText(data[1] + ": "), Socks4ReplyMessages[data[1] - 90]);
+                    message = StringValue.Concat(StringValue.FromText(data[1] + ": "), Socks4ReplyMessages[data[1] - Socks4Granted]);
                 }
                 catch (Exception)
                 {
@@ -1003,7 +1003,7 @@ namespace nsoftware.core
         private byte[] EncodeDestinationAddress()
         {
             StringTokenizer tokenizer = new StringTokenizer(this.destinationHost, StringValue.FromText("."));
-            byte[] address = new byte[] { 1, 0, 0, 0, 0 };
+            byte[] address = new byte[] { AddressTypeIpv4, 0, 0, 0, 0 };
             int index = 1;
             while (tokenizer.HasMoreTokens())
             {
@@ -1028,7 +1028,7 @@ namespace nsoftware.core
             {
                 byte length = (byte) this.destinationHost.Length();
                 address = new byte[length + 2];
-                address[0] = 3;
+                address[0] = AddressTypeDomain;
                 address[1] = length;
                 SystemHelper.CopyArray(MimeHeaderCodec.ToDefaultBytes(this.destinationHost), 0, address, 2, length);
             }
@@ -1058,7 +1058,7 @@ namespace nsoftware.core
         {
             switch (this.socks5State)
             {
-                case 1:
+                case Socks5SelectingMethod:
                     // data[1] is the method the server picked: 2 means user/password, 0 means
                     // none, and 0xff means none was acceptable. Any other value is a protocol
                     // error.
@@ -1070,10 +1070,10 @@ namespace nsoftware.core
                             {
                                 throw new CoreException(0x1fc);
                             }
-                            this.socks5State = 0;
+                            this.socks5State = Socks5Idle;
                             throw new CoreException(0x76, StringValue.FromText("No acceptable authentication methods."));
                         }
-                        this.socks5State = 3;
+                        this.socks5State = Socks5Requesting;
                         // The connect reply is first read as 5 bytes so that the address type and
                         // length byte are known before the rest is sized.
                         this.socket.SetBufferSize(5);
@@ -1081,28 +1081,28 @@ namespace nsoftware.core
                     }
                     else
                     {
-                        this.socks5State = 2;
+                        this.socks5State = Socks5Authenticating;
                         this.SendSocks5Credentials();
                     }
                     break;
 
-                case 2:
+                case Socks5Authenticating:
                     if (data[1] != 0)
                     {
-                        this.socks5State = 0;
+                        this.socks5State = Socks5Idle;
                         throw new CoreException(0x76, StringValue.Concat(StringValue.Concat(StringValue.FromText("User "), this.userName), StringValue.FromText(" not accepted.")));
                     }
-                    this.socks5State = 3;
+                    this.socks5State = Socks5Requesting;
                     this.SendSocks5ConnectRequest();
                     this.socket.SetBufferSize(5);
                     break;
 
-                case 3:
+                case Socks5Requesting:
                 {
                     if (data[1] != 0)
                     {
                         StringValue message;
-                        this.socks5State = 0;
+                        this.socks5State = Socks5Idle;
                         try
                         {
                             // The table is indexed by the REP code. Codes past 8 fall into the
@@ -1115,15 +1115,15 @@ namespace nsoftware.core
                         }
                         throw new CoreException(0x76, message);
                     }
-                    this.socks5State = 4;
+                    this.socks5State = Socks5ReadingAddress;
                     // The first 5 bytes read hold VER, REP, RSV, ATYP and the first address byte.
                     // For IPv4, 3 address bytes plus a 2-byte port remain, so 5 more are read. For
                     // the domain form, data[4] is the name length, so a 6-byte name leaves 6 + 2 =
                     // 8 bytes.
-                    this.socket.SetBufferSize((data[3] == 1) ? 5 : (data[4] + 2));
+                    this.socket.SetBufferSize((data[3] == AddressTypeIpv4) ? 5 : (data[4] + 2));
                     break;
                 }
-                case 4:
+                case Socks5ReadingAddress:
                     // The remaining bound address and port are read and discarded.
                     this.CompleteConnection();
                     break;
@@ -1154,7 +1154,7 @@ namespace nsoftware.core
         {
             if (error != null)
             {
-                this.state = 0;
+                this.state = StateIdle;
                 if (this.PendingError == null)
                 {
                     this.PendingError = error;
@@ -1167,11 +1167,11 @@ namespace nsoftware.core
                 {
                     switch (this.proxyType)
                     {
-                        case 0:
+                        case ProxyNone:
                             this.CompleteConnection();
                             break;
 
-                        case 1:
+                        case ProxyHttp:
                             // The HTTP proxy reply is read line by line. The header buffer and
                             // status line are cleared so nothing left over from an earlier attempt
                             // is reused.
@@ -1181,21 +1181,21 @@ namespace nsoftware.core
                             this.SendHttpConnect();
                             break;
 
-                        case 2:
+                        case ProxySocks4:
                             // A SOCKS4 and SOCKS4a reply is always 8 bytes.
                             this.socket.SetBufferSize(8);
                             this.SendSocks4Request();
                             break;
 
-                        case 3:
-                            this.socks5State = 1;
+                        case ProxySocks5:
+                            this.socks5State = Socks5SelectingMethod;
                             // The SOCKS5 method-selection reply is 2 bytes: version and chosen
                             // method.
                             this.socket.SetBufferSize(2);
                             this.SendSocks5Greeting();
                             break;
 
-                        case 4:
+                        case ProxySocks4a:
                             this.socket.SetBufferSize(8);
                             this.SendSocks4aRequest();
                             break;
@@ -1210,9 +1210,9 @@ namespace nsoftware.core
                     // In blocking mode, dropping to Idle ends the wait loop in StartConnection. In
                     // non-blocking mode the state stays Connecting, so HandleFailure, which checks
                     // for Connecting, still reports the failure as the connect result.
-                    if (this.waitMode == 1)
+                    if (this.waitMode == WaitBlocking)
                     {
-                        this.state = 0;
+                        this.state = StateIdle;
                     }
                     // The teardown error is swallowed so that the negotiation error stays the
                     // recorded one.
@@ -1234,7 +1234,7 @@ namespace nsoftware.core
             {
                 return;
             }
-            if (this.state == 2)
+            if (this.state == StateConnected)
             {
                 this.NotifyData(data, lineComplete);
                 return;
@@ -1243,19 +1243,19 @@ namespace nsoftware.core
             {
                 switch (this.proxyType)
                 {
-                    case 0:
+                    case ProxyNone:
                         break;
 
-                    case 1:
+                    case ProxyHttp:
                         this.ProcessHttpResponse(data, lineComplete);
                         break;
 
-                    case 2:
-                    case 4:
+                    case ProxySocks4:
+                    case ProxySocks4a:
                         this.ProcessSocks4Response(data, lineComplete);
                         break;
 
-                    case 3:
+                    case ProxySocks5:
                         this.ProcessSocks5Response(data, lineComplete);
                         break;
                 }
@@ -1266,9 +1266,9 @@ namespace nsoftware.core
                 {
                     this.PendingError = negotiationError;
                 }
-                if (this.waitMode == 1)
+                if (this.waitMode == WaitBlocking)
                 {
-                    this.state = 0;
+                    this.state = StateIdle;
                 }
                 try
                 {
@@ -1290,18 +1290,18 @@ namespace nsoftware.core
             {
                 this.PendingError = error;
             }
-            if (this.state == 1)
+            if (this.state == StateConnecting)
             {
-                this.state = 0;
+                this.state = StateIdle;
                 if (this.PendingError == null)
                 {
                     this.PendingError = new CoreException(0x1fc);
                 }
                 this.NotifyConnectResult(error);
             }
-            else if (this.state != 0)
+            else if (this.state != StateIdle)
             {
-                this.state = 0;
+                this.state = StateIdle;
                 this.NotifyDisconnect(error);
             }
         }
@@ -1312,7 +1312,7 @@ namespace nsoftware.core
         /// </summary>
         internal void HandleConnectedError(CoreException error)
         {
-            if (this.state == 2)
+            if (this.state == StateConnected)
             {
                 this.NotifyError(error);
             }
@@ -1320,7 +1320,7 @@ namespace nsoftware.core
 
         internal void OnReady()
         {
-            if (this.state == 2)
+            if (this.state == StateConnected)
             {
                 this.NotifyConnected();
             }
@@ -1337,7 +1337,7 @@ namespace nsoftware.core
             try
             {
                 this.allowProcessing = false;
-                this.state = 2;
+                this.state = StateConnected;
                 this.NotifyConnectResult(null);
                 this.ApplySocketSettings();
             }
@@ -1347,7 +1347,7 @@ namespace nsoftware.core
                 // listener has already been told the result was OK, so it then sees this error as
                 // a second connect result.
                 this.PendingError = connectError;
-                this.state = 0;
+                this.state = StateIdle;
                 this.NotifyConnectResult(connectError);
                 try
                 {

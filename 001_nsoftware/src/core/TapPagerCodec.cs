@@ -87,7 +87,7 @@ internal class TapPagerCodec : UdpSocket
             fieldValues[j] = StringValue.FromText("");
             // Type 4 is written by BuildFieldList as the raw bytes under that tag. Combined with
             // empty bytes, an unset slot encodes as an empty value.
-            fieldTypes[j] = 4;
+            fieldTypes[j] = BerBuffer.TagOctetString;
             fieldBytes[j] = new byte[0];
         }
     }
@@ -230,7 +230,7 @@ internal class TapPagerCodec : UdpSocket
                         // Every listed field is sent as type 5, which BuildFieldList writes as an
                         // empty tagged value. The request therefore carries only the names, and
                         // the stored types are overwritten.
-                        fieldTypes[lv_i] = 5;
+                        fieldTypes[lv_i] = BerBuffer.TagNull;
                     }
                     standardHeader = true;
                     break;
@@ -402,7 +402,7 @@ internal class TapPagerCodec : UdpSocket
         // back empty slots of type 4, not the old contents.
         for (int lv_i = value; lv_i < 64; lv_i++) {
             fieldValues[lv_i] = StringValue.FromText("");
-            fieldTypes[lv_i] = 4;
+            fieldTypes[lv_i] = BerBuffer.TagOctetString;
             fieldBytes[lv_i] = new byte[0];
         }
     }
@@ -733,7 +733,7 @@ internal class TapPagerCodec : UdpSocket
             lv_r = fieldBytes[lv_av];
 
             switch (lv_aw) {
-                case 2:
+                case BerBuffer.TagInteger:
                     lv_i.WriteIntegerTagged((int)ParseNumber(lv_r), lv_aw);
                     break;
                 case 65:
@@ -750,13 +750,13 @@ internal class TapPagerCodec : UdpSocket
                 case 64:
                     lv_i.WriteOidTagged(MimeHeaderCodec.ToUtf8String(lv_r), lv_aw);
                     break;
-                case 5:
+                case BerBuffer.TagNull:
                     lv_i.WriteEmptyTagged(lv_aw);
                     break;
-                case 4:
+                case BerBuffer.TagOctetString:
                     lv_i.WriteTaggedBytes(lv_r, lv_aw);
                     break;
-                case 6:
+                case BerBuffer.TagOid:
                     lv_i.WriteOidValueTagged(MimeHeaderCodec.ToUtf8String(lv_r), lv_aw);
                     break;
                 default:
@@ -797,7 +797,7 @@ internal class TapPagerCodec : UdpSocket
             fieldTypes[lineCount] = lv_i.tag;
 
             switch (lv_i.tag) {
-                case 2:
+                case BerBuffer.TagInteger:
                     lv_i.ReadInt32(1);
                     // Numbers are stored as decimal text so that BuildFieldList can parse them
                     // back when the list is resent.
@@ -814,10 +814,10 @@ internal class TapPagerCodec : UdpSocket
                     lv_i.ReadInt64(1);
                     fieldBytes[lineCount] = FormatNumber(lv_i.longValue);
                     break;
-                case 5:
+                case BerBuffer.TagNull:
                     fieldBytes[lineCount] = new byte[0];
                     break;
-                case 6:
+                case BerBuffer.TagOid:
                     lv_i.ReadOidString(1);
                     fieldBytes[lineCount] = MimeHeaderCodec.ToDefaultBytes(lv_i.oidString);
                     break;
@@ -933,7 +933,7 @@ internal class SnppClient : ConnectionBase
     private StringValue callbackNumber;
     private StringValue messageText;
     private StringValue pagerNumber;
-    private int currentAction = 0;
+    private int currentAction = StateIdle;
     private ISnppListener listener = null;
 
     public SnppClient(object owner, object context) : base(owner, context)
@@ -955,7 +955,7 @@ internal class SnppClient : ConnectionBase
 
     public void Connect()
     {
-        this.Run(1);
+        this.Run(StateConnect);
     }
 
     public void Disconnect()
@@ -965,7 +965,7 @@ internal class SnppClient : ConnectionBase
 
     public void Reset()
     {
-        this.Run(4);
+        this.Run(StateReset);
     }
 
     public void SendPage()
@@ -1086,14 +1086,14 @@ internal class SnppClient : ConnectionBase
     {
         // Action 0 cancels without taking the lock or the busy check, so it can interrupt an
         // action that is running.
-        if (action == 0) {
+        if (action == StateIdle) {
             this.CancelOperation();
         }
         else {
             ThreadLockHelper.AcquireLock(LockObject);
             try {
                 // Only one action may run at a time, and a second one fails with 323.
-                if (currentAction != 0) {
+                if (currentAction != StateIdle) {
                     throw new CoreException(323);
                 }
                 this.ResetTicks();
@@ -1110,16 +1110,16 @@ internal class SnppClient : ConnectionBase
                             this.EnsureConnected();
                             this.SendPageCommands();
                             break;
-                        case 1:
+                        case StateConnect:
                             this.EnsureConnected();
                             break;
                         case 2:
                             this.ForceDisconnect();
                             break;
-                        case 4:
+                        case StateReset:
                             this.ClearFields();
                             break;
-                        case 5:
+                        case StateSendPending:
                             if (pendingData.Length() > 0) {
                                 this.SendCommand(pendingData);
                             }
@@ -1138,7 +1138,7 @@ internal class SnppClient : ConnectionBase
                 try {
                     // The busy state is cleared before any recorded error is rethrown, so the
                     // client stays usable after a failure.
-                    currentAction = 0;
+                    currentAction = StateIdle;
                     if ((object)PendingError != null) {
                         // For code 201, StartConnection(false, 0) is called first and its errors
                         // are ignored, then the error is still thrown.
@@ -1218,7 +1218,7 @@ internal class SnppClient : ConnectionBase
         pendingData = value != null ? value : ComponentBase.EmptyBuffer;
         // Storing the data sends it at once as a command when it is non-empty. This fails with 323
         // while another action is running.
-        this.PerformAction(5);
+        this.PerformAction(StateSendPending);
     }
 
     public override void NotifyConnectResult(CoreException error)

@@ -25,18 +25,18 @@ namespace nsoftware.core {
         private long startTime;
         private bool packetReceived;
         private int blockNumber;
-        private int mode = 0;
+        private int mode = ModeIdle;
         /// <summary>
         /// Both buffers hold exactly one full packet. OnReceive drops anything longer, so the copy
         /// into receiveBuffer stays in bounds.
         /// </summary>
-        private byte[] receiveBuffer = new byte[512 + 4];
-        private byte[] sendBuffer = new byte[512 + 4];
+        private byte[] receiveBuffer = new byte[BlockSize + HeaderSize];
+        private byte[] sendBuffer = new byte[BlockSize + HeaderSize];
         private StringValue localFileName = StringValue.FromText("");
         private StringValue remoteFileName = StringValue.FromText("");
         private StringValue remoteAddress = StringValue.FromText("");
         private int retries = 3;
-        private int port = (byte) 69;
+        private int port = DefaultPort;
         private int timeout = 5;
         private int lastOpcode = 0;
         public TftpClient(object owner, object context) : base(owner, context) {
@@ -48,15 +48,15 @@ namespace nsoftware.core {
             }
 
         public void Get() {
-                this.Transfer(1);
+                this.Transfer(ModeGet);
             }
 
         public void Cancel() {
-                this.Transfer(0);
+                this.Transfer(ModeIdle);
             }
 
         public void Put() {
-                this.Transfer(2);
+                this.Transfer(ModePut);
             }
 
         public void SetLocalFileName(StringValue fileName) {
@@ -170,14 +170,14 @@ namespace nsoftware.core {
         /// rejected with 130 while one is active.
         /// </summary>
         private void RunTransfer(int operation) {
-                if (operation == 0) {
+                if (operation == ModeIdle) {
                     this.Reset();
                     return;
                 }
 
                 ThreadLockHelper.AcquireLock(this.LockObject);
                 try {
-                    if (this.mode != 0) {
+                    if (this.mode != ModeIdle) {
                         throw new CoreException(130);
                     }
 
@@ -188,7 +188,7 @@ namespace nsoftware.core {
                     ThreadLockHelper.ReleaseLock(this.LockObject);
                 }
 
-                if ((operation) != 0) {
+                if ((operation) != ModeIdle) {
                     this.SetLocalPort(0);
                     // The request goes to the configured port, 69 by default. The server answers
                     // from another port, which OnReceive adopts.
@@ -205,7 +205,7 @@ namespace nsoftware.core {
                     byte[] block;
                     int selected = operation;
                     switch (selected) {
-                    case 1:
+                    case ModeGet:
                         // Read request: receive the remote file.
                         this.remotePort = 0;
                         // Without a local file name, each block is handed to the data event as a
@@ -242,8 +242,8 @@ namespace nsoftware.core {
                                 try {
                                     // Payload size is the packet length minus the 4-byte header,
                                     // from 0 to 512.
-                                    count = this.receiveLength - 4;
-                                    output.Write(this.receiveBuffer, 4, count);
+                                    count = this.receiveLength - HeaderSize;
+                                    output.Write(this.receiveBuffer, HeaderSize, count);
                                     // When writing to a file, the data event receives an empty
                                     // array rather than the bytes.
                                     chunk = ComponentBase.EmptyBytes;
@@ -253,17 +253,17 @@ namespace nsoftware.core {
                                 }
                             }
                             else {
-                                count = this.receiveLength - 4;
+                                count = this.receiveLength - HeaderSize;
                                 chunk = new byte[count];
-                                SystemHelper.CopyArray(this.receiveBuffer, 4, chunk, 0, chunk.Length);
+                                SystemHelper.CopyArray(this.receiveBuffer, HeaderSize, chunk, 0, chunk.Length);
                             }
 
                             // Running total, since every earlier block is a full 512 bytes: block
                             // 3 with 100 bytes gives 2 * 512 + 100 = 1124.
-                            this.RaiseData((this.blockNumber - 1) * 512 + count, chunk);
+                            this.RaiseData((this.blockNumber - 1) * BlockSize + count, chunk);
                             // A block shorter than 512, including an empty one, ends the transfer.
                             // So a file whose size is a multiple of 512 ends with an empty block.
-                            if (count < 512) {
+                            if (count < BlockSize) {
                                 // Last block: acknowledge without waiting.
                                 this.SendAck(!WaitForAck);
                                 break;
@@ -282,7 +282,7 @@ namespace nsoftware.core {
                         // end data receive loop
                         this.RaiseCompleted();
                         break;
-                    case 2:
+                    case ModePut:
                         // Write request: send the local file.
                         if (this.localFileName.Length() == 0) {
                             throw new CoreException(126);
@@ -312,7 +312,7 @@ namespace nsoftware.core {
                         read = -1;
                         this.blockNumber = 1;
                         // begin data send loop
-                        while (read == -1 || read == 512) {
+                        while (read == -1 || read == BlockSize) {
                             if (this.startTime != 0 && this.startTime + this.Timeout * 1000 - SystemHelper.CurrentTimeMillis() <= 0) {
                                 throw new CoreException(201);
                             }
@@ -322,7 +322,7 @@ namespace nsoftware.core {
                             this.sendBuffer[2] = (byte) (this.blockNumber / 256);
                             this.sendBuffer[3] = (byte) (this.blockNumber % 256);
                             try {
-                                read = input.Read(this.sendBuffer, 4, 512);
+                                read = input.Read(this.sendBuffer, HeaderSize, BlockSize);
                             } catch (System.IO.IOException) {
                                 throw new CoreException(129);
                             }
@@ -333,7 +333,7 @@ namespace nsoftware.core {
                                 read = 0;
                             }
 
-                            this.sendLength = 4 + read;
+                            this.sendLength = HeaderSize + read;
                             // Sends the block and resends it until the ACK carrying the same block
                             // number arrives.
                             this.WaitForPacket(WaitForAck);
@@ -342,8 +342,8 @@ namespace nsoftware.core {
                             }
 
                             block = new byte[read];
-                            SystemHelper.CopyArray(this.sendBuffer, 4, block, 0, block.Length);
-                            this.RaiseData((this.blockNumber - 1) * 512 + read, block);
+                            SystemHelper.CopyArray(this.sendBuffer, HeaderSize, block, 0, block.Length);
+                            this.RaiseData((this.blockNumber - 1) * BlockSize + read, block);
                             this.blockNumber++;
                         }
                         // end data send loop
@@ -376,7 +376,7 @@ namespace nsoftware.core {
                     base.SetOpen(false);
                     ThreadLockHelper.AcquireLock(this.LockObject);
                     try {
-                        this.mode = 0;
+                        this.mode = ModeIdle;
                         // An error recorded by Reset or another thread is rethrown here even if
                         // the loop ended normally, and it takes the place of an exception from the
                         // try block.
@@ -512,7 +512,7 @@ namespace nsoftware.core {
                 }
 
                 // Reported through the error event only; the transfer keeps waiting.
-                if (data.Length > 512 + 4) {
+                if (data.Length > BlockSize + HeaderSize) {
                     this.OnError(new CoreException(122, StringValue.FromText("Packet too large.")));
                     return;
                 }

@@ -13,7 +13,7 @@ namespace nsoftware.core
 	private const int StateIdle = 0;
 	private const int StateBusy = 1;
 	internal ClientHost owner;
-	private int state = 0;
+	private int state = StateIdle;
 	private StringValue referralServer = StringValue.FromText("");
 	private StringValue query = StringValue.FromText("");
 	private StringValue server = StringValue.FromText("whois.internic.net");
@@ -51,11 +51,11 @@ namespace nsoftware.core
 			ThreadLockHelper.AcquireLock(LockObject);
 			try {
 				// Only one query may run at a time. A second one throws 531.
-				if (state != 0) {
+				if (state != StateIdle) {
 					throw new CoreException(531);
 				}
 				this.ResetTicks();
-				state = 1;
+				state = StateBusy;
 				this.query = domain;
 			}
 			finally {
@@ -127,7 +127,7 @@ namespace nsoftware.core
 				try {
 					// The state is reset and the connection call is made on every exit, with its
 					// errors ignored.
-					state = 0;
+					state = StateIdle;
 					try {
 						((SocksClient)this).StartConnection(false, 0);
 					}
@@ -169,7 +169,7 @@ namespace nsoftware.core
 	public void SetReferralServer(StringValue value) {
 		ThreadLockHelper.AcquireLock(LockObject);
 		try {
-			if (state != 0) {
+			if (state != StateIdle) {
 				throw new CoreException(531);
 			}
 			// A null value is stored as the empty string. This is refused while a query runs.
@@ -187,7 +187,7 @@ namespace nsoftware.core
 	public void ExtractBody(StringValue value) {
 		ThreadLockHelper.AcquireLock(LockObject);
 		try {
-			if (state != 0) {
+			if (state != StateIdle) {
 				throw new CoreException(531);
 			}
 			// A null value is stored as the empty string. This is refused while a query runs.

@@ -51,9 +51,9 @@ namespace nsoftware.core
 
 		private IPop3Events pop3Events;
 
-		private int currentAction = 0;
+		private int currentAction = ActionNone;
 
-		private int receiveState = 0;
+		private int receiveState = StateCommand;
 
 		private int messageCount = 0;
 
@@ -82,7 +82,7 @@ namespace nsoftware.core
 			{
 				this.SetSendTimeout(20000);
 				this.SetBufferSize(20000);
-				SetDestinationPort(owner is MessageSource ? 995 : 110);
+				SetDestinationPort(owner is MessageSource ? DefaultSslPort : DefaultPort);
 			}
 			catch (CoreException)
 			{
@@ -91,32 +91,32 @@ namespace nsoftware.core
 
 		public void Login()
 		{
-			this.ExecuteAction(1);
+			this.ExecuteAction(ActionLogin);
 		}
 
 		public void Delete()
 		{
-			this.ExecuteAction(4);
+			this.ExecuteAction(ActionDelete);
 		}
 
 		public void Disconnect()
 		{
-			this.ExecuteAction(2);
+			this.ExecuteAction(ActionQuit);
 		}
 
 		public void Cancel()
 		{
-			this.ExecuteAction(0);
+			this.ExecuteAction(ActionNone);
 		}
 
 		public void Reset()
 		{
-			this.ExecuteAction(5);
+			this.ExecuteAction(ActionReset);
 		}
 
 		public void Retrieve()
 		{
-			this.ExecuteAction(3);
+			this.ExecuteAction(ActionRetrieve);
 		}
 
 		private void SendCommand(StringValue command)
@@ -220,14 +220,14 @@ namespace nsoftware.core
 
 			SendCommand(command);
 
-			receiveState = 1;
+			receiveState = StateHeaders;
 			bytesRead = 0;
 			SetKeepAlive(true);
 			ThreadLockHelper.AcquireLock(LockObject);
 			try
 			{
 				SetWorker(Thread.CurrentThread);
-				while (receiveState != 0)
+				while (receiveState != StateCommand)
 				{
 					if (!IsConnected())
 					{
@@ -277,7 +277,7 @@ namespace nsoftware.core
 
 		private void Run(int action)
 		{
-			if (action == 0)
+			if (action == ActionNone)
 			{
 				CancelOperation();
 				return;
@@ -285,7 +285,7 @@ namespace nsoftware.core
 			ThreadLockHelper.AcquireLock(LockObject);
 			try
 			{
-				if (currentAction != 0) throw new CoreException(174);
+				if (currentAction != ActionNone) throw new CoreException(174);
 				ResetTicks();
 				currentAction = action;
 			}
@@ -301,47 +301,47 @@ namespace nsoftware.core
 					int keyCondition = action;
 					switch (keyCondition)
 					{
-						case 1:
+						case ActionLogin:
 						{
 							this.LoginCore();
 						}
 						break;
-						case 2:
+						case ActionQuit:
 						{
 							this.LogoutCore();
 						}
 						break;
-						case 5:
+						case ActionReset:
 						{
 							SendCommand(StringValue.FromText("RSET"));
 						}
 						break;
-						case 4:
+						case ActionDelete:
 						{
 							SendCommand(StringValue.FromText(string.Concat("DELE ", messageNumber)));
 						}
 						break;
-						case 3:
+						case ActionRetrieve:
 						{
 							this.RetrieveCore();
 						}
 						break;
-						case 7:
+						case ActionStat:
 						{
 							this.StatCore();
 						}
 						break;
-						case 8:
+						case ActionList:
 						{
 							this.ListCore();
 						}
 						break;
-						case 9:
+						case ActionUidl:
 						{
 							this.UidlCore();
 						}
 						break;
-						case 6:
+						case ActionCustomCommand:
 						{
 							if (customCommand.Length() > 0)
 							{
@@ -364,7 +364,7 @@ namespace nsoftware.core
 				ThreadLockHelper.AcquireLock(LockObject);
 				try
 				{
-					currentAction = 0;
+					currentAction = ActionNone;
 					if (PendingError != null)
 					{
 						if (PendingError.GetCode() == 201)
@@ -444,7 +444,7 @@ namespace nsoftware.core
 			{
 				try
 				{
-					Run(9);
+					Run(ActionUidl);
 					retVal = StringValue.FromText(receivedData.SubstringFrom(receivedData.IndexOfCharFrom(' ', 4) + 1));
 				}
 				catch (Exception)
@@ -459,7 +459,7 @@ namespace nsoftware.core
 		{
 			try
 			{
-				Run(7);
+				Run(ActionStat);
 			}
 			catch (Exception)
 			{
@@ -471,7 +471,7 @@ namespace nsoftware.core
 		{
 			try
 			{
-				Run(7);
+				Run(ActionStat);
 			}
 			catch (Exception)
 			{
@@ -510,7 +510,7 @@ namespace nsoftware.core
 			{
 				try
 				{
-					Run(8);
+					Run(ActionList);
 					retVal = int.Parse(receivedData.SubstringFrom(receivedData.IndexOfCharFrom(' ', 4) + 1));
 				}
 				catch (Exception)
@@ -534,7 +534,7 @@ namespace nsoftware.core
 		public void SendCustomCommand(StringValue command)
 		{
 			customCommand = (command != null) ? command : ComponentBase.EmptyBuffer;
-			Run(6);
+			Run(ActionCustomCommand);
 		}
 
 		public StringValue GetMessageText()
@@ -633,12 +633,12 @@ namespace nsoftware.core
 		{
 			switch (receiveState)
 			{
-				case 0:
+				case StateCommand:
 				{
 					base.NotifyData(data, lineComplete);
 				}
 				break;
-				case 1:
+				case StateHeaders:
 				{
 					if (lineComplete)
 					{
@@ -657,7 +657,7 @@ namespace nsoftware.core
 							}
 
 							atLineStart = true;
-							receiveState = 2;
+							receiveState = StateBody;
 							this.RaiseHeadersEnd();
 						}
 						else
@@ -696,7 +696,7 @@ namespace nsoftware.core
 					}
 				}
 				break;
-				case 2:
+				case StateBody:
 				{
 					int length = data.Length;
 					if (atLineStart && length > 0 && data[0] == 46)
@@ -707,7 +707,7 @@ namespace nsoftware.core
 							CloseFile();
 
 							this.RaiseMessageEnd();
-							receiveState = 0;
+							receiveState = StateCommand;
 							ThreadLockHelper.Pause(LockObject);
 
 							break;
@@ -857,7 +857,7 @@ namespace nsoftware.core
 
 		private int mode = 0;
 
-		private int activeAction = 0;
+		private int activeAction = ActionNone;
 
 		public RemoteFileUploader(object owner, object context) : base(context)
 		{
@@ -874,7 +874,7 @@ namespace nsoftware.core
 
 		public void CancelTransfer()
 		{
-			ExecuteAction(0);
+			ExecuteAction(ActionNone);
 		}
 
 		public void DownloadFile()
@@ -961,7 +961,7 @@ namespace nsoftware.core
 
 		private void Run(int action)
 		{
-			if (action == 0)
+			if (action == ActionNone)
 			{
 				CancelOperation();
 				return;
@@ -969,7 +969,7 @@ namespace nsoftware.core
 			ThreadLockHelper.AcquireLock(LockObject);
 			try
 			{
-				if (activeAction != 0) throw new CoreException(9305);
+				if (activeAction != ActionNone) throw new CoreException(9305);
 				ResetTicks();
 				activeAction = action;
 			}
@@ -1075,7 +1075,7 @@ namespace nsoftware.core
 				ThreadLockHelper.AcquireLock(LockObject);
 				try
 				{
-					activeAction = 0;
+					activeAction = ActionNone;
 					if (outputFile != null)
 					{
 						try
