@@ -3,7 +3,7 @@ namespace nsoftware.core {
     using nsoftware.core.Interop;
     /// <summary>
     /// Growable byte array in which only the first length bytes are valid; the array may be longer.
-    /// buffer starts null, so Reset or SetBuffer must run before any append or search.
+    /// buffer starts as an empty 256-byte array.
     /// </summary>
     internal class ByteBuffer {
         private int length;
