@@ -81,7 +81,7 @@ namespace nsoftware
 
 				ClearFields();
 
-				SetInitialData(nsoftware.core.ComponentBase.CrLfPattern);
+				SetEol(nsoftware.core.ComponentBase.CrLfPattern);
 			}
 
 
@@ -419,11 +419,11 @@ namespace nsoftware
 				dataConnection.Ticks = base.Ticks;
 
 				((ComponentBase)dataConnection).ResetState( IsRunning() );
-				dataConnection.SendString( ReadString() );
+				dataConnection.SetLocalHost( GetLocalHost() );
 				dataConnection.SetDestinationHost( cr );
 				dataConnection.SetDestinationPort( cs );
-				dataConnection.SetProxyHost( GetProxyHost() );
-				dataConnection.SetProxyPort( GetProxyPort() );
+				dataConnection.SetFirewallHost( GetFirewallHost() );
+				dataConnection.SetFirewallPort( GetFirewallPort() );
 
 				// REST is sent only for put and get, and only when the offset is not "0". It must
 				// come after PASV or PORT and before the transfer command.
@@ -453,7 +453,7 @@ namespace nsoftware
 
 
 				try {
-					System.Net.IPAddress cm = nsoftware.core.Interop.AddressResolver.ResolveHost( ReadString() );
+					System.Net.IPAddress cm = nsoftware.core.Interop.AddressResolver.ResolveHost( GetLocalHost() );
 
 					// Port 0 lets the system pick a free local port; it is read back below for the
 					// PORT argument.
@@ -558,8 +558,8 @@ namespace nsoftware
 				}
 				catch( Exception e ) {}
 
-				dataConnection.SetSendTimeout( 20000 );
-				dataConnection.SetBufferSize( 20000 );
+				dataConnection.SetInBufferSize( 20000 );
+				dataConnection.SetMaxLineLength( 20000 );
 
 				dataConnection.StartTransfer();
 
@@ -601,7 +601,7 @@ namespace nsoftware
 
 				try {
 
-					dataConnection.SetReceiveTimeout( 20000 );
+					dataConnection.SetOutBufferSize( 20000 );
 
 					((ConnectionBase)dataConnection).ReadFile( 2, transferMode == TraceError );
 				}
@@ -968,7 +968,7 @@ namespace nsoftware {
 			internal DataConnection( FtpClient client, Object context ) : base( null, context ) {
 				owner = client;
 				// Nothing is read until BeginReading turns receiving on.
-				SetKeepAlive( false );
+				SetAcceptData( false );
 
 				SetTimeout( ((OperationContext)client).Timeout );
 			}
@@ -976,13 +976,13 @@ namespace nsoftware {
 			internal DataConnection( FtpClient client, Socket acceptedSocket, Object context ) : base( null, acceptedSocket, context ) {
 				owner = client;
 				// Nothing is read until BeginReading turns receiving on.
-				SetKeepAlive( false );
+				SetAcceptData( false );
 
 				SetTimeout( ((OperationContext)client).Timeout );
 			}
 
 			private void BeginReading() {
-				SetKeepAlive( true );
+				SetAcceptData( true );
 				owner.OnReadyForData();
 				
 				CompleteTransfer();
@@ -1004,7 +1004,7 @@ namespace nsoftware {
 
 					// ASCII transfers are split on CRLF so line ends can be rewritten. Binary
 					// transfers use no delimiter, so bytes pass through unchanged.
-					SetInitialData( owner.transferMode == FtpClient.TraceError ? nsoftware.core.ComponentBase.CrLfPattern : nsoftware.core.ComponentBase.EmptyBytes );
+					SetEol( owner.transferMode == FtpClient.TraceError ? nsoftware.core.ComponentBase.CrLfPattern : nsoftware.core.ComponentBase.EmptyBytes );
 
 					BeginReading();
 				}
@@ -1018,7 +1018,7 @@ namespace nsoftware {
 				mode = listMode;
 
 				// Listings are split on CRLF, so each NotifyData call carries one entry line.
-				SetInitialData( nsoftware.core.ComponentBase.CrLfPattern );
+				SetEol( nsoftware.core.ComponentBase.CrLfPattern );
 
 				BeginReading();
 			}

@@ -245,11 +245,11 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
       // This and FirewallData read and write the same stored bytes, so setting one changes what
       // the other returns.
       get {
-        return obj.GetExtraHeaders();
+        return obj.GetFirewallData();
       }
       set {
         try {
-          obj.SetExtraHeadersBytes(value);
+          obj.SetFirewallData(value);
         }
         catch (nsoftware.core.CoreException e) {
           throw new IPWorksException(e);
@@ -263,11 +263,11 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
       get {
         // The string form is the same bytes run through TextCodec, so text that the codec cannot
         // represent does not come back unchanged.
-        return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetExtraHeaders());
+        return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetFirewallData());
       }
       set {
         try {
-          obj.SetExtraHeadersBytes(nsoftware.core.Interop.TextCodec.EncodeText(value));
+          obj.SetFirewallData(nsoftware.core.Interop.TextCodec.EncodeText(value));
         }
         catch (nsoftware.core.CoreException e) {
           throw new IPWorksException(e);
@@ -282,7 +282,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
       // Only length bytes of value, starting at offset, are passed on; the rest of the array is
       // ignored.
       try {
-        obj.SetExtraHeaders(value, offset, length);
+        obj.SetFirewallDataRange(value, offset, length);
       }
       catch (nsoftware.core.CoreException e) {
         throw new IPWorksException(e);
@@ -295,11 +295,11 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     [DefaultValue("")]
     public string FirewallHost {
       get {
-        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyHost());
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFirewallHost());
       }
       set {
         try {
-          obj.SetProxyHost(nsoftware.core.Interop.StringValue.FromText(value));
+          obj.SetFirewallHost(nsoftware.core.Interop.StringValue.FromText(value));
         }
         catch (nsoftware.core.CoreException e) {
           throw new IPWorksException(e);
@@ -313,11 +313,11 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     [DefaultValue("")]
     public string FirewallPassword {
       get {
-        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword());
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFirewallPassword());
       }
       set {
         try {
-          obj.SetPassword(nsoftware.core.Interop.StringValue.FromText(value));
+          obj.SetFirewallPassword(nsoftware.core.Interop.StringValue.FromText(value));
         }
         catch (nsoftware.core.CoreException e) {
           throw new IPWorksException(e);
@@ -331,11 +331,11 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     [DefaultValue(0)]
     public int FirewallPort {
       get {
-        return obj.GetProxyPort();
+        return obj.GetFirewallPort();
       }
       set {
         try {
-          obj.SetProxyPort(value);
+          obj.SetFirewallPort(value);
         }
         catch (nsoftware.core.CoreException e) {
           throw new IPWorksException(e);
@@ -350,11 +350,11 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     public FilemailerFirewallTypes FirewallType {
       get {
         // As with Action, an out-of-range number from the mailer is cast without any check.
-        return (FilemailerFirewallTypes)(obj.GetProxyType());
+        return (FilemailerFirewallTypes)(obj.GetFirewallType());
       }
       set {
         try {
-          obj.SetProxyType((int)value);
+          obj.SetFirewallType((int)value);
         }
         catch (nsoftware.core.CoreException e) {
           throw new IPWorksException(e);
@@ -368,11 +368,11 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     [DefaultValue("")]
     public string FirewallUser {
       get {
-        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName());
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFirewallUser());
       }
       set {
         try {
-          obj.SetUserName(nsoftware.core.Interop.StringValue.FromText(value));
+          obj.SetFirewallUser(nsoftware.core.Interop.StringValue.FromText(value));
         }
         catch (nsoftware.core.CoreException e) {
           throw new IPWorksException(e);
@@ -415,11 +415,11 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     [DefaultValue("")]
     public string LocalHost {
       get {
-        return nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadString());
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetLocalHost());
       }
       set {
         try {
-          obj.SendString(nsoftware.core.Interop.StringValue.FromText(value));
+          obj.SetLocalHost(nsoftware.core.Interop.StringValue.FromText(value));
         }
         catch (nsoftware.core.CoreException e) {
           throw new IPWorksException(e);
@@ -578,7 +578,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     public object SocketHandle {
       // Read-only and typed as object, so callers must cast to whatever handle type they expect.
       get {
-        return obj.Read();
+        return obj.GetSocketHandle();
       }
     }
 
@@ -628,7 +628,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
 
     public void DoEvents() {
       try {
-        obj.ReportHalfProgress();
+        obj.DoEvents();
       }
       catch (nsoftware.core.CoreException e) {
         throw new IPWorksException(e);

@@ -247,13 +247,13 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 		get {
 			// This returns the core bytes without decoding. FirewallData decodes the same bytes
 			// through TextCodec, so the two properties are two views of one stored value.
-			return obj.GetExtraHeaders();
+			return obj.GetFirewallData();
 		}
 		set {
 			// The setter casts obj to SocksClient. If that cast fails, InvalidCastException
 			// escapes unwrapped because only CoreException is caught.
 			try {
-				((nsoftware.core.SocksClient) obj).SetExtraHeadersBytes( value );
+				((nsoftware.core.SocksClient) obj).SetFirewallData( value );
 			}
 			catch ( nsoftware.core.CoreException e ) {
 				throw new IPWorksException( e );
@@ -266,11 +266,11 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 		get {
 			// Text is converted to and from bytes through TextCodec, so a string round-trips only
 			// as far as that codec preserves it.
-			return nsoftware.core.Interop.TextCodec.DecodeText( obj.GetExtraHeaders() );
+			return nsoftware.core.Interop.TextCodec.DecodeText( obj.GetFirewallData() );
 		}
 		set {
 			try {
-				((nsoftware.core.SocksClient) obj).SetExtraHeadersBytes( nsoftware.core.Interop.TextCodec.EncodeText(value) );
+				((nsoftware.core.SocksClient) obj).SetFirewallData( nsoftware.core.Interop.TextCodec.EncodeText(value) );
 			}
 			catch ( nsoftware.core.CoreException e ) {
 				throw new IPWorksException( e );
@@ -284,7 +284,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 	/// </summary>
 	public void SetFirewallData( byte[] value, int offset, int length ) {
 		try {
-			obj.SetExtraHeaders( value, offset, length );
+			obj.SetFirewallDataRange( value, offset, length );
 		}
 		catch ( nsoftware.core.CoreException e ) {
 			throw new IPWorksException( e );
@@ -298,11 +298,11 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 	[System.ComponentModel.DefaultValueAttribute( "" )]
 	public string FirewallHost {
 		get {
-			return nsoftware.core.Interop.StringValue.ToNativeString( obj.GetProxyHost() );
+			return nsoftware.core.Interop.StringValue.ToNativeString( obj.GetFirewallHost() );
 		}
 		set {
 			try {
-				obj.SetProxyHost( nsoftware.core.Interop.StringValue.FromText( value ) );
+				obj.SetFirewallHost( nsoftware.core.Interop.StringValue.FromText( value ) );
 			}
 			catch ( nsoftware.core.CoreException e ) {
 				throw new IPWorksException( e );
@@ -324,11 +324,11 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 			// Firewall credentials use GetPassword and GetUserName, while server logon uses the
 			// "2" accessors. Swapping them would send the server credentials to the firewall, or
 			// the reverse.
-			return nsoftware.core.Interop.StringValue.ToNativeString( obj.GetPassword() );
+			return nsoftware.core.Interop.StringValue.ToNativeString( obj.GetFirewallPassword() );
 		}
 		set {
 			try {
-				obj.SetPassword( nsoftware.core.Interop.StringValue.FromText( value ) );
+				obj.SetFirewallPassword( nsoftware.core.Interop.StringValue.FromText( value ) );
 			}
 			catch ( nsoftware.core.CoreException e ) {
 				throw new IPWorksException( e );
@@ -346,11 +346,11 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 	[System.ComponentModel.DefaultValueAttribute( 0 )]
 	public int FirewallPort {
 		get {
-			return obj.GetProxyPort();
+			return obj.GetFirewallPort();
 		}
 		set {
 			try {
-				obj.SetProxyPort( value );
+				obj.SetFirewallPort( value );
 			}
 			catch ( nsoftware.core.CoreException e ) {
 				throw new IPWorksException( e );
@@ -372,11 +372,11 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 		get {
 			// The enum cast does not check the range. A core value with no matching
 			// FtpFirewallTypes member comes back as an unnamed enum value instead of an error.
-			return (FtpFirewallTypes) (obj.GetProxyType());
+			return (FtpFirewallTypes) (obj.GetFirewallType());
 		}
 		set {
 			try {
-				obj.SetProxyType( (int) value );
+				obj.SetFirewallType( (int) value );
 			}
 			catch ( nsoftware.core.CoreException e ) {
 				throw new IPWorksException( e );
@@ -397,11 +397,11 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 		get {
 			// FirewallUser shares no storage with User. Leaving both firewall fields empty gives
 			// anonymous firewall authentication.
-			return nsoftware.core.Interop.StringValue.ToNativeString( obj.GetUserName() );
+			return nsoftware.core.Interop.StringValue.ToNativeString( obj.GetFirewallUser() );
 		}
 		set {
 			try {
-				obj.SetUserName( nsoftware.core.Interop.StringValue.FromText( value ) );
+				obj.SetFirewallUser( nsoftware.core.Interop.StringValue.FromText( value ) );
 			}
 			catch ( nsoftware.core.CoreException e ) {
 				throw new IPWorksException( e );
@@ -457,11 +457,11 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 	[System.ComponentModel.DefaultValueAttribute( "" )]
 	public string LocalHost {
 		get {
-			return nsoftware.core.Interop.StringValue.ToNativeString( obj.ReadString() );
+			return nsoftware.core.Interop.StringValue.ToNativeString( obj.GetLocalHost() );
 		}
 		set {
 			try {
-				obj.SendString( nsoftware.core.Interop.StringValue.FromText( value ) );
+				obj.SetLocalHost( nsoftware.core.Interop.StringValue.FromText( value ) );
 			}
 			catch ( nsoftware.core.CoreException e ) {
 				throw new IPWorksException( e );
@@ -617,7 +617,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 	[System.ComponentModel.DefaultValueAttribute( null )]
 	public object SocketHandle {
 		get {
-			return obj.Read();
+			return obj.GetSocketHandle();
 		}
 	}
 
@@ -763,7 +763,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 	/// </summary>
 	public void DoEvents() {
 		try {
-			obj.ReportHalfProgress();
+			obj.DoEvents();
 		}
 		catch ( nsoftware.core.CoreException e ) {
 			throw new IPWorksException( e );

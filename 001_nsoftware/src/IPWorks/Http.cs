@@ -370,13 +370,13 @@ namespace nsoftware.IPWorks {
   /// </summary>
   public byte[] FirewallDataB {
       get {
-        return obj.GetExtraHeaders();
+        return obj.GetFirewallData();
       }
       // The setter requires obj to be a SocksClient. A failed cast throws InvalidCastException,
       // which the catch below does not convert.
       set {
         try {
-          ((nsoftware.core.SocksClient) obj).SetExtraHeadersBytes(value);
+          ((nsoftware.core.SocksClient) obj).SetFirewallData(value);
         }catch (nsoftware.core.CoreException ex) {
           throw new IPWorksException(ex);
         }
@@ -385,11 +385,11 @@ namespace nsoftware.IPWorks {
     
   public string FirewallData {
       get {
-        return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetExtraHeaders());
+        return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetFirewallData());
       }
       set {
         try {
-          ((nsoftware.core.SocksClient) obj).SetExtraHeadersBytes(nsoftware.core.Interop.TextCodec.EncodeText(value));
+          ((nsoftware.core.SocksClient) obj).SetFirewallData(nsoftware.core.Interop.TextCodec.EncodeText(value));
         }catch (nsoftware.core.CoreException ex) {
           throw new IPWorksException(ex);
         }
@@ -401,7 +401,7 @@ namespace nsoftware.IPWorks {
   /// </summary>
   public void SetFirewallData(byte[] value, int offset, int length) {
     try {
-      obj.SetExtraHeaders(value, offset, length);
+      obj.SetFirewallDataRange(value, offset, length);
     }catch (nsoftware.core.CoreException ex) {
       throw new IPWorksException(ex);
     }
@@ -410,11 +410,11 @@ namespace nsoftware.IPWorks {
   [DefaultValue("")]
   public string FirewallHost {
       get {
-        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyHost());
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFirewallHost());
       }
       set {
         try {
-          obj.SetProxyHost(nsoftware.core.Interop.StringValue.FromText(value));
+          obj.SetFirewallHost(nsoftware.core.Interop.StringValue.FromText(value));
         }catch (nsoftware.core.CoreException ex) {
           throw new IPWorksException(ex);
         }
@@ -424,11 +424,11 @@ namespace nsoftware.IPWorks {
   [DefaultValue("")]
   public string FirewallPassword {
       get {
-        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword());
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFirewallPassword());
       }
       set {
         try {
-          obj.SetPassword(nsoftware.core.Interop.StringValue.FromText(value));
+          obj.SetFirewallPassword(nsoftware.core.Interop.StringValue.FromText(value));
         }catch (nsoftware.core.CoreException ex) {
           throw new IPWorksException(ex);
         }
@@ -438,11 +438,11 @@ namespace nsoftware.IPWorks {
   [DefaultValue(0)]
   public int FirewallPort {
       get {
-        return obj.GetProxyPort();
+        return obj.GetFirewallPort();
       }
       set {
         try {
-          obj.SetProxyPort(value);
+          obj.SetFirewallPort(value);
         }catch (nsoftware.core.CoreException ex) {
           throw new IPWorksException(ex);
         }
@@ -455,11 +455,11 @@ namespace nsoftware.IPWorks {
   [DefaultValue(0)]
   public HttpFirewallTypes FirewallType {
       get {
-        return (HttpFirewallTypes)obj.GetProxyType();
+        return (HttpFirewallTypes)obj.GetFirewallType();
       }
       set {
         try {
-          obj.SetProxyType((int)value);
+          obj.SetFirewallType((int)value);
         }catch (nsoftware.core.CoreException ex) {
           throw new IPWorksException(ex);
         }
@@ -469,11 +469,11 @@ namespace nsoftware.IPWorks {
   [DefaultValue("")]
   public string FirewallUser {
       get {
-        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName());
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFirewallUser());
       }
       set {
         try {
-          obj.SetUserName(nsoftware.core.Interop.StringValue.FromText(value));
+          obj.SetFirewallUser(nsoftware.core.Interop.StringValue.FromText(value));
         }catch (nsoftware.core.CoreException ex) {
           throw new IPWorksException(ex);
         }
@@ -567,11 +567,11 @@ namespace nsoftware.IPWorks {
   [DefaultValue("")]
   public string LocalHost {
       get {
-        return nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadString());
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetLocalHost());
       }
       set {
         try {
-          obj.SendString(nsoftware.core.Interop.StringValue.FromText(value));
+          obj.SetLocalHost(nsoftware.core.Interop.StringValue.FromText(value));
         }catch (nsoftware.core.CoreException ex) {
           throw new IPWorksException(ex);
         }
@@ -773,7 +773,7 @@ namespace nsoftware.IPWorks {
   public object SocketHandle
   {
     get {
-      return obj.Read();
+      return obj.GetSocketHandle();
     }
   }
   
@@ -944,7 +944,7 @@ namespace nsoftware.IPWorks {
 
   public void DoEvents() {
     try {
-      obj.ReportHalfProgress();
+      obj.DoEvents();
     }catch (nsoftware.core.CoreException ex) {
       throw new IPWorksException(ex);
     }

@@ -554,11 +554,11 @@ namespace nsoftware.IPWorks {
         /// </summary>
         public byte[] FirewallDataB {
             get {
-                return obj.GetExtraHeaders();
+                return obj.GetFirewallData();
             }
             set {
                 try {
-                    ((SocksClient)obj).SetExtraHeadersBytes(value);
+                    ((SocksClient)obj).SetFirewallData(value);
                 } catch (CoreException ex) {
                     throw new IPWorksException(ex);
                 }
@@ -567,11 +567,11 @@ namespace nsoftware.IPWorks {
 
         public string FirewallData {
             get {
-                return TextCodec.DecodeText(obj.GetExtraHeaders());
+                return TextCodec.DecodeText(obj.GetFirewallData());
             }
             set {
                 try {
-                    ((SocksClient)obj).SetExtraHeadersBytes(TextCodec.EncodeText(value));
+                    ((SocksClient)obj).SetFirewallData(TextCodec.EncodeText(value));
                 } catch (CoreException ex) {
                     throw new IPWorksException(ex);
                 }
@@ -584,7 +584,7 @@ namespace nsoftware.IPWorks {
         /// </summary>
         public void SetFirewallData(byte[] value, int offset, int length) {
             try {
-                obj.SetExtraHeaders(value, offset, length);
+                obj.SetFirewallDataRange(value, offset, length);
             } catch (CoreException ex) {
                 throw new IPWorksException(ex);
             }
@@ -598,11 +598,11 @@ namespace nsoftware.IPWorks {
         [DefaultValue("")]
         public string FirewallHost {
             get {
-                return StringValue.ToNativeString(obj.GetProxyHost());
+                return StringValue.ToNativeString(obj.GetFirewallHost());
             }
             set {
                 try {
-                    obj.SetProxyHost(StringValue.FromText(value));
+                    obj.SetFirewallHost(StringValue.FromText(value));
                 } catch (CoreException ex) {
                     throw new IPWorksException(ex);
                 }
@@ -612,11 +612,11 @@ namespace nsoftware.IPWorks {
         [DefaultValue("")]
         public string FirewallPassword {
             get {
-                return StringValue.ToNativeString(obj.GetPassword());
+                return StringValue.ToNativeString(obj.GetFirewallPassword());
             }
             set {
                 try {
-                    obj.SetPassword(StringValue.FromText(value));
+                    obj.SetFirewallPassword(StringValue.FromText(value));
                 } catch (CoreException ex) {
                     throw new IPWorksException(ex);
                 }
@@ -626,11 +626,11 @@ namespace nsoftware.IPWorks {
         [DefaultValue(0)]
         public int FirewallPort {
             get {
-                return obj.GetProxyPort();
+                return obj.GetFirewallPort();
             }
             set {
                 try {
-                    obj.SetProxyPort(value);
+                    obj.SetFirewallPort(value);
                 } catch (CoreException ex) {
                     throw new IPWorksException(ex);
                 }
@@ -644,11 +644,11 @@ namespace nsoftware.IPWorks {
         [DefaultValue(0)]
         public ImapFirewallTypes FirewallType {
             get {
-                return (ImapFirewallTypes)obj.GetProxyType();
+                return (ImapFirewallTypes)obj.GetFirewallType();
             }
             set {
                 try {
-                    obj.SetProxyType((int)value);
+                    obj.SetFirewallType((int)value);
                 } catch (CoreException ex) {
                     throw new IPWorksException(ex);
                 }
@@ -658,11 +658,11 @@ namespace nsoftware.IPWorks {
         [DefaultValue("")]
         public string FirewallUser {
             get {
-                return StringValue.ToNativeString(obj.GetUserName());
+                return StringValue.ToNativeString(obj.GetFirewallUser());
             }
             set {
                 try {
-                    obj.SetUserName(StringValue.FromText(value));
+                    obj.SetFirewallUser(StringValue.FromText(value));
                 } catch (CoreException ex) {
                     throw new IPWorksException(ex);
                 }
@@ -696,11 +696,11 @@ namespace nsoftware.IPWorks {
         [DefaultValue("")]
         public string LocalHost {
             get {
-                return StringValue.ToNativeString(obj.ReadString());
+                return StringValue.ToNativeString(obj.GetLocalHost());
             }
             set {
                 try {
-                    obj.SendString(StringValue.FromText(value));
+                    obj.SetLocalHost(StringValue.FromText(value));
                 } catch (CoreException ex) {
                     throw new IPWorksException(ex);
                 }
@@ -1031,7 +1031,7 @@ namespace nsoftware.IPWorks {
         [DefaultValue((string)null)]
         public object SocketHandle {
             get {
-                return obj.Read();
+                return obj.GetSocketHandle();
             }
         }
 
@@ -1168,7 +1168,7 @@ namespace nsoftware.IPWorks {
 
         public void DoEvents() {
             try {
-                obj.ReportHalfProgress();
+                obj.DoEvents();
             } catch (CoreException ex) {
                 throw new IPWorksException(ex);
             }

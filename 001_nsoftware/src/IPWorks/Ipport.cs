@@ -168,11 +168,11 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute(true)]
 		public bool AcceptData {
 			get {
-				return obj.GetKeepAlive();
+				return obj.GetAcceptData();
 			}
 			set {
 				try {
-					obj.SetKeepAlive(value);
+					obj.SetAcceptData(value);
 				}
 				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
 			}
@@ -181,7 +181,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute(0)]
 		public int BytesSent {
 			get {
-				return obj.GetAvailable();
+				return obj.GetBytesSent();
 			}
 		}
 
@@ -241,22 +241,22 @@ namespace nsoftware.IPWorks {
 		/// </summary>
 		public byte[] EOLB {
 			get {
-				return obj.GetInitialData();
+				return obj.GetEol();
 			}
 			set {
 				try {
-					obj.SetInitialData(value);
+					obj.SetEol(value);
 				}
 				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
 			}
 		}
 		public string EOL {
 			get {
-				return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetInitialData());
+				return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetEol());
 			}
 			set {
 				try {
-					obj.SetInitialData(nsoftware.core.Interop.TextCodec.EncodeText(value));
+					obj.SetEol(nsoftware.core.Interop.TextCodec.EncodeText(value));
 				}
 				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
 			}
@@ -268,7 +268,7 @@ namespace nsoftware.IPWorks {
 		/// </summary>
 		public void SetEOL(byte[] value, int offset, int length) {
 			try {
-				obj.SetInitialDataRange(value, offset, length);
+				obj.SetEolRange(value, offset, length);
 			}
 			catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
 		}
@@ -279,22 +279,22 @@ namespace nsoftware.IPWorks {
 		/// </summary>
 		public byte[] FirewallDataB {
 			get {
-				return obj.GetExtraHeaders();
+				return obj.GetFirewallData();
 			}
 			set {
 				try {
-					obj.SetExtraHeadersBytes(value);
+					obj.SetFirewallData(value);
 				}
 				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
 			}
 		}
 		public string FirewallData {
 			get {
-				return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetExtraHeaders());
+				return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetFirewallData());
 			}
 			set {
 				try {
-					obj.SetExtraHeadersBytes(nsoftware.core.Interop.TextCodec.EncodeText(value));
+					obj.SetFirewallData(nsoftware.core.Interop.TextCodec.EncodeText(value));
 				}
 				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
 			}
@@ -305,7 +305,7 @@ namespace nsoftware.IPWorks {
 		/// </summary>
 		public void SetFirewallData(byte[] value, int offset, int length) {
 			try {
-				obj.SetExtraHeaders(value, offset, length);
+				obj.SetFirewallDataRange(value, offset, length);
 			}
 			catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
 		}
@@ -317,11 +317,11 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string FirewallHost {
 			get {
-				return StringValue.ToNativeString(obj.GetProxyHost());
+				return StringValue.ToNativeString(obj.GetFirewallHost());
 			}
 			set {
 				try {
-					obj.SetProxyHost(StringValue.FromText(value));
+					obj.SetFirewallHost(StringValue.FromText(value));
 				}
 				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
 			}
@@ -330,11 +330,11 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string FirewallPassword {
 			get {
-				return StringValue.ToNativeString(obj.GetPassword());
+				return StringValue.ToNativeString(obj.GetFirewallPassword());
 			}
 			set {
 				try {
-					obj.SetPassword(StringValue.FromText(value));
+					obj.SetFirewallPassword(StringValue.FromText(value));
 				}
 				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
 			}
@@ -343,11 +343,11 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute(0)]
 		public int FirewallPort {
 			get {
-				return obj.GetProxyPort();
+				return obj.GetFirewallPort();
 			}
 			set {
 				try {
-					obj.SetProxyPort(value);
+					obj.SetFirewallPort(value);
 				}
 				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
 			}
@@ -360,11 +360,11 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute(0)]
 		public IpportFirewallTypes FirewallType {
 			get {
-				return (IpportFirewallTypes)obj.GetProxyType();
+				return (IpportFirewallTypes)obj.GetFirewallType();
 			}
 			set {
 				try {
-					obj.SetProxyType((int)value);
+					obj.SetFirewallType((int)value);
 				}
 				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
 			}
@@ -373,11 +373,11 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string FirewallUser {
 			get {
-				return StringValue.ToNativeString(obj.GetUserName());
+				return StringValue.ToNativeString(obj.GetFirewallUser());
 			}
 			set {
 				try {
-					obj.SetUserName(StringValue.FromText(value));
+					obj.SetFirewallUser(StringValue.FromText(value));
 				}
 				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
 			}
@@ -386,11 +386,11 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute(2048)]
 		public int InBufferSize {
 			get {
-				return obj.GetSendTimeout();
+				return obj.GetInBufferSize();
 			}
 			set {
 				try {
-					obj.SetSendTimeout(value);
+					obj.SetInBufferSize(value);
 				}
 				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
 			}
@@ -399,11 +399,11 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute(false)]
 		public bool KeepAlive {
 			get {
-				return obj.GetNoDelay();
+				return obj.GetKeepAlive();
 			}
 			set {
 				try {
-					obj.SetNoDelay(value);
+					obj.SetKeepAlive(value);
 				}
 				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
 			}
@@ -412,33 +412,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute(true)]
 		public bool Linger {
 			get {
-				return obj.CanRead();
-			}
-			set {
-				try {
-					obj.SetAutoRead(value);
-				}
-				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
-			}
-		}
-
-		[System.ComponentModel.DefaultValueAttribute("")]
-		public string LocalHost {
-			get {
-				return StringValue.ToNativeString(obj.ReadString());
-			}
-			set {
-				try {
-					obj.SendString(StringValue.FromText(value));
-				}
-				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
-			}
-		}
-
-		[System.ComponentModel.DefaultValueAttribute(0)]
-		public int LocalPort {
-			get {
-				return obj.GetPendingCount();
+				return obj.GetLinger();
 			}
 			set {
 				try {
@@ -448,14 +422,40 @@ namespace nsoftware.IPWorks {
 			}
 		}
 
-		[System.ComponentModel.DefaultValueAttribute(2048)]
-		public int MaxLineLength {
+		[System.ComponentModel.DefaultValueAttribute("")]
+		public string LocalHost {
 			get {
-				return obj.GetBufferSize();
+				return StringValue.ToNativeString(obj.GetLocalHost());
 			}
 			set {
 				try {
-					obj.SetBufferSize(value);
+					obj.SetLocalHost(StringValue.FromText(value));
+				}
+				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
+			}
+		}
+
+		[System.ComponentModel.DefaultValueAttribute(0)]
+		public int LocalPort {
+			get {
+				return obj.GetLocalPort();
+			}
+			set {
+				try {
+					obj.SetLocalPort(value);
+				}
+				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
+			}
+		}
+
+		[System.ComponentModel.DefaultValueAttribute(2048)]
+		public int MaxLineLength {
+			get {
+				return obj.GetMaxLineLength();
+			}
+			set {
+				try {
+					obj.SetMaxLineLength(value);
 				}
 				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
 			}
@@ -464,11 +464,11 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute(2048)]
 		public int OutBufferSize {
 			get {
-				return obj.GetReceiveTimeout();
+				return obj.GetOutBufferSize();
 			}
 			set {
 				try {
-					obj.SetReceiveTimeout(value);
+					obj.SetOutBufferSize(value);
 				}
 				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
 			}
@@ -503,7 +503,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute((string)null)]
 		public Object SocketHandle {
 			get {
-				return obj.Read();
+				return obj.GetSocketHandle();
 			}
 		}
 
@@ -536,7 +536,7 @@ namespace nsoftware.IPWorks {
 		/// Forwards to obj.ReportHalfProgress. Core failures surface as IPWorksException.
 		/// </summary>
 		public void DoEvents() {
-			try { obj.ReportHalfProgress(); }
+			try { obj.DoEvents(); }
 			catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
 		}
 		/// <summary>

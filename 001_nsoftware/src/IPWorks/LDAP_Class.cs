@@ -174,7 +174,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue(true)]
 	public bool AcceptData {
 		get {
-			return obj.GetKeepAlive();
+			return obj.GetAcceptData();
 		}
 		set {
 			try {
@@ -395,13 +395,13 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	/// </summary>
 	public byte[] FirewallDataB {
 		get {
-			return obj.GetExtraHeaders();
+			return obj.GetFirewallData();
 		}
 		// The setter casts the connection to SocksClient. If that cast fails, the
 		// InvalidCastException is not caught below and reaches the caller unchanged.
 		set {
 			try {
-				((nsoftware.core.SocksClient) obj).SetExtraHeadersBytes(value);
+				((nsoftware.core.SocksClient) obj).SetFirewallData(value);
 			} catch(nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
 			}
@@ -413,11 +413,11 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	/// </summary>
 	public string FirewallData {
 		get {
-			return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetExtraHeaders());
+			return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetFirewallData());
 		}
 		set {
 			try {
-				((nsoftware.core.SocksClient) obj).SetExtraHeadersBytes(nsoftware.core.Interop.TextCodec.EncodeText(value));
+				((nsoftware.core.SocksClient) obj).SetFirewallData(nsoftware.core.Interop.TextCodec.EncodeText(value));
 			} catch(nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
 			}
@@ -430,7 +430,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	/// </summary>
 	public void SetFirewallData(byte[] value, int offset, int length) {
 		try {
-			 obj.SetExtraHeaders(value, offset, length);
+			 obj.SetFirewallDataRange(value, offset, length);
 		} catch(nsoftware.core.CoreException ex) {
 			throw new IPWorksException(ex);
 		}
@@ -439,11 +439,11 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue("")]
 	public string FirewallHost {
 		get {
-			return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyHost());
+			return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFirewallHost());
 		}
 		set {
 			try {
-				obj.SetProxyHost(nsoftware.core.Interop.StringValue.FromText(value));
+				obj.SetFirewallHost(nsoftware.core.Interop.StringValue.FromText(value));
 			} catch(nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
 			}
@@ -456,11 +456,11 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue("")]
 	public string FirewallPassword {
 		get {
-			return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword());
+			return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFirewallPassword());
 		}
 		set {
 			try {
-				obj.SetPassword(nsoftware.core.Interop.StringValue.FromText(value));
+				obj.SetFirewallPassword(nsoftware.core.Interop.StringValue.FromText(value));
 			} catch(nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
 			}
@@ -470,11 +470,11 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue(0)]
 	public int FirewallPort {
 		get {
-			return obj.GetProxyPort();
+			return obj.GetFirewallPort();
 		}
 		set {
 			try {
-				obj.SetProxyPort(value);
+				obj.SetFirewallPort(value);
 			} catch(nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
 			}
@@ -484,11 +484,11 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue(0)]
 	public LdapFirewallTypes FirewallType {
 		get {
-			return (LdapFirewallTypes) obj.GetProxyType();
+			return (LdapFirewallTypes) obj.GetFirewallType();
 		}
 		set {
 			try {
-				obj.SetProxyType((int) value);
+				obj.SetFirewallType((int) value);
 			} catch(nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
 			}
@@ -498,11 +498,11 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue("")]
 	public string FirewallUser {
 		get {
-			return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName());
+			return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFirewallUser());
 		}
 		set {
 			try {
-				obj.SetUserName(nsoftware.core.Interop.StringValue.FromText(value));
+				obj.SetFirewallUser(nsoftware.core.Interop.StringValue.FromText(value));
 			} catch(nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
 			}
@@ -526,11 +526,11 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue("")]
 	public string LocalHost {
 		get {
-			return nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadString());
+			return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetLocalHost());
 		}
 		set {
 			try {
-				obj.SendString(nsoftware.core.Interop.StringValue.FromText(value));
+				obj.SetLocalHost(nsoftware.core.Interop.StringValue.FromText(value));
 			} catch(nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
 			}
@@ -723,7 +723,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue(null)]
 	public object SocketHandle {
 		get {
-			return obj.Read();
+			return obj.GetSocketHandle();
 		}
 	}
 
@@ -791,7 +791,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 
 	public void DoEvents() {
 		try {
-			 obj.ReportHalfProgress();
+			 obj.DoEvents();
 		} catch(nsoftware.core.CoreException ex) {
 			throw new IPWorksException(ex);
 		}

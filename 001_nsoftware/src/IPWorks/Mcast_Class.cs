@@ -465,7 +465,7 @@ public sealed partial class Mcast : System.ComponentModel.Component, nsoftware.c
 
 	public void DoEvents() {
 		try {
-			 obj.ReportHalfProgress();
+			 obj.DoEvents();
 		} catch(nsoftware.core.CoreException ex) {
 			throw new IPWorksException(ex);
 		}

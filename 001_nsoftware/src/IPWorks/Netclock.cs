@@ -159,7 +159,7 @@ namespace nsoftware.IPWorks {
 
 		public void DoEvents() {
 			try {
-				obj.ReportHalfProgress();
+				obj.DoEvents();
 			} catch (nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
 			}

@@ -637,11 +637,11 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
     // FirewallDataB, FirewallData and SetFirewallData all read or write the same core buffer. The
     // string form is this buffer passed through TextCodec.
     get {
-      return obj.GetExtraHeaders();
+      return obj.GetFirewallData();
     }
     set {
       try {
-        obj.SetExtraHeadersBytes(value);
+        obj.SetFirewallData(value);
       }catch(nsoftware.core.CoreException ex){
         throw new IPWorksException(ex);
       }
@@ -651,12 +651,12 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
     get {
       // Decoding happens on every read, so each access produces a new string from the current
       // bytes.
-      return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetExtraHeaders());
+      return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetFirewallData());
     }
     set {
       try {
         // The text is encoded to bytes before it is stored, so the core keeps only the byte form.
-        obj.SetExtraHeadersBytes(nsoftware.core.Interop.TextCodec.EncodeText(value));
+        obj.SetFirewallData(nsoftware.core.Interop.TextCodec.EncodeText(value));
       }catch(nsoftware.core.CoreException ex){
         throw new IPWorksException(ex);
       }
@@ -668,7 +668,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   /// </summary>
   public void SetFirewallData(byte[] value, int offset, int length) {
     try {
-      obj.SetExtraHeaders(value, offset, length);
+      obj.SetFirewallDataRange(value, offset, length);
     }catch(nsoftware.core.CoreException ex){
       throw new IPWorksException(ex);
     }
@@ -678,11 +678,11 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute("")] 
   public string FirewallHost {
     get {
-      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyHost());
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFirewallHost());
     }
     set {
       try {
-        obj.SetProxyHost(nsoftware.core.Interop.StringValue.FromText(value));
+        obj.SetFirewallHost(nsoftware.core.Interop.StringValue.FromText(value));
       }catch(nsoftware.core.CoreException ex){
         throw new IPWorksException(ex);
       }
@@ -695,11 +695,11 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
     // This goes through GetPassword/SetPassword, while Password below uses
     // GetPassword4/SetPassword4. The two properties reach the core through different accessors.
     get {
-      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword());
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFirewallPassword());
     }
     set {
       try {
-        obj.SetPassword(nsoftware.core.Interop.StringValue.FromText(value));
+        obj.SetFirewallPassword(nsoftware.core.Interop.StringValue.FromText(value));
       }catch(nsoftware.core.CoreException ex){
         throw new IPWorksException(ex);
       }
@@ -710,11 +710,11 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute(0)] 
   public int FirewallPort {
     get {
-      return obj.GetProxyPort();
+      return obj.GetFirewallPort();
     }
     set {
       try {
-        obj.SetProxyPort(value);
+        obj.SetFirewallPort(value);
       }catch(nsoftware.core.CoreException ex){
         throw new IPWorksException(ex);
       }
@@ -726,13 +726,13 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   public NntpFirewallTypes FirewallType {
     get {
       // As with Action, the raw core integer is cast without validation.
-      return (NntpFirewallTypes) obj.GetProxyType();
+      return (NntpFirewallTypes) obj.GetFirewallType();
     }
     set {
       try {
         // The enum is passed as its underlying integer, and nothing here checks that it names a
         // defined member. Any integer cast to NntpFirewallTypes reaches the core as is.
-        obj.SetProxyType((int) value);
+        obj.SetFirewallType((int) value);
       }catch(nsoftware.core.CoreException ex){
         throw new IPWorksException(ex);
       }
@@ -745,11 +745,11 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
     // This goes through GetUserName/SetUserName, while User below uses GetUserName4/SetUserName4.
     // The two properties reach the core through different accessors.
     get {
-      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName());
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFirewallUser());
     }
     set {
       try {
-        obj.SetUserName(nsoftware.core.Interop.StringValue.FromText(value));
+        obj.SetFirewallUser(nsoftware.core.Interop.StringValue.FromText(value));
       }catch(nsoftware.core.CoreException ex){
         throw new IPWorksException(ex);
       }
@@ -799,11 +799,11 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute("")] 
   public string LocalHost {
     get {
-      return nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadString());
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetLocalHost());
     }
     set {
       try {
-        obj.SendString(nsoftware.core.Interop.StringValue.FromText(value));
+        obj.SetLocalHost(nsoftware.core.Interop.StringValue.FromText(value));
       }catch(nsoftware.core.CoreException ex){
         throw new IPWorksException(ex);
       }
@@ -1024,7 +1024,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute(null)] 
   public object SocketHandle {
     get {
-      return obj.Read();
+      return obj.GetSocketHandle();
     }
   }
   
@@ -1102,7 +1102,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
     // Forwarded to the core's ReportHalfProgress. Queued events are raised through the dispatch
     // methods above, so handlers run inside this call.
     try {
-      obj.ReportHalfProgress();
+      obj.DoEvents();
     }catch(nsoftware.core.CoreException ex){
       throw new IPWorksException(ex);
     }
@@ -1442,7 +1442,7 @@ public sealed partial class Ping : System.ComponentModel.Component, nsoftware.co
   // Processes events from the internal message queue.
   public void DoEvents() {
     try {
-      obj.ReportHalfProgress();
+      obj.DoEvents();
     }catch(nsoftware.core.CoreException ex){
       throw new IPWorksException(ex);
     }

@@ -239,11 +239,11 @@ namespace nsoftware.IPWorks {
 		/// </summary>
 		public byte[] FirewallDataB {
 			get {
-				return obj.GetExtraHeaders();
+				return obj.GetFirewallData();
 			}
 			set {
 				try {
-					obj.SetExtraHeadersBytes(value);
+					obj.SetFirewallData(value);
 				}
 				catch (core.CoreException ex) {
 					throw new IPWorksException(ex);
@@ -258,11 +258,11 @@ namespace nsoftware.IPWorks {
 		/// </summary>
 		public string FirewallData {
 			get {
-				return core.Interop.TextCodec.DecodeText(obj.GetExtraHeaders());
+				return core.Interop.TextCodec.DecodeText(obj.GetFirewallData());
 			}
 			set {
 				try {
-					obj.SetExtraHeadersBytes(core.Interop.TextCodec.EncodeText(value));
+					obj.SetFirewallData(core.Interop.TextCodec.EncodeText(value));
 				}
 				catch (core.CoreException ex) {
 					throw new IPWorksException(ex);
@@ -283,7 +283,7 @@ namespace nsoftware.IPWorks {
 				// Only value[offset] through value[offset + length - 1] are used. For example,
 				// offset 2 and length 3 take bytes 2, 3 and 4. This wrapper does no range checks
 				// and leaves them to the engine.
-				obj.SetExtraHeaders(value, offset, length);
+				obj.SetFirewallDataRange(value, offset, length);
 			}
 			catch (core.CoreException ex) {
 				throw new IPWorksException(ex);
@@ -297,11 +297,11 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValue("")]
 		public string FirewallHost {
 			get {
-				return core.Interop.StringValue.ToNativeString(obj.GetProxyHost());
+				return core.Interop.StringValue.ToNativeString(obj.GetFirewallHost());
 			}
 			set {
 				try {
-					obj.SetProxyHost(core.Interop.StringValue.FromText(value));
+					obj.SetFirewallHost(core.Interop.StringValue.FromText(value));
 				}
 				catch (core.CoreException ex) {
 					throw new IPWorksException(ex);
@@ -317,11 +317,11 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValue("")]
 		public string FirewallPassword {
 			get {
-				return core.Interop.StringValue.ToNativeString(obj.GetPassword());
+				return core.Interop.StringValue.ToNativeString(obj.GetFirewallPassword());
 			}
 			set {
 				try {
-					obj.SetPassword(core.Interop.StringValue.FromText(value));
+					obj.SetFirewallPassword(core.Interop.StringValue.FromText(value));
 				}
 				catch (core.CoreException ex) {
 					throw new IPWorksException(ex);
@@ -337,11 +337,11 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValue(0)]
 		public int FirewallPort {
 			get {
-				return obj.GetProxyPort();
+				return obj.GetFirewallPort();
 			}
 			set {
 				try {
-					obj.SetProxyPort(value);
+					obj.SetFirewallPort(value);
 				}
 				catch (core.CoreException ex) {
 					throw new IPWorksException(ex);
@@ -359,11 +359,11 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValue(0)]
 		public SnppFirewallTypes FirewallType {
 			get {
-				return (SnppFirewallTypes) obj.GetProxyType();
+				return (SnppFirewallTypes) obj.GetFirewallType();
 			}
 			set {
 				try {
-					obj.SetProxyType((int) value);
+					obj.SetFirewallType((int) value);
 				}
 				catch (core.CoreException ex) {
 					throw new IPWorksException(ex);
@@ -379,11 +379,11 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValue("")]
 		public string FirewallUser {
 			get {
-				return core.Interop.StringValue.ToNativeString(obj.GetUserName());
+				return core.Interop.StringValue.ToNativeString(obj.GetFirewallUser());
 			}
 			set {
 				try {
-					obj.SetUserName(core.Interop.StringValue.FromText(value));
+					obj.SetFirewallUser(core.Interop.StringValue.FromText(value));
 				}
 				catch (core.CoreException ex) {
 					throw new IPWorksException(ex);
@@ -408,11 +408,11 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValue("")]
 		public string LocalHost {
 			get {
-				return core.Interop.StringValue.ToNativeString(obj.ReadString());
+				return core.Interop.StringValue.ToNativeString(obj.GetLocalHost());
 			}
 			set {
 				try {
-					obj.SendString(core.Interop.StringValue.FromText(value));
+					obj.SetLocalHost(core.Interop.StringValue.FromText(value));
 				}
 				catch (core.CoreException ex) {
 					throw new IPWorksException(ex);
@@ -504,7 +504,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValue(null)]
 		public object SocketHandle {
 			get {
-				return obj.Read();
+				return obj.GetSocketHandle();
 			}
 		}
 
@@ -553,7 +553,7 @@ namespace nsoftware.IPWorks {
 		/// <p>This method implements the familiar message-loop paradigm by checking the queue for messages, and processing them until the queue is empty.</p></summary>
 		public void DoEvents() {
 			try {
-				obj.ReportHalfProgress();
+				obj.DoEvents();
 			}
 			catch (core.CoreException ex) {
 				throw new IPWorksException(ex);

@@ -323,7 +323,7 @@ public sealed partial class Rshell : Component
   public int BytesSent {
     get {
       // This property is read-only, and each access queries GetAvailable on the relay anew.
-      return obj.GetAvailable();
+      return obj.GetBytesSent();
     }
   }
 
@@ -337,13 +337,13 @@ public sealed partial class Rshell : Component
     get {
       // The getter reads the relay's result text, while the setter goes through StartScan, so the
       // value read back comes from a different relay call than the one written.
-      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetResultText());
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetCommand());
     }
     set {
       try {
         // Assigning a command acts on the relay at once. A CoreException is rethrown as
         // IPWorksException, and the other setters and methods map errors the same way.
-        obj.StartScan(nsoftware.core.Interop.StringValue.FromText(value));
+        obj.SetCommand(nsoftware.core.Interop.StringValue.FromText(value));
       }
       catch (nsoftware.core.CoreException e) {
         throw new IPWorksException(e);
@@ -373,11 +373,11 @@ public sealed partial class Rshell : Component
     get {
       // This is backed by the relay's auto-port flag. DefaultValue(true) only informs designers
       // and sets nothing itself.
-      return obj.IsAutoPort();
+      return obj.GetEnableStderr();
     }
     set {
       try {
-        obj.SetAutoPort(value);
+        obj.SetEnableStderr(value);
       }
       catch (nsoftware.core.CoreException e) {
         throw new IPWorksException(e);
@@ -396,11 +396,11 @@ public sealed partial class Rshell : Component
     get {
       // EOLB and EOL share the relay's InitialData storage, so assigning either one replaces the
       // value seen through the other.
-      return obj.GetInitialData();
+      return obj.GetEol();
     }
     set {
       try {
-        obj.SetInitialData(value);
+        obj.SetEol(value);
       }
       catch (nsoftware.core.CoreException e) {
         throw new IPWorksException(e);
@@ -413,11 +413,11 @@ public sealed partial class Rshell : Component
     get {
       // This is the string view of EOLB, with bytes decoded by TextCodec on every read and encoded
       // on every write.
-      return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetInitialData());
+      return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetEol());
     }
     set {
       try {
-        obj.SetInitialData(nsoftware.core.Interop.TextCodec.EncodeText(value));
+        obj.SetEol(nsoftware.core.Interop.TextCodec.EncodeText(value));
       }
       catch (nsoftware.core.CoreException e) {
         throw new IPWorksException(e);
@@ -432,7 +432,7 @@ public sealed partial class Rshell : Component
     try {
       // Only value[offset .. offset+length) is used. For example, offset 2 and length 2 take bytes
       // 2 and 3 of the array.
-      obj.SetInitialDataRange(value, offset, length);
+      obj.SetEolRange(value, offset, length);
     }
     catch (nsoftware.core.CoreException e) {
       throw new IPWorksException(e);
@@ -447,13 +447,13 @@ public sealed partial class Rshell : Component
     get {
       // ErrEOLB and ErrEOL share the relay's payload storage, so setting one changes what the
       // other returns.
-      return obj.GetPayload();
+      return obj.GetErrEol();
     }
     // The setter casts obj to DatagramClient but the getter does not. If the cast fails,
     // InvalidCastException is thrown, and it is not wrapped in IPWorksException.
     set {
       try {
-        ((nsoftware.core.DatagramClient)obj).SetPayload(value);
+        ((nsoftware.core.DatagramClient)obj).SetErrEol(value);
       }
       catch (nsoftware.core.CoreException e) {
         throw new IPWorksException(e);
@@ -464,11 +464,11 @@ public sealed partial class Rshell : Component
 	/// <summary><see cref="nsoftware.IPWorks.Rshell.ErrEOLB">ErrEOLB</see> property.</summary>
   public string ErrEOL {
     get {
-      return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetPayload());
+      return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetErrEol());
     }
     set {
       try {
-        ((nsoftware.core.DatagramClient)obj).SetPayload(nsoftware.core.Interop.TextCodec.EncodeText(value));
+        ((nsoftware.core.DatagramClient)obj).SetErrEol(nsoftware.core.Interop.TextCodec.EncodeText(value));
       }
       catch (nsoftware.core.CoreException e) {
         throw new IPWorksException(e);
@@ -484,7 +484,7 @@ public sealed partial class Rshell : Component
     try {
       // Only value[offset .. offset+length) is stored. For example, offset 0 and length 1 keep
       // just the first byte.
-      obj.SetPayloadRange(value, offset, length);
+      obj.SetErrEolRange(value, offset, length);
     }
     catch (nsoftware.core.CoreException e) {
       throw new IPWorksException(e);
@@ -501,7 +501,7 @@ public sealed partial class Rshell : Component
   public string ErrorMessage {
     get {
       // This property is read-only and reflects the relay's reply at the moment of reading.
-      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetReply());
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetErrorMessage());
     }
   }
 	
@@ -514,11 +514,11 @@ public sealed partial class Rshell : Component
     get {
       // FirewallDataB, FirewallData and SetFirewallData all write the same ExtraHeaders storage,
       // and the last write wins.
-      return obj.GetExtraHeaders();
+      return obj.GetFirewallData();
     }
     set {
       try {
-        obj.SetExtraHeadersBytes(value);
+        obj.SetFirewallData(value);
       }
       catch (nsoftware.core.CoreException e) {
         throw new IPWorksException(e);
@@ -529,11 +529,11 @@ public sealed partial class Rshell : Component
 	/// <summary><see cref="nsoftware.IPWorks.Rshell.FirewallDataB">FirewallDataB</see> property.</summary>
   public string FirewallData {
     get {
-      return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetExtraHeaders());
+      return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetFirewallData());
     }
     set {
       try {
-        obj.SetExtraHeadersBytes(nsoftware.core.Interop.TextCodec.EncodeText(value));
+        obj.SetFirewallData(nsoftware.core.Interop.TextCodec.EncodeText(value));
       }
       catch (nsoftware.core.CoreException e) {
         throw new IPWorksException(e);
@@ -546,7 +546,7 @@ public sealed partial class Rshell : Component
     try {
       // Only value[offset .. offset+length) is passed as proxy data. For example, offset 4 and
       // length 3 pass bytes 4, 5 and 6.
-      obj.SetExtraHeaders(value, offset, length);
+      obj.SetFirewallDataRange(value, offset, length);
     }
     catch (nsoftware.core.CoreException e) {
       throw new IPWorksException(e);
@@ -565,11 +565,11 @@ public sealed partial class Rshell : Component
     get {
       // The string is converted through StringValue in both directions, and an empty string is
       // stored as given.
-      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyHost());
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFirewallHost());
     }
     set {
       try {
-        obj.SetProxyHost(nsoftware.core.Interop.StringValue.FromText(value));
+        obj.SetFirewallHost(nsoftware.core.Interop.StringValue.FromText(value));
       }
       catch (nsoftware.core.CoreException e) {
         throw new IPWorksException(e);
@@ -585,12 +585,12 @@ public sealed partial class Rshell : Component
   [DefaultValue("")]
   public string FirewallPassword {
     get {
-      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword());
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFirewallPassword());
     }
     set {
       try {
         // The password is kept on the relay and the getter returns it as plain text.
-        obj.SetPassword(nsoftware.core.Interop.StringValue.FromText(value));
+        obj.SetFirewallPassword(nsoftware.core.Interop.StringValue.FromText(value));
       }
       catch (nsoftware.core.CoreException e) {
         throw new IPWorksException(e);
@@ -608,11 +608,11 @@ public sealed partial class Rshell : Component
     get {
       // The value goes to SetProxyPort unchecked here, so any range error can only come from the
       // relay.
-      return obj.GetProxyPort();
+      return obj.GetFirewallPort();
     }
     set {
       try {
-        obj.SetProxyPort(value);
+        obj.SetFirewallPort(value);
       }
       catch (nsoftware.core.CoreException e) {
         throw new IPWorksException(e);
@@ -636,12 +636,12 @@ public sealed partial class Rshell : Component
     get {
       // The int from GetProxyType is cast without a range check. A value outside
       // RshellFirewallTypes comes back as an undeclared enum value rather than an error.
-      return (RshellFirewallTypes) obj.GetProxyType();
+      return (RshellFirewallTypes) obj.GetFirewallType();
     }
     set {
       try {
         // Any int-backed value, declared in the enum or not, is passed on as its number.
-        obj.SetProxyType((int) value);
+        obj.SetFirewallType((int) value);
       }
       catch (nsoftware.core.CoreException e) {
         throw new IPWorksException(e);
@@ -659,11 +659,11 @@ public sealed partial class Rshell : Component
     get {
       // The setter does no length check here, so the documented 128-byte SOCKS limit is enforced
       // only by the relay, if at all.
-      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName());
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFirewallUser());
     }
     set {
       try {
-        obj.SetUserName(nsoftware.core.Interop.StringValue.FromText(value));
+        obj.SetFirewallUser(nsoftware.core.Interop.StringValue.FromText(value));
       }
       catch (nsoftware.core.CoreException e) {
         throw new IPWorksException(e);
@@ -681,11 +681,11 @@ public sealed partial class Rshell : Component
   public string LocalHost {
     get {
       // The value is read through ReadString and written through SendString on the relay.
-      return nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadString());
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetLocalHost());
     }
     set {
       try {
-        obj.SendString(nsoftware.core.Interop.StringValue.FromText(value));
+        obj.SetLocalHost(nsoftware.core.Interop.StringValue.FromText(value));
       }
       catch (nsoftware.core.CoreException e) {
         throw new IPWorksException(e);
@@ -701,11 +701,11 @@ public sealed partial class Rshell : Component
   public int LocalPort {
     get {
       // The getter and setter use different relay calls, GetPendingCount and SetLinger.
-      return obj.GetPendingCount();
+      return obj.GetLocalPort();
     }
     set {
       try {
-        obj.SetLinger(value);
+        obj.SetLocalPort(value);
       }
       catch (nsoftware.core.CoreException e) {
         throw new IPWorksException(e);
@@ -722,11 +722,11 @@ public sealed partial class Rshell : Component
     get {
       // The getter reads GetResponseLine and the setter calls ExtractBody. Execute documents this
       // account as the one checked on the current machine.
-      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetResponseLine());
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetLocalUser());
     }
     set {
       try {
-        obj.ExtractBody(nsoftware.core.Interop.StringValue.FromText(value));
+        obj.SetLocalUser(nsoftware.core.Interop.StringValue.FromText(value));
       }
       catch (nsoftware.core.CoreException e) {
         throw new IPWorksException(e);
@@ -744,11 +744,11 @@ public sealed partial class Rshell : Component
     get {
       // This is backed by the relay's buffer size. The 2048 in DefaultValue only informs
       // designers.
-      return obj.GetBufferSize();
+      return obj.GetMaxLineLength();
     }
     set {
       try {
-        obj.SetBufferSize(value);
+        obj.SetMaxLineLength(value);
       }
       catch (nsoftware.core.CoreException e) {
         throw new IPWorksException(e);
@@ -808,11 +808,11 @@ public sealed partial class Rshell : Component
     get {
       // The getter reads GetDataLine and the setter calls SetResponseLine. No password is sent,
       // only the account names.
-      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetDataLine());
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetRemoteUser());
     }
     set {
       try {
-        obj.SetResponseLine(nsoftware.core.Interop.StringValue.FromText(value));
+        obj.SetRemoteUser(nsoftware.core.Interop.StringValue.FromText(value));
       }
       catch (nsoftware.core.CoreException e) {
         throw new IPWorksException(e);
@@ -826,7 +826,7 @@ public sealed partial class Rshell : Component
   [DefaultValue(null)]
   public object SocketHandle {
     get {
-      return obj.Read();
+      return obj.GetSocketHandle();
     }
   }
 
@@ -839,11 +839,11 @@ public sealed partial class Rshell : Component
     // The documented range is 0 to 65,535, and nothing here checks it. The port must be set before
     // Execute for Standard Error data to be received.
     get {
-      return obj.GetPort();
+      return obj.GetStderrPort();
     }
     set {
       try {
-        obj.SetPort(value);
+        obj.SetStderrPort(value);
       }
       catch (nsoftware.core.CoreException e) {
         throw new IPWorksException(e);
@@ -861,7 +861,7 @@ public sealed partial class Rshell : Component
     // the same array twice sends it twice. A failed cast is not wrapped in IPWorksException.
     set {
       try {
-        ((nsoftware.core.DatagramClient)obj).SendPayload(value);
+        ((nsoftware.core.DatagramClient)obj).SendStdin(value);
       }
       catch (nsoftware.core.CoreException e) {
         throw new IPWorksException(e);
@@ -878,7 +878,7 @@ public sealed partial class Rshell : Component
     }
     set {
       try {
-        ((nsoftware.core.DatagramClient)obj).SendPayload(nsoftware.core.Interop.TextCodec.EncodeText(value));
+        ((nsoftware.core.DatagramClient)obj).SendStdin(nsoftware.core.Interop.TextCodec.EncodeText(value));
       }
       catch (nsoftware.core.CoreException e) {
         throw new IPWorksException(e);
@@ -891,7 +891,7 @@ public sealed partial class Rshell : Component
     try {
       // Only value[offset .. offset+length) is sent. For example, offset 10 and length 5 send
       // bytes 10 to 14.
-      obj.SendPayloadRange(value, offset, length);
+      obj.SendStdinRange(value, offset, length);
     }
     catch (nsoftware.core.CoreException e) {
       throw new IPWorksException(e);
@@ -950,7 +950,7 @@ public sealed partial class Rshell : Component
     try {
       // This runs ReportHalfProgress on the relay. Any handler raised while it runs executes on
       // the calling thread inside this call.
-      obj.ReportHalfProgress();
+      obj.DoEvents();
     }
     catch (nsoftware.core.CoreException e) {
       throw new IPWorksException(e);
@@ -968,7 +968,7 @@ public sealed partial class Rshell : Component
   public void Execute(string command) {
     try {
       // Only the command argument is passed to StartTarget; the Command property is not read here.
-      obj.StartTarget(nsoftware.core.Interop.StringValue.FromText(command));
+      obj.Execute(nsoftware.core.Interop.StringValue.FromText(command));
     }
     catch (nsoftware.core.CoreException e) {
       throw new IPWorksException(e);

@@ -338,11 +338,11 @@ namespace nsoftware.IPWorks {
             // and the string form goes through TextCodec, so setting either one changes what the
             // other returns.
             get {
-                return obj.GetExtraHeaders();
+                return obj.GetFirewallData();
             }
             set {
                 try {
-                    obj.SetExtraHeadersBytes(value);
+                    obj.SetFirewallData(value);
                 } catch (CoreException e) {
                     throw new IPWorksException(e);
                 }
@@ -353,11 +353,11 @@ namespace nsoftware.IPWorks {
         public string FirewallData {
             get {
                 // The bytes are decoded on every read, so each call builds a new string.
-                return TextCodec.DecodeText(obj.GetExtraHeaders());
+                return TextCodec.DecodeText(obj.GetFirewallData());
             }
             set {
                 try {
-                    obj.SetExtraHeadersBytes(TextCodec.EncodeText(value));
+                    obj.SetFirewallData(TextCodec.EncodeText(value));
                 } catch (CoreException e) {
                     throw new IPWorksException(e);
                 }
@@ -369,7 +369,7 @@ namespace nsoftware.IPWorks {
             // This lets a caller pass part of an array. offset and length go to obj without any
             // range check at this level.
             try {
-                obj.SetExtraHeaders(value, offset, length);
+                obj.SetFirewallDataRange(value, offset, length);
             } catch (CoreException e) {
                 throw new IPWorksException(e);
             }
@@ -379,11 +379,11 @@ namespace nsoftware.IPWorks {
         [System.ComponentModel.DefaultValue("")]
         public string FirewallHost {
             get {
-                return StringValue.ToNativeString(obj.GetProxyHost());
+                return StringValue.ToNativeString(obj.GetFirewallHost());
             }
             set {
                 try {
-                    obj.SetProxyHost(StringValue.FromText(value));
+                    obj.SetFirewallHost(StringValue.FromText(value));
                 } catch (CoreException e) {
                     throw new IPWorksException(e);
                 }
@@ -397,11 +397,11 @@ namespace nsoftware.IPWorks {
                 // The proxy credentials are backed by GetPassword and GetUserName. User and
                 // Password use obj.Username and obj.Password, so the two pairs are separate
                 // values.
-                return StringValue.ToNativeString(obj.GetPassword());
+                return StringValue.ToNativeString(obj.GetFirewallPassword());
             }
             set {
                 try {
-                    obj.SetPassword(StringValue.FromText(value));
+                    obj.SetFirewallPassword(StringValue.FromText(value));
                 } catch (CoreException e) {
                     throw new IPWorksException(e);
                 }
@@ -412,11 +412,11 @@ namespace nsoftware.IPWorks {
         [System.ComponentModel.DefaultValue(0)]
         public int FirewallPort {
             get {
-                return obj.GetProxyPort();
+                return obj.GetFirewallPort();
             }
             set {
                 try {
-                    obj.SetProxyPort(value);
+                    obj.SetFirewallPort(value);
                 } catch (CoreException e) {
                     throw new IPWorksException(e);
                 }
@@ -428,11 +428,11 @@ namespace nsoftware.IPWorks {
         public SmtpFirewallTypes FirewallType {
             get {
                 // The cast is unchecked in both directions, as with Action.
-                return (SmtpFirewallTypes)obj.GetProxyType();
+                return (SmtpFirewallTypes)obj.GetFirewallType();
             }
             set {
                 try {
-                    obj.SetProxyType((int)value);
+                    obj.SetFirewallType((int)value);
                 } catch (CoreException e) {
                     throw new IPWorksException(e);
                 }
@@ -443,11 +443,11 @@ namespace nsoftware.IPWorks {
         [System.ComponentModel.DefaultValue("")]
         public string FirewallUser {
             get {
-                return StringValue.ToNativeString(obj.GetUserName());
+                return StringValue.ToNativeString(obj.GetFirewallUser());
             }
             set {
                 try {
-                    obj.SetUserName(StringValue.FromText(value));
+                    obj.SetFirewallUser(StringValue.FromText(value));
                 } catch (CoreException e) {
                     throw new IPWorksException(e);
                 }
@@ -498,11 +498,11 @@ namespace nsoftware.IPWorks {
         [System.ComponentModel.DefaultValue("")]
         public string LocalHost {
             get {
-                return StringValue.ToNativeString(obj.ReadString());
+                return StringValue.ToNativeString(obj.GetLocalHost());
             }
             set {
                 try {
-                    obj.SendString(StringValue.FromText(value));
+                    obj.SetLocalHost(StringValue.FromText(value));
                 } catch (CoreException e) {
                     throw new IPWorksException(e);
                 }
@@ -651,7 +651,7 @@ namespace nsoftware.IPWorks {
         [System.ComponentModel.DefaultValue(null)]
         public object SocketHandle {
             get {
-                return obj.Read();
+                return obj.GetSocketHandle();
             }
         }
 
@@ -722,7 +722,7 @@ namespace nsoftware.IPWorks {
         /// <include file='DocTags.xml' path='DocTags/method[@name="M:Smtp.DoEvents"]/section[@name="doc"]/*' />
         public void DoEvents() {
             try {
-                obj.ReportHalfProgress();
+                obj.DoEvents();
             } catch (CoreException e) {
                 throw new IPWorksException(e);
             }

@@ -198,12 +198,12 @@ public sealed partial class Telnet : Component, IDecoderListener {
  [DefaultValue(true)]
  public bool AcceptData {
    get {
-     return obj.GetKeepAlive();}
+     return obj.GetAcceptData();}
    set {
      // Setters wrap CoreException in IPWorksException so callers only catch the public type; any
      // other exception passes through unwrapped.
      try {
-       ((SocksClient)obj).SetKeepAlive(value);
+       ((SocksClient)obj).SetAcceptData(value);
      }
      catch(CoreException obje) {
        throw new IPWorksException(obje);
@@ -217,7 +217,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
  [DefaultValue(0)]
  public int BytesSent {
    get {
-     return obj.GetAvailable();}
+     return obj.GetBytesSent();}
  }
 
  /// <summary>
@@ -383,10 +383,10 @@ public sealed partial class Telnet : Component, IDecoderListener {
   */
  public byte[] FirewallDataB {
    get {
-     return obj.GetExtraHeaders();}
+     return obj.GetFirewallData();}
    set {
      try {
-       ((SocksClient)obj).SetExtraHeadersBytes(value);
+       ((SocksClient)obj).SetFirewallData(value);
      }
      catch(CoreException obje) {
        throw new IPWorksException(obje);
@@ -400,10 +400,10 @@ public sealed partial class Telnet : Component, IDecoderListener {
  public string FirewallData {
    // Text view of the same bytes as FirewallDataB, converted with TextCodec in both directions.
    get {
-     return TextCodec.DecodeText(obj.GetExtraHeaders());}
+     return TextCodec.DecodeText(obj.GetFirewallData());}
    set {
      try {
-       ((SocksClient)obj).SetExtraHeadersBytes(TextCodec.EncodeText(value));
+       ((SocksClient)obj).SetFirewallData(TextCodec.EncodeText(value));
      }
      catch(CoreException obje) {
        throw new IPWorksException(obje);
@@ -416,7 +416,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
   */
  public void SetFirewallData(byte[] value, int offset, int length) {
    try {
-     obj.SetExtraHeaders(value, offset, length);
+     obj.SetFirewallDataRange(value, offset, length);
    }
    catch(CoreException obje) {
      throw new IPWorksException(obje);
@@ -429,10 +429,10 @@ public sealed partial class Telnet : Component, IDecoderListener {
  [DefaultValue("")]
  public string FirewallHost {
    get {
-     return StringValue.ToNativeString(obj.GetProxyHost());}
+     return StringValue.ToNativeString(obj.GetFirewallHost());}
    set {
      try {
-       obj.SetProxyHost(StringValue.FromText(value));
+       obj.SetFirewallHost(StringValue.FromText(value));
      }
      catch(CoreException obje) {
        throw new IPWorksException(obje);
@@ -446,10 +446,10 @@ public sealed partial class Telnet : Component, IDecoderListener {
  [DefaultValue("")]
  public string FirewallPassword {
    get {
-     return StringValue.ToNativeString(obj.GetPassword());}
+     return StringValue.ToNativeString(obj.GetFirewallPassword());}
    set {
      try {
-       obj.SetPassword(StringValue.FromText(value));
+       obj.SetFirewallPassword(StringValue.FromText(value));
      }
      catch(CoreException obje) {
        throw new IPWorksException(obje);
@@ -463,10 +463,10 @@ public sealed partial class Telnet : Component, IDecoderListener {
  [DefaultValue(0)]
  public int FirewallPort {
    get {
-     return obj.GetProxyPort();}
+     return obj.GetFirewallPort();}
    set {
      try {
-       obj.SetProxyPort(value);
+       obj.SetFirewallPort(value);
      }
      catch(CoreException obje) {
        throw new IPWorksException(obje);
@@ -482,10 +482,10 @@ public sealed partial class Telnet : Component, IDecoderListener {
    // Plain casts between the enum and int: an int with no matching TelnetFirewallTypes member is
    // returned as is, without an exception.
    get {
-     return (TelnetFirewallTypes)obj.GetProxyType();}
+     return (TelnetFirewallTypes)obj.GetFirewallType();}
    set {
      try {
-       obj.SetProxyType((int)value);
+       obj.SetFirewallType((int)value);
      }
      catch(CoreException obje) {
        throw new IPWorksException(obje);
@@ -499,10 +499,10 @@ public sealed partial class Telnet : Component, IDecoderListener {
  [DefaultValue("")]
  public string FirewallUser {
    get {
-     return StringValue.ToNativeString(obj.GetUserName());}
+     return StringValue.ToNativeString(obj.GetFirewallUser());}
    set {
      try {
-       obj.SetUserName(StringValue.FromText(value));
+       obj.SetFirewallUser(StringValue.FromText(value));
      }
      catch(CoreException obje) {
        throw new IPWorksException(obje);
@@ -516,10 +516,10 @@ public sealed partial class Telnet : Component, IDecoderListener {
  [DefaultValue(false)]
  public bool KeepAlive {
    get {
-     return obj.GetNoDelay();}
+     return obj.GetKeepAlive();}
    set {
      try {
-       ((SocksClient)obj).SetNoDelay(value);
+       ((SocksClient)obj).SetKeepAlive(value);
      }
      catch(CoreException obje) {
        throw new IPWorksException(obje);
@@ -533,10 +533,10 @@ public sealed partial class Telnet : Component, IDecoderListener {
  [DefaultValue(true)]
  public bool Linger {
    get {
-     return obj.CanRead();}
+     return obj.GetLinger();}
    set {
      try {
-       ((SocksClient)obj).SetAutoRead(value);
+       ((SocksClient)obj).SetLinger(value);
      }
      catch(CoreException obje) {
        throw new IPWorksException(obje);
@@ -550,10 +550,10 @@ public sealed partial class Telnet : Component, IDecoderListener {
  [DefaultValue("")]
  public string LocalHost {
    get {
-     return StringValue.ToNativeString(obj.ReadString());}
+     return StringValue.ToNativeString(obj.GetLocalHost());}
    set {
      try {
-       obj.SendString(StringValue.FromText(value));
+       obj.SetLocalHost(StringValue.FromText(value));
      }
      catch(CoreException obje) {
        throw new IPWorksException(obje);
@@ -567,10 +567,10 @@ public sealed partial class Telnet : Component, IDecoderListener {
  [DefaultValue(0)]
  public int LocalPort {
    get {
-     return obj.GetPendingCount();}
+     return obj.GetLocalPort();}
    set {
      try {
-       obj.SetLinger(value);
+       obj.SetLocalPort(value);
      }
      catch(CoreException obje) {
        throw new IPWorksException(obje);
@@ -618,7 +618,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
  [DefaultValue((string)null)]
  public object SocketHandle {
    get {
-     return obj.Read();}
+     return obj.GetSocketHandle();}
  }
 
  /**
@@ -767,7 +767,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
   */
  public void DoEvents() {
    try {
-     obj.ReportHalfProgress();
+     obj.DoEvents();
    }
    catch(CoreException obje) {
      throw new IPWorksException(obje);

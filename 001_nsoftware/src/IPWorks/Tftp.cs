@@ -267,7 +267,7 @@ public sealed partial class Tftp : Component, ITftpEventSink {
   */
  public void DoEvents() {
    try {
-     obj.ReportHalfProgress();
+     obj.DoEvents();
    }
    catch(CoreException obje) {
      throw new IPWorksException(obje);

@@ -376,11 +376,11 @@ namespace nsoftware.IPWorks
    /// </summary>
    public byte[] FirewallDataB {
      get { 
-       return this.obj.GetExtraHeaders(); 
+       return this.obj.GetFirewallData(); 
      }
      set {
        try {
-         ((nsoftware.core.SocksClient)this.obj).SetExtraHeadersBytes(value);
+         ((nsoftware.core.SocksClient)this.obj).SetFirewallData(value);
        }
        catch(nsoftware.core.CoreException ex){ throw new IPWorksException(ex); }
      }
@@ -397,11 +397,11 @@ namespace nsoftware.IPWorks
      get { 
        // Decoded from the same bytes that FirewallDataB returns, so the string and byte views
        // never hold separate copies.
-       return nsoftware.core.Interop.TextCodec.DecodeText(this.obj.GetExtraHeaders()); 
+       return nsoftware.core.Interop.TextCodec.DecodeText(this.obj.GetFirewallData()); 
      }
      set {
        try {
-         ((nsoftware.core.SocksClient)this.obj).SetExtraHeadersBytes(nsoftware.core.Interop.TextCodec.EncodeText(value));
+         ((nsoftware.core.SocksClient)this.obj).SetFirewallData(nsoftware.core.Interop.TextCodec.EncodeText(value));
        }
        catch(nsoftware.core.CoreException ex){ throw new IPWorksException(ex); }
      }
@@ -414,7 +414,7 @@ namespace nsoftware.IPWorks
    public void SetFirewallData(byte[] value, int offset, int length)
    {
      try {
-       this.obj.SetExtraHeaders(value, offset, length);
+       this.obj.SetFirewallDataRange(value, offset, length);
      }
      catch(nsoftware.core.CoreException ex){ throw new IPWorksException(ex); }
    }
@@ -428,11 +428,11 @@ namespace nsoftware.IPWorks
    [DefaultValue("")]
    public string FirewallHost {
      get { 
-       return nsoftware.core.Interop.StringValue.ToNativeString(this.obj.GetProxyHost()); 
+       return nsoftware.core.Interop.StringValue.ToNativeString(this.obj.GetFirewallHost()); 
      }
      set {
        try {
-         this.obj.SetProxyHost(nsoftware.core.Interop.StringValue.FromText(value));
+         this.obj.SetFirewallHost(nsoftware.core.Interop.StringValue.FromText(value));
        }
        catch(nsoftware.core.CoreException ex){ throw new IPWorksException(ex); }
      }
@@ -446,11 +446,11 @@ namespace nsoftware.IPWorks
    [DefaultValue("")]
    public string FirewallPassword {
      get { 
-       return nsoftware.core.Interop.StringValue.ToNativeString(this.obj.GetPassword()); 
+       return nsoftware.core.Interop.StringValue.ToNativeString(this.obj.GetFirewallPassword()); 
      }
      set {
        try {
-         this.obj.SetPassword(nsoftware.core.Interop.StringValue.FromText(value));
+         this.obj.SetFirewallPassword(nsoftware.core.Interop.StringValue.FromText(value));
        }
        catch(nsoftware.core.CoreException ex){ throw new IPWorksException(ex); }
      }
@@ -464,12 +464,12 @@ namespace nsoftware.IPWorks
    [DefaultValue(0)]
    public int FirewallPort {
      get { 
-       return this.obj.GetProxyPort(); 
+       return this.obj.GetFirewallPort(); 
      }
      set {
        try {
          // Passed through with no range check in this wrapper.
-         this.obj.SetProxyPort(value);
+         this.obj.SetFirewallPort(value);
        }
        catch(nsoftware.core.CoreException ex){ throw new IPWorksException(ex); }
      }
@@ -483,13 +483,13 @@ namespace nsoftware.IPWorks
    [DefaultValue(0)]
    public WebuploadFirewallTypes FirewallType {
      get { 
-       return (WebuploadFirewallTypes)this.obj.GetProxyType(); 
+       return (WebuploadFirewallTypes)this.obj.GetFirewallType(); 
      }
      set {
        try {
          // The enum goes over as its integer value. Values outside the defined members are not
          // rejected by the cast.
-         this.obj.SetProxyType((int)value);
+         this.obj.SetFirewallType((int)value);
        }
        catch(nsoftware.core.CoreException ex){ throw new IPWorksException(ex); }
      }
@@ -503,11 +503,11 @@ namespace nsoftware.IPWorks
    [DefaultValue("")]
    public string FirewallUser {
      get { 
-       return nsoftware.core.Interop.StringValue.ToNativeString(this.obj.GetUserName()); 
+       return nsoftware.core.Interop.StringValue.ToNativeString(this.obj.GetFirewallUser()); 
      }
      set {
        try {
-         this.obj.SetUserName(nsoftware.core.Interop.StringValue.FromText(value));
+         this.obj.SetFirewallUser(nsoftware.core.Interop.StringValue.FromText(value));
        }
        catch(nsoftware.core.CoreException ex){ throw new IPWorksException(ex); }
      }
@@ -589,11 +589,11 @@ namespace nsoftware.IPWorks
    [DefaultValue("")]
    public string LocalHost {
      get { 
-       return nsoftware.core.Interop.StringValue.ToNativeString(this.obj.ReadString()); 
+       return nsoftware.core.Interop.StringValue.ToNativeString(this.obj.GetLocalHost()); 
      }
      set {
        try {
-         this.obj.SendString(nsoftware.core.Interop.StringValue.FromText(value));
+         this.obj.SetLocalHost(nsoftware.core.Interop.StringValue.FromText(value));
        }
        catch(nsoftware.core.CoreException ex){ throw new IPWorksException(ex); }
      }
@@ -776,7 +776,7 @@ namespace nsoftware.IPWorks
    [DefaultValue(null)]
    public object SocketHandle {
      get { 
-       return this.obj.Read(); 
+       return this.obj.GetSocketHandle(); 
      }
    }
 
@@ -949,7 +949,7 @@ namespace nsoftware.IPWorks
    public void DoEvents() 
    {
      try {
-       this.obj.ReportHalfProgress();
+       this.obj.DoEvents();
      }
      catch(nsoftware.core.CoreException ex){ throw new IPWorksException(ex); }
    }

@@ -146,11 +146,11 @@ namespace nsoftware.IPWorks
    /// </summary>
    public byte[] FirewallDataB {
      get { 
-       return this.obj.GetExtraHeaders(); 
+       return this.obj.GetFirewallData(); 
      }
      set {
        try {
-         this.obj.SetExtraHeadersBytes(value);
+         this.obj.SetFirewallData(value);
        }
        catch(nsoftware.core.CoreException ex){ throw new IPWorksException(ex); }
      }
@@ -166,12 +166,12 @@ namespace nsoftware.IPWorks
    public string FirewallData {
      get { 
        // Decoded from the same bytes that FirewallDataB returns, so both views share one store.
-       return nsoftware.core.Interop.TextCodec.DecodeText(this.obj.GetExtraHeaders()); 
+       return nsoftware.core.Interop.TextCodec.DecodeText(this.obj.GetFirewallData()); 
      }
      set {
        try {
          // Encoded to bytes before storing, so the string and byte forms never diverge.
-         this.obj.SetExtraHeadersBytes(nsoftware.core.Interop.TextCodec.EncodeText(value));
+         this.obj.SetFirewallData(nsoftware.core.Interop.TextCodec.EncodeText(value));
        }
        catch(nsoftware.core.CoreException ex){ throw new IPWorksException(ex); }
      }
@@ -184,7 +184,7 @@ namespace nsoftware.IPWorks
    public void SetFirewallData(byte[] value, int offset, int length)
    {
      try {
-       this.obj.SetExtraHeaders(value, offset, length);
+       this.obj.SetFirewallDataRange(value, offset, length);
      }
      catch(nsoftware.core.CoreException ex){ throw new IPWorksException(ex); }
    }
@@ -198,11 +198,11 @@ namespace nsoftware.IPWorks
    [DefaultValue("")]
    public string FirewallHost {
      get { 
-       return nsoftware.core.Interop.StringValue.ToNativeString(this.obj.GetProxyHost()); 
+       return nsoftware.core.Interop.StringValue.ToNativeString(this.obj.GetFirewallHost()); 
      }
      set {
        try {
-         this.obj.SetProxyHost(nsoftware.core.Interop.StringValue.FromText(value));
+         this.obj.SetFirewallHost(nsoftware.core.Interop.StringValue.FromText(value));
        }
        catch(nsoftware.core.CoreException ex){ throw new IPWorksException(ex); }
      }
@@ -216,11 +216,11 @@ namespace nsoftware.IPWorks
    [DefaultValue("")]
    public string FirewallPassword {
      get { 
-       return nsoftware.core.Interop.StringValue.ToNativeString(this.obj.GetPassword()); 
+       return nsoftware.core.Interop.StringValue.ToNativeString(this.obj.GetFirewallPassword()); 
      }
      set {
        try {
-         this.obj.SetPassword(nsoftware.core.Interop.StringValue.FromText(value));
+         this.obj.SetFirewallPassword(nsoftware.core.Interop.StringValue.FromText(value));
        }
        catch(nsoftware.core.CoreException ex){ throw new IPWorksException(ex); }
      }
@@ -234,11 +234,11 @@ namespace nsoftware.IPWorks
    [DefaultValue(0)]
    public int FirewallPort {
      get { 
-       return this.obj.GetProxyPort(); 
+       return this.obj.GetFirewallPort(); 
      }
      set {
        try {
-         this.obj.SetProxyPort(value);
+         this.obj.SetFirewallPort(value);
        }
        catch(nsoftware.core.CoreException ex){ throw new IPWorksException(ex); }
      }
@@ -252,13 +252,13 @@ namespace nsoftware.IPWorks
    [DefaultValue(0)]
    public WhoisFirewallTypes FirewallType {
      get { 
-       return (WhoisFirewallTypes)this.obj.GetProxyType(); 
+       return (WhoisFirewallTypes)this.obj.GetFirewallType(); 
      }
      set {
        try {
          // The enum goes over as its integer value. Values outside the defined members are not
          // rejected by the cast.
-         this.obj.SetProxyType((int)value);
+         this.obj.SetFirewallType((int)value);
        }
        catch(nsoftware.core.CoreException ex){ throw new IPWorksException(ex); }
      }
@@ -272,11 +272,11 @@ namespace nsoftware.IPWorks
    [DefaultValue("")]
    public string FirewallUser {
      get { 
-       return nsoftware.core.Interop.StringValue.ToNativeString(this.obj.GetUserName()); 
+       return nsoftware.core.Interop.StringValue.ToNativeString(this.obj.GetFirewallUser()); 
      }
      set {
        try {
-         this.obj.SetUserName(nsoftware.core.Interop.StringValue.FromText(value));
+         this.obj.SetFirewallUser(nsoftware.core.Interop.StringValue.FromText(value));
        }
        catch(nsoftware.core.CoreException ex){ throw new IPWorksException(ex); }
      }
@@ -292,11 +292,11 @@ namespace nsoftware.IPWorks
    [DefaultValue("")]
    public string LocalHost {
      get { 
-       return nsoftware.core.Interop.StringValue.ToNativeString(this.obj.ReadString()); 
+       return nsoftware.core.Interop.StringValue.ToNativeString(this.obj.GetLocalHost()); 
      }
      set {
        try {
-         this.obj.SendString(nsoftware.core.Interop.StringValue.FromText(value));
+         this.obj.SetLocalHost(nsoftware.core.Interop.StringValue.FromText(value));
        }
        catch(nsoftware.core.CoreException ex){ throw new IPWorksException(ex); }
      }
@@ -326,7 +326,7 @@ namespace nsoftware.IPWorks
    [DefaultValue(null)]
    public object SocketHandle {
      get { 
-       return this.obj.Read(); 
+       return this.obj.GetSocketHandle(); 
      }
    }
 
@@ -363,7 +363,7 @@ namespace nsoftware.IPWorks
    public void DoEvents() 
    {
      try {
-       this.obj.ReportHalfProgress();
+       this.obj.DoEvents();
      }
      catch(nsoftware.core.CoreException ex){ throw new IPWorksException(ex); }
    }

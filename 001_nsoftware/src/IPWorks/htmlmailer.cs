@@ -265,11 +265,11 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 		// FirewallDataB and FirewallData read and write the same stored header bytes. Whichever is
 		// assigned last wins, and SetFirewallData writes that same storage too.
 		get {
-			return obj.GetExtraHeaders();
+			return obj.GetFirewallData();
 		}
 		set {
 			try {
-				((SocksClient)obj).SetExtraHeadersBytes(value);
+				((SocksClient)obj).SetFirewallData(value);
 			}
 			catch (nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
@@ -283,11 +283,11 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 			// The string view decodes the stored bytes with TextCodec on every read. Bytes set
 			// through FirewallDataB that do not decode cleanly come back as whatever TextCodec
 			// produces.
-			return TextCodec.DecodeText(obj.GetExtraHeaders());
+			return TextCodec.DecodeText(obj.GetFirewallData());
 		}
 		set {
 			try {
-				((SocksClient)obj).SetExtraHeadersBytes(nsoftware.core.Interop.TextCodec.EncodeText(value));
+				((SocksClient)obj).SetFirewallData(nsoftware.core.Interop.TextCodec.EncodeText(value));
 			}
 			catch (nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
@@ -300,7 +300,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 		// This is the buffer-range form of the FirewallData setter. Core failures are wrapped
 		// exactly as in the property setters.
 		try {
-			obj.SetExtraHeaders(value, offset, length);
+			obj.SetFirewallDataRange(value, offset, length);
 		}
 		catch (nsoftware.core.CoreException ex) {
 			throw new IPWorksException(ex);
@@ -310,11 +310,11 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	[System.ComponentModel.DefaultValueAttribute("")]
 	public string FirewallHost {
 		get {
-			return StringValue.ToNativeString(obj.GetProxyHost());
+			return StringValue.ToNativeString(obj.GetFirewallHost());
 		}
 		set {
 			try {
-				obj.SetProxyHost(nsoftware.core.Interop.StringValue.FromText(value));
+				obj.SetFirewallHost(nsoftware.core.Interop.StringValue.FromText(value));
 			}
 			catch (nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
@@ -325,11 +325,11 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	[System.ComponentModel.DefaultValueAttribute("")]
 	public string FirewallPassword {
 		get {
-			return StringValue.ToNativeString(obj.GetPassword());
+			return StringValue.ToNativeString(obj.GetFirewallPassword());
 		}
 		set {
 			try {
-				obj.SetPassword(nsoftware.core.Interop.StringValue.FromText(value));
+				obj.SetFirewallPassword(nsoftware.core.Interop.StringValue.FromText(value));
 			}
 			catch (nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
@@ -342,11 +342,11 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 		get {
 			// The default of 0 comes from the DefaultValue attribute above and is used by the
 			// designer.
-			return obj.GetProxyPort();
+			return obj.GetFirewallPort();
 		}
 		set {
 			try {
-				obj.SetProxyPort(value);
+				obj.SetFirewallPort(value);
 			}
 			catch (nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
@@ -358,11 +358,11 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	public HtmlmailerFirewallTypes FirewallType {
 		get {
 			// This is an unchecked int-to-enum cast, the same as Action.
-			return (HtmlmailerFirewallTypes)obj.GetProxyType();
+			return (HtmlmailerFirewallTypes)obj.GetFirewallType();
 		}
 		set {
 			try {
-				obj.SetProxyType((int)value);
+				obj.SetFirewallType((int)value);
 			}
 			catch (nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
@@ -373,11 +373,11 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	[System.ComponentModel.DefaultValueAttribute("")]
 	public string FirewallUser {
 		get {
-			return StringValue.ToNativeString(obj.GetUserName());
+			return StringValue.ToNativeString(obj.GetFirewallUser());
 		}
 		set {
 			try {
-				obj.SetUserName(nsoftware.core.Interop.StringValue.FromText(value));
+				obj.SetFirewallUser(nsoftware.core.Interop.StringValue.FromText(value));
 			}
 			catch (nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
@@ -506,11 +506,11 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	[System.ComponentModel.DefaultValueAttribute("")]
 	public string LocalHost {
 		get {
-			return StringValue.ToNativeString(obj.ReadString());
+			return StringValue.ToNativeString(obj.GetLocalHost());
 		}
 		set {
 			try {
-				obj.SendString(nsoftware.core.Interop.StringValue.FromText(value));
+				obj.SetLocalHost(nsoftware.core.Interop.StringValue.FromText(value));
 			}
 			catch (nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
@@ -677,7 +677,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 		get {
 			// This property is read-only and returns an untyped object, so callers must cast it to
 			// the expected handle type.
-			return obj.Read();
+			return obj.GetSocketHandle();
 		}
 	}
 	/// <include file="IPWorksCF.xml" path="docs/doc[@for='Htmlmailer.Subject']/*" />
@@ -716,7 +716,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 		try {
 			// Core errors raised while pumping are rethrown as IPWorksException, the same as for
 			// any other call.
-			obj.ReportHalfProgress();
+			obj.DoEvents();
 		}
 		catch (nsoftware.core.CoreException ex) {
 			throw new IPWorksException(ex);

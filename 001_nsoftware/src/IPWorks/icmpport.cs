@@ -410,7 +410,7 @@ public sealed partial class Icmpport : Component, DatagramCallbacks {
 		}
 		public void DoEvents() {
 					try {
-						obj.ReportHalfProgress();
+						obj.DoEvents();
 					}
 					catch(nsoftware.core.CoreException ex) {
 						throw new IPWorksException(ex);

@@ -294,22 +294,22 @@ namespace nsoftware.IPWorks {
 			// obj. The string form goes through TextCodec in both directions, so a value set as
 			// bytes and read as a string is decoded text.
 			get {
-				return obj.GetExtraHeaders();
+				return obj.GetFirewallData();
 			}
 			set {
 				try {
-					obj.SetExtraHeadersBytes(value);
+					obj.SetFirewallData(value);
 				}
 				catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 			}
 		}
 		public string FirewallData {
 			get {
-				return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetExtraHeaders());
+				return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetFirewallData());
 			}
 			set {
 				try {
-					obj.SetExtraHeadersBytes(nsoftware.core.Interop.TextCodec.EncodeText(value));
+					obj.SetFirewallData(nsoftware.core.Interop.TextCodec.EncodeText(value));
 				}
 				catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 			}
@@ -320,7 +320,7 @@ namespace nsoftware.IPWorks {
 		/// </summary>
 		public void SetFirewallData(byte[] value, int offset, int length) {
 			try {
-				obj.SetExtraHeaders(value, offset, length);
+				obj.SetFirewallDataRange(value, offset, length);
 			}
 			catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 		}
@@ -329,10 +329,10 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string FirewallHost {
-			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyHost()); }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFirewallHost()); }
 			set {
 				try {
-					obj.SetProxyHost(nsoftware.core.Interop.StringValue.FromText(value));
+					obj.SetFirewallHost(nsoftware.core.Interop.StringValue.FromText(value));
 				}
 				catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 			}
@@ -344,10 +344,10 @@ namespace nsoftware.IPWorks {
 		public string FirewallPassword {
 			// The firewall credentials use GetPassword and GetUserName, while Password and User
 			// below use the accessors ending in 5, so the two pairs are set on their own.
-			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword()); }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFirewallPassword()); }
 			set {
 				try {
-					obj.SetPassword(nsoftware.core.Interop.StringValue.FromText(value));
+					obj.SetFirewallPassword(nsoftware.core.Interop.StringValue.FromText(value));
 				}
 				catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 			}
@@ -357,10 +357,10 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute(0)]
 		public int FirewallPort {
-			get { int n=obj.GetProxyPort(); ; return n;}
+			get { int n=obj.GetFirewallPort(); ; return n;}
 			set {
 				try {
-					obj.SetProxyPort(value);
+					obj.SetFirewallPort(value);
 				}
 				catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 			}
@@ -370,10 +370,10 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute(PopFirewallTypes.fwNone)]
 		public PopFirewallTypes FirewallType {
-			get { return (PopFirewallTypes) obj.GetProxyType();}
+			get { return (PopFirewallTypes) obj.GetFirewallType();}
 			set {
 				try {
-					obj.SetProxyType((int) value);
+					obj.SetFirewallType((int) value);
 				}
 				catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 			}
@@ -383,10 +383,10 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string FirewallUser {
-			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName()); }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFirewallUser()); }
 			set {
 				try {
-					obj.SetUserName(nsoftware.core.Interop.StringValue.FromText(value));
+					obj.SetFirewallUser(nsoftware.core.Interop.StringValue.FromText(value));
 				}
 				catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 			}
@@ -417,10 +417,10 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string LocalHost {
-			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadString()); }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetLocalHost()); }
 			set {
 				try {
-					obj.SendString(nsoftware.core.Interop.StringValue.FromText(value));
+					obj.SetLocalHost(nsoftware.core.Interop.StringValue.FromText(value));
 				}
 				catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 			}
@@ -456,10 +456,10 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute(2048)]
 		public int MaxLineLength {
-			get { int n=obj.GetBufferSize(); ; return n;}
+			get { int n=obj.GetMaxLineLength(); ; return n;}
 			set {
 				try {
-					obj.SetBufferSize(value);
+					obj.SetMaxLineLength(value);
 				}
 				catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 			}
@@ -547,7 +547,7 @@ namespace nsoftware.IPWorks {
 		public object SocketHandle {
 			// Returns whatever obj.Read yields, typed as object so callers must cast it
 			// themselves. The designer default is null.
-			get { Object handle = obj.Read();; return handle; }
+			get { Object handle = obj.GetSocketHandle();; return handle; }
 		}
 
 		/// <summary>Timeout (in seconds) for calls to the component.</summary>
@@ -616,7 +616,7 @@ namespace nsoftware.IPWorks {
 		public void DoEvents() { 
 			try {
 				// Only wraps obj.ReportHalfProgress, with the usual exception wrapping.
-				obj.ReportHalfProgress();
+				obj.DoEvents();
 			}
 			catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 
@@ -865,13 +865,13 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute(true)]
 		public bool EnableStderr {
-			get { return obj.IsAutoPort();}
+			get { return obj.GetEnableStderr();}
 			// The setter casts obj to DatagramClient. A failed cast throws InvalidCastException,
 			// and the catch below only turns CoreException into IPWorksException, so that one
 			// reaches the caller as is.
 			set {
 				try {
-				((nsoftware.core.DatagramClient)obj).SetAutoPort(value);
+				((nsoftware.core.DatagramClient)obj).SetEnableStderr(value);
 				}
 				catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 			}
@@ -895,22 +895,22 @@ namespace nsoftware.IPWorks {
 		/// <summary>The firewall data.</summary>
 		public byte[] FirewallDataB {
 			get {
-				return obj.GetExtraHeaders();
+				return obj.GetFirewallData();
 			}
 			set {
 				try {
-					obj.SetExtraHeadersBytes(value);
+					obj.SetFirewallData(value);
 				}
 				catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 			}
 		}
 		public string FirewallData {
 			get {
-				return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetExtraHeaders());
+				return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetFirewallData());
 			}
 			set {
 				try {
-					obj.SetExtraHeadersBytes(nsoftware.core.Interop.TextCodec.EncodeText(value));
+					obj.SetFirewallData(nsoftware.core.Interop.TextCodec.EncodeText(value));
 				}
 				catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 			}
@@ -921,7 +921,7 @@ namespace nsoftware.IPWorks {
 		/// </summary>
 		public void SetFirewallData(byte[] value, int offset, int length) {
 			try {
-				obj.SetExtraHeaders(value, offset, length);
+				obj.SetFirewallDataRange(value, offset, length);
 			}
 			catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 		}
@@ -930,10 +930,10 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string FirewallHost {
-			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyHost()); }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFirewallHost()); }
 			set {
 				try {
-					obj.SetProxyHost(nsoftware.core.Interop.StringValue.FromText(value));
+					obj.SetFirewallHost(nsoftware.core.Interop.StringValue.FromText(value));
 				}
 				catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 			}
@@ -945,10 +945,10 @@ namespace nsoftware.IPWorks {
 		public string FirewallPassword {
 			// The firewall credentials use GetPassword and GetUserName, while Password and User
 			// use separate accessors, so the two pairs are set on their own.
-			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword()); }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFirewallPassword()); }
 			set {
 				try {
-					obj.SetPassword(nsoftware.core.Interop.StringValue.FromText(value));
+					obj.SetFirewallPassword(nsoftware.core.Interop.StringValue.FromText(value));
 				}
 				catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 			}
@@ -958,10 +958,10 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute(0)]
 		public int FirewallPort {
-			get { int n=obj.GetProxyPort(); ; return n;}
+			get { int n=obj.GetFirewallPort(); ; return n;}
 			set {
 				try {
-					obj.SetProxyPort(value);
+					obj.SetFirewallPort(value);
 				}
 				catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 			}
@@ -971,10 +971,10 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute(RcpFirewallTypes.fwNone)]
 		public RcpFirewallTypes FirewallType {
-			get { return (RcpFirewallTypes) obj.GetProxyType();}
+			get { return (RcpFirewallTypes) obj.GetFirewallType();}
 			set {
 				try {
-					obj.SetProxyType((int) value);
+					obj.SetFirewallType((int) value);
 				}
 				catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 			}
@@ -984,10 +984,10 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string FirewallUser {
-			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName()); }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFirewallUser()); }
 			set {
 				try {
-					obj.SetUserName(nsoftware.core.Interop.StringValue.FromText(value));
+					obj.SetFirewallUser(nsoftware.core.Interop.StringValue.FromText(value));
 				}
 				catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 			}
@@ -1010,10 +1010,10 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string LocalHost {
-			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadString()); }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetLocalHost()); }
 			set {
 				try {
-					obj.SendString(nsoftware.core.Interop.StringValue.FromText(value));
+					obj.SetLocalHost(nsoftware.core.Interop.StringValue.FromText(value));
 				}
 				catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 			}
@@ -1023,10 +1023,10 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute(0)]
 		public int LocalPort {
-			get { int n=obj.GetPendingCount(); ; return n;}
+			get { int n=obj.GetLocalPort(); ; return n;}
 			set {
 				try {
-					obj.SetLinger(value);
+					obj.SetLocalPort(value);
 				}
 				catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 			}
@@ -1036,10 +1036,10 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string Password {
-			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetLocalStatus()); }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword()); }
 			set {
 				try {
-					obj.SetLocalStatus(nsoftware.core.Interop.StringValue.FromText(value));
+					obj.SetPassword(nsoftware.core.Interop.StringValue.FromText(value));
 				}
 				catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 			}
@@ -1049,10 +1049,10 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute(RcpProtocols.protRexec)]
 		public RcpProtocols Protocol {
-			get { return (RcpProtocols) obj.GetMode();}
+			get { return (RcpProtocols) obj.GetProtocol();}
 			set {
 				try {
-					obj.SetMode((int) value);
+					obj.SetProtocol((int) value);
 				}
 				catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 			}
@@ -1065,7 +1065,7 @@ namespace nsoftware.IPWorks {
 			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetRemotePath()); }
 			set {
 				try {
-					obj.ExtractBody(nsoftware.core.Interop.StringValue.FromText(value));
+					obj.SetRemotePath(nsoftware.core.Interop.StringValue.FromText(value));
 				}
 				catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 			}
@@ -1103,17 +1103,17 @@ namespace nsoftware.IPWorks {
 		public object SocketHandle {
 			// Returns whatever obj.Read yields, typed as object so callers must cast it
 			// themselves.
-			get { Object handle = obj.Read();; return handle; }
+			get { Object handle = obj.GetSocketHandle();; return handle; }
 		}
 
 		/// <summary>The port where the sender is going to send all stderr.</summary>
 		
 		[System.ComponentModel.DefaultValueAttribute(0)]
 		public int StderrPort {
-			get { int n=obj.GetPort(); ; return n;}
+			get { int n=obj.GetStderrPort(); ; return n;}
 			set {
 				try {
-					obj.SetPort(value);
+					obj.SetStderrPort(value);
 				}
 				catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 			}
@@ -1136,10 +1136,10 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string User {
-			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetRemoteStatus()); }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUser()); }
 			set {
 				try {
-					obj.SetRemoteStatus(nsoftware.core.Interop.StringValue.FromText(value));
+					obj.SetUser(nsoftware.core.Interop.StringValue.FromText(value));
 				}
 				catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 			}
@@ -1148,7 +1148,7 @@ namespace nsoftware.IPWorks {
 		///<summary>Allows the underlying operating system to perform background processing.</summary>
 		public void DoEvents() { 
 			try {
-				obj.ReportHalfProgress();
+				obj.DoEvents();
 			}
 			catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 
@@ -1157,7 +1157,7 @@ namespace nsoftware.IPWorks {
 		///<summary>Downloads the file specified by <see cref="Nsoftware.IPWorks.Rcp.RemoteFile">RemoteFile</see> to <see cref="Nsoftware.IPWorks.Rcp.LocalFile">LocalFile</see>.</summary>
 		public void GetFile() { 
 			try {
-				obj.UploadFile();
+				obj.GetFile();
 			}
 			catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 
@@ -1177,7 +1177,7 @@ namespace nsoftware.IPWorks {
 		///<summary>Uploads the file specified by <see cref="Nsoftware.IPWorks.Rcp.LocalFile">LocalFile</see> to <see cref="Nsoftware.IPWorks.Rcp.RemoteFile">RemoteFile</see>.</summary>
 		public void PutFile() { 
 			try {
-				obj.DownloadFile();
+				obj.PutFile();
 			}
 			catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 

@@ -197,12 +197,12 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		/// </summary>
 		public byte[] FirewallDataB {
 			get  {
-					return obj.GetExtraHeaders();
+					return obj.GetFirewallData();
 				}
 			// The cast to SocksClient must succeed for the assignment to happen. An
 			// InvalidCastException is not a CoreException and would not be wrapped.
 			set {	try{
-					((nsoftware.core.SocksClient) obj).SetExtraHeadersBytes(value);
+					((nsoftware.core.SocksClient) obj).SetFirewallData(value);
 				}
 				catch (nsoftware.core.CoreException e) {
 					throw new IPWorksException (e);
@@ -215,10 +215,10 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 			get  {
 					// The bytes are decoded with TextCodec on every read, so text that does not
 					// round-trip through that codec may differ from what FirewallDataB holds.
-					return nsoftware.core.Interop.TextCodec.DecodeText((obj.GetExtraHeaders()));
+					return nsoftware.core.Interop.TextCodec.DecodeText((obj.GetFirewallData()));
 				}
 			set {	try{
-					((nsoftware.core.SocksClient) obj).SetExtraHeadersBytes(nsoftware.core.Interop.TextCodec.EncodeText(value));
+					((nsoftware.core.SocksClient) obj).SetFirewallData(nsoftware.core.Interop.TextCodec.EncodeText(value));
 				}
 				catch (nsoftware.core.CoreException e) {
 					throw new IPWorksException (e);
@@ -231,7 +231,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		/// of a larger buffer without copying it first. Bounds are left to the core call.
 		/// </summary>
 		public void SetFirewallData(byte[] value, int offset, int length) {			try{
-					obj.SetExtraHeaders (value, offset, length);
+					obj.SetFirewallDataRange (value, offset, length);
 				}
 				catch (nsoftware.core.CoreException e) {
 					throw new IPWorksException (e);
@@ -243,10 +243,10 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string FirewallHost {
 			get  {
-					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyHost());
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFirewallHost());
 				}
 			set {	try{
-					obj.SetProxyHost(nsoftware.core.Interop.StringValue.FromText(value));
+					obj.SetFirewallHost(nsoftware.core.Interop.StringValue.FromText(value));
 				}
 				catch (nsoftware.core.CoreException e) {
 					throw new IPWorksException (e);
@@ -258,10 +258,10 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string FirewallPassword {
 			get  {
-					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword());
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFirewallPassword());
 				}
 			set {	try{
-					obj.SetPassword(nsoftware.core.Interop.StringValue.FromText(value));
+					obj.SetFirewallPassword(nsoftware.core.Interop.StringValue.FromText(value));
 				}
 				catch (nsoftware.core.CoreException e) {
 					throw new IPWorksException (e);
@@ -273,10 +273,10 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue(0)]
 		public int FirewallPort {
 			get  {
-					return obj.GetProxyPort();
+					return obj.GetFirewallPort();
 				}
 			set {	try{
-					obj.SetProxyPort(value);
+					obj.SetFirewallPort(value);
 				}
 				catch (nsoftware.core.CoreException e) {
 					throw new IPWorksException (e);
@@ -288,12 +288,12 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue(0)]
 		public SoapFirewallTypes FirewallType {
 			get  {
-					return (SoapFirewallTypes)(obj.GetProxyType());
+					return (SoapFirewallTypes)(obj.GetFirewallType());
 				}
 			set {	try{
 					// The enum is cast straight to int with no range check here. Any undefined
 					// SoapFirewallTypes value reaches the core as its raw number.
-					obj.SetProxyType((int) value);
+					obj.SetFirewallType((int) value);
 				}
 				catch (nsoftware.core.CoreException e) {
 					throw new IPWorksException (e);
@@ -305,10 +305,10 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string FirewallUser {
 			get  {
-					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName());
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFirewallUser());
 				}
 			set {	try{
-					obj.SetUserName(nsoftware.core.Interop.StringValue.FromText(value));
+					obj.SetFirewallUser(nsoftware.core.Interop.StringValue.FromText(value));
 				}
 				catch (nsoftware.core.CoreException e) {
 					throw new IPWorksException (e);
@@ -350,10 +350,10 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string LocalHost {
 			get  {
-					return nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadString());
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetLocalHost());
 				}
 			set {	try{
-					obj.SendString(nsoftware.core.Interop.StringValue.FromText(value));
+					obj.SetLocalHost(nsoftware.core.Interop.StringValue.FromText(value));
 				}
 				catch (nsoftware.core.CoreException e) {
 					throw new IPWorksException (e);
@@ -579,7 +579,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue(null)]
 		public object SocketHandle {
 			get  {
-					return obj.Read();
+					return obj.GetSocketHandle();
 				}
 
 		}
@@ -864,7 +864,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		
 
 		public void DoEvents() {			try{
-					obj.ReportHalfProgress();
+					obj.DoEvents();
 				}
 				catch (nsoftware.core.CoreException e) {
 					throw new IPWorksException (e);

@@ -386,7 +386,7 @@ public sealed partial class Traceroute : System.ComponentModel.Component, nsoftw
 	/// </summary>
 	public void DoEvents() {
 		try {
-			obj.ReportHalfProgress();
+			obj.DoEvents();
 			return;
 		} catch (nsoftware.core.CoreException e) {
 			throw new IPWorksException(e);

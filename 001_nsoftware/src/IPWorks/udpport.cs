@@ -454,7 +454,7 @@ public sealed partial class Udpport : System.ComponentModel.Component, nsoftware
 	/// </summary>
 	public void DoEvents() {
 		try {
-			obj.ReportHalfProgress();
+			obj.DoEvents();
 			return;
 		} catch (nsoftware.core.CoreException e) {
 			throw new IPWorksException(e);

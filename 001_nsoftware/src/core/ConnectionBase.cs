@@ -58,11 +58,11 @@ namespace nsoftware.core
 		{
 			partialLine.Append(data);
 			// With no terminator, a block of BufferSize bytes counts as the line (an IMAP literal).
-			if (lineComplete || GetInitialData().Length == 0 && partialLine.Length() >= GetBufferSize())
+			if (lineComplete || GetEol().Length == 0 && partialLine.Length() >= GetMaxLineLength())
 			{
 				lines.Enqueue(MimeHeaderCodec.ToDefaultString(partialLine.ToArray()));
 				partialLine.Reset();
-				SetKeepAlive(false);
+				SetAcceptData(false);
 			}
 		}
 
@@ -138,9 +138,9 @@ namespace nsoftware.core
 						receivedData = (StringValue) lines.Dequeue();
 						return;
 					}
-					if (!GetKeepAlive())
+					if (!GetAcceptData())
 					{
-						SetKeepAlive(true);
+						SetAcceptData(true);
 						continue;
 					}
 					if (PendingError != null)
@@ -352,7 +352,7 @@ namespace nsoftware.core
 		/// <summary>The line end that splits the server's replies.</summary>
 		internal void SetLineTerminator(byte[] terminator)
 		{
-			SetInitialData(terminator);
+			SetEol(terminator);
 		}
 
 		/// <summary>User header text as it goes into a message: ending in one CRLF, or empty.</summary>

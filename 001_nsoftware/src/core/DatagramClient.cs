@@ -46,9 +46,9 @@ namespace nsoftware.core
 		internal StringValue GetDomain() { return domain; }
 		internal void SetDomain(StringValue value) { domain = value != null ? value : ComponentBase.EmptyBuffer; }
 
-		internal byte[] GetPayload() { return payload; }
-		internal void SetPayload(byte[] value) { payload = value != null ? value : ComponentBase.EmptyBytes; }
-		internal void SetPayloadRange(byte[] value, int offset, int length)
+		internal byte[] GetErrEol() { return payload; }
+		internal void SetErrEol(byte[] value) { payload = value != null ? value : ComponentBase.EmptyBytes; }
+		internal void SetErrEolRange(byte[] value, int offset, int length)
 		{
 			byte[] copy = new byte[length];
 			SystemHelper.CopyArray(value, offset, copy, 0, length);
@@ -56,19 +56,19 @@ namespace nsoftware.core
 		}
 
 		/// <summary>Stdin of the remote command.</summary>
-		internal void SendPayload(byte[] data) { WriteBytes(data); }
-		internal void SendPayloadRange(byte[] data, int offset, int length) { WriteRange(data, offset, length); }
+		internal void SendStdin(byte[] data) { WriteBytes(data); }
+		internal void SendStdinRange(byte[] data, int offset, int length) { WriteRange(data, offset, length); }
 
-		internal int GetPort() { return port; }
-		internal void SetPort(int value) { port = value; }
-		internal bool IsAutoPort() { return autoPort; }
-		internal void SetAutoPort(bool value) { autoPort = value; }
+		internal int GetStderrPort() { return port; }
+		internal void SetStderrPort(int value) { port = value; }
+		internal bool GetEnableStderr() { return autoPort; }
+		internal void SetEnableStderr(bool value) { autoPort = value; }
 
-		internal StringValue GetReply() { return reply; }
-		internal StringValue GetResultText() { return command; }
+		internal StringValue GetErrorMessage() { return reply; }
+		internal StringValue GetCommand() { return command; }
 
 		/// <summary>Sets the command and, when it is not empty, runs it until the server closes.</summary>
-		internal void StartScan(StringValue value)
+		internal void SetCommand(StringValue value)
 		{
 			command = value != null ? value : ComponentBase.EmptyBuffer;
 			if (command.Length() > 0)
@@ -78,9 +78,9 @@ namespace nsoftware.core
 			}
 		}
 
-		internal void StartTarget(StringValue value)
+		internal void Execute(StringValue value)
 		{
-			StartScan(value);
+			SetCommand(value);
 		}
 
 		/// <summary>rsh (and rcp over rsh) needs reserved local ports (512-1023).</summary>
@@ -104,10 +104,10 @@ namespace nsoftware.core
 			stderrBuffer.Reset();
 			streaming = false;
 			// A reply line of the last transfer may have left receiving paused (ConnectionBase).
-			SetKeepAlive(true);
+			SetAcceptData(true);
 			streamAfterStatus = wait;
-			savedTerminator = GetInitialData();
-			SetInitialData(NullTerminatorBytes);
+			savedTerminator = GetEol();
+			SetEol(NullTerminatorBytes);
 			statusPending = true;
 			try
 			{
@@ -154,7 +154,7 @@ namespace nsoftware.core
 				if (statusPending)
 				{
 					statusPending = false;
-					SetInitialData(savedTerminator);
+					SetEol(savedTerminator);
 					byte[] text = statusText.ToArray();
 					if (text.Length > 1)
 					{
@@ -189,7 +189,7 @@ namespace nsoftware.core
 				if (statusPending)
 				{
 					statusPending = false;
-					SetInitialData(savedTerminator);
+					SetEol(savedTerminator);
 				}
 				StopListener();
 				CloseStderr();
@@ -202,16 +202,16 @@ namespace nsoftware.core
 			if (chosenLocalPort)
 			{
 				chosenLocalPort = false;
-				SetLinger(0);
+				SetLocalPort(0);
 			}
-			if (!UsesReservedPorts() || GetPendingCount() != 0)
+			if (!UsesReservedPorts() || GetLocalPort() != 0)
 			{
 				RunReceiveLoop();
 				return;
 			}
 			for (int p = 1023; ; p--)
 			{
-				SetLinger(p);
+				SetLocalPort(p);
 				try
 				{
 					RunReceiveLoop();
@@ -222,7 +222,7 @@ namespace nsoftware.core
 				{
 					if (p <= 512 || e.GetCode() != (int)SocketError.AddressAlreadyInUse)
 					{
-						SetLinger(0);
+						SetLocalPort(0);
 						throw;
 					}
 				}
@@ -320,7 +320,7 @@ namespace nsoftware.core
 				{
 					statusPending = false;
 					streaming = streamAfterStatus;
-					SetInitialData(savedTerminator);
+					SetEol(savedTerminator);
 				}
 				else
 				{
@@ -375,7 +375,7 @@ namespace nsoftware.core
 		/// <summary>Gives stderr text to OnPayload by lines of the payload line end, like stdout.</summary>
 		private void SplitStderr()
 		{
-			int max = GetBufferSize();
+			int max = GetMaxLineLength();
 			for (;;)
 			{
 				int end = payload.Length > 0 ? stderrBuffer.IndexOf(payload) : -1;

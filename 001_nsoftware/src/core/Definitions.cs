@@ -727,7 +727,7 @@ namespace nsoftware.core
 		public void WriteBytesRange(byte[] p, int pos, int len)
 		{
 			ResetTicks();
-			System.Net.Sockets.Socket s = Read() as System.Net.Sockets.Socket;
+			System.Net.Sockets.Socket s = GetSocketHandle() as System.Net.Sockets.Socket;
 			if (s == null)
 			{
 				throw new CoreException(0x475);

@@ -78,8 +78,8 @@ namespace nsoftware.core {
 			}
             IsTunnelled = owner_ is MessageSource;
 			try {
-				this.SetSendTimeout(20000);
-				this.SetBufferSize(20000);
+				this.SetInBufferSize(20000);
+				this.SetMaxLineLength(20000);
 			} catch (CoreException) {}
 			codec.EncodingKind = ContentCodec.EncodingBase64;
 			this.ResetProperties();
@@ -148,7 +148,7 @@ namespace nsoftware.core {
 		}
 
 		private void OpenConnection() {
-			base.SetInitialData(ComponentBase.CrLfPattern);
+			base.SetEol(ComponentBase.CrLfPattern);
 			if (host.Length() == 0) {
 				throw new CoreException(152);
 			}
@@ -193,7 +193,7 @@ namespace nsoftware.core {
 			}
 			try {
 				ThreadLockHelper.AcquireLock(LockObject);
-                try { receivedData = null; base.SetKeepAlive(true); } finally { ThreadLockHelper.ReleaseLock(LockObject); }
+                try { receivedData = null; base.SetAcceptData(true); } finally { ThreadLockHelper.ReleaseLock(LockObject); }
 				this.SendData(request.ToArray());
 				if (datasize > 0) {
 					fileOffset = 0;
@@ -264,7 +264,7 @@ namespace nsoftware.core {
 			case StateStatusLine:
 				base.NotifyData(data, final_);
 				parseState = StateHeaders;
-				base.SetKeepAlive(true);
+				base.SetAcceptData(true);
 				break;
 			case StateHeaders:
 				if (data.Length > 0) {
@@ -339,7 +339,7 @@ namespace nsoftware.core {
 						}
 						this.NotifyStatusCode(1);
 					}
-					base.SetInitialData(ComponentBase.EmptyBytes);
+					base.SetEol(ComponentBase.EmptyBytes);
 				}
 				break;
 			case StateBody:
@@ -611,7 +611,7 @@ namespace nsoftware.core {
 				proxyUser = value;
 			}
 			proxyAuthorization = this.BuildBasicAuth(proxyUser, proxyPassword);
-			this.SetUserName(proxyUser);
+			this.SetFirewallUser(proxyUser);
 		}
 
 		public StringValue GetProxyPassword() { return proxyPassword; }
@@ -623,7 +623,7 @@ namespace nsoftware.core {
 				proxyPassword = value;
 			}
 			proxyAuthorization = this.BuildBasicAuth(proxyUser, proxyPassword);
-			this.SetPassword(proxyPassword);
+			this.SetFirewallPassword(proxyPassword);
 		}
 
 		public StringValue GetProxyAuth() { return proxyAuthorization; }

@@ -51,10 +51,10 @@ namespace nsoftware.core {
 
     public ImapClient(object owner, object settings) : base(owner, settings) {
       this.Listener = (owner is IImapEvents)?(IImapEvents)owner:null;
-      base.SetInitialData(ComponentBase.CrLfPattern);
+      base.SetEol(ComponentBase.CrLfPattern);
       try {
-        this.SetSendTimeout(20000);
-        this.SetBufferSize(20000);
+        this.SetInBufferSize(20000);
+        this.SetMaxLineLength(20000);
         this.SetDestinationPort((owner is MessageSource)?ImapsPort:ImapPort);
       }
       catch (CoreException) {
@@ -595,13 +595,13 @@ namespace nsoftware.core {
           if (length < 0) {
             throw new CoreException(311, receivedData);
           }
-          int bufferSize = this.GetBufferSize();
-          this.SetBufferSize(length);
-          base.SetInitialData(ComponentBase.EmptyBytes);
+          int bufferSize = this.GetMaxLineLength();
+          this.SetMaxLineLength(length);
+          base.SetEol(ComponentBase.EmptyBytes);
           this.WaitForResponse();
           builder.Append(StringValue.ToNativeString(receivedData));
-          base.SetInitialData(ComponentBase.CrLfPattern);
-          this.SetBufferSize(bufferSize);
+          base.SetEol(ComponentBase.CrLfPattern);
+          this.SetMaxLineLength(bufferSize);
           this.WaitForResponse();
           builder.Append(StringValue.ToNativeString(receivedData));
         }

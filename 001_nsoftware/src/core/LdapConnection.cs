@@ -114,8 +114,8 @@ namespace nsoftware.core
 
 		public new void SetKeepAlive(bool value)
 		{
-			base.SetKeepAlive(value);
-			if (GetKeepAlive())
+			base.SetAcceptData(value);
+			if (GetAcceptData())
 			{ NotifyData(ComponentBase.EmptyBytes, false); }
 		}
 
@@ -181,7 +181,7 @@ namespace nsoftware.core
 							{
 								// The keep-alive flag is restored after the receive loop. Setting
 								// it true also replays buffered replies through NotifyData.
-								keepAlive = GetKeepAlive();
+								keepAlive = GetAcceptData();
 								RunMessageLoop();
 								SetKeepAlive(keepAlive);
 							}
@@ -924,7 +924,7 @@ namespace nsoftware.core
 			{
 				while (responseBuffer.IsComplete())
 				{
-					if (!GetKeepAlive())
+					if (!GetAcceptData())
 					{
 						return; // disconnected by client during event
 					}

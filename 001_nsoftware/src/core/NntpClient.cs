@@ -94,8 +94,8 @@ class NntpClient : ConnectionBase {
 
         try
         {
-            SetSendTimeout(5000);
-            SetBufferSize(5000);
+            SetInBufferSize(5000);
+            SetMaxLineLength(5000);
             // The default port is 563 when the sink is a MessageSource, and 119 otherwise. Setup
             // errors here are ignored.
             SetDestinationPort(sink is MessageSource ? DefaultSecurePort : DefaultPort);
@@ -103,7 +103,7 @@ class NntpClient : ConnectionBase {
         catch (CoreException)
         { }
 
-        base.SetInitialData(ComponentBase.CrLfPattern);
+        base.SetEol(ComponentBase.CrLfPattern);
         ResetFields();
     }
 
@@ -273,7 +273,7 @@ class NntpClient : ConnectionBase {
         receiveState = aState;
         transferredBytes = 0;
         lineBuffer.Reset();
-        SetKeepAlive(true);
+        SetAcceptData(true);
         ThreadLockHelper.AcquireLock(LockObject);
         try
         {
@@ -293,7 +293,7 @@ class NntpClient : ConnectionBase {
             ThreadLockHelper.ReleaseLock(LockObject);
         }
 
-        SetKeepAlive(false);
+        SetAcceptData(false);
     }
 
     private void ResetFields()

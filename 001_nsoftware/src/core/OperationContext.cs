@@ -61,7 +61,7 @@ namespace nsoftware.core {
 			return false;
 		}
 		
-		public void ReportHalfProgress()
+		public void DoEvents()
 		{
 			nsoftware.core.Interop.ThreadLockHelper.AcquireLock(LockObject);
 			try

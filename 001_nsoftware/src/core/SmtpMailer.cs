@@ -55,10 +55,10 @@ namespace nsoftware.core
 			{
 				events = (IProtocolEvents) owner;
 			}
-			base.SetInitialData(ComponentBase.CrLfPattern);
+			base.SetEol(ComponentBase.CrLfPattern);
 			try
 			{
-				SetReceiveTimeout(5000);
+				SetOutBufferSize(5000);
                 SetDestinationPort(owner is MessageSource ? SecurePort : DefaultPort);
 			}
 			catch (CoreException)

@@ -146,7 +146,7 @@ namespace nsoftware.core
         /// <summary>
         /// Returns the socket handle only while Connected, and null otherwise.
         /// </summary>
-        public object Read()
+        public object GetSocketHandle()
         {
             ThreadLockHelper.AcquireLock(LockObject);
             try
@@ -195,10 +195,10 @@ namespace nsoftware.core
             this.WriteBytes(data);
         }
 
-        public StringValue GetProxyHost() => 
+        public StringValue GetFirewallHost() => 
             this.proxyHost;
 
-        public void SetProxyHost(StringValue value)
+        public void SetFirewallHost(StringValue value)
         {
             ThreadLockHelper.AcquireLock(LockObject);
             try
@@ -217,10 +217,10 @@ namespace nsoftware.core
             }
         }
 
-        public int GetProxyPort() => 
+        public int GetFirewallPort() => 
             this.proxyPort;
 
-        public void SetProxyPort(int value)
+        public void SetFirewallPort(int value)
         {
             ThreadLockHelper.AcquireLock(LockObject);
             try
@@ -237,10 +237,10 @@ namespace nsoftware.core
             }
         }
 
-        public int GetProxyType() => 
+        public int GetFirewallType() => 
             this.proxyType;
 
-        public void SetProxyType(int value)
+        public void SetFirewallType(int value)
         {
             ThreadLockHelper.AcquireLock(LockObject);
             try
@@ -288,10 +288,10 @@ namespace nsoftware.core
             }
         }
 
-        public StringValue GetUserName() => 
+        public StringValue GetFirewallUser() => 
             this.userName;
 
-        public void SetUserName(StringValue value)
+        public void SetFirewallUser(StringValue value)
         {
             ThreadLockHelper.AcquireLock(LockObject);
             try
@@ -309,10 +309,10 @@ namespace nsoftware.core
             }
         }
 
-        public StringValue GetPassword() => 
+        public StringValue GetFirewallPassword() => 
             this.password;
 
-        public void SetPassword(StringValue value)
+        public void SetFirewallPassword(StringValue value)
         {
             ThreadLockHelper.AcquireLock(LockObject);
             try
@@ -350,13 +350,13 @@ namespace nsoftware.core
             }
         }
 
-        public byte[] GetExtraHeaders() => 
+        public byte[] GetFirewallData() => 
             this.extraHeaders;
 
         /// <summary>
         /// The range is copied. Null clears the extra headers.
         /// </summary>
-        public void SetExtraHeaders(byte[] data, int offset, int count)
+        public void SetFirewallDataRange(byte[] data, int offset, int count)
         {
             ThreadLockHelper.AcquireLock(LockObject);
             try
@@ -381,19 +381,19 @@ namespace nsoftware.core
             }
         }
 
-        public void SetExtraHeadersBytes(byte[] data)
+        public void SetFirewallData(byte[] data)
         {
             if (data == null)
             {
-                this.SetExtraHeaders(data, 0, 0);
+                this.SetFirewallDataRange(data, 0, 0);
             }
             else
             {
-                this.SetExtraHeaders(data, 0, data.Length);
+                this.SetFirewallDataRange(data, 0, data.Length);
             }
         }
 
-        public void SendString(StringValue value)
+        public void SetLocalHost(StringValue value)
         {
             ThreadLockHelper.AcquireLock(LockObject);
             try
@@ -406,10 +406,10 @@ namespace nsoftware.core
             }
         }
 
-        public StringValue ReadString() => 
+        public StringValue GetLocalHost() => 
             StringValue.FromText(this.socket.GetLocalAddress());
 
-        public void SetLinger(int value)
+        public void SetLocalPort(int value)
         {
             ThreadLockHelper.AcquireLock(LockObject);
             try
@@ -422,7 +422,7 @@ namespace nsoftware.core
             }
         }
 
-        public int GetPendingCount() => 
+        public int GetLocalPort() => 
             this.socket.GetLocalPort();
 
         public void SetDestinationHost(StringValue value)
@@ -564,7 +564,7 @@ namespace nsoftware.core
         public bool IsConnected() => 
             ((this.state == StateConnected) ? true : false);
 
-        public void SetKeepAlive(bool value)
+        public void SetAcceptData(bool value)
         {
             ThreadLockHelper.AcquireLock(LockObject);
             try
@@ -583,25 +583,25 @@ namespace nsoftware.core
             }
         }
 
-        public bool GetKeepAlive() => 
+        public bool GetAcceptData() => 
             this.keepAlive;
 
-        public void SetInitialData(byte[] data)
+        public void SetEol(byte[] data)
         {
             if (data == null)
             {
-                this.SetInitialDataRange(data, 0, 0);
+                this.SetEolRange(data, 0, 0);
             }
             else
             {
-                this.SetInitialDataRange(data, 0, data.Length);
+                this.SetEolRange(data, 0, data.Length);
             }
         }
 
         /// <summary>
         /// The range is copied, so the caller may reuse its array. Null clears the data.
         /// </summary>
-        public void SetInitialDataRange(byte[] data, int offset, int count)
+        public void SetEolRange(byte[] data, int offset, int count)
         {
             ThreadLockHelper.AcquireLock(LockObject);
             try
@@ -628,7 +628,7 @@ namespace nsoftware.core
             }
         }
 
-        public byte[] GetInitialData() => 
+        public byte[] GetEol() => 
             this.initialData;
 
         public void WriteBytes(byte[] data)
@@ -682,7 +682,7 @@ namespace nsoftware.core
         /// <summary>
         /// Reports 0 unless Connected.
         /// </summary>
-        public int GetAvailable()
+        public int GetBytesSent()
         {
             ThreadLockHelper.AcquireLock(LockObject);
             try
@@ -695,7 +695,7 @@ namespace nsoftware.core
             }
         }
 
-        public void SetBufferSize(int value)
+        public void SetMaxLineLength(int value)
         {
             ThreadLockHelper.AcquireLock(LockObject);
             try
@@ -714,10 +714,10 @@ namespace nsoftware.core
             }
         }
 
-        public int GetBufferSize() => 
+        public int GetMaxLineLength() => 
             this.bufferSize;
 
-        public void SetAutoRead(bool value)
+        public void SetLinger(bool value)
         {
             ThreadLockHelper.AcquireLock(LockObject);
             try
@@ -730,10 +730,10 @@ namespace nsoftware.core
             }
         }
 
-        public bool CanRead() => 
+        public bool GetLinger() => 
             this.socket.GetLinger();
 
-        public void SetNoDelay(bool value)
+        public void SetKeepAlive(bool value)
         {
             ThreadLockHelper.AcquireLock(LockObject);
             try
@@ -746,10 +746,10 @@ namespace nsoftware.core
             }
         }
 
-        public bool GetNoDelay() => 
+        public bool GetKeepAlive() => 
             this.socket.GetKeepAlive();
 
-        public void SetSendTimeout(int value)
+        public void SetInBufferSize(int value)
         {
             ThreadLockHelper.AcquireLock(LockObject);
             try
@@ -762,10 +762,10 @@ namespace nsoftware.core
             }
         }
 
-        public int GetSendTimeout() => 
+        public int GetInBufferSize() => 
             this.socket.GetReceiveBufferSize();
 
-        public void SetReceiveTimeout(int value)
+        public void SetOutBufferSize(int value)
         {
             ThreadLockHelper.AcquireLock(LockObject);
             try
@@ -778,7 +778,7 @@ namespace nsoftware.core
             }
         }
 
-        public int GetReceiveTimeout() => 
+        public int GetOutBufferSize() => 
             this.socket.GetSendBufferSize();
 
         public override void SetTimeout(int value)

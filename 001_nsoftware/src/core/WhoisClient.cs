@@ -26,7 +26,7 @@ namespace nsoftware.core
 		try {
 			// Setup errors in the constructor are ignored.
 			SetDestinationPort(WhoisPort);
-			this.SetInitialData(ComponentBase.LfByte);
+			this.SetEol(ComponentBase.LfByte);
 		}
 		catch (CoreException) { }
 	}

@@ -76,12 +76,12 @@ namespace nsoftware.core
 				this.pop3Events = (IPop3Events)owner;
 			}
 
-			this.SetInitialData(ComponentBase.CrLfPattern);
+			this.SetEol(ComponentBase.CrLfPattern);
 
 			try
 			{
-				this.SetSendTimeout(20000);
-				this.SetBufferSize(20000);
+				this.SetInBufferSize(20000);
+				this.SetMaxLineLength(20000);
 				SetDestinationPort(owner is MessageSource ? DefaultSslPort : DefaultPort);
 			}
 			catch (CoreException)
@@ -222,7 +222,7 @@ namespace nsoftware.core
 
 			receiveState = StateHeaders;
 			bytesRead = 0;
-			SetKeepAlive(true);
+			SetAcceptData(true);
 			ThreadLockHelper.AcquireLock(LockObject);
 			try
 			{
@@ -241,7 +241,7 @@ namespace nsoftware.core
 			{
 				ThreadLockHelper.ReleaseLock(LockObject);
 			}
-			SetKeepAlive(false);
+			SetAcceptData(false);
 		}
 
 		private void StatCore()
@@ -867,7 +867,7 @@ namespace nsoftware.core
 			}
 		}
 
-		public void UploadFile()
+		public void GetFile()
 		{
 			ExecuteAction(1);
 		}
@@ -877,7 +877,7 @@ namespace nsoftware.core
 			ExecuteAction(ActionNone);
 		}
 
-		public void DownloadFile()
+		public void PutFile()
 		{
 			ExecuteAction(2);
 		}
@@ -902,37 +902,37 @@ namespace nsoftware.core
 			return remotePath;
 		}
 
-		public void ExtractBody(StringValue value)
+		public void SetRemotePath(StringValue value)
 		{
 			remotePath = (value != null) ? value : ComponentBase.EmptyBuffer;
 		}
 
-		public StringValue GetRemoteStatus()
+		public StringValue GetUser()
 		{
 			return GetHostname();
 		}
 
-		public void SetRemoteStatus(StringValue value)
+		public void SetUser(StringValue value)
 		{
 			SetHostname(value);
 		}
 
-		public StringValue GetLocalStatus()
+		public StringValue GetPassword()
 		{
 			return GetDomain();
 		}
 
-		public void SetLocalStatus(StringValue value)
+		public void SetPassword(StringValue value)
 		{
 			SetDomain(value);
 		}
 
-		public int GetMode()
+		public int GetProtocol()
 		{
 			return mode;
 		}
 
-		public void SetMode(int value)
+		public void SetProtocol(int value)
 		{
 			switch (value)
 			{
@@ -992,7 +992,7 @@ namespace nsoftware.core
 					}
 
 					errorBuffer.Reset();
-					SetInitialData(ComponentBase.LfByte);
+					SetEol(ComponentBase.LfByte);
 					remaining = -1;
 
 					switch (action)
@@ -1029,9 +1029,9 @@ namespace nsoftware.core
 							{
 								throw new CoreException(304);
 							}
-							SetInitialData(ComponentBase.EmptyBytes);
+							SetEol(ComponentBase.EmptyBytes);
 							WriteBytes(DatagramClient.NullTerminatorBytes);
-							SetKeepAlive(true);
+							SetAcceptData(true);
 							RunBlockingLoop();
 						}
 						break;
@@ -1040,7 +1040,7 @@ namespace nsoftware.core
 							RunScan(StringValue.Concat(StringValue.FromText("rcp -t "), remotePath), false);
 							FileEntry file = new FileEntry(StringValue.ToNativeString(filePath));
 							size = (int)file.Length();
-							SetInitialData(DatagramClient.NullTerminatorBytes);
+							SetEol(DatagramClient.NullTerminatorBytes);
 							StringValue header = StringValue.Concat(StringValue.FromText("C"), permissions);
 							header = StringValue.Concat(header, StringValue.FromText(" "));
 							header = StringValue.Concat(header, StringValue.FromText(StringValue.ObjectToString(file.Length())));
@@ -1304,22 +1304,22 @@ namespace nsoftware.core
 			}
 		}
 
-		public StringValue GetCommandLine()
+		public StringValue GetRemoteUser()
 		{
 			return GetHostname();
 		}
 
-		public void ExtractBody(StringValue value)
+		public void SetRemoteUser(StringValue value)
 		{
 			SetHostname(value);
 		}
 
-		public StringValue GetDataLine()
+		public StringValue GetRemotePassword()
 		{
 			return GetDomain();
 		}
 
-		public void SetDataLine(StringValue value)
+		public void SetRemotePassword(StringValue value)
 		{
 			SetDomain(value);
 		}
@@ -1537,26 +1537,26 @@ namespace nsoftware.core
 			}
 		}
 
-		public StringValue GetDataLine()
+		public StringValue GetRemoteUser()
 		{
 			return GetDomain();
 		}
 
-		public void SetResponseLine(StringValue value)
+		public void SetRemoteUser(StringValue value)
 		{
-			if (GetResponseLine().Length() == 0)
+			if (GetLocalUser().Length() == 0)
 			{
-				ExtractBody(value);
+				SetLocalUser(value);
 			}
 			SetDomain(value);
 		}
 
-		public StringValue GetResponseLine()
+		public StringValue GetLocalUser()
 		{
 			return GetHostname();
 		}
 
-		public void ExtractBody(StringValue value)
+		public void SetLocalUser(StringValue value)
 		{
 			SetHostname(value);
 		}
