@@ -160,11 +160,11 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     [DefaultValue(0)]
     public int AttachmentCount {
       get {
-        return obj.GetPartCount();
+        return obj.GetAttachmentCount();
       }
       set {
         try {
-          obj.SetPartLimit(value);
+          obj.SetAttachmentCount(value);
         }
         catch (nsoftware.core.CoreException e) {
           throw new IPWorksException(e);
@@ -430,7 +430,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     [DefaultValue(25)]
     public int MailPort {
       get {
-        return obj.GetResponseCode();
+        return obj.GetMailPort();
       }
       set {
         try {
@@ -448,11 +448,11 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     [DefaultValue("")]
     public string MailServer {
       get {
-        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetMessageText());
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetMailServer());
       }
       set {
         try {
-          obj.SendLine2(nsoftware.core.Interop.StringValue.FromText(value));
+          obj.SetMailServer(nsoftware.core.Interop.StringValue.FromText(value));
         }
         catch (nsoftware.core.CoreException e) {
           throw new IPWorksException(e);
@@ -619,7 +619,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
     public void AddAttachment(string fileName) {
       try {
         // Only the file name is handed over; this method does not open or read the file.
-        obj.ExtractBody(nsoftware.core.Interop.StringValue.FromText(fileName));
+        obj.AddAttachment(nsoftware.core.Interop.StringValue.FromText(fileName));
       }
       catch (nsoftware.core.CoreException e) {
         throw new IPWorksException(e);
@@ -637,7 +637,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
 
     public void Interrupt() {
       try {
-        obj.Reset();
+        obj.Interrupt();
       }
       catch (nsoftware.core.CoreException e) {
         throw new IPWorksException(e);
@@ -668,7 +668,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
       public string this[int index] {
         get {
           try {
-            return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPart(index + 1));
+            return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetAttachment(index + 1));
           }
           catch (nsoftware.core.CoreException e) {
             throw new IPWorksException(e);
@@ -676,7 +676,7 @@ public sealed partial class Filemailer : System.ComponentModel.Component, nsoftw
         }
         set {
           try {
-            obj.SetPartValue(index + 1, nsoftware.core.Interop.StringValue.FromText(value));
+            obj.SetAttachment(index + 1, nsoftware.core.Interop.StringValue.FromText(value));
           }
           catch (nsoftware.core.CoreException e) {
             throw new IPWorksException(e);

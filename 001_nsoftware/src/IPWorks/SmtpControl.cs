@@ -474,11 +474,11 @@ namespace nsoftware.IPWorks {
         public string Hello {
             get {
                 // Hello is backed by obj.LocalHost, not by the LocalHost property further down.
-                return StringValue.ToNativeString(obj.LocalHost());
+                return StringValue.ToNativeString(obj.GetHello());
             }
             set {
                 try {
-                    obj.LocalHost(StringValue.FromText(value));
+                    obj.SetHello(StringValue.FromText(value));
                 } catch (CoreException e) {
                     throw new IPWorksException(e);
                 }
@@ -513,7 +513,7 @@ namespace nsoftware.IPWorks {
         [System.ComponentModel.DefaultValue(25)]
         public int MailPort {
             get {
-                return obj.GetResponseCode();
+                return obj.GetMailPort();
             }
             set {
                 try {
@@ -528,11 +528,11 @@ namespace nsoftware.IPWorks {
         [System.ComponentModel.DefaultValue("")]
         public string MailServer {
             get {
-                return StringValue.ToNativeString(obj.GetMessageText());
+                return StringValue.ToNativeString(obj.GetMailServer());
             }
             set {
                 try {
-                    obj.SendLine2(StringValue.FromText(value));
+                    obj.SetMailServer(StringValue.FromText(value));
                 } catch (CoreException e) {
                     throw new IPWorksException(e);
                 }
@@ -743,7 +743,7 @@ namespace nsoftware.IPWorks {
         public void Interrupt() {
             try {
                 // Interrupt delegates to obj.Reset.
-                obj.Reset();
+                obj.Interrupt();
             } catch (CoreException e) {
                 throw new IPWorksException(e);
             }
@@ -782,7 +782,7 @@ namespace nsoftware.IPWorks {
         /// <include file='DocTags.xml' path='DocTags/method[@name="M:Smtp.SendToTerminalOnly"]/section[@name="doc"]/*' />
         public void SendToTerminalOnly() {
             try {
-                obj.SendMessage();
+                obj.SendToTerminal();
             } catch (CoreException e) {
                 throw new IPWorksException(e);
             }

@@ -403,11 +403,11 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	[System.ComponentModel.DefaultValueAttribute(0)]
 	public int ImageCount {
 		get {
-			return obj.GetAttachmentCount();
+			return obj.GetImageCount();
 		}
 		set {
 			try {
-				obj.RemoveAttachment(value);
+				obj.SetImageCount(value);
 			}
 			catch (nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
@@ -467,7 +467,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 		public string this[int index] {
 			get {
 				try {
-					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetAttachment(index));
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetImage(index));
 				}
 				catch (nsoftware.core.CoreException ex) {
 					throw new IPWorksException(ex);
@@ -475,7 +475,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 			}
 			set {
 				try {
-					obj.SetAttachment(index, nsoftware.core.Interop.StringValue.FromText(value));
+					obj.SetImage(index, nsoftware.core.Interop.StringValue.FromText(value));
 				}
 				catch (nsoftware.core.CoreException ex) {
 					throw new IPWorksException(ex);
@@ -522,7 +522,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	public int MailPort {
 		// The default of 25 is the standard SMTP port.
 		get {
-			return obj.GetResponseCode();
+			return obj.GetMailPort();
 		}
 		set {
 			try {
@@ -537,11 +537,11 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	[System.ComponentModel.DefaultValueAttribute("")]
 	public string MailServer {
 		get {
-			return StringValue.ToNativeString(obj.GetMessageText());
+			return StringValue.ToNativeString(obj.GetMailServer());
 		}
 		set {
 			try {
-				obj.SendLine2(nsoftware.core.Interop.StringValue.FromText(value));
+				obj.SetMailServer(nsoftware.core.Interop.StringValue.FromText(value));
 			}
 			catch (nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
@@ -630,11 +630,11 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	public bool ParseHTML {
 		// The default is true.
 		get {
-			return obj.IsTagWriterEnabled();
+			return obj.GetParseHtml();
 		}
 		set {
 			try {
-				obj.SetTagWriterEnabled(value);
+				obj.SetParseHtml(value);
 			}
 			catch (nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
@@ -726,7 +726,7 @@ public sealed partial class Htmlmailer : System.ComponentModel.Component
 	/// <include file="IPWorksCF.xml" path="docs/doc[@for='Htmlmailer.Interrupt']/*" />
 	public void Interrupt() {
 		try {
-			obj.Reset();
+			obj.Interrupt();
 		}
 		catch (nsoftware.core.CoreException ex) {
 			throw new IPWorksException(ex);

@@ -430,10 +430,10 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute(110)]
 		public int MailPort {
-			get { int n=obj.GetStatusCode(); ; return n;}
+			get { int n=obj.GetMailPort(); ; return n;}
 			set {
 				try {
-					obj.SetTimeout2(value);
+					obj.SetMailPort(value);
 				}
 				catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 			}
@@ -443,10 +443,10 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string MailServer {
-			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetResponseText()); }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetMailServer()); }
 			set {
 				try {
-					obj.WriteText(nsoftware.core.Interop.StringValue.FromText(value));
+					obj.SetMailServer(nsoftware.core.Interop.StringValue.FromText(value));
 				}
 				catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 			}
@@ -491,7 +491,7 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string MessageHeaders {
-			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetMessageText()); }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetMessageHeaders()); }
 		}
 
 		/// <summary><para>The number of the message to be retrieved.</para></summary>
@@ -511,14 +511,14 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute(0)]
 		public int MessageSize {
-			get { int n=obj.GetListSize(); ; return n;}
+			get { int n=obj.GetMessageSize(); ; return n;}
 		}
 
 		/// <summary>The full text of the message (including headers).</summary>
 		
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string MessageText {
-			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetMessageAsText()); }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetMessageText()); }
 		}
 
 		/// <summary><para>The UID of the message.</para></summary>
@@ -532,10 +532,10 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string Password {
-			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword5()); }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword()); }
 			set {
 				try {
-					obj.SetPassword5(nsoftware.core.Interop.StringValue.FromText(value));
+					obj.SetPassword(nsoftware.core.Interop.StringValue.FromText(value));
 				}
 				catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 			}
@@ -574,10 +574,10 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string User {
-			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName5()); }
+			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUser()); }
 			set {
 				try {
-					obj.SetUserName5(nsoftware.core.Interop.StringValue.FromText(value));
+					obj.SetUser(nsoftware.core.Interop.StringValue.FromText(value));
 				}
 				catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
 			}

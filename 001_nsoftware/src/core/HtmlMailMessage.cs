@@ -33,7 +33,7 @@ internal class HtmlMailMessage : SmtpMailer {
     ExecuteCommand(StateBuild);
     }
 
-    public void Reset() {
+    public void Interrupt() {
     ExecuteCommand(StateReset);
     }
 
@@ -87,7 +87,7 @@ internal class HtmlMailMessage : SmtpMailer {
     
     // Part 0 holds the multipart/alternative section and parts 1..n hold the inline files, one per
     // list index.
-    m_tree_attachment.SetPartCount(1 + GetAttachmentCount());
+    m_tree_attachment.SetPartCount(1 + GetImageCount());
     m_tree_attachment.SetContentType(nsoftware.core.Interop.StringValue.FromText("multipart/related"));
     
     m_tree_attachment.SetPartBytes(0, m_tree_html.GetData());
@@ -95,8 +95,8 @@ internal class HtmlMailMessage : SmtpMailer {
     m_tree_attachment.SetPartHeader(0, m_tree_html.GetHeader());
     
     Interop.ByteBuilder buf = new Interop.ByteBuilder();
-    for (int i = 0; i < GetAttachmentCount(); i++) {
-    nsoftware.core.Interop.StringValue cur = GetAttachment(i);
+    for (int i = 0; i < GetImageCount(); i++) {
+    nsoftware.core.Interop.StringValue cur = GetImage(i);
     // A null entry is skipped, and its part gets no file or header.
     if (cur == null) {
     continue;
@@ -138,11 +138,11 @@ internal class HtmlMailMessage : SmtpMailer {
     }
     }
 
-    public int GetAttachmentCount() {
+    public int GetImageCount() {
     return mp_inlineFiles.Count();
     }
 
-    public void RemoveAttachment(int i) {
+    public void SetImageCount(int i) {
     // Both lists are cut to the same length, keeping file paths and IDs paired by index.
     mp_inlineFiles.SetCount(i);
     mp_inlineNames.SetCount(i);
@@ -162,7 +162,7 @@ internal class HtmlMailMessage : SmtpMailer {
     } catch (System.Exception) { throw new CoreException(301); }
     }
 
-    public nsoftware.core.Interop.StringValue GetAttachment(int i) {
+    public nsoftware.core.Interop.StringValue GetImage(int i) {
     nsoftware.core.Interop.StringValue ret_val;
     try {
     ret_val = (nsoftware.core.Interop.StringValue) (mp_inlineFiles.ItemAt(i));
@@ -170,7 +170,7 @@ internal class HtmlMailMessage : SmtpMailer {
     return ret_val;
     }
 
-    public void SetAttachment(int i, nsoftware.core.Interop.StringValue s) {
+    public void SetImage(int i, nsoftware.core.Interop.StringValue s) {
     try {
     mp_inlineFiles.SetAt(i, s);
     } catch (System.Exception) { throw new CoreException(301); }
@@ -210,11 +210,11 @@ internal class HtmlMailMessage : SmtpMailer {
     m_textbuf.Append(nsoftware.core.Interop.StringValue.ToNativeString(text)); }
     }
 
-    public bool IsTagWriterEnabled() {
+    public bool GetParseHtml() {
     return mp_inlineHTML;
     }
 
-    public void SetTagWriterEnabled(bool inlineHTML) {
+    public void SetParseHtml(bool inlineHTML) {
     mp_inlineHTML = inlineHTML;
     }
 

@@ -25,7 +25,7 @@ namespace nsoftware.core
 			try
 			{
 				// Starts with one part, the body, and no attachments.
-				SetPartLimit(0);
+				SetAttachmentCount(0);
 			}
 			catch (CoreException)
 			{
@@ -35,11 +35,11 @@ namespace nsoftware.core
 		/// Appends an attachment at the next index, e.g. with two attachments the new one becomes
 		/// part 3.
 		/// </summary>
-		public void ExtractBody(StringValue part)
+		public void AddAttachment(StringValue part)
 		{
-			int index = GetPartCount() + 1;
-			SetPartLimit(index);
-			SetPartValue(index, part);
+			int index = GetAttachmentCount() + 1;
+			SetAttachmentCount(index);
+			SetAttachment(index, part);
 		}
 		/// <summary>
 		/// Here 1 means send, not Connect as in SmtpMailer.
@@ -48,7 +48,7 @@ namespace nsoftware.core
 		{
 			ExecuteCommand(1);
 		}
-		public void Reset()
+		public void Interrupt()
 		{
 			ExecuteCommand(0);
 		}
@@ -91,7 +91,7 @@ namespace nsoftware.core
 					// With attachments, the full MIME body is written to a temp file and sent as
 					// secondary data. Its headers join the custom headers, and the text body
 					// becomes a short preamble.
-					if (GetPartCount() > 0)
+					if (GetAttachmentCount() > 0)
 					{
 						tempFile = FileEntry.CreateTempFile("ipw", "tmp");
 						message.SetData(MimeHeaderCodec.ToDefaultBytes(StringValue.FromText(tempFile.GetFullPath())));
@@ -176,22 +176,22 @@ namespace nsoftware.core
 		{
 			mimeHeaders = ConnectionBase.ExtractBody(value);
 		}
-		public int GetPartCount()
+		public int GetAttachmentCount()
 		{
 			// Excludes part 0, the body.
 			return message.GetPartCount() - 1;
 		}
-		public void SetPartLimit(int count)
+		public void SetAttachmentCount(int count)
 		{
 			// Keeps one slot above count for the body, so 2 gives 3 parts. A negative count leaves
 			// the body alone.
 			message.SetPartCount(count > - 1 ? count + 1 : 1);
 		}
-		public StringValue GetPart(int index)
+		public StringValue GetAttachment(int index)
 		{
 			return message.GetPartFilePath(index);
 		}
-		public void SetPartValue(int index, StringValue path)
+		public void SetAttachment(int index, StringValue path)
 		{
 			message.SetPartFilePath(index, path);
 		}

@@ -80,7 +80,7 @@ namespace nsoftware.core
 			ToAddresses(address);
 			ExecuteCommand(CommandExpand);
 		}
-		public void Reset()
+		public void Interrupt()
 		{
 			ExecuteCommand(CommandNone);
 		}
@@ -96,7 +96,7 @@ namespace nsoftware.core
 		{
 			ExecuteCommand(CommandSendAndMail);
 		}
-		public void SendMessage()
+		public void SendToTerminal()
 		{
 			ExecuteCommand(CommandSend);
 		}
@@ -584,11 +584,11 @@ namespace nsoftware.core
 		{
 			return password;
 		}
-		public StringValue GetMessageText()
+		public StringValue GetMailServer()
 		{
 			return GetDestinationHost();
 		}
-		public void SendLine2(StringValue host)
+		public void SetMailServer(StringValue host)
 		{
 			try
 			{
@@ -599,7 +599,7 @@ namespace nsoftware.core
 				throw ex;
 			}
 		}
-		public int GetResponseCode()
+		public int GetMailPort()
 		{
 			return GetDestinationPort();
 		}
@@ -720,11 +720,11 @@ namespace nsoftware.core
 			bodyText = value != null ? value : ComponentBase.EmptyBuffer;
 			bodyBytes = null;
 		}
-		public StringValue LocalHost()
+		public StringValue GetHello()
 		{
 			return localHost;
 		}
-		public void LocalHost(StringValue value)
+		public void SetHello(StringValue value)
 		{
 			localHost = value != null ? value : ComponentBase.EmptyBuffer;
 		}

@@ -393,42 +393,42 @@ namespace nsoftware.core
 			return currentAction;
 		}
 
-		public StringValue GetResponseText()
+		public StringValue GetMailServer()
 		{
 			return GetDestinationHost();
 		}
 
-		public void WriteText(StringValue value)
+		public void SetMailServer(StringValue value)
 		{
 			SetDestinationHost(value);
 		}
 
-		public int GetStatusCode()
+		public int GetMailPort()
 		{
 			return GetDestinationPort();
 		}
 
-		public void SetTimeout2(int value)
+		public void SetMailPort(int value)
 		{
 			SetDestinationPort(value);
 		}
 
-		public StringValue GetUserName5()
+		public StringValue GetUser()
 		{
 			return userName;
 		}
 
-		public void SetUserName5(StringValue value)
+		public void SetUser(StringValue value)
 		{
 			userName = (value != null) ? value : ComponentBase.EmptyBuffer;
 		}
 
-		public StringValue GetPassword5()
+		public StringValue GetPassword()
 		{
 			return password;
 		}
 
-		public void SetPassword5(StringValue value)
+		public void SetPassword(StringValue value)
 		{
 			password = (value != null) ? value : ComponentBase.EmptyBuffer;
 		}
@@ -499,7 +499,7 @@ namespace nsoftware.core
 			}
 		}
 
-		public int GetListSize()
+		public int GetMessageSize()
 		{
 			int retVal;
 			if (!IsConnected())
@@ -537,7 +537,7 @@ namespace nsoftware.core
 			Run(ActionCustomCommand);
 		}
 
-		public StringValue GetMessageText()
+		public StringValue GetMessageHeaders()
 		{
 			StringValue retVal;
 			ThreadLockHelper.AcquireLock(LockObject);
@@ -553,7 +553,7 @@ namespace nsoftware.core
 			return retVal;
 		}
 
-		public StringValue GetMessageAsText()
+		public StringValue GetMessageText()
 		{
 			StringValue retVal;
 			ThreadLockHelper.AcquireLock(LockObject);
@@ -590,7 +590,7 @@ namespace nsoftware.core
 
 		internal StringValue GetBodyText()
 		{
-			return GetMessageText();
+			return GetMessageHeaders();
 		}
 
 		internal void SetMessageBytes(byte[] data)
