@@ -97,7 +97,7 @@ namespace nsoftware
 			public void GetFile() {
 				RunOperation(OpGetFile);
 			}
-			public void Reset() {
+			public void Interrupt() {
 				RunOperation(OpReset);
 			}
 			public void ListNames() {
@@ -106,7 +106,7 @@ namespace nsoftware
 			public void ListDetails() {
 				RunOperation(OpListDetails);
 			}
-			public void Disconnect2() {
+			public void Logoff() {
 				RunOperation(OpDisconnect);
 			}
 			public void Connect() {
@@ -239,21 +239,21 @@ namespace nsoftware
 				}
 			}
 
-			public void SetUserName2(nsoftware.core.Interop.StringValue value) {
+			public void SetUser(nsoftware.core.Interop.StringValue value) {
 				userName = value != null ? value : nsoftware.core.ComponentBase.EmptyBuffer;
 			}
 
-			public nsoftware.core.Interop.StringValue GetUserName2() {
+			public nsoftware.core.Interop.StringValue GetUser() {
 				nsoftware.core.Interop.StringValue cl = userName;
 
 				return( cl );
 			}
 
-			public void SetPassword2(nsoftware.core.Interop.StringValue value) {
+			public void SetPassword(nsoftware.core.Interop.StringValue value) {
 				password = value != null ? value : nsoftware.core.ComponentBase.EmptyBuffer;
 			}
 
-			public nsoftware.core.Interop.StringValue GetPassword2() {
+			public nsoftware.core.Interop.StringValue GetPassword() {
 				nsoftware.core.Interop.StringValue cl = password;
 
 				return( cl );

@@ -504,11 +504,11 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 		get {
 			// This is the server logon password, stored apart from FirewallPassword and read by
 			// the core at logon.
-			return nsoftware.core.Interop.StringValue.ToNativeString( obj.GetPassword2() );
+			return nsoftware.core.Interop.StringValue.ToNativeString( obj.GetPassword() );
 		}
 		set {
 			try {
-				obj.SetPassword2( nsoftware.core.Interop.StringValue.FromText( value ) );
+				obj.SetPassword( nsoftware.core.Interop.StringValue.FromText( value ) );
 			}
 			catch ( nsoftware.core.CoreException e ) {
 				throw new IPWorksException( e );
@@ -705,11 +705,11 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 		get {
 			// User is sent together with Password through the "2" accessors, separately from the
 			// firewall credentials.
-			return nsoftware.core.Interop.StringValue.ToNativeString( obj.GetUserName2() );
+			return nsoftware.core.Interop.StringValue.ToNativeString( obj.GetUser() );
 		}
 		set {
 			try {
-				obj.SetUserName2( nsoftware.core.Interop.StringValue.FromText( value ) );
+				obj.SetUser( nsoftware.core.Interop.StringValue.FromText( value ) );
 			}
 			catch ( nsoftware.core.CoreException e ) {
 				throw new IPWorksException( e );
@@ -788,7 +788,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 	/// </summary>
 	public void Interrupt() {
 		try {
-			obj.Reset();
+			obj.Interrupt();
 		}
 		catch ( nsoftware.core.CoreException e ) {
 			throw new IPWorksException( e );
@@ -826,7 +826,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 		try {
 			// Logoff and Logon map to Disconnect2 and Connect; the firewall settings must be in
 			// place before Logon for them to take effect.
-			obj.Disconnect2();
+			obj.Logoff();
 		}
 		catch ( nsoftware.core.CoreException e ) {
 			throw new IPWorksException( e );

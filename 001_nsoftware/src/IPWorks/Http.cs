@@ -598,11 +598,11 @@ namespace nsoftware.IPWorks {
   [DefaultValue("")]
   public string OtherHeaders {
       get {
-        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetExtraHeaders2());
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetOtherHeaders());
       }
       set {
         try {
-          obj.SetExtraHeaders(nsoftware.core.Interop.StringValue.FromText(value));
+          obj.SetOtherHeaders(nsoftware.core.Interop.StringValue.FromText(value));
         }catch (nsoftware.core.CoreException ex) {
           throw new IPWorksException(ex);
         }
@@ -612,11 +612,11 @@ namespace nsoftware.IPWorks {
   [DefaultValue("")]
   public string Password {
       get {
-        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword3());
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword());
       }
       set {
         try {
-          obj.SetPassword3(nsoftware.core.Interop.StringValue.FromText(value));
+          obj.SetPassword(nsoftware.core.Interop.StringValue.FromText(value));
         }catch (nsoftware.core.CoreException ex) {
           throw new IPWorksException(ex);
         }
@@ -712,11 +712,11 @@ namespace nsoftware.IPWorks {
   [DefaultValue(80)]
   public int ProxyPort {
       get {
-        return obj.GetFullUrlPort();
+        return obj.GetProxyPort();
       }
       set {
         try {
-          obj.SetFullUrlPort(value);
+          obj.SetProxyPort(value);
         }catch (nsoftware.core.CoreException ex) {
           throw new IPWorksException(ex);
         }
@@ -726,11 +726,11 @@ namespace nsoftware.IPWorks {
   [DefaultValue("")]
   public string ProxyServer {
       get {
-        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFullUrl());
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyServer());
       }
       set {
         try {
-          obj.SetFullUrl(nsoftware.core.Interop.StringValue.FromText(value));
+          obj.SetProxyServer(nsoftware.core.Interop.StringValue.FromText(value));
         }catch (nsoftware.core.CoreException ex) {
           throw new IPWorksException(ex);
         }
@@ -827,7 +827,7 @@ namespace nsoftware.IPWorks {
   public string TransferredHeaders
   {
     get {
-      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetRequestText());
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetTransferredHeaders());
     }
   }
     
@@ -904,11 +904,11 @@ namespace nsoftware.IPWorks {
   [DefaultValue("")]
   public string User {
       get {
-        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName3());
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUser());
       }
       set {
         try {
-          obj.SetUserName3(nsoftware.core.Interop.StringValue.FromText(value));
+          obj.SetUser(nsoftware.core.Interop.StringValue.FromText(value));
         }catch (nsoftware.core.CoreException ex) {
           throw new IPWorksException(ex);
         }

@@ -627,12 +627,12 @@ namespace nsoftware.IPWorks
    [DefaultValue("")]
    public string OtherHeaders {
      get { 
-       return nsoftware.core.Interop.StringValue.ToNativeString(this.obj.GetExtraHeaders2()); 
+       return nsoftware.core.Interop.StringValue.ToNativeString(this.obj.GetOtherHeaders()); 
      }
      set {
        try {
          // One header line looks like "Accept-Language: en": name, colon, then value.
-         this.obj.SetExtraHeaders(nsoftware.core.Interop.StringValue.FromText(value));
+         this.obj.SetOtherHeaders(nsoftware.core.Interop.StringValue.FromText(value));
        }
        catch(nsoftware.core.CoreException ex){ throw new IPWorksException(ex); }
      }
@@ -648,11 +648,11 @@ namespace nsoftware.IPWorks
    [DefaultValue("")]
    public string Password {
      get { 
-       return nsoftware.core.Interop.StringValue.ToNativeString(this.obj.GetPassword3()); 
+       return nsoftware.core.Interop.StringValue.ToNativeString(this.obj.GetPassword()); 
      }
      set {
        try {
-         this.obj.SetPassword3(nsoftware.core.Interop.StringValue.FromText(value));
+         this.obj.SetPassword(nsoftware.core.Interop.StringValue.FromText(value));
        }
        catch(nsoftware.core.CoreException ex){ throw new IPWorksException(ex); }
      }
@@ -702,13 +702,13 @@ namespace nsoftware.IPWorks
    [DefaultValue(80)]
    public int ProxyPort {
      get { 
-       return this.obj.GetFullUrlPort(); 
+       return this.obj.GetProxyPort(); 
      }
      set {
        try {
          // Passed through with no range check in this wrapper. The attribute records 80 as the
          // designer default.
-         this.obj.SetFullUrlPort(value);
+         this.obj.SetProxyPort(value);
        }
        catch(nsoftware.core.CoreException ex){ throw new IPWorksException(ex); }
      }
@@ -724,11 +724,11 @@ namespace nsoftware.IPWorks
    [DefaultValue("")]
    public string ProxyServer {
      get { 
-       return nsoftware.core.Interop.StringValue.ToNativeString(this.obj.GetFullUrl()); 
+       return nsoftware.core.Interop.StringValue.ToNativeString(this.obj.GetProxyServer()); 
      }
      set {
        try {
-         this.obj.SetFullUrl(nsoftware.core.Interop.StringValue.FromText(value));
+         this.obj.SetProxyServer(nsoftware.core.Interop.StringValue.FromText(value));
        }
        catch(nsoftware.core.CoreException ex){ throw new IPWorksException(ex); }
      }
@@ -839,7 +839,7 @@ namespace nsoftware.IPWorks
    public string TransferredHeaders {
      get { 
        // All response headers come back as a single string, not split into fields.
-       return nsoftware.core.Interop.StringValue.ToNativeString(this.obj.GetRequestText()); 
+       return nsoftware.core.Interop.StringValue.ToNativeString(this.obj.GetTransferredHeaders()); 
      }
    }
 
@@ -871,11 +871,11 @@ namespace nsoftware.IPWorks
    [DefaultValue("")]
    public string User {
      get { 
-       return nsoftware.core.Interop.StringValue.ToNativeString(this.obj.GetUserName3()); 
+       return nsoftware.core.Interop.StringValue.ToNativeString(this.obj.GetUser()); 
      }
      set {
        try {
-         this.obj.SetUserName3(nsoftware.core.Interop.StringValue.FromText(value));
+         this.obj.SetUser(nsoftware.core.Interop.StringValue.FromText(value));
        }
        catch(nsoftware.core.CoreException ex){ throw new IPWorksException(ex); }
      }
@@ -997,7 +997,7 @@ namespace nsoftware.IPWorks
    public void UploadTo(string URL)
    {
      try {
-       this.obj.ExtractBody(nsoftware.core.Interop.StringValue.FromText(URL));
+       this.obj.UploadTo(nsoftware.core.Interop.StringValue.FromText(URL));
      }
      catch(nsoftware.core.CoreException ex){ throw new IPWorksException(ex); }
    }
@@ -1154,13 +1154,13 @@ namespace nsoftware.IPWorks
      public string this[int index] { 
        get { 
          try {
-           return nsoftware.core.Interop.StringValue.ToNativeString(this.obj.GetFileContents(index)); 
+           return nsoftware.core.Interop.StringValue.ToNativeString(this.obj.GetFileName(index)); 
          }
          catch(nsoftware.core.CoreException ex){ throw new IPWorksException(ex); }
        }
        set {
          try {
-           this.obj.SetFileContents(index, nsoftware.core.Interop.StringValue.FromText(value));
+           this.obj.SetFileName(index, nsoftware.core.Interop.StringValue.FromText(value));
          }
          catch(nsoftware.core.CoreException ex){ throw new IPWorksException(ex); }
        }
@@ -1182,13 +1182,13 @@ namespace nsoftware.IPWorks
      public string this[int index] { 
        get { 
          try {
-           return nsoftware.core.Interop.StringValue.ToNativeString(this.obj.GetFileName(index)); 
+           return nsoftware.core.Interop.StringValue.ToNativeString(this.obj.GetFileVarName(index)); 
          }
          catch(nsoftware.core.CoreException ex){ throw new IPWorksException(ex); }
        }
        set {
          try {
-           this.obj.SetFileName(index, nsoftware.core.Interop.StringValue.FromText(value));
+           this.obj.SetFileVarName(index, nsoftware.core.Interop.StringValue.FromText(value));
          }
          catch(nsoftware.core.CoreException ex){ throw new IPWorksException(ex); }
        }

@@ -320,10 +320,10 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue(0)]
 		public int Flags {
 			get  {
-					return obj.ReadNodeCount();
+					return obj.GetFlags();
 				}
 			set {	try{
-					obj.MoveToNode(value);
+					obj.SetFlags(value);
 				}
 				catch (nsoftware.core.CoreException e) {
 					throw new IPWorksException (e);
@@ -335,10 +335,10 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string OtherHeaders {
 			get  {
-					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetExtraHeaders2());
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetOtherHeaders());
 				}
 			set {	try{
-					obj.SetExtraHeaders(nsoftware.core.Interop.StringValue.FromText(value));
+					obj.SetOtherHeaders(nsoftware.core.Interop.StringValue.FromText(value));
 				}
 				catch (nsoftware.core.CoreException e) {
 					throw new IPWorksException (e);
@@ -395,10 +395,10 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue(1)]
 		public int NamespaceCount {
 			get  {
-					return obj.AttributeCount();
+					return obj.GetNamespaceCount();
 				}
 			set {	try{
-					obj.RemoveAttribute(value);
+					obj.SetNamespaceCount(value);
 				}
 				catch (nsoftware.core.CoreException e) {
 					throw new IPWorksException (e);
@@ -457,10 +457,10 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string Password {
 			get  {
-					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword3());
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword());
 				}
 			set {	try{
-					obj.SetPassword3(nsoftware.core.Interop.StringValue.FromText(value));
+					obj.SetPassword(nsoftware.core.Interop.StringValue.FromText(value));
 				}
 				catch (nsoftware.core.CoreException e) {
 					throw new IPWorksException (e);
@@ -494,10 +494,10 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue(80)]
 		public int ProxyPort {
 			get  {
-					return obj.GetFullUrlPort();
+					return obj.GetProxyPort();
 				}
 			set {	try{
-					obj.SetFullUrlPort(value);
+					obj.SetProxyPort(value);
 				}
 				catch (nsoftware.core.CoreException e) {
 					throw new IPWorksException (e);
@@ -509,10 +509,10 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string ProxyServer {
 			get  {
-					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFullUrl());
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetProxyServer());
 				}
 			set {	try{
-					obj.SetFullUrl(nsoftware.core.Interop.StringValue.FromText(value));
+					obj.SetProxyServer(nsoftware.core.Interop.StringValue.FromText(value));
 				}
 				catch (nsoftware.core.CoreException e) {
 					throw new IPWorksException (e);
@@ -551,7 +551,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 					return nsoftware.core.Interop.StringValue.ToNativeString(obj.Header());
 				}
 			set {	try{
-					obj.ExtractBody(nsoftware.core.Interop.StringValue.FromText(value));
+					obj.SetHeader(nsoftware.core.Interop.StringValue.FromText(value));
 				}
 				catch (nsoftware.core.CoreException e) {
 					throw new IPWorksException (e);
@@ -563,10 +563,10 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string SOAPPacket {
 			get  {
-					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetRequestText2());
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetSoapPacket());
 				}
 			set {	try{
-					obj.SetRequestText(nsoftware.core.Interop.StringValue.FromText(value));
+					obj.SetSoapPacket(nsoftware.core.Interop.StringValue.FromText(value));
 				}
 				catch (nsoftware.core.CoreException e) {
 					throw new IPWorksException (e);
@@ -627,10 +627,10 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string User {
 			get  {
-					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName3());
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUser());
 				}
 			set {	try{
-					obj.SetUserName3(nsoftware.core.Interop.StringValue.FromText(value));
+					obj.SetUser(nsoftware.core.Interop.StringValue.FromText(value));
 				}
 				catch (nsoftware.core.CoreException e) {
 					throw new IPWorksException (e);
@@ -657,10 +657,10 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue(0)]
 		public SoapValueFormats ValueFormat {
 			get  {
-					return (SoapValueFormats)(obj.SequenceNumber());
+					return (SoapValueFormats)(obj.GetValueFormat());
 				}
 			set {	try{
-					obj.SequenceNumber((int) value);
+					obj.SetValueFormat((int) value);
 				}
 				catch (nsoftware.core.CoreException e) {
 					throw new IPWorksException (e);
@@ -672,7 +672,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue(0)]
 		public int XAttrCount {
 			get  {
-					return obj.NodeDepth();
+					return obj.GetXAttrCount();
 				}
 
 		}
@@ -721,7 +721,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string XElement {
 			get  {
-					return nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadNodeText());
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetXElement());
 				}
 
 		}
@@ -730,7 +730,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string XNamespace {
 			get  {
-					return nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadNodeTail());
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetXNamespace());
 				}
 
 		}
@@ -739,7 +739,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		[DefaultValue("")]
 		public string XParent {
 			get  {
-					return nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadNodeData());
+					return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetXParent());
 				}
 
 		}
@@ -873,7 +873,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 
 		
 		public void EvalPacket() {			try{
-					obj.ReadFault();
+					obj.EvalPacket();
 				}
 				catch (nsoftware.core.CoreException e) {
 					throw new IPWorksException (e);
@@ -900,13 +900,13 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 			public string this[int index] {
 				
 				get { try{
-						return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetAttributeValue(index));
+						return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetNamespaceUri(index));
 					}
 					catch (nsoftware.core.CoreException e) {
 						throw new IPWorksException (e);
 					}}
 				set {	try{
-						obj.SetAttributeValue(index, nsoftware.core.Interop.StringValue.FromText(value));
+						obj.SetNamespaceUri(index, nsoftware.core.Interop.StringValue.FromText(value));
 					}
 					catch (nsoftware.core.CoreException e) {
 						throw new IPWorksException (e);
@@ -988,13 +988,13 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 			public string this[int index] {
 				
 				get { try{
-						return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetAttributeName(index));
+						return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetNamespacePrefix(index));
 					}
 					catch (nsoftware.core.CoreException e) {
 						throw new IPWorksException (e);
 					}}
 				set {	try{
-						obj.SetAttributeName(index, nsoftware.core.Interop.StringValue.FromText(value));
+						obj.SetNamespacePrefix(index, nsoftware.core.Interop.StringValue.FromText(value));
 					}
 					catch (nsoftware.core.CoreException e) {
 						throw new IPWorksException (e);
@@ -1005,7 +1005,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 		
 
 		public void Reset() {			try{
-					obj.EndMessage();
+					obj.Clear();
 				}
 				catch (nsoftware.core.CoreException e) {
 					throw new IPWorksException (e);
@@ -1022,7 +1022,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 			public string this[int index] {
 				
 				get { try{
-						return nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadNodeValue(index));
+						return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetXAttrName(index));
 					}
 					catch (nsoftware.core.CoreException e) {
 						throw new IPWorksException (e);
@@ -1038,7 +1038,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 			public string this[int index] {
 				
 				get { try{
-						return nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadNodeName(index));
+						return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetXAttrNamespace(index));
 					}
 					catch (nsoftware.core.CoreException e) {
 						throw new IPWorksException (e);
@@ -1054,7 +1054,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 			public string this[int index] {
 				
 				get { try{
-						return nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadNodeAttribute(index));
+						return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetXAttrPrefix(index));
 					}
 					catch (nsoftware.core.CoreException e) {
 						throw new IPWorksException (e);
@@ -1070,7 +1070,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 			public string this[int index] {
 				
 				get { try{
-						return nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadNodeChild(index));
+						return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetXAttrValue(index));
 					}
 					catch (nsoftware.core.CoreException e) {
 						throw new IPWorksException (e);
@@ -1082,7 +1082,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 
 
 		public void SendPacket() {			try{
-					obj.SendHeaders();
+					obj.SendPacket();
 				}
 				catch (nsoftware.core.CoreException e) {
 					throw new IPWorksException (e);
@@ -1091,7 +1091,7 @@ public sealed partial class Soap : Component, nsoftware.core.ISoapListener {
 
 		
 		public void SendRequest() {			try{
-					obj.StartMessage();
+					obj.SendRequest();
 				}
 				catch (nsoftware.core.CoreException e) {
 					throw new IPWorksException (e);

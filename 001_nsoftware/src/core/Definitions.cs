@@ -54,7 +54,7 @@ namespace nsoftware.core
 			BeginMethod(3);
 		}
 
-		public void ReadFault()
+		public void EvalPacket()
 		{
 			BeginMethod(5);
 		}
@@ -64,17 +64,17 @@ namespace nsoftware.core
 			BeginMethod(0);
 		}
 
-		public void EndMessage()
+		public void Clear()
 		{
 			BeginMethod(2);
 		}
 
-		public void SendHeaders()
+		public void SendPacket()
 		{
 			BeginMethod(4);
 		}
 
-		public void StartMessage()
+		public void SendRequest()
 		{
 			BeginMethod(1);
 		}
@@ -132,12 +132,12 @@ namespace nsoftware.core
 			}
 		}
 
-		public int AttributeCount()
+		public int GetNamespaceCount()
 		{
 			return attributeValues.Count();
 		}
 
-		public void RemoveAttribute(int count)
+		public void SetNamespaceCount(int count)
 		{
 			if (count < 0)
 			{
@@ -147,28 +147,28 @@ namespace nsoftware.core
 			attributeValues.SetCount(count);
 		}
 
-		public StringValue GetAttributeName(int index)
+		public StringValue GetNamespacePrefix(int index)
 		{
 			index--;
 			ValidateAttributeIndex(index);
 			return (StringValue)attributeNames.GetAt(index);
 		}
 
-		public void SetAttributeName(int index, StringValue value)
+		public void SetNamespacePrefix(int index, StringValue value)
 		{
 			index--;
 			ValidateAttributeIndex(index);
 			attributeNames.SetAt(value, index);
 		}
 
-		public StringValue GetAttributeValue(int index)
+		public StringValue GetNamespaceUri(int index)
 		{
 			index--;
 			ValidateAttributeIndex(index);
 			return (StringValue)attributeValues.GetAt(index);
 		}
 
-		public void SetAttributeValue(int index, StringValue value)
+		public void SetNamespaceUri(int index, StringValue value)
 		{
 			index--;
 			ValidateAttributeIndex(index);
@@ -263,64 +263,64 @@ namespace nsoftware.core
 			return header;
 		}
 
-		public void ExtractBody(StringValue newValue)
+		public void SetHeader(StringValue newValue)
 		{
 			header = newValue != null ? newValue : ComponentBase.EmptyBuffer;
 		}
 
-		public StringValue GetRequestText2()
+		public StringValue GetSoapPacket()
 		{
 			byte[] body = GetBody();
 			byte[] text = body.Length > 0 ? body : GetResponseBody();
 			return MimeHeaderCodec.ToUtf8String(text);
 		}
 
-		public void SetRequestText(StringValue newValue)
+		public void SetSoapPacket(StringValue newValue)
 		{
 			base.SetBody(newValue != null ? MimeHeaderCodec.ToUtf8Bytes(newValue) : ComponentBase.EmptyBytes);
 		}
 
-		public int SequenceNumber()
+		public int GetValueFormat()
 		{
 			return sequenceNumber;
 		}
 
-		public void SequenceNumber(int newValue)
+		public void SetValueFormat(int newValue)
 		{
 			sequenceNumber = newValue;
 		}
 
-		public int ReadNodeCount()
+		public int GetFlags()
 		{
 			return parser.GetErrorFlags();
 		}
 
-		public void MoveToNode(int value)
+		public void SetFlags(int value)
 		{
 			parser.SetErrorFlags(value);
 		}
 
-		public int NodeDepth()
+		public int GetXAttrCount()
 		{
 			return parser.GetAttributeCount();
 		}
 
-		public StringValue ReadNodeValue(int index)
+		public StringValue GetXAttrName(int index)
 		{
 			return parser.GetAttributeLocalName(index);
 		}
 
-		public StringValue ReadNodeName(int index)
+		public StringValue GetXAttrNamespace(int index)
 		{
 			return parser.GetAttributeNamespaceAt(index);
 		}
 
-		public StringValue ReadNodeAttribute(int index)
+		public StringValue GetXAttrPrefix(int index)
 		{
 			return parser.GetAttributePrefix(index);
 		}
 
-		public StringValue ReadNodeChild(int index)
+		public StringValue GetXAttrValue(int index)
 		{
 			return parser.GetAttributeValueAt(index);
 		}
@@ -330,17 +330,17 @@ namespace nsoftware.core
 			return parser.GetCurrentChildCount();
 		}
 
-		public StringValue ReadNodeText()
+		public StringValue GetXElement()
 		{
 			return parser.GetCurrentName();
 		}
 
-		public StringValue ReadNodeTail()
+		public StringValue GetXNamespace()
 		{
 			return parser.GetCurrentValue();
 		}
 
-		public StringValue ReadNodeData()
+		public StringValue GetXParent()
 		{
 			return parser.GetParentName();
 		}
@@ -402,7 +402,7 @@ namespace nsoftware.core
 				{
 				case 1:
 					BuildEnvelope();
-					SetExtraHeaders(StringValue.Concat(StringValue.FromText("SOAPAction: "), soapAction));
+					SetOtherHeaders(StringValue.Concat(StringValue.FromText("SOAPAction: "), soapAction));
 					base.BeginMethod(MethodPost);
 					base.SetBody(null);
 					ParseFault();
@@ -417,7 +417,7 @@ namespace nsoftware.core
 					BuildEnvelope();
 					break;
 				case 4:
-					SetExtraHeaders(StringValue.Concat(StringValue.FromText("SOAPAction: "), soapAction));
+					SetOtherHeaders(StringValue.Concat(StringValue.FromText("SOAPAction: "), soapAction));
 					base.BeginMethod(MethodPost);
 					base.SetBody(null);
 					break;

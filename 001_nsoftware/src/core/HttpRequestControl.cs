@@ -637,9 +637,9 @@ namespace nsoftware.core {
 		}
 
 		// Firewall
-		public StringValue GetFullUrl() { return proxyHost; }
+		public StringValue GetProxyServer() { return proxyHost; }
 
-		public void SetFullUrl(StringValue value) {
+		public void SetProxyServer(StringValue value) {
 			if (value == null) {
 				proxyHost = ComponentBase.EmptyBuffer;
 				return;
@@ -647,9 +647,9 @@ namespace nsoftware.core {
 			proxyHost = value;
 		}
 
-		public int GetFullUrlPort() { return proxyPort; }
+		public int GetProxyPort() { return proxyPort; }
 
-		public void SetFullUrlPort(int value) {
+		public void SetProxyPort(int value) {
 			proxyPort = value;
 		}
 
@@ -698,9 +698,9 @@ namespace nsoftware.core {
 			return retval_;
 		}
 
-		public StringValue GetUserName3() { return userName; }
+		public StringValue GetUser() { return userName; }
 
-		public void SetUserName3(StringValue value) {
+		public void SetUser(StringValue value) {
 			if (value == null) {
 				userName = ComponentBase.EmptyBuffer;
 			} else {
@@ -709,9 +709,9 @@ namespace nsoftware.core {
 			authorization = this.BuildBasicAuth(userName, password);
 		}
 
-		public StringValue GetPassword3() { return password; }
+		public StringValue GetPassword() { return password; }
 
-		public void SetPassword3(StringValue value) {
+		public void SetPassword(StringValue value) {
 			if (value == null) {
 				password = ComponentBase.EmptyBuffer;
 			} else {
@@ -791,9 +791,9 @@ namespace nsoftware.core {
 			pragma = value;
 		}
 
-		public StringValue GetExtraHeaders2() { return extraHeaders; }
+		public StringValue GetOtherHeaders() { return extraHeaders; }
 
-		public void SetExtraHeaders(StringValue value) {
+		public void SetOtherHeaders(StringValue value) {
 			extraHeaders = ConnectionBase.ExtractBody(value);
 		}
 
@@ -864,7 +864,7 @@ namespace nsoftware.core {
 
 		public byte[] GetResponseBody() { return responseBody.ToArray(); }
 
-		public StringValue GetRequestText() { return headerText.ToStringValue(); }
+		public StringValue GetTransferredHeaders() { return headerText.ToStringValue(); }
 
 		public override void NotifyConnectResult(CoreException e)  {
 			base.NotifyConnectResult(e);

@@ -36,8 +36,8 @@ namespace nsoftware.core
 		// lists have grown by one.
 		int i = this.GetFileCount() + 1;
 		this.ResizeFiles(i);
-		this.SetFileName(i, name);
-		this.SetFileContents(i, contents);
+		this.SetFileVarName(i, name);
+		this.SetFileName(i, contents);
 	}
 
 	public void AddField(StringValue name, StringValue value) {
@@ -59,7 +59,7 @@ namespace nsoftware.core
 		this.BeginMethod(StateActive);
 	}
 	
-	public void ExtractBody(StringValue url) {
+	public void UploadTo(StringValue url) {
 		this.SetRawUrl(url);
 		this.BeginMethod(StateActive);
 	}
@@ -100,7 +100,7 @@ namespace nsoftware.core
 		return fileNames.Length;
 	}
 
-	public void SetFileName(int index, StringValue value) {
+	public void SetFileVarName(int index, StringValue value) {
 		// The 1-based index is turned into a 0-based one before the check, so index 0 or count+1
 		// throws 158.
 		index--;
@@ -114,13 +114,13 @@ namespace nsoftware.core
 		}
 	}
 
-	public StringValue GetFileName(int index) {
+	public StringValue GetFileVarName(int index) {
 		index--;
 		this.CheckFileIndex(index);
 		return fileNames[index];
 	}
 
-	public void SetFileContents(int index, StringValue value) {
+	public void SetFileName(int index, StringValue value) {
 		index--;
 		ThreadLockHelper.AcquireLock(LockObject);
 		try {
@@ -132,7 +132,7 @@ namespace nsoftware.core
 		}
 	}
 
-	public StringValue GetFileContents(int index) {
+	public StringValue GetFileName(int index) {
 		index--;
 		this.CheckFileIndex(index);
 		return fileContents[index];
