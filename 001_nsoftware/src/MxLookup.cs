@@ -20,7 +20,7 @@ class MxLookup : UdpSocket {
         }
         try
         {
-            SetTimeout7(DnsPort);
+            SetDnsPort(DnsPort);
         }
         catch (CoreException e)
         {
@@ -32,12 +32,12 @@ class MxLookup : UdpSocket {
         SendQuery(domain);
     }
     
-    public int GetTimeout5()
+    public int GetDnsPort()
     {
         return GetRemotePort();
     }
     
-    public void SetTimeout7(int value)
+    public void SetDnsPort(int value)
     {
         SetRemotePort(value);
     }

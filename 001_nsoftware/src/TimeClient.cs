@@ -35,17 +35,17 @@ class TimeClient : UdpSocket {
         }
     }
     
-    public void StartContinuous()
+    public void GetAndSetTime()
     {
-        SetMode(ModeContinuous);
+        SetAction(ModeContinuous);
     }
     
-    public void StartSingle()
+    public void GetTime()
     {
-        SetMode(ModeSingle);
+        SetAction(ModeSingle);
     }
     
-    public int GetMode()
+    public int GetAction()
     {
         return mode;
     }
@@ -74,7 +74,7 @@ class TimeClient : UdpSocket {
         } } finally { Interop.ThreadLockHelper.ReleaseLock(LockObject);}
     }
     
-    public void SetMode(int value)
+    public void SetAction(int value)
     {
         Run(value);
     }
@@ -124,12 +124,12 @@ class TimeClient : UdpSocket {
         return utcText;
     }
     
-    public int GetTimeout3()
+    public int GetTimePort()
     {
         return GetRemotePort();
     }
     
-    public void SetTimeout5(int value)
+    public void SetTimePort(int value)
     {
         SetRemotePort(value);
     }

@@ -840,7 +840,7 @@ namespace nsoftware.IPWorks {
         [DefaultValue("")]
         public string MessageFrom {
             get {
-                return StringValue.ToNativeString(obj.DefaultValues());
+                return StringValue.ToNativeString(obj.GetMessageFrom());
             }
         }
 
@@ -1010,7 +1010,7 @@ namespace nsoftware.IPWorks {
         [DefaultValue(0)]
         public int RecentMessageCount {
             get {
-                return obj.TextCodec();
+                return obj.GetRecentMessageCount();
             }
         }
 

@@ -122,7 +122,7 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string HostAliases {
 			get {
-				return obj.GetEmptyValue();
+				return obj.GetHostAliases();
 			}
 		}
 
@@ -172,25 +172,25 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute(0)]
 		public int RequestId {
 			get {
-				return obj.GetNextSlot();
+				return obj.GetRequestId();
 			}
 		}
 
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string ServiceAliases {
 			get {
-				return obj.GetAlias();
+				return obj.GetServiceAliases();
 			}
 		}
 
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string ServiceName {
 			get {
-				return obj.GetScope();
+				return obj.GetServiceName();
 			}
 			set {
 				try {
-					obj.SetUnsupported(value);
+					obj.SetServiceName(value);
 				}
 				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
 			}
@@ -199,11 +199,11 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute(0)]
 		public int ServicePort {
 			get {
-				return obj.GetDefaultPort();
+				return obj.GetServicePort();
 			}
 			set {
 				try {
-					obj.SetUnsupported(value);
+					obj.SetServicePort(value);
 				}
 				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
 			}
@@ -212,11 +212,11 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string ServiceProtocol {
 			get {
-				return obj.GetDefaultName();
+				return obj.GetServiceProtocol();
 			}
 			set {
 				try {
-					obj.SetUnsupportedValue(value);
+					obj.SetServiceProtocol(value);
 				}
 				catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
 			}

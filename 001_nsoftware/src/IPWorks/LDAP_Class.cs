@@ -160,11 +160,11 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue(0)]
 	public int AbandonMessageId {
 		get {
-			return obj.GetMessageId();
+			return obj.GetAbandonMessageId();
 		}
 		set {
 			try {
-				obj.SetMessageId(value);
+				obj.SetAbandonMessageId(value);
 			} catch(nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
 			}
@@ -178,7 +178,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 		}
 		set {
 			try {
-				obj.SetKeepAlive(value);
+				obj.SetAcceptData(value);
 			} catch(nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
 			}
@@ -240,14 +240,14 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 		public LdapAttrModOps this[int index] {
 			get {
 				try {
-					return (LdapAttrModOps) obj.GetAttributeFlag(index);
+					return (LdapAttrModOps) obj.GetAttributeModOp(index);
 				} catch(nsoftware.core.CoreException ex) {
 					throw new IPWorksException(ex);
 				}
 			}
 			set {
 				try {
-					obj.SetAttributeFlag(index, (int) value);
+					obj.SetAttributeModOp(index, (int) value);
 				} catch(nsoftware.core.CoreException ex) {
 					throw new IPWorksException(ex);
 				}
@@ -572,11 +572,11 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue("")]
 	public string Password {
 		get {
-			return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword6());
+			return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword());
 		}
 		set {
 			try {
-				obj.SetPassword6(nsoftware.core.Interop.StringValue.FromText(value));
+				obj.SetPassword(nsoftware.core.Interop.StringValue.FromText(value));
 			} catch(nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
 			}
@@ -629,7 +629,7 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 		}
 		set {
 			try {
-				obj.ExtractBody(nsoftware.core.Interop.StringValue.FromText(value));
+				obj.SetSearchFilter(nsoftware.core.Interop.StringValue.FromText(value));
 			} catch(nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
 			}
@@ -695,11 +695,11 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue("")]
 	public string ServerName {
 		get {
-			return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetParsedFilter());
+			return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetServerName());
 		}
 		set {
 			try {
-				obj.SetParsedFilter(nsoftware.core.Interop.StringValue.FromText(value));
+				obj.SetServerName(nsoftware.core.Interop.StringValue.FromText(value));
 			} catch(nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
 			}
@@ -709,11 +709,11 @@ public sealed partial class Ldap : System.ComponentModel.Component, nsoftware.co
 	[DefaultValue(389)]
 	public int ServerPort {
 		get {
-			return obj.GetQueueLength();
+			return obj.GetServerPort();
 		}
 		set {
 			try {
-				obj.Connect(value);
+				obj.SetServerPort(value);
 			} catch(nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
 			}

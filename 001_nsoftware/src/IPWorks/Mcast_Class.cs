@@ -295,11 +295,11 @@ public sealed partial class Mcast : System.ComponentModel.Component, nsoftware.c
 	[DefaultValue(true)]
 	public bool Loopback {
 		get {
-			return obj.GetBroadcast();
+			return obj.GetLoopback();
 		}
 		set {
 			try {
-				obj.SetBroadcast(value);
+				obj.SetLoopback(value);
 			} catch(nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
 			}
@@ -354,11 +354,11 @@ public sealed partial class Mcast : System.ComponentModel.Component, nsoftware.c
 	[DefaultValue(0)]
 	public int QOSFlags {
 		get {
-			return obj.GetTimeout2();
+			return obj.GetQosFlags();
 		}
 		set {
 			try {
-				obj.SetTimeout3(value);
+				obj.SetQosFlags(value);
 			} catch(nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
 			}
@@ -368,11 +368,11 @@ public sealed partial class Mcast : System.ComponentModel.Component, nsoftware.c
 	[DefaultValue("")]
 	public string ReceiveInterface {
 		get {
-			return obj.GetMulticastGroup();
+			return obj.GetReceiveInterface();
 		}
 		set {
 			try {
-				obj.SetMulticastGroup(value);
+				obj.SetReceiveInterface(value);
 			} catch(nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
 			}

@@ -103,10 +103,10 @@ namespace nsoftware.IPWorks {
 		/// </summary>
 		[DefaultValue(53)]
 		public int DNSPort {
-			get { return obj.GetTimeout5(); }
+			get { return obj.GetDnsPort(); }
 			set {
 				try {
-					obj.SetTimeout7(value);
+					obj.SetDnsPort(value);
 				} catch (nsoftware.core.CoreException ex) {
 					throw new IPWorksException(ex);
 				}

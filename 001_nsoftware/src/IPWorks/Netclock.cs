@@ -75,10 +75,10 @@ namespace nsoftware.IPWorks {
 		/// </summary>
 		[DefaultValue(0)]
 		public NetclockActions Action {
-			get { return (NetclockActions) obj.GetMode(); }
+			get { return (NetclockActions) obj.GetAction(); }
 			set {
 				try {
-					obj.SetMode((int) value);
+					obj.SetAction((int) value);
 				} catch (nsoftware.core.CoreException ex) {
 					throw new IPWorksException(ex);
 				}
@@ -135,10 +135,10 @@ namespace nsoftware.IPWorks {
 		/// </summary>
 		[DefaultValue(37)]
 		public int TimePort {
-			get { return obj.GetTimeout3(); }
+			get { return obj.GetTimePort(); }
 			set {
 				try {
-					obj.SetTimeout5(value);
+					obj.SetTimePort(value);
 				} catch (nsoftware.core.CoreException ex) {
 					throw new IPWorksException(ex);
 				}
@@ -167,7 +167,7 @@ namespace nsoftware.IPWorks {
 
 		public void GetAndSetTime() {
 			try {
-				obj.StartContinuous();
+				obj.GetAndSetTime();
 			} catch (nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
 			}
@@ -175,7 +175,7 @@ namespace nsoftware.IPWorks {
 
 		public void GetTime() {
 			try {
-				obj.StartSingle();
+				obj.GetTime();
 			} catch (nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
 			}

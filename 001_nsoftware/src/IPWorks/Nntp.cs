@@ -525,7 +525,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute("")] 
   public string ArticleHeaders {
     get {
-      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPostContent());
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetArticleHeaders());
     }
   }
   
@@ -534,7 +534,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
     get {
       // Each read calls the core's ReadArticle, so the value reflects the core at that moment
       // rather than a copy kept by this class.
-      return nsoftware.core.Interop.StringValue.ToNativeString(obj.ReadArticle());
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetArticleText());
     }
     set {
       try {
@@ -829,11 +829,11 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute(0)] 
   public int MaxLines {
     get {
-      return obj.GetOffset();
+      return obj.GetMaxLines();
     }
     set {
       try {
-        obj.SetOffset(value);
+        obj.SetMaxLines(value);
       }catch(nsoftware.core.CoreException ex){
         throw new IPWorksException(ex);
       }
@@ -859,7 +859,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute(119)] 
   public int NewsPort {
     get {
-      return obj.GetResultCode();
+      return obj.GetNewsPort();
     }
     set {
       try {
@@ -874,11 +874,11 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute("")] 
   public string NewsServer {
     get {
-      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetLastResponse());
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetNewsServer());
     }
     set {
       try {
-        obj.SendData(nsoftware.core.Interop.StringValue.FromText(value));
+        obj.SetNewsServer(nsoftware.core.Interop.StringValue.FromText(value));
       }catch(nsoftware.core.CoreException ex){
         throw new IPWorksException(ex);
       }
@@ -904,11 +904,11 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute("")] 
   public string OtherHeaders {
     get {
-      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetHeaders());
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetOtherHeaders());
     }
     set {
       try {
-        obj.SetHeaders(nsoftware.core.Interop.StringValue.FromText(value));
+        obj.SetOtherHeaders(nsoftware.core.Interop.StringValue.FromText(value));
       }catch(nsoftware.core.CoreException ex){
         throw new IPWorksException(ex);
       }
@@ -934,11 +934,11 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute("")] 
   public string Password {
     get {
-      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword4());
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetPassword());
     }
     set {
       try {
-        obj.SetPassword4(nsoftware.core.Interop.StringValue.FromText(value));
+        obj.SetPassword(nsoftware.core.Interop.StringValue.FromText(value));
       }catch(nsoftware.core.CoreException ex){
         throw new IPWorksException(ex);
       }
@@ -1062,11 +1062,11 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute("")] 
   public string User {
     get {
-      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUserName4());
+      return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetUser());
     }
     set {
       try {
-        obj.SetUserName4(nsoftware.core.Interop.StringValue.FromText(value));
+        obj.SetUser(nsoftware.core.Interop.StringValue.FromText(value));
       }catch(nsoftware.core.CoreException ex){
         throw new IPWorksException(ex);
       }
@@ -1192,7 +1192,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   // Resets the current headers to the default state.
   public void ResetHeaders() {
     try {
-      obj.ResetState();
+      obj.ResetHeaders();
     }catch(nsoftware.core.CoreException ex){
       throw new IPWorksException(ex);
     }
@@ -1424,11 +1424,11 @@ public sealed partial class Ping : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute(8)] 
   public int TypeOfService {
     get {
-      return obj.GetQueueSize();
+      return obj.GetPingMessageType();
     }
     set {
       try {
-        obj.SetTimeout4(value);
+        obj.SetPingMessageType(value);
       }catch(nsoftware.core.CoreException ex){
         throw new IPWorksException(ex);
       }

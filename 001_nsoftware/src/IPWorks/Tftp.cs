@@ -194,10 +194,10 @@ public sealed partial class Tftp : Component, ITftpEventSink {
  [DefaultValue(5)]
  public int RetransmitTimeout {
    get {
-     return obj.GetTimeout4();}
+     return obj.GetRetransmitTimeout();}
    set {
      try {
-       obj.SetTimeout6(value);
+       obj.SetRetransmitTimeout(value);
      }
      catch(CoreException obje) {
        throw new IPWorksException(obje);
@@ -234,10 +234,10 @@ public sealed partial class Tftp : Component, ITftpEventSink {
  [DefaultValue("")]
  public string TFTPServer {
    get {
-     return StringValue.ToNativeString(obj.ErrorText());}
+     return StringValue.ToNativeString(obj.GetTftpServer());}
    set {
      try {
-       obj.SetRemoteFile(StringValue.FromText(value));
+       obj.SetTftpServer(StringValue.FromText(value));
      }
      catch(CoreException obje) {
        throw new IPWorksException(obje);

@@ -277,7 +277,7 @@ namespace nsoftware.core
 
 		#endregion
 
-		internal string GetEmptyValue()
+		internal string GetHostAliases()
 		{
 			return "";
 		}
@@ -393,7 +393,7 @@ namespace nsoftware.core
 		}
 
 		// Return the last processed request ID.
-		internal int GetNextSlot()
+		internal int GetRequestId()
 		{
 			nsoftware.core.Interop.ThreadLockHelper.AcquireLock(syncRoot);
 			try 
@@ -406,37 +406,37 @@ namespace nsoftware.core
 			}
 		}
 
-		internal string GetAlias()
+		internal string GetServiceAliases()
 		{
 			return "";
 		}
 
-		internal string GetScope()
+		internal string GetServiceName()
 		{
 			return "";
 		}
 
-		internal void SetUnsupported(string value)
+		internal void SetServiceName(string value)
 		{
 			throw new CoreException(702);
 		}
 
-		internal int GetDefaultPort()
+		internal int GetServicePort()
 		{
 			return 0;
 		}
 
-		internal void SetUnsupported(int value)
+		internal void SetServicePort(int value)
 		{
 			throw new CoreException(702);
 		}
 
-		internal string GetDefaultName()
+		internal string GetServiceProtocol()
 		{
 			return "";
 		}
 
-		internal void SetUnsupportedValue(string value)
+		internal void SetServiceProtocol(string value)
 		{
 			throw new CoreException(702);
 		}

@@ -18,7 +18,7 @@ namespace nsoftware.core
 			// -1 means no Destination Unreachable was received, and only other values raise error
 			// 16001.
 			unreachableCode = - 1;
-			this.SetTimeout4(8);
+			this.SetPingMessageType(8);
 			this.SetUseConnect(true);
 			// Ping's documented default Timeout is 10 s; DatagramSocket starts at 1000.
 			this.SetTimeout(10);
@@ -121,11 +121,11 @@ namespace nsoftware.core
 			// The floor of 8 keeps packetSize - 4 positive for the padding string.
 			packetSize = (value < 8)?8:value;
 		}
-		internal void  SetTimeout4(int value)
+		internal void  SetPingMessageType(int value)
 		{
 			this.SetMessageType(value);
 		}
-		internal int GetQueueSize()
+		internal int GetPingMessageType()
 		{
 			return this.GetMessageType();
 		}

@@ -104,15 +104,15 @@ namespace nsoftware.core
 		public void SetProtocolVersion(int value)
 		{ protocolVersion = value; }
 
-		public int GetMessageId()
+		public int GetAbandonMessageId()
 		{
 			return messageId;
 		}
 
-		public void SetMessageId(int value)
+		public void SetAbandonMessageId(int value)
 		{ messageId = value; }
 
-		public new void SetKeepAlive(bool value)
+		public new void SetAcceptData(bool value)
 		{
 			base.SetAcceptData(value);
 			if (GetAcceptData())
@@ -183,7 +183,7 @@ namespace nsoftware.core
 								// it true also replays buffered replies through NotifyData.
 								keepAlive = GetAcceptData();
 								RunMessageLoop();
-								SetKeepAlive(keepAlive);
+								SetAcceptData(keepAlive);
 							}
 							SendRequest(action);
 						}
@@ -510,12 +510,12 @@ namespace nsoftware.core
 		/// <summary>
 		/// Getters return defaults for an index at or past the count; setters throw 7301 there.
 		/// </summary>
-		public int GetAttributeFlag(int index)
+		public int GetAttributeModOp(int index)
 		{
 			return HasAttributeIndex(index) ? attributeFlags[index] : 0;
 		}
 
-		public void SetAttributeFlag(int index, int value)
+		public void SetAttributeModOp(int index, int value)
 		{
 			CheckAttributeIndex(index);
 			attributeFlags[index] = value;
@@ -594,12 +594,12 @@ namespace nsoftware.core
 		public void SetNewRdn(StringValue value)
 		{ newRdn = value != null ? value : ComponentBase.EmptyBuffer; }
 
-		public StringValue GetPassword6()
+		public StringValue GetPassword()
 		{
 			return bindPassword;
 		}
 
-		public void SetPassword6(StringValue value)
+		public void SetPassword(StringValue value)
 		{ bindPassword = value != null ? value : ComponentBase.EmptyBuffer; }
 
 		public int GetResultCode()
@@ -635,7 +635,7 @@ namespace nsoftware.core
 		/// with ")". "cn=a" becomes "(cn=a)" and an empty string becomes "()". Only null is stored
 		/// as empty.
 		/// </summary>
-		public void ExtractBody(StringValue value)
+		public void SetSearchFilter(StringValue value)
 		{
 			if (value == null) { value = ComponentBase.EmptyBuffer; }
 			else if (!(value.StartsWithText("(") && value.EndsWithText(")"))) { value = StringValue.Concat(StringValue.Concat(StringValue.FromText("("), value), StringValue.FromText(")")); }
@@ -674,20 +674,20 @@ namespace nsoftware.core
 		public void SetTimeLimit(int value)
 		{ timeLimit = value; }
 
-		public StringValue GetParsedFilter()
+		public StringValue GetServerName()
 		{
 			return GetDestinationHost();
 		}
 
-		public void SetParsedFilter(StringValue value)
+		public void SetServerName(StringValue value)
 		{ SetDestinationHost(value); }
 
-		public int GetQueueLength()
+		public int GetServerPort()
 		{
 			return GetDestinationPort();
 		}
 
-		public void Connect(int value)
+		public void SetServerPort(int value)
 		{ SetDestinationPort(value); }
 
 		/// <summary>

@@ -202,7 +202,7 @@ class NntpClient : ConnectionBase {
     /// <summary>
     ///  Clears the article properties.
     /// </summary>
-    public void ResetState()
+    public void ResetHeaders()
     {
         Perform(ResetOperation);
     }
@@ -769,12 +769,12 @@ class NntpClient : ConnectionBase {
         return currentOperation;
     }
 
-    public StringValue GetLastResponse()
+    public StringValue GetNewsServer()
     {
         return GetDestinationHost();
     }
 
-    public void SendData(StringValue value)
+    public void SetNewsServer(StringValue value)
     {
         try
         {
@@ -786,7 +786,7 @@ class NntpClient : ConnectionBase {
         }
     }
 
-    public int GetResultCode()
+    public int GetNewsPort()
     {
         return GetDestinationPort();
     }
@@ -803,22 +803,22 @@ class NntpClient : ConnectionBase {
         }
     }
 
-    public StringValue GetUserName4()
+    public StringValue GetUser()
     {
         return userName;
     }
 
-    public void SetUserName4(StringValue value)
+    public void SetUser(StringValue value)
     {
         userName = value != null ? value : ComponentBase.EmptyBuffer;
     }
 
-    public StringValue GetPassword4()
+    public StringValue GetPassword()
     {
         return password;
     }
 
-    public void SetPassword4(StringValue value)
+    public void SetPassword(StringValue value)
     {
         password = value != null ? value : ComponentBase.EmptyBuffer;
     }
@@ -883,22 +883,22 @@ class NntpClient : ConnectionBase {
         organization = value != null ? value : ComponentBase.EmptyBuffer;
     }
 
-    public StringValue GetHeaders()
+    public StringValue GetOtherHeaders()
     {
         return headers;
     }
 
-    public void SetHeaders(StringValue value)
+    public void SetOtherHeaders(StringValue value)
     {
         headers = ConnectionBase.ExtractBody(value);
     }
 
-    public StringValue GetPostContent()
+    public StringValue GetArticleHeaders()
     {
         return articleHeaders == null ? ComponentBase.EmptyBuffer : articleHeaders.ToByteString();
     }
 
-    public StringValue ReadArticle()
+    public StringValue GetArticleText()
     {
         ThreadLockHelper.AcquireLock(LockObject);
         try
@@ -932,7 +932,7 @@ class NntpClient : ConnectionBase {
 
     internal StringValue GetPostBody()
     {
-        return GetPostContent();
+        return GetArticleHeaders();
     }
 
     internal void SetArticleBytes(byte[] value)
@@ -1041,12 +1041,12 @@ class NntpClient : ConnectionBase {
         PerformOperation(SendCommandOperation);
     }
 
-    public int GetOffset()
+    public int GetMaxLines()
     {
         return offset;
     }
 
-    public void SetOffset(int value)
+    public void SetMaxLines(int value)
     {
         offset = value;
     }

@@ -82,7 +82,7 @@ namespace nsoftware.core {
         /// If resolution throws ConversionException, the host text is kept as given and must then
         /// match the sender exactly.
         /// </summary>
-        public void SetRemoteFile(StringValue host) {
+        public void SetTftpServer(StringValue host) {
                 this.SetRemoteHost(StringValue.ToNativeString(host));
                 try {
                     this.remoteAddress = StringValue.FromText(AddressResolver.ResolveHost(host).ToString());
@@ -91,7 +91,7 @@ namespace nsoftware.core {
                 }
             }
 
-        public StringValue ErrorText() {
+        public StringValue GetTftpServer() {
                 return StringValue.FromText(this.GetRemoteHost());
             }
 
@@ -105,11 +105,11 @@ namespace nsoftware.core {
                 return this.retries;
             }
 
-        public void SetTimeout6(int seconds) {
+        public void SetRetransmitTimeout(int seconds) {
                 this.timeout = seconds;
             }
 
-        public int GetTimeout4() {
+        public int GetRetransmitTimeout() {
                 return this.timeout;
             }
 

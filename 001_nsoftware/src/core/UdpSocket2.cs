@@ -87,7 +87,7 @@ namespace nsoftware.core
 				socket.SetSocketOption(System.Net.Sockets.SocketOptionLevel.IP, System.Net.Sockets.SocketOptionName.MulticastTimeToLive, value);
 			}
 		}
-		internal bool GetBroadcast()
+		internal bool GetLoopback()
 		{
 			if (socket != null)
 			{
@@ -95,7 +95,7 @@ namespace nsoftware.core
 			}
 			return broadcast;
 		}
-		internal void  SetBroadcast(bool value)
+		internal void  SetLoopback(bool value)
 		{
 			if (socket != null)
 			{
@@ -103,7 +103,7 @@ namespace nsoftware.core
 			}
 			broadcast = value;
 		}
-		internal int GetTimeout2()
+		internal int GetQosFlags()
 		{
 			if (socket != null)
 			{
@@ -111,7 +111,7 @@ namespace nsoftware.core
 			}
 			return timeout;
 		}
-		internal void  SetTimeout3(int value)
+		internal void  SetQosFlags(int value)
 		{
 			timeout = value;
 			if (socket != null)
@@ -230,7 +230,7 @@ namespace nsoftware.core
 					#pragma warning disable 168
 					try
 					{
-						this.SetTimeout3(timeout);
+						this.SetQosFlags(timeout);
 					}
 						catch (System.Exception ex){}
 					#pragma warning restore 168
@@ -318,7 +318,7 @@ namespace nsoftware.core
 		{
 			return receiveBufferLength;
 		}
-		internal void  SetMulticastGroup(string value)
+		internal void  SetReceiveInterface(string value)
 		{
 			nsoftware.core.Interop.ThreadLockHelper.AcquireLock(LockObject);
 			try
@@ -330,7 +330,7 @@ namespace nsoftware.core
 				nsoftware.core.Interop.ThreadLockHelper.ReleaseLock(LockObject);
 			}
 		}
-		internal string GetMulticastGroup()
+		internal string GetReceiveInterface()
 		{
 			nsoftware.core.Interop.ThreadLockHelper.AcquireLock(LockObject);
 			try
