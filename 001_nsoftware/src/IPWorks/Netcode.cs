@@ -88,10 +88,10 @@ namespace nsoftware.IPWorks {
 		/// Same buffer as DecodedData, as raw bytes with no text conversion.
 		/// </summary>
 		public byte[] DecodedDataB {
-			get { return obj.GetSourceBytes(); }
+			get { return obj.GetDecodedData(); }
 			set {
 				try {
-					obj.SetSourceBytes(value);
+					obj.SetDecodedData(value);
 				} catch (nsoftware.core.CoreException ex) {
 					throw new IPWorksException(ex);
 				}
@@ -103,10 +103,10 @@ namespace nsoftware.IPWorks {
 		/// data must come back byte for byte.
 		/// </summary>
 		public string DecodedData {
-			get { return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetSourceBytes()); }
+			get { return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetDecodedData()); }
 			set {
 				try {
-					obj.SetSourceBytes(nsoftware.core.Interop.TextCodec.EncodeText(value));
+					obj.SetDecodedData(nsoftware.core.Interop.TextCodec.EncodeText(value));
 				} catch (nsoftware.core.CoreException ex) {
 					throw new IPWorksException(ex);
 				}
@@ -118,7 +118,7 @@ namespace nsoftware.IPWorks {
 		/// </summary>
 		public void SetDecodedData(byte[] value, int offset, int length) {
 			try {
-				obj.SetSourceSlice(value, offset, length);
+				obj.SetDecodedDataRange(value, offset, length);
 			} catch (nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
 			}
@@ -128,10 +128,10 @@ namespace nsoftware.IPWorks {
 		/// Same buffer as EncodedData, as raw bytes with no text conversion.
 		/// </summary>
 		public byte[] EncodedDataB {
-			get { return obj.GetFilePathBytes(); }
+			get { return obj.GetEncodedData(); }
 			set {
 				try {
-					obj.SetFilePathBytes(value);
+					obj.SetEncodedData(value);
 				} catch (nsoftware.core.CoreException ex) {
 					throw new IPWorksException(ex);
 				}
@@ -139,10 +139,10 @@ namespace nsoftware.IPWorks {
 		}
 
 		public string EncodedData {
-			get { return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetFilePathBytes()); }
+			get { return nsoftware.core.Interop.TextCodec.DecodeText(obj.GetEncodedData()); }
 			set {
 				try {
-					obj.SetFilePathBytes(nsoftware.core.Interop.TextCodec.EncodeText(value));
+					obj.SetEncodedData(nsoftware.core.Interop.TextCodec.EncodeText(value));
 				} catch (nsoftware.core.CoreException ex) {
 					throw new IPWorksException(ex);
 				}
@@ -154,7 +154,7 @@ namespace nsoftware.IPWorks {
 		/// </summary>
 		public void SetEncodedData(byte[] value, int offset, int length) {
 			try {
-				obj.SetFilePathSlice(value, offset, length);
+				obj.SetEncodedDataRange(value, offset, length);
 			} catch (nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
 			}
@@ -165,7 +165,7 @@ namespace nsoftware.IPWorks {
 		/// </summary>
 		[DefaultValue(0)]
 		public int FileCnt {
-			get { return obj.GetErrorCount(); }
+			get { return obj.GetFileCount(); }
 		}
 
 		[DefaultValue("")]
@@ -197,10 +197,10 @@ namespace nsoftware.IPWorks {
 
 		[DefaultValue(true)]
 		public bool IntelliCode {
-			get { return obj.GetBusy(); }
+			get { return obj.GetIntelliCode(); }
 			set {
 				try {
-					obj.SetBusy(value);
+					obj.SetIntelliCode(value);
 				} catch (nsoftware.core.CoreException ex) {
 					throw new IPWorksException(ex);
 				}
@@ -209,10 +209,10 @@ namespace nsoftware.IPWorks {
 
 		[DefaultValue(0)]
 		public int MaxFileSize {
-			get { return obj.GetReserved(); }
+			get { return obj.GetMaxFileSize(); }
 			set {
 				try {
-					obj.SetReserved(value);
+					obj.SetMaxFileSize(value);
 				} catch (nsoftware.core.CoreException ex) {
 					throw new IPWorksException(ex);
 				}
@@ -252,10 +252,10 @@ namespace nsoftware.IPWorks {
 		/// </summary>
 		[DefaultValue(1)]
 		public int ProgressStep {
-			get { return obj.GetChunkSize(); }
+			get { return obj.GetProgressStep(); }
 			set {
 				try {
-					obj.SetChunkSize(value);
+					obj.SetProgressStep(value);
 				} catch (nsoftware.core.CoreException ex) {
 					throw new IPWorksException(ex);
 				}
@@ -272,7 +272,7 @@ namespace nsoftware.IPWorks {
 
 		public void DecodeToString() {
 			try {
-				obj.EncodeToBuffer();
+				obj.DecodeToString();
 			} catch (nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
 			}
@@ -288,7 +288,7 @@ namespace nsoftware.IPWorks {
 
 		public void EncodeToString() {
 			try {
-				obj.DecodeToBuffer();
+				obj.EncodeToString();
 			} catch (nsoftware.core.CoreException ex) {
 				throw new IPWorksException(ex);
 			}

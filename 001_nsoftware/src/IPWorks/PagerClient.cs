@@ -192,7 +192,7 @@ namespace nsoftware.IPWorks {
 			set {
 				try {
 					// How a null value is treated is left to StringValue.FromText and the engine.
-					obj.ExtractBody(core.Interop.StringValue.FromText(value));
+					obj.SetCallbackNumber(core.Interop.StringValue.FromText(value));
 				}
 				catch (core.CoreException ex) {
 					throw new IPWorksException(ex);
@@ -213,7 +213,7 @@ namespace nsoftware.IPWorks {
 			// The text is handed to the engine and not kept here.
 			set {
 				try {
-					obj.SetPendingData(core.Interop.StringValue.FromText(value));
+					obj.SetCommand(core.Interop.StringValue.FromText(value));
 				}
 				catch (core.CoreException ex) {
 					throw new IPWorksException(ex);
@@ -471,7 +471,7 @@ namespace nsoftware.IPWorks {
 			}
 			set {
 				try {
-					obj.WriteRaw(core.Interop.StringValue.FromText(value));
+					obj.SetServerName(core.Interop.StringValue.FromText(value));
 				}
 				catch (core.CoreException ex) {
 					throw new IPWorksException(ex);
@@ -486,11 +486,11 @@ namespace nsoftware.IPWorks {
 		[System.ComponentModel.DefaultValue(444)]
 		public int ServerPort {
 			get {
-				return obj.ReplyCode();
+				return obj.GetServerPort();
 			}
 			set {
 				try {
-					obj.Timeout(value);
+					obj.SetServerPort(value);
 				}
 				catch (core.CoreException ex) {
 					throw new IPWorksException(ex);

@@ -230,7 +230,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
      return 0;}
    set {
      try {
-       obj.WriteLengthByte(value);
+       obj.SendCommand(value);
      }
      catch(CoreException obje) {
        throw new IPWorksException(obje);
@@ -309,7 +309,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
      return 0;}
    set {
      try {
-       obj.WriteTypeMiddle(value);
+       obj.SendDontOption(value);
      }
      catch(CoreException obje) {
        throw new IPWorksException(obje);
@@ -326,7 +326,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
      return 0;}
    set {
      try {
-       obj.WriteTypeStart(value);
+       obj.SendDoOption(value);
      }
      catch(CoreException obje) {
        throw new IPWorksException(obje);
@@ -342,7 +342,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
      return new byte[0];}
    set {
      try {
-       obj.WriteBlock(value);
+       obj.SendDoSubOption(value);
      }
      catch(CoreException obje) {
        throw new IPWorksException(obje);
@@ -358,7 +358,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
      return "";}
    set {
      try {
-       obj.WriteBlock(TextCodec.EncodeText(value));
+       obj.SendDoSubOption(TextCodec.EncodeText(value));
      }
      catch(CoreException obje) {
        throw new IPWorksException(obje);
@@ -371,7 +371,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
  /// </summary>
  public void SetDoSubOption(byte[] value, int offset, int length) {
    try {
-     obj.WriteBlockRange(value, offset, length);
+     obj.SendDoSubOptionRange(value, offset, length);
    }
    catch(CoreException obje) {
      throw new IPWorksException(obje);
@@ -663,7 +663,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
      return new byte[0];}
    set {
      try {
-       obj.WriteBytes2(value);
+       obj.SendUrgentData(value);
      }
      catch(CoreException obje) {
        throw new IPWorksException(obje);
@@ -679,7 +679,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
      return "";}
    set {
      try {
-       obj.WriteBytes2(TextCodec.EncodeText(value));
+       obj.SendUrgentData(TextCodec.EncodeText(value));
      }
      catch(CoreException obje) {
        throw new IPWorksException(obje);
@@ -693,7 +693,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
  /// </summary>
  public void SetUrgentData(byte[] value, int offset, int length) {
    try {
-     obj.WriteBytesRange(value, offset, length);
+     obj.SendUrgentDataRange(value, offset, length);
    }
    catch(CoreException obje) {
      throw new IPWorksException(obje);
@@ -710,7 +710,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
      return 0;}
    set {
      try {
-       obj.WriteTypeNext(value);
+       obj.SendWillOption(value);
      }
      catch(CoreException obje) {
        throw new IPWorksException(obje);
@@ -728,7 +728,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
      return 0;}
    set {
      try {
-       obj.WriteTypeEnd(value);
+       obj.SendWontOption(value);
      }
      catch(CoreException obje) {
        throw new IPWorksException(obje);
@@ -743,7 +743,7 @@ public sealed partial class Telnet : Component, IDecoderListener {
    // host is converted to StringValue before use; any CoreException is rethrown as
    // IPWorksException.
    try {
-     obj.ExtractBody(StringValue.FromText(host));
+     obj.Connect(StringValue.FromText(host));
    }
    catch(CoreException obje) {
      throw new IPWorksException(obje);

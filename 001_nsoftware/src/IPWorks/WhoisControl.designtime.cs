@@ -95,11 +95,11 @@ namespace nsoftware.IPWorks
      // The server a query starts at. Server reports the one being asked at the moment, so the two
      // can differ once a query has begun.
      get { 
-       return nsoftware.core.Interop.StringValue.ToNativeString(this.obj.GetServer()); 
+       return nsoftware.core.Interop.StringValue.ToNativeString(this.obj.GetDefaultServer()); 
      }
      set {
        try {
-         this.obj.ExtractBody(nsoftware.core.Interop.StringValue.FromText(value));
+         this.obj.SetDefaultServer(nsoftware.core.Interop.StringValue.FromText(value));
        }
        catch(nsoftware.core.CoreException ex){ throw new IPWorksException(ex); }
      }

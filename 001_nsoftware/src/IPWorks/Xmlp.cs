@@ -807,7 +807,7 @@ namespace nsoftware.IPWorks
     [DefaultValue("")]
     public string XNamespace {
       get {
-        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetCurrentValue());
+        return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetCurrentNamespace());
       }
     }
 

@@ -79,7 +79,7 @@ namespace nsoftware.core
 		/// <summary>
 		/// Operation 3 decodes encodedData into decodedData.
 		/// </summary>
-		public void EncodeToBuffer()
+		public void DecodeToString()
 		{
 			Run(StateDecodeBuffer);
 		}
@@ -92,17 +92,17 @@ namespace nsoftware.core
 		/// <summary>
 		/// Operation 4 encodes decodedData into encodedData.
 		/// </summary>
-		public void DecodeToBuffer()
+		public void EncodeToString()
 		{
 			Run(StateEncodeBuffer);
 		}
 
-		public int GetChunkSize()
+		public int GetProgressStep()
 		{
 			return chunkSize;
 		}
 
-		public void SetChunkSize(int value)
+		public void SetProgressStep(int value)
 		{
 			// Values below 1 become 1.
 			chunkSize = value > 0 ? value : 1;
@@ -118,38 +118,38 @@ namespace nsoftware.core
 			fileName = value != null ? value : ComponentBase.EmptyBuffer;
 		}
 
-		public Byte[] GetSourceBytes()
+		public Byte[] GetDecodedData()
 		{
 			return decodedData;
 		}
 
-		public void SetSourceBytes(Byte[] value)
+		public void SetDecodedData(Byte[] value)
 		{
 			decodedData = value != null ? value : ComponentBase.EmptyBytes;
 		}
 
-		public Byte[] GetFilePathBytes()
+		public Byte[] GetEncodedData()
 		{
 			return encodedData;
 		}
 
-		public void SetFilePathBytes(Byte[] value)
+		public void SetEncodedData(Byte[] value)
 		{
 			encodedData = value != null ? value : ComponentBase.EmptyBytes;
 		}
 
-		public void SetSourceSlice(Byte[] data, int offset, int length)
+		public void SetDecodedDataRange(Byte[] data, int offset, int length)
 		{
 			Byte[] slice = new Byte[length];
 			SystemHelper.CopyArray(data, offset, slice, 0, length);
-			SetSourceBytes(slice);
+			SetDecodedData(slice);
 		}
 
-		public void SetFilePathSlice(Byte[] data, int offset, int length)
+		public void SetEncodedDataRange(Byte[] data, int offset, int length)
 		{
 			Byte[] slice = new Byte[length];
 			SystemHelper.CopyArray(data, offset, slice, 0, length);
-			SetFilePathBytes(slice);
+			SetEncodedData(slice);
 		}
 
 		public bool GetOverwrite()
@@ -163,12 +163,12 @@ namespace nsoftware.core
 			return;
 		}
 
-		public bool GetBusy()
+		public bool GetIntelliCode()
 		{
 			return busy;
 		}
 
-		public void SetBusy(bool value)
+		public void SetIntelliCode(bool value)
 		{
 			busy = value;
 			return;
@@ -185,12 +185,12 @@ namespace nsoftware.core
 			return;
 		}
 
-		public int GetReserved()
+		public int GetMaxFileSize()
 		{
 			return reserved;
 		}
 
-		public void SetReserved(int value)
+		public void SetMaxFileSize(int value)
 		{
 			return;
 		}
@@ -391,7 +391,7 @@ namespace nsoftware.core
 			Output = null;
 		}
 
-		public int GetErrorCount()
+		public int GetFileCount()
 		{
 			return 0;
 		}

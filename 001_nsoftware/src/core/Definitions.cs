@@ -337,7 +337,7 @@ namespace nsoftware.core
 
 		public StringValue GetXNamespace()
 		{
-			return parser.GetCurrentValue();
+			return parser.GetCurrentNamespace();
 		}
 
 		public StringValue GetXParent()
@@ -716,7 +716,7 @@ namespace nsoftware.core
 			}
 		}
 
-		public void ExtractBody(StringValue host)
+		public void Connect(StringValue host)
 		{
 			ResetTicks();
 			SetDestinationHost(host);
@@ -724,7 +724,7 @@ namespace nsoftware.core
 		}
 
 		/// <summary>Sends urgent data: TCP out-of-band, on the connection's socket.</summary>
-		public void WriteBytesRange(byte[] p, int pos, int len)
+		public void SendUrgentDataRange(byte[] p, int pos, int len)
 		{
 			ResetTicks();
 			System.Net.Sockets.Socket s = GetSocketHandle() as System.Net.Sockets.Socket;
@@ -764,44 +764,44 @@ namespace nsoftware.core
 			return passThrough;
 		}
 
-		public void WriteBytes2(byte[] p)
+		public void SendUrgentData(byte[] p)
 		{
-			WriteBytesRange(p, 0, p.Length);
+			SendUrgentDataRange(p, 0, p.Length);
 		}
 
-		public void WriteLengthByte(int type)
+		public void SendCommand(int type)
 		{
 			ResetTicks();
 			byte[] command = { Iac, (byte)type };
 			base.WriteBytes(command);
 		}
 
-		public void WriteTypeStart(int iCommand)
+		public void SendDoOption(int iCommand)
 		{
 			WriteTwoBytes(Do, (byte)iCommand);
 		}
 
-		public void WriteTypeMiddle(int iCommand)
+		public void SendDontOption(int iCommand)
 		{
 			WriteTwoBytes(Dont, (byte)iCommand);
 		}
 
-		public void WriteTypeNext(int iCommand)
+		public void SendWillOption(int iCommand)
 		{
 			WriteTwoBytes(Will, (byte)iCommand);
 		}
 
-		public void WriteTypeEnd(int iCommand)
+		public void SendWontOption(int iCommand)
 		{
 			WriteTwoBytes(Wont, (byte)iCommand);
 		}
 
-		public void WriteBlock(byte[] p)
+		public void SendDoSubOption(byte[] p)
 		{
-			WriteBlockRange(p, 0, p.Length);
+			SendDoSubOptionRange(p, 0, p.Length);
 		}
 
-		public void WriteBlockRange(byte[] p, int pos, int len)
+		public void SendDoSubOptionRange(byte[] p, int pos, int len)
 		{
 			ResetTicks();
 			byte[] b1 = { Iac, SubBegin };

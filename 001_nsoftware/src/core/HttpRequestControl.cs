@@ -688,12 +688,12 @@ namespace nsoftware.core {
 				retval_ = StringValue.FromText("");
 			}
 			else {
-				codec.SetSourceBytes(MimeHeaderCodec.ToDefaultBytes(StringValue.Concat(StringValue.Concat(user, StringValue.FromText(":")), pw)));
+				codec.SetDecodedData(MimeHeaderCodec.ToDefaultBytes(StringValue.Concat(StringValue.Concat(user, StringValue.FromText(":")), pw)));
 				try {
 					codec.Run(ContentCodec.StateEncodeBuffer);
 				} catch (CoreException) {
 				}
-				retval_ = StringValue.Concat(StringValue.FromText("Basic "), MimeHeaderCodec.ToAsciiString(codec.GetFilePathBytes()));
+				retval_ = StringValue.Concat(StringValue.FromText("Basic "), MimeHeaderCodec.ToAsciiString(codec.GetEncodedData()));
 			}
 			return retval_;
 		}

@@ -393,7 +393,7 @@ namespace nsoftware.core
 			}
 			return name;
 		}
-		public StringValue GetCurrentValue()
+		public StringValue GetCurrentNamespace()
 		{
 			StringValue value;
 			if (this.currentNode == null)

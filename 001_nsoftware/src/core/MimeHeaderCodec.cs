@@ -174,9 +174,9 @@ namespace nsoftware.core
 						if (end > text.Length()) 						{
 							end = text.Length();
 						}
-						codec.SetSourceBytes(EncodeWithCharsetName(text.SubstringRange(position, end), StringValue.ToNativeString(charset)));
+						codec.SetDecodedData(EncodeWithCharsetName(text.SubstringRange(position, end), StringValue.ToNativeString(charset)));
 						codec.Run(ContentCodec.StateEncodeBuffer);
-						encoded.Append(ToAsciiBytes(StringValue.Concat(StringValue.Concat(StringValue.FromText("=?"), charset), StringValue.FromText("?B?")))).Append(codec.GetFilePathBytes()).Append(ToAsciiBytes(StringValue.FromText("?=")));
+						encoded.Append(ToAsciiBytes(StringValue.Concat(StringValue.Concat(StringValue.FromText("=?"), charset), StringValue.FromText("?B?")))).Append(codec.GetEncodedData()).Append(ToAsciiBytes(StringValue.FromText("?=")));
 						lineLength = AppendFolded(output, encoded.ToArray(), lineLength);
 						position = end;
 						encoded.SetBuffer(SpaceByte);
@@ -286,12 +286,12 @@ namespace nsoftware.core
 					StringValue payload = StringValue.FromText(header.SubstringRange(encodingEnd, position));
 					try 					{
 						ContentCodec codec = new ContentCodec(null, new object());
-						codec.SetFilePathBytes(ToAsciiBytes(payload));
+						codec.SetEncodedData(ToAsciiBytes(payload));
 						codec.SetEncodingKind(encoding.EqualsIgnoreCase("b") ? ContentCodec.EncodingBase64 : ContentCodec.EncodingQuotedPrintable);
 						codec.Run(ContentCodec.StateDecodeBuffer);
 						// If a word fails to decode, the exception is swallowed and the word is
 						// left out of the result.
-						decoded = StringValue.Concat(decoded, DecodeWithCharsetName(codec.GetSourceBytes(), charset));
+						decoded = StringValue.Concat(decoded, DecodeWithCharsetName(codec.GetDecodedData(), charset));
 					}
 					catch (Exception) 					{
 					}

@@ -839,13 +839,13 @@ namespace nsoftware.core {
 				}
 				byte[] seedBytes = new byte[5];
 				random.NextBytes(seedBytes);
-				codec.SetSourceBytes(seedBytes);
+				codec.SetDecodedData(seedBytes);
 				codec.SetEncodingKind(ContentCodec.EncodingBase64);
 				try {
 					codec.Run(ContentCodec.StateEncodeBuffer);
 				} catch (CoreException) {
 				}
-				boundary = StringValue.Concat(boundaryPrefix, MimeHeaderCodec.ToAsciiString(codec.GetFilePathBytes()));
+				boundary = StringValue.Concat(boundaryPrefix, MimeHeaderCodec.ToAsciiString(codec.GetEncodedData()));
 			}
 		}
 

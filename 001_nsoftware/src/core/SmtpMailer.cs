@@ -394,12 +394,12 @@ namespace nsoftware.core
 						ReadReply(StringValue.FromText("AUTH LOGIN"));
 						ContentCodec codec = new ContentCodec(null, LockObject);
 						codec.EncodingKind = ContentCodec.EncodingBase64;
-						codec.SetSourceBytes(MimeHeaderCodec.ToDefaultBytes(username));
+						codec.SetDecodedData(MimeHeaderCodec.ToDefaultBytes(username));
 						codec.Run(ContentCodec.StateEncodeBuffer);
-						ReadReply(MimeHeaderCodec.ToAsciiString(codec.GetFilePathBytes()));
-						codec.SetSourceBytes(MimeHeaderCodec.ToDefaultBytes(password));
+						ReadReply(MimeHeaderCodec.ToAsciiString(codec.GetEncodedData()));
+						codec.SetDecodedData(MimeHeaderCodec.ToDefaultBytes(password));
 						codec.Run(ContentCodec.StateEncodeBuffer);
-						ReadReply(MimeHeaderCodec.ToAsciiString(codec.GetFilePathBytes()));
+						ReadReply(MimeHeaderCodec.ToAsciiString(codec.GetEncodedData()));
 					}
 				}
 				catch (CoreException ex)

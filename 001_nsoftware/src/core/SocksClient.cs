@@ -272,7 +272,7 @@ namespace nsoftware.core
             {
                 ContentCodec codec = new ContentCodec(null, new object());
                 codec.EncodingKind = ContentCodec.EncodingBase64;
-                codec.SetSourceBytes(MimeHeaderCodec.ToDefaultBytes(StringValue.Concat(StringValue.Concat(this.userName, StringValue.FromText(":")), this.password)));
+                codec.SetDecodedData(MimeHeaderCodec.ToDefaultBytes(StringValue.Concat(StringValue.Concat(this.userName, StringValue.FromText(":")), this.password)));
                 try
                 {
                     codec.Run(ContentCodec.StateEncodeBuffer);
@@ -280,7 +280,7 @@ namespace nsoftware.core
                 catch (CoreException)
                 {
                 }
-                this.proxyAuthorization = MimeHeaderCodec.ToAsciiString(codec.GetFilePathBytes());
+                this.proxyAuthorization = MimeHeaderCodec.ToAsciiString(codec.GetEncodedData());
             }
             else
             {

@@ -1168,17 +1168,17 @@ internal class SnppClient : ConnectionBase
         return this.GetDestinationHost();
     }
 
-    public void WriteRaw(StringValue value)
+    public void SetServerName(StringValue value)
     {
         this.SetDestinationHost(value);
     }
 
-    public int ReplyCode()
+    public int GetServerPort()
     {
         return this.GetDestinationPort();
     }
 
-    public void Timeout(int value)
+    public void SetServerPort(int value)
     {
         SetDestinationPort(value);
     }
@@ -1208,12 +1208,12 @@ internal class SnppClient : ConnectionBase
         return callbackNumber;
     }
 
-    public void ExtractBody(StringValue value)
+    public void SetCallbackNumber(StringValue value)
     {
         callbackNumber = value != null ? value : ComponentBase.EmptyBuffer;
     }
 
-    public void SetPendingData(StringValue value)
+    public void SetCommand(StringValue value)
     {
         pendingData = value != null ? value : ComponentBase.EmptyBuffer;
         // Storing the data sends it at once as a command when it is non-empty. This fails with 323

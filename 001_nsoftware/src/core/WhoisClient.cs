@@ -180,11 +180,11 @@ namespace nsoftware.core
 		}
 	}
 
-	public StringValue GetServer() {
+	public StringValue GetDefaultServer() {
 		return this.server;
 	}
 
-	public void ExtractBody(StringValue value) {
+	public void SetDefaultServer(StringValue value) {
 		ThreadLockHelper.AcquireLock(LockObject);
 		try {
 			if (state != StateIdle) {
