@@ -321,9 +321,6 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 	[System.ComponentModel.DefaultValueAttribute( "" )]
 	public string FirewallPassword {
 		get {
-			// Firewall credentials use GetPassword and GetUserName, while server logon uses the
-			// "2" accessors. Swapping them would send the server credentials to the firewall, or
-			// the reverse.
 			return nsoftware.core.Interop.StringValue.ToNativeString( obj.GetFirewallPassword() );
 		}
 		set {
@@ -703,8 +700,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 	[System.ComponentModel.DefaultValueAttribute( "" )]
 	public string User {
 		get {
-			// User is sent together with Password through the "2" accessors, separately from the
-			// firewall credentials.
+			// User is sent together with Password, separately from the firewall credentials.
 			return nsoftware.core.Interop.StringValue.ToNativeString( obj.GetUser() );
 		}
 		set {
@@ -824,7 +820,7 @@ public sealed partial class Ftp : System.ComponentModel.Component, nsoftware.cor
 	/// </summary>
 	public void Logoff() {
 		try {
-			// Logoff and Logon map to Disconnect2 and Connect; the firewall settings must be in
+			// Logoff and Logon map to Logoff and Connect; the firewall settings must be in
 			// place before Logon for them to take effect.
 			obj.Logoff();
 		}

@@ -533,7 +533,7 @@ namespace nsoftware.IPWorks {
 			catch (nsoftware.core.CoreException e) { throw new IPWorksException(e); }
 		}
 		/// <summary>
-		/// Forwards to obj.ReportHalfProgress. Core failures surface as IPWorksException.
+		/// Core failures surface as IPWorksException.
 		/// </summary>
 		public void DoEvents() {
 			try { obj.DoEvents(); }

@@ -532,7 +532,7 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   [System.ComponentModel.DefaultValueAttribute("")] 
   public string ArticleText {
     get {
-      // Each read calls the core's ReadArticle, so the value reflects the core at that moment
+      // Each read calls the core's GetArticleText, so the value reflects the core at that moment
       // rather than a copy kept by this class.
       return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetArticleText());
     }
@@ -692,8 +692,6 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   // A password if authentication is to be used when connecting through the firewall.
   [System.ComponentModel.DefaultValueAttribute("")] 
   public string FirewallPassword {
-    // This goes through GetPassword/SetPassword, while Password below uses
-    // GetPassword4/SetPassword4. The two properties reach the core through different accessors.
     get {
       return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFirewallPassword());
     }
@@ -742,8 +740,6 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   // A user name if authentication is to be used when connecting through a firewall.
   [System.ComponentModel.DefaultValueAttribute("")] 
   public string FirewallUser {
-    // This goes through GetUserName/SetUserName, while User below uses GetUserName4/SetUserName4.
-    // The two properties reach the core through different accessors.
     get {
       return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFirewallUser());
     }
@@ -1099,8 +1095,8 @@ public sealed partial class Nntp : System.ComponentModel.Component, nsoftware.co
   
   // Processes events from the internal message queue.
   public void DoEvents() {
-    // Forwarded to the core's ReportHalfProgress. Queued events are raised through the dispatch
-    // methods above, so handlers run inside this call.
+    // Queued events are raised through the dispatch methods above, so handlers run inside this
+    // call.
     try {
       obj.DoEvents();
     }catch(nsoftware.core.CoreException ex){

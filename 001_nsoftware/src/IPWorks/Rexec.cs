@@ -303,8 +303,8 @@ public sealed partial class Rexec : Component
 
   #region Properties
   /// <summary>
-  /// The value is kept through the relay's timeout accessors. Unlike the other setters, a
-  /// CoreException from SetTimeout is not wrapped and reaches the caller unchanged.
+  /// Unlike the other setters, a CoreException from SetCharsetMode is not wrapped and reaches the
+  /// caller unchanged.
   /// </summary>
   public int CharsetMode {
     get {
@@ -322,7 +322,7 @@ public sealed partial class Rexec : Component
   [DefaultValue(0)]
   public int BytesSent {
     get {
-      // This property is read-only, and each access queries GetAvailable on the relay anew.
+      // This property is read-only, and each access queries GetBytesSent on the relay anew.
       return obj.GetBytesSent();
     }
   }
@@ -335,8 +335,6 @@ public sealed partial class Rexec : Component
   [DefaultValue("")]
   public string Command {
     get {
-      // The getter reads the relay's result text, while the setter goes through StartScan, so the
-      // value read back comes from a different relay call than the one written.
       return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetCommand());
     }
     set {
@@ -606,7 +604,7 @@ public sealed partial class Rexec : Component
   [DefaultValue(0)]
   public int FirewallPort {
     get {
-      // The value goes to SetProxyPort unchecked here, so any range error can only come from the
+      // The value goes to SetFirewallPort unchecked here, so any range error can only come from the
       // relay.
       return obj.GetFirewallPort();
     }
@@ -634,7 +632,7 @@ public sealed partial class Rexec : Component
   [DefaultValue(0)]
   public RexecFirewallTypes FirewallType {
     get {
-      // The int from GetProxyType is cast without a range check. A value outside
+      // The int from GetFirewallType is cast without a range check. A value outside
       // RexecFirewallTypes comes back as an undeclared enum value rather than an error.
       return (RexecFirewallTypes) obj.GetFirewallType();
     }
@@ -680,7 +678,6 @@ public sealed partial class Rexec : Component
   [DefaultValue("")]
   public string LocalHost {
     get {
-      // The value is read through ReadString and written through SendString on the relay.
       return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetLocalHost());
     }
     set {
@@ -700,7 +697,6 @@ public sealed partial class Rexec : Component
   [DefaultValue(0)]
   public int LocalPort {
     get {
-      // The getter and setter use different relay calls, GetPendingCount and SetLinger.
       return obj.GetLocalPort();
     }
     set {
@@ -805,7 +801,6 @@ public sealed partial class Rexec : Component
   [DefaultValue("")]
   public string RemoteUser {
     get {
-      // The getter reads GetCommandLine and the setter calls ExtractBody.
       return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetRemoteUser());
     }
     set {
@@ -819,7 +814,7 @@ public sealed partial class Rexec : Component
   }
 
   /// <summary>
-  /// Each read calls obj.Read() anew. DefaultValue(null) only informs designers.
+  /// Each read calls obj.GetSocketHandle() anew. DefaultValue(null) only informs designers.
   /// </summary>
   [DefaultValue(null)]
   public object SocketHandle {
@@ -855,7 +850,7 @@ public sealed partial class Rexec : Component
     get {
       return new byte[0];
     }
-    // Each assignment is a separate SendPayload call through a DatagramClient cast, so assigning
+    // Each assignment is a separate SendStdin call through a DatagramClient cast, so assigning
     // the same array twice sends it twice. A failed cast is not wrapped in IPWorksException.
     set {
       try {
@@ -946,8 +941,7 @@ public sealed partial class Rexec : Component
   ///   </remarks>
   public void DoEvents() {
     try {
-      // This runs ReportHalfProgress on the relay. Any handler raised while it runs executes on
-      // the calling thread inside this call.
+      // Any handler raised while it runs executes on the calling thread inside this call.
       obj.DoEvents();
     }
     catch (nsoftware.core.CoreException e) {
@@ -965,7 +959,7 @@ public sealed partial class Rexec : Component
   ///   <param name="command">The command to be executed.</param>
   public void Execute(string command) {
     try {
-      // Only the command argument is passed to StartTarget; the Command property is not read here.
+      // Only the command argument is passed to Execute; the Command property is not read here.
       obj.Execute(nsoftware.core.Interop.StringValue.FromText(command));
     }
     catch (nsoftware.core.CoreException e) {
@@ -981,7 +975,7 @@ public sealed partial class Rexec : Component
   ///   <param name="text">Data to send.</param>
   public void Send(byte[] text) {
     try {
-      // The bytes go out through SendBytes, a different relay path from the SendPayload used by
+      // The bytes go out through SendBytes, a different relay path from the SendStdin used by
       // the StdinB setter.
       obj.SendBytes(text);
     }

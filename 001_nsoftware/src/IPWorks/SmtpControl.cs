@@ -394,9 +394,8 @@ namespace nsoftware.IPWorks {
         [System.ComponentModel.DefaultValue("")]
         public string FirewallPassword {
             get {
-                // The proxy credentials are backed by GetPassword and GetUserName. User and
-                // Password use obj.Username and obj.Password, so the two pairs are separate
-                // values.
+                // User and Password use obj.Username and obj.Password, so the two pairs are
+                // separate values.
                 return StringValue.ToNativeString(obj.GetFirewallPassword());
             }
             set {
@@ -473,7 +472,6 @@ namespace nsoftware.IPWorks {
         [System.ComponentModel.DefaultValue("<local host name>")]
         public string Hello {
             get {
-                // Hello is backed by obj.LocalHost, not by the LocalHost property further down.
                 return StringValue.ToNativeString(obj.GetHello());
             }
             set {
@@ -742,7 +740,6 @@ namespace nsoftware.IPWorks {
         /// <include file='DocTags.xml' path='DocTags/method[@name="M:Smtp.Interrupt"]/section[@name="doc"]/*' />
         public void Interrupt() {
             try {
-                // Interrupt delegates to obj.Reset.
                 obj.Interrupt();
             } catch (CoreException e) {
                 throw new IPWorksException(e);
@@ -771,7 +768,7 @@ namespace nsoftware.IPWorks {
         /// <include file='DocTags.xml' path='DocTags/method[@name="M:Smtp.SendToTerminalAndEmail"]/section[@name="doc"]/*' />
         public void SendToTerminalAndEmail() {
             try {
-                // The three SendToTerminal methods call SendAndMail, SendMessage and SendOrMail
+                // The three SendToTerminal methods call SendAndMail, SendToTerminal and SendOrMail
                 // respectively. Keep this pairing if any of them is renamed.
                 obj.SendAndMail();
             } catch (CoreException e) {

@@ -342,8 +342,6 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string FirewallPassword {
-			// The firewall credentials use GetPassword and GetUserName, while Password and User
-			// below use the accessors ending in 5, so the two pairs are set on their own.
 			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFirewallPassword()); }
 			set {
 				try {
@@ -545,7 +543,7 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute((string)null)]
 		public object SocketHandle {
-			// Returns whatever obj.Read yields, typed as object so callers must cast it
+			// Returns whatever obj.GetSocketHandle yields, typed as object so callers must cast it
 			// themselves. The designer default is null.
 			get { Object handle = obj.GetSocketHandle();; return handle; }
 		}
@@ -615,7 +613,6 @@ namespace nsoftware.IPWorks {
 		///<summary>Allows the underlying operating system to perform background processing.</summary>
 		public void DoEvents() { 
 			try {
-				// Only wraps obj.ReportHalfProgress, with the usual exception wrapping.
 				obj.DoEvents();
 			}
 			catch (nsoftware.core.CoreException ex) { throw new IPWorksException(ex); }
@@ -943,8 +940,6 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute("")]
 		public string FirewallPassword {
-			// The firewall credentials use GetPassword and GetUserName, while Password and User
-			// use separate accessors, so the two pairs are set on their own.
 			get { return nsoftware.core.Interop.StringValue.ToNativeString(obj.GetFirewallPassword()); }
 			set {
 				try {
@@ -1101,7 +1096,7 @@ namespace nsoftware.IPWorks {
 		
 		[System.ComponentModel.DefaultValueAttribute((string)null)]
 		public object SocketHandle {
-			// Returns whatever obj.Read yields, typed as object so callers must cast it
+			// Returns whatever obj.GetSocketHandle yields, typed as object so callers must cast it
 			// themselves.
 			get { Object handle = obj.GetSocketHandle();; return handle; }
 		}

@@ -493,7 +493,7 @@ class NntpClient : ConnectionBase {
         // continuation of the previous one.
         lastHeader = StringValue.FromText("");
         // Article buffers are created only when Ticks is nonzero. Otherwise the data goes only to
-        // the file and the events, and GetPostContent and ReadArticle return empty.
+        // the file and the events, and GetArticleHeaders and GetArticleText return empty.
         if (Ticks == 0L)
         {
             articleHeaders = null;
@@ -1176,7 +1176,7 @@ class NntpClient : ConnectionBase {
                             if (articleText != null)
                             {
                                 // Content-Type sets the charset later used to decode body bytes
-                                // and ReadArticle text.
+                                // and GetArticleText text.
                                 articleText.SetEncoding(HeaderCodec.GetEncodingCharset());
                             }
                         }
