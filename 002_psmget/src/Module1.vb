@@ -43,9 +43,9 @@ Module Module1
 
             dynamicSymbol = SymbolReader.ReadLine()
             dynamicMarket = SymbolReader.ReadLine()
-            ' The price line must be a whole number. Text such as "12.5" raises FormatException,
-            ' which the IOException handler above does not catch. A missing line gives 0.
-            CurrentPrice = Convert.ToInt32(SymbolReader.ReadLine())
+            ' The price line is a number such as "12.5", with a dot before any fraction. A
+            ' missing line gives 0.
+            CurrentPrice = Convert.ToDouble(SymbolReader.ReadLine(), Globalization.CultureInfo.InvariantCulture)
             SymbolReader.Close()
         Catch ex As IOException
             MsgBox(ex.Message + ". Please exit Pocket Stock Monitor and soft-reset the Pocket PC.", MsgBoxStyle.Information, "File Error...")

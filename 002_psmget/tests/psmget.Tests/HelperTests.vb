@@ -52,11 +52,11 @@ Public Class HelperTests
     End Sub
 
     ' Writes symbols.sm, runs Main, returns the URLs the stand-in was asked for.
-    Private Function Run(symbol As String, market As String) As String
+    Private Function Run(symbol As String, market As String, Optional price As String = "25") As String
         For Each f In {"quote.sm", "dummy.sm", "error.sm", service.Log}
             File.Delete(Path.Combine(dir, f))
         Next
-        File.WriteAllLines(Path.Combine(dir, "symbols.sm"), Enumerable.Repeat("1", 10).Concat({symbol, market, "25"}))
+        File.WriteAllLines(Path.Combine(dir, "symbols.sm"), Enumerable.Repeat("1", 10).Concat({symbol, market, price}))
         helper.EntryPoint.Invoke(Nothing, Nothing)
         Return If(File.Exists(service.Log), File.ReadAllText(service.Log), "")
     End Function
@@ -68,12 +68,12 @@ Public Class HelperTests
 
     <Fact>
     Public Sub FetchWritesQuoteThenDone()
-        For Each q In {({"MSFT", "USA", """Microsoft Corporation"",27.45,27.80,27.10,27.44,27.46,27.20,61234500,+0.25,31.58,23.65,17.32,1.59,""MSFT"""}),
-                       ({"VOD.L", "UK", """Vodafone Group PLC"",142.60,143.90,141.75,142.55,142.65,141.90,98765400,+0.70,158.00,119.20,11.08,12.87,""VOD.L"""})}
-            Run(q(0), q(1))
+        For Each q In {({"MSFT", "USA", "27", """Microsoft Corporation"",27.45,27.80,27.10,27.44,27.46,27.20,61234500,+0.25,31.58,23.65,17.32,1.59,""MSFT"""}),
+                       ({"VOD.L", "UK", "142.55", """Vodafone Group PLC"",142.60,143.90,141.75,142.55,142.65,141.90,98765400,+0.70,158.00,119.20,11.08,12.87,""VOD.L"""})}
+            Run(q(0), q(1), q(2))
             Dim lines = File.ReadAllLines(Path.Combine(dir, "quote.sm"))
             Assert.True(Date.TryParse(lines(0), Nothing))
-            Assert.Equal({q(2), ""}, lines.Skip(1))
+            Assert.Equal({q(3), ""}, lines.Skip(1))
             Assert.Equal("DONE" & Environment.NewLine, Sm("dummy.sm"))
         Next
     End Sub
