@@ -96,6 +96,9 @@ namespace nsoftware.core {
 
 		private StringValue methodName = null;
 		private int redirectMode;
+		// Redirects followed since the last BeginMethod; past MaxRedirects the redirect is the error.
+		private int redirectCount;
+		private const int MaxRedirects = 20;
 		private int bufferLimit;
 
 		private ObjectList cookieNames;
@@ -443,6 +446,7 @@ namespace nsoftware.core {
 		public int GetActiveMethod() { return activeMethod; }
 
 		public void BeginMethod(int value) {
+			redirectCount = 0;
 			this.RunMethod(value);
 		}
 
@@ -486,7 +490,7 @@ namespace nsoftware.core {
                 	activeMethod = MethodNone;
                     if (PendingError != null) 
                     {
-                        if (PendingError.GetCode() == 151 && redirectLocation.Length() > 0)         
+                        if (PendingError.GetCode() == 151 && redirectLocation.Length() > 0 && redirectCount++ < MaxRedirects)         
                         {
                             if (redirectLocation.IndexOfText("://") != -1) {
                                 this.SetRawUrl(redirectLocation);

@@ -205,6 +205,16 @@ namespace nsoftware.Tests
                 Assert.StartsWith("GET /moved HTTP/1.0\r\n", peer.Request(1));
                 Assert.Equal("here", http.TransferredData);
             }
+            // A redirect loop is followed 20 times; the 21st redirect is the error.
+            string[] loop = new string[22];
+            for (int i = 0; i < loop.Length; i++) loop[i] = "HTTP/1.0 302 Found\r\nLocation: /again\r\n\r\n";
+            using (var peer = new HttpPeer(loop))
+            {
+                Http http = NewHttp();
+                http.FollowRedirects = HttpFollowRedirects.frAlways;
+                Assert.Equal(151, Assert.Throws<IPWorksException>(() => http.Get(peer.Url + "/again")).Code);
+                Assert.Equal(21, peer.Requests.Count);
+            }
         }
 
         [Fact]
