@@ -851,12 +851,17 @@ namespace nsoftware.core
 						{
 							ReadPosition += 2;
 						}
-					// Shifts the unread bytes to the front and refills the freed tail.
+					// Shifts the unread bytes to the front and refills the freed tail. Past the end of
+					// the input the tail is filled with '`', which ends the data.
 					if (ReadPosition < 63)
 					{
 						SystemHelper.CopyArray(ReadBuffer, ReadPosition, ReadBuffer, 0, 63 - ReadPosition);
 					}
-					Input.Read(ReadBuffer, 63 - ReadPosition, ReadPosition);
+					int read = System.Math.Max(Input.Read(ReadBuffer, 63 - ReadPosition, ReadPosition), 0);
+					for (int filled = 63 - ReadPosition + read; filled < 63; filled++)
+					{
+						ReadBuffer[filled] = 96;
+					}
 				}
 			}
 			catch (System.Exception)

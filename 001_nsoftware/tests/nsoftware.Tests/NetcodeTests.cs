@@ -1,5 +1,6 @@
 using System.IO;
 using System.Text;
+using System.Threading.Tasks;
 using nsoftware.IPWorks;
 using Xunit;
 
@@ -24,6 +25,18 @@ namespace nsoftware.Tests
             string encoded = codec.EncodedData;
             var back = new Netcode { Format = format, EncodedData = encoded };
             back.DecodeToString();
+            Assert.Equal(text, back.DecodedData);
+        }
+
+        [Fact]
+        public void DecodesUuDataThatEndsWithoutTheZeroLengthLine()
+        {
+            // One full 45-byte line, then the input ends with no "`" line.
+            string text = "abcdefghijklmnopqrstuvwxyzABCDEFGHIJKLMNOPQRS";
+            var codec = new Netcode { Format = NetcodeFormats.fmtUUEncode, DecodedData = text };
+            codec.EncodeToString();
+            var back = new Netcode { Format = NetcodeFormats.fmtUUEncode, EncodedData = codec.EncodedData.Substring(0, codec.EncodedData.LastIndexOf("`\r\nend")) };
+            Assert.True(Task.Run(() => back.DecodeToString()).Wait(10000));
             Assert.Equal(text, back.DecodedData);
         }
 
