@@ -320,11 +320,9 @@ namespace nsoftware.core
 					if (escapeEnd == -1) 					{
 						escapeEnd = decoded.IndexOfTextFrom("\u001B(J", escapeStart);
 					}
-					if (escapeEnd == -1) 					{
-						break;
-					}
-					// Adds 3 so the return-to-ASCII escape is decoded with the run.
-					escapeEnd += 3;
+					// Adds 3 so the return-to-ASCII escape is decoded with the run. With no such
+					// escape the run goes on to the end of the text.
+					escapeEnd = escapeEnd == -1 ? decoded.Length() : escapeEnd + 3;
 					try 					{
 						result = StringValue.Concat(result, DecodeWithCharsetName(ToAsciiBytes(StringValue.FromText(decoded.SubstringRange(escapeStart, escapeEnd))), Iso2022JpCharset));
 					}

@@ -28,7 +28,7 @@ namespace nsoftware.Tests
                         case "XOVER": s.Send("224 overview\r\n1\tHello\tann@x.test\t1 Jan 2024\t<1@x>\t\t120\t4\r\n2\tRe: Hello\tbob@x.test\t2 Jan 2024\t<2@x>\t<1@x>\t90\t2\r\n."); break;
                         case "XPAT": s.Send("221 matches\r\n1 Hello\r\n2 Re: Hello\r\n."); break;
                         case "ARTICLE": s.Send("220 1 <1@x>\r\nFrom: ann@x.test\r\nSubject: Hello\r\n\r\nline one\r\n..dot line\r\n."); break;
-                        case "HEAD": s.Send("221 1 <1@x>\r\nFrom: ann@x.test\r\nSubject: Hello\r\n."); break;
+                        case "HEAD": s.Send("221 1 <1@x>\r\nFrom: ann@x.test\r\nSubject: \u001b$BF|K\\8l\r\n."); break;
                         case "BODY": s.Send("222 1 <1@x>\r\nline one\r\n."); break;
                         case "MODE": s.Send("200 reader"); break;
                         case "POST":
@@ -132,8 +132,11 @@ namespace nsoftware.Tests
                 Assert.Equal("line one\r\n.dot line\r\n", news.ArticleText);
                 Assert.Equal(new[] { 1, 1 }, new[] { starts, ends });
                 headers.Clear();
+                // The subject is ISO-2022-JP text with no return to ASCII at its end.
+                news.CharsetMode = 1;
                 news.FetchArticleHeaders();
                 Assert.Equal(2, headers.Count);
+                Assert.Equal("Subject: 日本語", headers[1]);
                 news.FetchArticleBody();
                 Assert.Equal("line one\r\n", news.ArticleText);
                 Assert.Equal(new[] { 2, 2 }, new[] { starts, ends });
