@@ -424,6 +424,8 @@ namespace nsoftware.core
 						{
 							if (remoteAddress == null)
 							{
+								// The socket is closed first, so a failed open leaves it closed.
+								Close();
 								throw new CoreException(102);
 							}
 							remoteEndPoint = new System.Net.IPEndPoint(remoteAddress, remotePort);

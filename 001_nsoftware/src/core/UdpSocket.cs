@@ -197,10 +197,14 @@ namespace nsoftware.core
             }
             catch (System.Net.Sockets.SocketException e)
             {
-                // Only SocketException is caught here; the socket is released before the error is
-                // rethrown as CoreException.
+                // The socket is released before the error is rethrown as CoreException.
                 CloseSocket();
                 throw new CoreException(e);
+            }
+            catch (CoreException)
+            {
+                CloseSocket();
+                throw;
             }
         }
         /// <summary>

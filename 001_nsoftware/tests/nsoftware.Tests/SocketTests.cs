@@ -125,6 +125,11 @@ namespace nsoftware.Tests
             var got = new List<string>();
             icmp.OnDataIn += (s, e) => { lock (got) got.Add(e.MessageType + "/" + e.MessageSubType + " " + e.Checksum + " " + e.SourceAddress + " " + e.MessageData); };
             icmp.LocalHost = "127.0.0.1";
+            // Connect mode with no remote host fails with 102 and leaves it inactive.
+            icmp.UseConnection = true;
+            Assert.Equal(102, Assert.Throws<IPWorksException>(() => icmp.Active = true).Code);
+            Assert.False(icmp.Active);
+            icmp.UseConnection = false;
             icmp.RemoteHost = "127.0.0.1";
             icmp.Active = true;
             icmp.MessageType = 8;
@@ -244,6 +249,11 @@ namespace nsoftware.Tests
                 var ex = Assert.Throws<IPWorksException>(() => udp.Active = true);
                 Assert.False(udp.Active);
                 Assert.Equal(10048, ex.Code);
+                // Connect mode with no remote host fails with 102 and leaves it inactive too.
+                udp.LocalPort = 0;
+                udp.UseConnection = true;
+                Assert.Equal(102, Assert.Throws<IPWorksException>(() => udp.Active = true).Code);
+                Assert.False(udp.Active);
             }
         }
 
