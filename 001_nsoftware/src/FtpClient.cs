@@ -552,9 +552,9 @@ namespace nsoftware
 				dataConnection.filePath = base.filePath;
 				try {
 					// The restart offset seeds the byte count, so StartTransfer seeks the local
-					// file there and progress counts from it. A value that does not parse as an
-					// int leaves the count at zero.
-					dataConnection.byteCount = int.Parse( nsoftware.core.Interop.StringValue.ToNativeString(restartOffset) );
+					// file there and progress counts from it. A value that does not parse as a
+					// number leaves the count at zero.
+					dataConnection.byteCount = long.Parse( nsoftware.core.Interop.StringValue.ToNativeString(restartOffset) );
 				}
 				catch( Exception e ) {}
 
@@ -962,7 +962,7 @@ namespace nsoftware {
 
 			private bool writeToFile = false;
 			private FtpClient owner = null;
-			internal int byteCount = 0;
+			internal long byteCount = 0;
 			private int mode = ModeIdle;
 
 			internal DataConnection( FtpClient client, Object context ) : base( null, context ) {
@@ -1049,13 +1049,13 @@ namespace nsoftware {
 									byteCount += nsoftware.core.ComponentBase.CrLfPattern.Length;
 								}
 
-								((ConnectionBase)owner).OnPacket( byteCount, nsoftware.core.ComponentBase.EmptyBytes );
+								((ConnectionBase)owner).OnPacket( (int)byteCount, nsoftware.core.ComponentBase.EmptyBytes );
 							}
 							else {
-								((ConnectionBase)owner).OnPacket( byteCount, data );
+								((ConnectionBase)owner).OnPacket( (int)byteCount, data );
 								if( lineComplete ) {
 									byteCount += nsoftware.core.ComponentBase.CrLfPattern.Length;
-									((ConnectionBase)owner).OnPacket( byteCount, nsoftware.core.ComponentBase.CrLfPattern );
+									((ConnectionBase)owner).OnPacket( (int)byteCount, nsoftware.core.ComponentBase.CrLfPattern );
 								}
 							}
 						}

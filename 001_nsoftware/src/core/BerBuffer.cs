@@ -288,6 +288,8 @@ namespace nsoftware.core
 			byte[] temp = new byte[length];
 			SystemHelper.CopyArray(_data, _position, temp, 0, length);
 			_data = temp;
+			_dataLength = length;
+			_position = 0;
 		}
 
 		internal void WriteContainerTagged(int code)

@@ -1389,9 +1389,9 @@ namespace nsoftware.core
 
 		private int position;
 
-		private StringValue[] headerNames;
+		private StringValue[] headerNames = new StringValue[MaxHeaders];
 
-		private StringValue[] headerValues;
+		private StringValue[] headerValues = new StringValue[MaxHeaders];
 
 		private int headerCount;
 
@@ -1451,8 +1451,8 @@ namespace nsoftware.core
 			{
 				StringValue line = ReadFoldedLine();
 				int colon = line.IndexOfChar(':');
-				headerNames[headerCount] = StringValue.FromText(line.SubstringRange(0, colon));
-				headerValues[headerCount] = StringValue.FromText(line.SubstringFrom(colon + 2));
+				headerNames[headerCount] = StringValue.FromText(line.SubstringRange(0, colon == -1 ? line.Length() : colon));
+				headerValues[headerCount] = StringValue.FromText((colon == -1 || colon + 2 > line.Length()) ? "" : line.SubstringFrom(colon + 2));
 				headerCount++;
 			}
 		}
