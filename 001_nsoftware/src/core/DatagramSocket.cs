@@ -424,8 +424,6 @@ namespace nsoftware.core
 						{
 							if (remoteAddress == null)
 							{
-								// The socket is closed first, so a failed open leaves it closed.
-								Close();
 								throw new CoreException(102);
 							}
 							remoteEndPoint = new System.Net.IPEndPoint(remoteAddress, remotePort);
@@ -484,6 +482,11 @@ namespace nsoftware.core
 			{
 				Close();
 				throw new CoreException(e);
+			}
+			catch (CoreException)
+			{
+				Close();
+				throw;
 			}
 		}
 

@@ -1450,9 +1450,8 @@ namespace nsoftware.core
 			while (position < headerText.Length())
 			{
 				StringValue line = ReadFoldedLine();
-				int colon = line.IndexOfChar(':');
-				headerNames[headerCount] = StringValue.FromText(line.SubstringRange(0, colon == -1 ? line.Length() : colon));
-				headerValues[headerCount] = StringValue.FromText((colon == -1 || colon + 2 > line.Length()) ? "" : line.SubstringFrom(colon + 2));
+				headerNames[headerCount] = ExtractHeaderName(line);
+				headerValues[headerCount] = ExtractHeaderValue(line);
 				headerCount++;
 			}
 		}
