@@ -97,10 +97,11 @@ namespace nsoftware.core
 		static int AppendFolded(ByteBuffer output, byte[] data, int lineLength) 		{
 			output.Append(data);
 			lineLength += data.Length;
-			// Folds once the line passes 65 bytes. The whitespace byte stays at the head of the
-			// tail, so the continuation line starts with a space or tab.
-			if (lineLength > 65) 			{
-				int breakAt = Math.Max(output.LastIndexOf(SpaceByte), output.LastIndexOf(TabByte));
+			// Folds once the line passes 65 bytes, at a space or tab after the line's first byte.
+			// The whitespace byte stays at the head of the tail, so the continuation line starts
+			// with a space or tab.
+			int breakAt = Math.Max(output.LastIndexOf(SpaceByte), output.LastIndexOf(TabByte));
+			if (lineLength > 65 && breakAt > output.Length() - lineLength) 			{
 				byte[] tail = output.Slice(breakAt);
 				output.Truncate(breakAt).Append(CrLfBytes).Append(tail);
 				lineLength = tail.Length;

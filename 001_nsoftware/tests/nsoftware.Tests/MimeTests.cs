@@ -16,7 +16,9 @@ namespace nsoftware.Tests
         [Fact]
         public void BuildsAMultipartMessageAndReadsItBack()
         {
-            string dir = TempDir(), attached = Path.Combine(dir, "notes.txt"), saved = Path.Combine(dir, "message.eml");
+            // A name this long folds the Content-Disposition line right after its filename.
+            string name = "quarterly-report-for-the-northern-region-2026-final-notes.txt";
+            string dir = TempDir(), attached = Path.Combine(dir, name), saved = Path.Combine(dir, "message.eml");
             File.WriteAllText(attached, "attached text");
             var mime = new Mime { PartCount = 2 };
             mime.PartDecodedString[0] = "Hello there";
@@ -31,7 +33,7 @@ namespace nsoftware.Tests
             Assert.Equal(2, back.PartCount);
             Assert.Equal("Hello there", back.PartDecodedString[0]);
             Assert.Equal("attached text", back.PartDecodedString[1]);
-            Assert.Equal("notes.txt", back.PartFilename[1]);
+            Assert.Equal(name, back.PartFilename[1]);
             Assert.Equal("text/plain", back.PartContentType[1]);
 
             File.WriteAllText(saved, "Content-Type: " + mime.ContentType + "; boundary=\"" + mime.Boundary + "\"\r\n\r\n" + mime.Message);
