@@ -857,12 +857,12 @@ namespace nsoftware.core
                 try
                 {
                     // Index 9 is the first digit of the status code: in "HTTP/1.0 200 OK", 'H' is
-                    // at 0 and '2' (50) is at 9. '4' is 0x34.
+                    // at 0 and '2' (50) is at 9. Any other status fails with the status line.
                     if (this.statusLine[9] == 50)
                     {
                         this.CompleteConnection();
                     }
-                    else if (this.statusLine[9] == 0x34)
+                    else
                     {
                         throw new CoreException(0x76, MimeHeaderCodec.ToAsciiString(this.statusLine));
                     }
@@ -1282,7 +1282,8 @@ namespace nsoftware.core
 
         /// <summary>
         /// A link that ends while Connecting always leaves an error recorded, with 0x1fc used when
-        /// none was given. In other non-Idle states the drop is reported as a disconnect.
+        /// none was given, and reports it as the connect result. In other non-Idle states the drop
+        /// is reported as a disconnect.
         /// </summary>
         internal void HandleFailure(CoreException error)
         {
@@ -1297,7 +1298,7 @@ namespace nsoftware.core
                 {
                     this.PendingError = new CoreException(0x1fc);
                 }
-                this.NotifyConnectResult(error);
+                this.NotifyConnectResult(this.PendingError);
             }
             else if (this.state != StateIdle)
             {

@@ -217,6 +217,41 @@ namespace nsoftware.Tests
         }
 
         [Theory]
+        [InlineData(2)]
+        [InlineData(0)]
+        public void IpportReportsATunnelTheProxyRefuses(int timeout)
+        {
+            var listener = new TcpListener(IPAddress.Loopback, 0);
+            listener.Start();
+            Task.Run(() =>
+            {
+                using (var c = listener.AcceptTcpClient())
+                {
+                    ReadHeader(c.GetStream());
+                    Thread.Sleep(300);
+                    var refused = Encoding.ASCII.GetBytes("HTTP/1.0 503 Service Unavailable\r\n\r\n");
+                    c.GetStream().Write(refused, 0, refused.Length);
+                    Thread.Sleep(3000);
+                }
+            });
+            var ipport = new Ipport { Timeout = timeout, FirewallType = IpportFirewallTypes.fwTunnel, FirewallHost = "127.0.0.1" };
+            ipport.FirewallPort = ((IPEndPoint)listener.LocalEndpoint).Port;
+            int status = -1;
+            ipport.OnConnected += (s, e) => status = e.StatusCode;
+            if (timeout > 0)
+                status = Assert.Throws<IPWorksException>(() => ipport.Connect("127.0.0.1", 4321)).Code;
+            else
+            {
+                ipport.Connect("127.0.0.1", 4321);
+                // The recorded error is also rethrown by each later DoEvents.
+                Until(() => { try { ipport.DoEvents(); } catch (IPWorksException) { } return status != -1; });
+            }
+            listener.Stop();
+            Assert.Equal(118, status);
+            Assert.False(ipport.Connected);
+        }
+
+        [Theory]
         [InlineData("refused", 10061)]
         [InlineData("timeout", 201)]
         [InlineData("portInUse", 10048)]
