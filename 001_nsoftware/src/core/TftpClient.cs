@@ -188,17 +188,17 @@ namespace nsoftware.core {
                     ThreadLockHelper.ReleaseLock(this.LockObject);
                 }
 
-                if ((operation) != ModeIdle) {
-                    this.SetLocalPort(0);
-                    // The request goes to the configured port, 69 by default. The server answers
-                    // from another port, which OnReceive adopts.
-                    this.SetRemotePort(this.port);
-                    base.SetOpen(true);
-                }
-
                 ByteStream output = null;
                 ByteStream input = null;
                 try {
+                    if ((operation) != ModeIdle) {
+                        this.SetLocalPort(0);
+                        // The request goes to the configured port, 69 by default. The server
+                        // answers from another port, which OnReceive adopts.
+                        this.SetRemotePort(this.port);
+                        base.SetOpen(true);
+                    }
+
                     byte[] chunk;
                     int count;
                     int read;

@@ -122,6 +122,10 @@ namespace nsoftware.Tests
             tftp.OnTransfer += (s, e) => events.Add(e.BytesTransferred.ToString());
             tftp.OnEndTransfer += (s, e) => events.Add("end");
             tftp.LocalFile = Path.Combine(dir, "a.bin");
+            // A local address this machine doesn't have fails to bind; the next get still runs.
+            tftp.LocalHost = "192.0.2.1";
+            Assert.Throws<IPWorksException>(() => tftp.GetFile());
+            tftp.LocalHost = "127.0.0.1";
             tftp.GetFile();
             Assert.Equal(Bytes(1300), File.ReadAllBytes(tftp.LocalFile));
             Assert.Equal(new[] { "start", "512", "1024", "1300", "end" }, events);
