@@ -451,7 +451,17 @@ namespace nsoftware.core
 				attributeNames[attributeCount] = MimeHeaderCodec.ToUtf8String(attribute.valueBytes);
 				attribute.ReadTagged(1);
 				BerBuffer values = attribute.contentBuffer;
-				values.ReadValueBytes(0);
+				// A types-only answer sends each attribute with an empty value set.
+				try
+				{
+					values.ReadValueBytes(0);
+				}
+				catch (CoreException e)
+				{
+					if (e.GetCode() != 447)
+					{ throw e; }
+					values.valueBytes = ComponentBase.EmptyBytes;
+				}
 				attributeValues[attributeCount++] = values.valueBytes;
 				int j = 1;
 				while (attributeCount < MAX_LDAP_REQUESTS)

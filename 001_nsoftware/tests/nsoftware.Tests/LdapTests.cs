@@ -74,7 +74,8 @@ namespace nsoftware.Tests
                             p.SendBytes(T(0x30, T(2, new[] { (byte)id }), T(0x64, S(4, "cn=a,dc=x"), T(0x30,
                                 T(0x30, S(4, "cn"), T(0x31, S(4, "a"))),
                                 T(0x30, S(4, "mail"), T(0x31, S(4, "a@x"), S(4, "b@x")))))));
-                            p.SendBytes(T(0x30, T(2, new[] { (byte)id }), T(0x64, S(4, "cn=b,dc=x"), T(0x30))));
+                            // A types-only answer: an attribute with an empty value set.
+                            p.SendBytes(T(0x30, T(2, new[] { (byte)id }), T(0x64, S(4, "cn=b,dc=x"), T(0x30, T(0x30, S(4, "cn"), T(0x31))))));
                             p.SendBytes(Result(id, 0x65, 0));
                             break;
                         case 0x42: return;
@@ -154,7 +155,7 @@ namespace nsoftware.Tests
                 ldap.Search();
                 Wait(ldap, () => results.Count == 2);
                 Assert.Equal("2 done 0", results[1]);
-                Assert.Equal(new[] { "cn=a,dc=x: cn=a,mail=a@x,=b@x", "cn=b,dc=x: " }, entries);
+                Assert.Equal(new[] { "cn=a,dc=x: cn=a,mail=a@x,=b@x", "cn=b,dc=x: cn=" }, entries);
                 Assert.Equal("30{02:02 63{04:'dc=x' 0a:01 0a:00 02:00 02:00 01:ff a0{a4{04:'cn' 30{81:'a'}} 87:'mail'} 30{04:'cn' 04:'mail'}}}", requests[1]);
             }
         }
