@@ -33,6 +33,8 @@ namespace nsoftware.core
 		private ConnectionListener2 listener = null;     // DNS Event
 		private int[] requestTypes = new int[MaxRequests]; //lookup type per slot; 0 indicates the slot is empty
 		private CoreException[] slotErrors = new CoreException[MaxRequests]; //error of the last lookup per slot
+		private int[] slotSerials = new int[MaxRequests]; //serial number of the lookup that holds each slot
+		private int lastSerial = 0;
 		#endregion
 
 		#region Ctor
@@ -111,12 +113,13 @@ namespace nsoftware.core
 				currentSlot = free;
 				requestTypes[currentSlot] = lookupType;
 				slotErrors[currentSlot] = null;
+				slotSerials[currentSlot] = ++lastSerial;
 				pendingCount++;
 
-				// The slot number is passed as the async state and later reported as the request
-				// ID.
+				// The slot number, later reported as the request ID, and the lookup's serial
+				// number are passed as the async state.
 				int state = currentSlot;
-				Dns.BeginResolve(host, new System.AsyncCallback(this.OnLookupCompleted), state);
+				Dns.BeginResolve(host, new System.AsyncCallback(this.OnLookupCompleted), new int[] { state, lastSerial });
 				return state;
 			}
 			finally
@@ -129,10 +132,11 @@ namespace nsoftware.core
 
 		private void OnLookupCompleted(System.IAsyncResult result)
 		{
-			// This is read without the lock. A slot cleared by TrimPending reads 0, matches no
-			// case, and its result is dropped.
-			int slot = (int)result.AsyncState;
-			int lookupType = requestTypes[slot];
+			// This is read without the lock. A slot cleared by TrimPending, or since taken by a
+			// newer lookup, gives 0, matches no case, and this result is dropped.
+			int[] request = (int[])result.AsyncState;
+			int slot = request[0];
+			int lookupType = (slotSerials[slot] == request[1]) ? requestTypes[slot] : 0;
 			IPHostEntry entry;
 
 			CoreException error = null;
