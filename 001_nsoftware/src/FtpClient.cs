@@ -592,7 +592,7 @@ namespace nsoftware
 
 				dataConnection.filePath = base.filePath;
 				try {
-					dataConnection.fileOffset = int.Parse( nsoftware.core.Interop.StringValue.ToNativeString(restartOffset) );
+					dataConnection.fileOffset = (int) Math.Min( long.Parse( nsoftware.core.Interop.StringValue.ToNativeString(restartOffset) ), int.MaxValue );
 				}
 				catch( Exception e ) {}
 

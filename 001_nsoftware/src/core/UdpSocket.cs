@@ -154,9 +154,9 @@ namespace nsoftware.core
                         localHost = System.Net.Dns.GetHostName();
                     System.Net.IPEndPoint localEndPoint = new System.Net.IPEndPoint(System.Net.Dns.GetHostByName(localHost).AddressList[0], localPort);
                     socket = new System.Net.Sockets.Socket(localEndPoint.AddressFamily, System.Net.Sockets.SocketType.Dgram, System.Net.Sockets.ProtocolType.Udp);
-                    socket.Bind(localEndPoint);
                     if (reuseAddress)
                         socket.SetSocketOption(System.Net.Sockets.SocketOptionLevel.Socket, System.Net.Sockets.SocketOptionName.ReuseAddress, 1);
+                    socket.Bind(localEndPoint);
                     // With connectOnBind, a remote address and a nonzero remote port must both be
                     // set before opening, or 102 is thrown.
                     if (connectOnBind)

@@ -435,7 +435,7 @@ namespace nsoftware.core
 			{
 				if (socket != null)
 				{
-					socket.SetSocketOption(System.Net.Sockets.SocketOptionLevel.IP, System.Net.Sockets.SocketOptionName.DropSourceMembership, value);
+					socket.SetSocketOption(System.Net.Sockets.SocketOptionLevel.Socket, System.Net.Sockets.SocketOptionName.KeepAlive, value);
 				}
 				keepAlive = value;
 			}
@@ -448,7 +448,7 @@ namespace nsoftware.core
 		{
 			if (socket != null)
 			{
-				keepAlive = (bool) socket.GetSocketOption(System.Net.Sockets.SocketOptionLevel.IP, System.Net.Sockets.SocketOptionName.DropSourceMembership);
+				keepAlive = (int) socket.GetSocketOption(System.Net.Sockets.SocketOptionLevel.Socket, System.Net.Sockets.SocketOptionName.KeepAlive) != 0;
 			}
 			return keepAlive;
 		}
