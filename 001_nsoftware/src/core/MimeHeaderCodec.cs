@@ -100,11 +100,13 @@ namespace nsoftware.core
 			// Folds once the line passes 65 bytes, at a space or tab after the line's first byte.
 			// The whitespace byte stays at the head of the tail, so the continuation line starts
 			// with a space or tab.
-			int breakAt = Math.Max(output.LastIndexOf(SpaceByte), output.LastIndexOf(TabByte));
-			if (lineLength > 65 && breakAt > output.Length() - lineLength) 			{
-				byte[] tail = output.Slice(breakAt);
-				output.Truncate(breakAt).Append(CrLfBytes).Append(tail);
-				lineLength = tail.Length;
+			if (lineLength > 65) 			{
+				int breakAt = Math.Max(output.LastIndexOf(SpaceByte), output.LastIndexOf(TabByte));
+				if (breakAt > output.Length() - lineLength) 				{
+					byte[] tail = output.Slice(breakAt);
+					output.Truncate(breakAt).Append(CrLfBytes).Append(tail);
+					lineLength = tail.Length;
+				}
 			}
 			return lineLength;
 		}
